@@ -621,6 +621,10 @@ Module modIo
         RI_GETRIERROR
         READADC
         RI_SETTYPE
+        REQ_SND_BLINK = 70
+        HSTSsReadRtcDay
+        HSTSsReadRtcTime
+        HSTSsReadDevice
     End Enum
 
     ''' <summary>
@@ -1526,7 +1530,7 @@ Module modIo
         ' The IOUTILITY value is passed unchanged as the library's command code. Each Case chooses
         ' which ByRef arguments carry input and which are copied back afterwards.
         Select Case quale
-            Case IOUTILITY.BUZZEROFF, IOUTILITY.LIGHTNOTIFOFF, IOUTILITY.BUZZERON, IOUTILITY.LIGHTNOTIFON, IOUTILITY.LCDOFF, IOUTILITY.LCDON, IOUTILITY.KEYBUZZER
+            Case IOUTILITY.BUZZEROFF, IOUTILITY.LIGHTNOTIFOFF, IOUTILITY.BUZZERON, IOUTILITY.LIGHTNOTIFON, IOUTILITY.LCDOFF, IOUTILITY.LCDON, IOUTILITY.KEYBUZZER, IOUTILITY.REQ_SND_BLINK
                 Try
                     Dim bb As Byte
                     Dim w4, w5, w6 As UShort
@@ -1564,7 +1568,7 @@ Module modIo
                     MessageBox.Show(gstrDbgLog)
                 End Try
 
-            Case IOUTILITY.GETDATE, IOUTILITY.GETTIME
+            Case IOUTILITY.GETDATE, IOUTILITY.GETTIME, IOUTILITY.HSTSsReadRtcDay, IOUTILITY.HSTSsReadRtcTime
                 Try
                     Dim bb As Byte
                     bb = 1
@@ -1666,6 +1670,20 @@ Module modIo
                     ' The version comes back as the single byte bb and is returned as its decimal
                     ' text, for example 12 becomes "12".
                     s = CType(bb, String)
+                Catch ex As Exception
+                    rc = Err.Number()
+                    gstrDbgLog = "EX! eac_IoUtility(" & quale.ToString & ") Error " & Err.Number & vbCrLf & Err.Description
+                    io_DebugString(gstrDbgLog, True)
+                    MessageBox.Show(gstrDbgLog)
+                End Try
+            Case IOUTILITY.HSTSsReadDevice
+                Try
+                    Dim bb As Byte
+                    Dim w4, w5, w6 As UShort
+                    bb = 1
+                    rc = eac_IoUtility(quale, bb, w4, w5, w6)
+                    ' The device description is then read back as text.
+                    s = io_GetString(quale, s).Trim()
                 Catch ex As Exception
                     rc = Err.Number()
                     gstrDbgLog = "EX! eac_IoUtility(" & quale.ToString & ") Error " & Err.Number & vbCrLf & Err.Description
