@@ -433,7 +433,7 @@ Module modCe
             nomeass = System.Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase.ToString
             ' The trailing backslash lets callers append a file name directly, as
             ' ce_AssemblyLastWriteTime does.
-            App.strPath = System.IO.Path.GetDirectoryName(nomeass) & "\"
+            App.strPath = ce_UnitPath(System.IO.Path.GetDirectoryName(nomeass)) & "\"
 
             For Each attr As System.Attribute In Attribute.GetCustomAttributes(assy)
                 If TypeOf attr Is System.Reflection.AssemblyTitleAttribute Then
