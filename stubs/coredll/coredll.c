@@ -175,7 +175,13 @@ static int send_to(int pid, int hwnd, int msg, intptr_t wp, intptr_t lp) {
     sock_path(pid, &a);
     int s = socket(AF_UNIX, SOCK_DGRAM | SOCK_CLOEXEC, 0);
     if (s < 0) return 0;
-    ssize_t r = sendto(s, buf, len, 0, (struct sockaddr *)&a, sizeof a);
+    /* A reader that is slow to drain its queue gets a second before the message is dropped. */
+    ssize_t r = -1;
+    for (int i = 0; i < 100; i++) {
+        r = sendto(s, buf, len, MSG_DONTWAIT, (struct sockaddr *)&a, sizeof a);
+        if (r >= 0 || errno != EAGAIN) break;
+        usleep(10000);
+    }
     close(s);
     return r == (ssize_t)len;
 }
