@@ -1,0 +1,273 @@
+/* I/O board library stand-in (1234YFlib.dll; not the real thing): the board's thread and its procedures.
+ * One native thread, started by eac_InitThreadIO and driven by eac_PilotaThread, does what the board does
+ * for the app while it runs: every 500 ms it takes the sensor readings (sensors.c), writes the changed ones
+ * into the app's ADC array (UDT_IOVAL a = counts, s = value) and posts MSG_AC_EU_VALUE
+ * (IOMSG.ADCVALUECHANGED, channel); every second it posts MSG_AC_EU_VALUE (IOMSG.ORARIO1SEC). It also steps
+ * the procedure that eac_GoProcedure started: a procedure is a short script of steps (post a message,
+ * wait, wait for the operator's answer through eac_SetValue(AD_USER), ...), see the scripts below.
+ * The thread never calls into the program: it only posts messages (stub_PostSelf of the coredll stand-in)
+ * and writes the values into the arrays the app handed over. */
+#include "yf.h"
+#include <errno.h>
+#include <time.h>
+
+#define TICK_MS 100
+#define ADC_MS 500
+#define CLOCK_MS 1000
+
+/* Parameter of IOPROC.SERVICE that asks for the start-up sensor test (wMain STARTUP). */
+#ifndef SERVICE_PARAM_STARTUP
+#define SERVICE_PARAM_STARTUP IOPRM_SERVICE_STARTUP
+#endif
+
+enum op {
+    OP_END,       /* the script is over: the board stays in the procedure, idle */
+    OP_LOGIC,     /* post MSG_AC_EU_LOGIC (a = IOMSG, b = parameter) */
+    OP_WAIT_MS,   /* wait a ms */
+    OP_WAIT_KEY,  /* wait sensors.txt key s seconds (a = default seconds) */
+    OP_WAIT_USER, /* wait for the operator's answer (eac_SetValue AD_USER) */
+    OP_WARNINGS,  /* for each code listed in sensors.txt key s: post _WARNING code, wait for the answer */
+    OP_IDLE,      /* the procedure is over: back to IDLE */
+};
+typedef struct { enum op op; int a, b; const char *s; } step;
+
+#define START {OP_LOGIC, IOMSG_PROCEDURESTART, 0, NULL}
+#define COMPLETE(r) {OP_LOGIC, IOMSG_PROCEDURECOMPLETE, r, NULL}
+
+static const step s_standby[] = {START, {OP_END}};
+static const step s_airpurge[] = {START, {OP_WAIT_KEY, 10, 0, "airpurge_seconds"}, COMPLETE(PCID_OK), {OP_IDLE}};
+static const step s_startup[] = {START, {OP_WARNINGS, 0, 0, "startup_warnings"}, COMPLETE(PCID_OK), {OP_IDLE}};
+/* Procedures without a script of their own yet: they start, and wait for the page. */
+static const step s_generic[] = {START, {OP_END}};
+
+static const step *script_for(int proc, int param) {
+    switch (proc) {
+    case IOPROC_IDLE: return NULL;
+    case IOPROC_STANDBY: return s_standby;
+    case IOPROC_AIRPURGE: return s_airpurge;
+    case IOPROC_SERVICE: return param == SERVICE_PARAM_STARTUP ? s_startup : s_generic;
+    default: return s_generic;
+    }
+}
+
+pthread_mutex_t yf_lock = PTHREAD_MUTEX_INITIALIZER;
+static pthread_cond_t wake = PTHREAD_COND_INITIALIZER;
+static pthread_t thread;
+static int started, quit, running;
+static unsigned msg_value, msg_logic, msg_keyb;
+
+/* Procedure state (under yf_lock). */
+static int proc = IOPROC_IDLE, proc_param;
+static const step *script;
+static int pc;               /* current step */
+static long long step_until; /* ms deadline of a waiting step */
+static int warn_index;       /* next entry of the OP_WARNINGS list */
+static int user_answer = -1; /* AD_USER value not yet taken */
+static int force_adc;        /* post every channel at the next pass */
+
+static long long now_ms(void) {
+    struct timespec t;
+    clock_gettime(CLOCK_MONOTONIC, &t);
+    return (long long)t.tv_sec * 1000 + t.tv_nsec / 1000000;
+}
+
+static void register_msgs(void) {
+    if (!msg_value) msg_value = RegisterWindowMessage(MSGNAME_VALUE);
+    if (!msg_logic) msg_logic = RegisterWindowMessage(MSGNAME_LOGIC);
+    if (!msg_keyb) msg_keyb = RegisterWindowMessage(MSGNAME_KEYB);
+}
+
+void yf_post_value(int msg, intptr_t lparam) { register_msgs(); stub_PostSelf(msg_value, msg, lparam); }
+void yf_post_logic(int msg, intptr_t lparam) { register_msgs(); stub_PostSelf(msg_logic, msg, lparam); }
+void yf_post_key(intptr_t key) { register_msgs(); stub_PostSelf(msg_keyb, key, 0); }
+
+/* The readings into the app's ADC array; changed channels (all when forced) are announced. */
+static void adc_pass(int force) {
+    static yf_reading last[N_ADC];
+    static int have_last;
+    yf_reading r[N_ADC];
+    int changed[N_ADC];
+    yf_sensors_read(r);
+    pthread_mutex_lock(&yf_lock);
+    for (int i = 0; i < N_ADC; i++) {
+        changed[i] = 0;
+        if (!r[i].valid) continue;
+        if (force || !have_last || last[i].value != r[i].value || last[i].raw != r[i].raw || !last[i].valid) {
+            if (yf_adc[i]) { yf_adc[i]->a = r[i].raw; yf_adc[i]->s = r[i].value; }
+            changed[i] = 1;
+        }
+    }
+    pthread_mutex_unlock(&yf_lock);
+    memcpy(last, r, sizeof last);
+    have_last = 1;
+    for (int i = 0; i < N_ADC; i++)
+        if (changed[i]) yf_post_value(IOMSG_ADCVALUECHANGED, i);
+}
+
+/* One warning code from a comma-separated list, or -1 past its end. */
+static int list_item(const char *key, int index) {
+    char v[512], *save = NULL, *tok;
+    int i = 0;
+    if (!yf_sensor_text(key, v, sizeof v)) return -1;
+    for (tok = strtok_r(v, ", ", &save); tok; tok = strtok_r(NULL, ", ", &save), i++)
+        if (i == index) return (int)strtol(tok, NULL, 0);
+    return -1;
+}
+
+/* Runs the script's steps that are due; called by the thread with yf_lock held. Messages are posted after
+ * the lock is released (pending list). */
+typedef struct { int logic, msg; intptr_t lp; } pending;
+
+static int script_pass(pending *out, int max) {
+    int n = 0;
+    long long t = now_ms();
+    while (script && n < max) {
+        const step *s = &script[pc];
+        switch (s->op) {
+        case OP_END: return n;
+        case OP_LOGIC:
+            out[n++] = (pending){1, s->a, s->b};
+            pc++;
+            break;
+        case OP_WAIT_MS:
+        case OP_WAIT_KEY:
+            if (!step_until) {
+                float sec = (float)s->a;
+                if (s->op == OP_WAIT_KEY) yf_sensor_extra(s->s, &sec);
+                step_until = t + (s->op == OP_WAIT_MS ? s->a : (long long)(sec * 1000));
+            }
+            if (t < step_until) return n;
+            step_until = 0;
+            pc++;
+            break;
+        case OP_WAIT_USER:
+            if (user_answer < 0) return n;
+            user_answer = -1;
+            pc++;
+            break;
+        case OP_WARNINGS: {
+            int code = list_item(s->s, warn_index / 2);
+            if (code < 0) { warn_index = 0; pc++; break; }
+            if (warn_index % 2 == 0) {
+                user_answer = -1;
+                out[n++] = (pending){1, IOMSG_WARNING, code};
+                warn_index++;
+            } else {
+                if (user_answer < 0) return n;
+                user_answer = -1;
+                warn_index++;
+            }
+            break;
+        }
+        case OP_IDLE:
+            proc = IOPROC_IDLE;
+            script = NULL;
+            snprintf(yf_phase_text, sizeof yf_phase_text, "IDLE");
+            return n;
+        }
+    }
+    return n;
+}
+
+static void *board_thread(void *arg) {
+    long long next_adc = 0, next_clock = now_ms() + CLOCK_MS;
+    pthread_mutex_lock(&yf_lock);
+    while (!quit) {
+        struct timespec until;
+        clock_gettime(CLOCK_REALTIME, &until);
+        until.tv_nsec += TICK_MS * 1000000L;
+        if (until.tv_nsec >= 1000000000L) { until.tv_sec++; until.tv_nsec -= 1000000000L; }
+        pthread_cond_timedwait(&wake, &yf_lock, &until);
+        if (quit) break;
+        if (!running) continue;
+        pending p[16];
+        int n = script_pass(p, 16), force = force_adc;
+        long long t = now_ms();
+        force_adc = 0;
+        pthread_mutex_unlock(&yf_lock);
+        for (int i = 0; i < n; i++) {
+            if (p[i].logic) yf_post_logic(p[i].msg, p[i].lp);
+            else yf_post_value(p[i].msg, p[i].lp);
+        }
+        if (force || t >= next_adc) { adc_pass(force); next_adc = t + ADC_MS; }
+        if (t >= next_clock) { yf_post_value(IOMSG_ORARIO1SEC, 0); next_clock += CLOCK_MS; if (next_clock < t) next_clock = t + CLOCK_MS; }
+        pthread_mutex_lock(&yf_lock);
+    }
+    pthread_mutex_unlock(&yf_lock);
+    return NULL;
+}
+
+int yf_engine_start(void) {
+    int ok = 1;
+    register_msgs();
+    pthread_mutex_lock(&yf_lock);
+    if (!started) {
+        quit = 0;
+        ok = pthread_create(&thread, NULL, board_thread, NULL) == 0;
+        started = ok;
+    }
+    pthread_mutex_unlock(&yf_lock);
+    return ok;
+}
+
+void yf_engine_stop(void) {
+    pthread_mutex_lock(&yf_lock);
+    int was = started;
+    quit = 1;
+    running = 0;
+    started = 0;
+    pthread_cond_broadcast(&wake);
+    pthread_mutex_unlock(&yf_lock);
+    if (was) pthread_join(thread, NULL);
+}
+
+void yf_engine_run(int run) {
+    pthread_mutex_lock(&yf_lock);
+    if (run && !running) force_adc = 1;
+    running = run;
+    pthread_cond_broadcast(&wake);
+    pthread_mutex_unlock(&yf_lock);
+}
+
+int yf_engine_go(int p, int param) {
+    if (p < 0 || p >= IOPROC_last) return -1;
+    pthread_mutex_lock(&yf_lock);
+    proc = p;
+    proc_param = param;
+    script = script_for(p, param);
+    pc = 0;
+    step_until = 0;
+    warn_index = 0;
+    user_answer = -1;
+    force_adc = 1;
+    snprintf(yf_phase_text, sizeof yf_phase_text, "procedure %d (%d)", p, param);
+    pthread_cond_broadcast(&wake);
+    pthread_mutex_unlock(&yf_lock);
+    return 0;
+}
+
+void yf_engine_user(int value) {
+    pthread_mutex_lock(&yf_lock);
+    user_answer = value;
+    pthread_cond_broadcast(&wake);
+    pthread_mutex_unlock(&yf_lock);
+}
+
+/* The operator's abort (IONOTIFY.USER): a running procedure ends with PCID.ABORT. */
+void yf_engine_abort(void) {
+    int post = 0;
+    pthread_mutex_lock(&yf_lock);
+    if (proc != IOPROC_IDLE && proc != IOPROC_STANDBY && script) {
+        proc = IOPROC_IDLE;
+        script = NULL;
+        post = 1;
+    }
+    pthread_mutex_unlock(&yf_lock);
+    if (post) yf_post_logic(IOMSG_PROCEDURECOMPLETE, PCID_ABORT);
+}
+
+/* The program may end without eac_EndThread: the thread is only told to stop. */
+__attribute__((destructor)) static void at_unload(void) {
+    quit = 1;
+    pthread_cond_broadcast(&wake);
+}

@@ -1,0 +1,177 @@
+/* I/O board library stand-in (1234YFlib.dll; not the real thing): eac_IoUtility, the board's utilities.
+ * quale is a modIo IOUTILITY code; p0 is a byte, p1..p3 16-bit words, each in and out as the code needs.
+ *  - buzzer, notification light, LCD, key beep: kept as state (nothing to sound or light here);
+ *  - backlight: level kept in board.txt;
+ *  - date and time: the board's real-time clock = this machine's clock + an offset (board.txt rtc_offset,
+ *    seconds); setting the date or time changes only that offset, never the machine's clock;
+ *  - digital-pot EEPROM cells (READ/WRITEEEPROM_DP: p1 = address, p2 = value): board.txt eeprom_dp_<n>;
+ *  - GETVERSION: the board's firmware version byte (board.txt version);
+ *  - power-board programming: nothing to program here, the loop reports "done" with the board's version;
+ *  - digital outputs and ADC reads; the refrigerant identifier (RI_*) answers as a connected device whose
+ *    analysis results come from sensors.txt (ri_<gas>=percent). */
+#include "yf.h"
+#include <sys/syscall.h>
+#include <time.h>
+
+static struct { int buzzer, light, lcd, ri_connected, ri_type, ri_error; } st = {0, 0, 1, 0, 0, 0};
+
+/* This machine's clock, read past any clock stand-in preloaded in the process (the board has its own). */
+static time_t machine_now(void) {
+    struct timespec t;
+    if (syscall(SYS_clock_gettime, CLOCK_REALTIME, &t) != 0) return time(NULL);
+    return t.tv_sec;
+}
+
+static time_t rtc_now(struct tm *tm) {
+    time_t t = machine_now() + yf_board_get("rtc_offset", 0);
+    localtime_r(&t, tm);
+    return t;
+}
+
+/* New date (or time) on the board's clock: the offset to this machine's clock is stored. */
+static int rtc_set(int is_date, int a, int b, int c) {
+    struct tm tm;
+    rtc_now(&tm);
+    if (is_date) { tm.tm_year = a - 1900; tm.tm_mon = b - 1; tm.tm_mday = c; }
+    else { tm.tm_hour = a; tm.tm_min = b; tm.tm_sec = c; }
+    tm.tm_isdst = -1;
+    time_t target = mktime(&tm);
+    if (target == (time_t)-1) return -1;
+    return yf_board_set("rtc_offset", (long)(target - machine_now())) ? 0 : -1;
+}
+
+static void dp_key(int addr, char *k, size_t n) { snprintf(k, n, "eeprom_dp_%d", addr); }
+
+/* The power board's version as four digits (eeprom.txt of the EEPROM stand-in, default 1000). */
+static int power_board_version(void) {
+    char p[PATH_MAX];
+    uf_path("eeprom.txt", p, sizeof p);
+    return (int)(uf_get_long(p, "power_board_version", 1000) % 10000);
+}
+
+/* One channel read again into the app's ADC array, announced like the thread's readings. */
+static int read_adc(int ch) {
+    yf_reading r[N_ADC];
+    if (ch < 0 || ch >= N_ADC) return -1;
+    yf_sensors_read(r);
+    if (!r[ch].valid) return -1;
+    pthread_mutex_lock(&yf_lock);
+    if (yf_adc[ch]) { yf_adc[ch]->a = r[ch].raw; yf_adc[ch]->s = r[ch].value; }
+    pthread_mutex_unlock(&yf_lock);
+    yf_post_value(IOMSG_ADCVALUECHANGED, ch);
+    return 0;
+}
+
+/* Refrigerant identifier: the analysis results (percent per gas) from sensors.txt into the app's
+ * refrigerant array (a = 1 when present). */
+static void ri_results(void) {
+    static const char *keys[N_REF] = {"ri_r1234yf", "ri_r134a", "ri_r152a_hc", "ri_r22", "ri_other", "ri_air"};
+    pthread_mutex_lock(&yf_lock);
+    for (int i = 0; i < N_REF; i++) {
+        float v = 0;
+        int have = yf_sensor_extra(keys[i], &v);
+        if (yf_ref[i]) { yf_ref[i]->a = have; yf_ref[i]->s = v; }
+    }
+    pthread_mutex_unlock(&yf_lock);
+}
+
+int32_t eac_IoUtility(int32_t quale, uint8_t *p0, uint16_t *p1, uint16_t *p2, uint16_t *p3) {
+    struct tm tm;
+    char k[64];
+    switch (quale) {
+    case IOUTILITY_BUZZEROFF: st.buzzer = 0; return 0;
+    case IOUTILITY_BUZZERON: st.buzzer = 1; return 0;
+    case IOUTILITY_LIGHTNOTIFOFF: st.light = 0; return 0;
+    case IOUTILITY_LIGHTNOTIFON: st.light = 1; return 0;
+    case IOUTILITY_LCDOFF: st.lcd = 0; return 0;
+    case IOUTILITY_LCDON: st.lcd = 1; return 0;
+    case IOUTILITY_KEYBUZZER:
+    case IOUTILITY_REQ_SND_BLINK: return 0;
+    case IOUTILITY_BACKLIGHTSET:
+        if (!p0) return -1;
+        return yf_board_set("backlight", *p0) ? 0 : -1;
+    case IOUTILITY_BACKLIGHTGET:
+        if (p0) *p0 = (uint8_t)yf_board_get("backlight", 100);
+        return 0;
+    case IOUTILITY_GETDATE:
+    case IOUTILITY_HSTSsReadRtcDay:
+        rtc_now(&tm);
+        if (p1) *p1 = (uint16_t)(tm.tm_year + 1900);
+        if (p2) *p2 = (uint16_t)(tm.tm_mon + 1);
+        if (p3) *p3 = (uint16_t)tm.tm_mday;
+        return 0;
+    case IOUTILITY_GETTIME:
+    case IOUTILITY_HSTSsReadRtcTime:
+        rtc_now(&tm);
+        if (p1) *p1 = (uint16_t)tm.tm_hour;
+        if (p2) *p2 = (uint16_t)tm.tm_min;
+        if (p3) *p3 = (uint16_t)tm.tm_sec;
+        return 0;
+    case IOUTILITY_SETDATE:
+    case IOUTILITY_SETTIME:
+        if (!p1 || !p2 || !p3) return -1;
+        return rtc_set(quale == IOUTILITY_SETDATE, *p1, *p2, *p3);
+    case IOUTILITY_ADCCALIBRATION: {
+        /* p0 = channel: its converter counts in p2 and p3 */
+        yf_reading r[N_ADC];
+        if (!p0 || *p0 >= N_ADC) return -1;
+        yf_sensors_read(r);
+        if (p2) *p2 = (uint16_t)r[*p0].raw;
+        if (p3) *p3 = (uint16_t)r[*p0].raw;
+        return 0;
+    }
+    case IOUTILITY_OUTIODIG:
+        /* p1 = outputs 0-15, p2 = outputs 16-31 */
+        yf_set_outputs((uint32_t)(p1 ? *p1 : 0) | (uint32_t)(p2 ? *p2 : 0) << 16);
+        return 0;
+    case IOUTILITY_GETALLIODIG:
+        return (int32_t)yf_outputs();
+    case IOUTILITY_GETVERSION:
+        if (p0) *p0 = (uint8_t)yf_board_get("version", 10);
+        return 0;
+    case IOUTILITY_READEEPROM_DP:
+        if (!p1 || !p2) return -1;
+        dp_key(*p1, k, sizeof k);
+        *p2 = (uint16_t)yf_board_get(k, 0);
+        return 0;
+    case IOUTILITY_WRITEEEPROM_DP:
+        if (!p1 || !p2) return -1;
+        dp_key(*p1, k, sizeof k);
+        return yf_board_set(k, *p2) ? 0 : -1;
+    case IOUTILITY_PROGRAM_POWER_BOARD_START:
+        /* no new firmware for the power board here: nothing to program */
+        if (p1) *p1 = 0;
+        if (p2) *p2 = 0;
+        return 0;
+    case IOUTILITY_PROGRAM_POWER_BOARD_LOOP:
+        /* p0 = step as a digit character ('0': done), p1/p2 = total/done, p3 = the board's version */
+        if (p0) *p0 = '0';
+        if (p1) *p1 = 0;
+        if (p2) *p2 = 0;
+        if (p3) *p3 = (uint16_t)power_board_version();
+        return 0;
+    case IOUTILITY_READADC:
+        return p1 ? read_adc(*p1) : -1;
+    case IOUTILITY_RI_CONNECT:
+        st.ri_connected = 1;
+        st.ri_error = 0;
+        if (p1) *p1 = 0; /* RILIB_COMMAND_NO_ERROR */
+        return 0;
+    case IOUTILITY_RI_DISCONNECT:
+        st.ri_connected = 0;
+        return 0;
+    case IOUTILITY_RI_GETRIERROR:
+        if (p1) *p1 = (uint16_t)st.ri_error;
+        return 0;
+    case IOUTILITY_RI_SETTYPE:
+        if (p1) st.ri_type = *p1;
+        return 0;
+    case IOUTILITY_RI_COMMAND:
+        /* p0 = the app's 101-byte reply buffer, p1 = command, p3 = reply length (out) */
+        if (!st.ri_connected) { st.ri_error = 5; if (p3) *p3 = 0; return 5; } /* RILIB_CONNECTION_FAILURE */
+        if (p1 && *p1 == RICommands_1234YFRI_ANALYZE_SAMPLE_COMMAND) ri_results();
+        if (p3) *p3 = 0;
+        return 0;
+    }
+    return 0;
+}
