@@ -4,7 +4,6 @@
  * the plain name below; "<name>.raw=" gives the converter counts (otherwise value x 100). Other keys of
  * the file (e.g. startup_warnings, airpurge_seconds) drive the procedures (engine.c). */
 #include "yf.h"
-#include <math.h>
 #include <time.h>
 
 static const struct { int ch; const char *vb, *plain, *unit; float def; } channels[] = {
@@ -69,7 +68,7 @@ static void load(const char *p) {
             if (raw) { r->raw = (int32_t)strtol(val, NULL, 10); raw_given[channels[i].ch] = 1; }
             else {
                 r->value = strtof(val, NULL);
-                if (!raw_given[channels[i].ch]) r->raw = (int32_t)lroundf(r->value * 100.0f);
+                if (!raw_given[channels[i].ch]) r->raw = (int32_t)(r->value * 100.0f + (r->value >= 0 ? 0.5f : -0.5f));
                 r->valid = 1;
             }
         }
