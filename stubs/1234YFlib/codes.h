@@ -1,10 +1,11 @@
 /* Codes that the station's I/O board library (1234YFlib.dll stand-in) exchanges with the programs: the
- * values of the VB enums in 001_R1234YFapp/src/modIo.vb (names kept: <ENUM>_<member>), plus the members
- * that the VB side added where the code lacked them (see CODES.md beside this file). */
+ * values of the VB enums in 001_R1234YFapp/src/modIo.vb, names kept as <ENUM>_<member> (a leading '_' of
+ * the VB name dropped, 'Ù' written 'U'), including the members the VB side added where the first commit
+ * lacked them (CODES.md, CODES-screens.md beside this file). */
 #ifndef YF_CODES_H
 #define YF_CODES_H
 
-/* ---- from modIo.vb (the enums as the first commit has them) ---- */
+/* ---- modIo.vb enums ---- */
 enum IOPROC {
     IOPROC_IDLE = 0,
     IOPROC_SERVICE = 1,
@@ -62,6 +63,17 @@ enum IOMSG {
     IOMSG_ERROR = 9,
     IOMSG_WARNING = 10,
     IOMSG_last = 11,
+    IOMSG_NONE = 0,
+    IOMSG_FASE_STOP = 12,
+    IOMSG_EXITPAG_SCAN = 13,
+    IOMSG_SCANCHANGED = 14,
+    IOMSG_MARPOSS_START = 15,
+    IOMSG_MARPOSS_STOP = 16,
+    IOMSG_DXPSERVICE = 95,
+    IOMSG_DXPRECOVERY = 96,
+    IOMSG_DXPEVAC = 97,
+    IOMSG_DXPFLUSHING = 98,
+    IOMSG_DXPEMPTY = 99,
 };
 enum ADCVAL {
     ADCVAL_B1_REFRIGERANTE = 0,
@@ -78,6 +90,14 @@ enum ADCVAL {
     ADCVAL_P5_VACUUM = 11,
     ADCVAL_B5_OLIOIN2 = 12,
     ADCVAL_last = 13,
+    ADCVAL_none = -1,
+    ADCVAL_HUMIDITY = 9,
+    ADCVAL_TEMPERATURE = 8,
+    ADCVAL_P203_PRESS_BP = 7,
+    ADCVAL_UDM_ref = 5,
+    ADCVAL_MONITOR_ENVTEMP = 12,
+    ADCVAL_UTENTE_OK = 1,
+    ADCVAL_UTENTE_ESC = 2,
 };
 enum DATVAL {
     DATVAL_VALORE1 = 0,
@@ -92,12 +112,57 @@ enum DATVAL {
     DATVAL_VALORE10 = 9,
     DATVAL_VALORE11 = 10,
     DATVAL_last = 11,
+    DATVAL_REC_FREON = 0,
+    DATVAL_REC_TIMEVUOTO = 1,
+    DATVAL_PRESSIONE = 2,
+    DATVAL_PESOCARICATO = 0,
+    DATVAL_PSA_JOULE = 1,
+    DATVAL_PESORICARICA = 0,
+    DATVAL_FLAGDYE = 12,
+    DATVAL_FLAGOILINJECTION = 13,
+    DATVAL_FLAGOILOUT = 14,
+    DATVAL_FLAGOILIN2 = 15,
+    DATVAL_FLAGMANUAL_MODE = 16,
+    DATVAL_FLAGSEPARATOR = 17,
+    DATVAL_FLAGREFRIGERANTTYPE = 18,
+    DATVAL_FLAGSAEENABLE = 19,
+    DATVAL_DEBUG_MODE_PROC = 20,
+    DATVAL_FLAGTUVMODE = 21,
+    DATVAL_FLAGTUVPARAM = 22,
+    DATVAL_FLAGGAS_ANALYSER = 23,
+    DATVAL_FLAGEXTERNALGASANALISYS = 24,
+    DATVAL_FLAGOIL_TYPE = 25,
+    DATVAL_FLAGVDACHARGETEST = 26,
+    DATVAL_FLAGVINMODULEENABLE = 27,
+    DATVAL_SOFTWARE_MODULE_ENABLE = 28,
+    DATVAL_WARRANTYCODE = 29,
+    DATVAL_FLAGLANCONFIG = 30,
+    DATVAL_FLAGUSAFEATURES = 31,
+    DATVAL_FLAGBTFUNCTIONENABLE = 32,
+    DATVAL_FLAGBTMENUENABLE = 33,  /* VB: FLAGBTMENÙENABLE */
+    DATVAL_FLAGWIFIMENUENABLE = 34,  /* VB: FLAGWIFIMENÙENABLE */
+    DATVAL_FLAGCOREFUNCTION = 35,
+    DATVAL_CODE_REFERENCEID = 36,
+    DATVAL_FLAGCHARGEMAX15BAR = 37,
+    DATVAL_FLAGTANKDEAD_SPACE = 38,
+    DATVAL_FLAGUNITCONFIGURATION = 39,
+    DATVAL_FLAGCHARGEFINISHENABLE = 40,
+    DATVAL_FLAGSAEREFRIGERANTINDENTIFIER = 41,
+    DATVAL_PIN_COUNTER = 42,
+    DATVAL_NOT_USED_TARAINT = 43,
+    DATVAL_STSFEAL_TARA0 = 44,
+    DATVAL_SHF_REF_TARA = 45,
+    DATVAL_DIGITAL_TARA_DT = 46,
 };
 enum TYPEDATA {
     TYPEDATA_VALUE = 0,
     TYPEDATA_ADCVAL = 1,
     TYPEDATA_VALUEDEF = 2,
     TYPEDATA_last = 3,
+    TYPEDATA_SYSTEM = 4,
+    TYPEDATA_USERDEFINITED = 5,
+    TYPEDATA_UNIT = 6,
+    TYPEDATA_P00 = 7,
 };
 enum IOUTILITY {
     IOUTILITY_BUZZEROFF = 0,
@@ -127,6 +192,40 @@ enum IOUTILITY {
     IOUTILITY_RI_GETRIERROR = 24,
     IOUTILITY_READADC = 25,
     IOUTILITY_RI_SETTYPE = 26,
+    IOUTILITY_ADC_READ = 27,
+    IOUTILITY_APRI_TERMINALI = 28,
+    IOUTILITY_RESETTERMINALI = 29,
+    IOUTILITY_SET = 30,
+    IOUTILITY_COMMAND = 31,
+    IOUTILITY_CPUMODE = 32,
+    IOUTILITY_DEVICEVERSION = 33,
+    IOUTILITY_DIGITAL_POT = 34,
+    IOUTILITY_TARATURA_DIGITAL_POT = 35,
+    IOUTILITY_KEYPAD_SHOW = 36,
+    IOUTILITY_KEYPAD_HIDE = 37,
+    IOUTILITY_LIGHT_ON = 38,
+    IOUTILITY_LIGHT_OFF = 39,
+    IOUTILITY_LCD_BACKLIGHT_SETUP = 40,
+    IOUTILITY_BS_BACKLIGHT = 41,
+    IOUTILITY_RI_DPN = 42,
+    IOUTILITY_RI_MISC = 43,
+    IOUTILITY_RI_QUANTITY = 44,
+    IOUTILITY_RI_SYSTEM = 45,
+    IOUTILITY_TOGGLE_CTL = 46,
+    IOUTILITY_VALVE_CLOSE = 47,
+    IOUTILITY_VALVOLA_H = 48,
+    IOUTILITY_VALVOLA_L = 49,
+    IOUTILITY_alarmBeep = 50,
+    IOUTILITY_alarmReset = 51,
+    IOUTILITY_alarmStart = 52,
+    IOUTILITY_doWriteDig = 53,
+    IOUTILITY_IOSETDIGOUT = 54,
+    IOUTILITY_MEM_MSGBOXALARM = 55,
+    IOUTILITY_Print_Kill = 56,
+    IOUTILITY_UserEnd = 57,
+    IOUTILITY_shutdown = 58,
+    IOUTILITY_CHANGE_POWER_BOARD = 59,
+    IOUTILITY_DISABLE_FILTER = 60,
 };
 enum IONOTIFY {
     IONOTIFY_KEYB = 1,
@@ -142,6 +241,9 @@ enum IOTODLL {
     IOTODLL_AD_FLOATVALUE3 = 3,
     IOTODLL_AD_FLOATVALUE4 = 4,
     IOTODLL_last = 5,
+    IOTODLL_AD_LP = 6,
+    IOTODLL_ADJ_FILTER = 7,
+    IOTODLL_LIFE_STOREPURGE = 8,
 };
 enum PCID {
     PCID_NONE = 0,
@@ -242,6 +344,24 @@ static const char *const IOSETUPVAL_NAMES[] = {
     "bAsanetFile",
 };
 #define IOSETUPVAL_COUNT 134
+
+/* wMain.vb: parameter of IOPROC.SERVICE for the start-up sensor test, and the warning codes (low 16 bits of
+ * IOMSG._WARNING) of that test and of remote (IXTEVIO) tasks. */
+#define StartupTest_startup_test 2
+enum Errori {
+    Errori_err_startup_pb_leak = 0,
+    Errori_err_startup_pb_leak_offset = 1,
+    Errori_err_startup_pres_leak = 2,
+    Errori_err_startup_pres_leak_offset = 3,
+    Errori_err_startup_psp_leak = 4,
+    Errori_err_startup_psp_leak_offset = 5,
+    Errori_err_startup_airpurge = 6,
+    Errori_err_startup_cylinderfull = 7,
+    Errori_err_IXTEVIO_cylinderempty = 8,
+    Errori_err_IXTEVIO_lowlowpressure = 9,
+    Errori_err_IXTEVIO_pbvalmalfunct = 10,
+    Errori_err_IXTEVIO_airpurge = 11,
+};
 
 /* IOUTILITY members that 003's modIo numbers (REQ_SND_BLINK = 70 onwards). */
 #define IOUTILITY_REQ_SND_BLINK 70

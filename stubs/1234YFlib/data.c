@@ -63,7 +63,6 @@ static int setup_index(const char *name) {
 
 /* The setup value behind a system flag (TYPEDATA SYSTEM, quale a DATVAL code), or -1. */
 static int system_setup(int quale) {
-#ifdef TYPEDATA_SYSTEM
     static const struct { int datval; const char *setup; } map[] = {
         {DATVAL_FLAGDYE, "bNoLoadCellDye"},              /* set: no dye scale, dye disabled */
         {DATVAL_FLAGOILINJECTION, "bNoLoadCellOilIn"},
@@ -98,8 +97,6 @@ static int system_setup(int quale) {
     };
     for (size_t i = 0; i < sizeof map / sizeof map[0]; i++)
         if (map[i].datval == quale) return setup_index(map[i].setup);
-#endif
-    (void)setup_index;
     return -1;
 }
 
@@ -118,10 +115,7 @@ int32_t eac_GetData(int32_t type, int32_t quale, float *f0, float *f1) {
         a = r[quale].value;
         b = (float)r[quale].raw;
     } else {
-        int s = -1;
-#ifdef TYPEDATA_SYSTEM
-        if (type == TYPEDATA_SYSTEM) s = system_setup(quale);
-#endif
+        int s = type == TYPEDATA_SYSTEM ? system_setup(quale) : -1;
         pthread_mutex_lock(&yf_lock);
         if (s >= 0) {
             a = yf_table[TYPEDATA_VALUE][s].f0;
@@ -137,18 +131,17 @@ int32_t eac_GetData(int32_t type, int32_t quale, float *f0, float *f1) {
     return 0;
 }
 
-/* f1 of -1 is "no second value" in the programs' calls: the held one is kept. */
+/* A setup value (TYPEDATA VALUE, SYSTEM) changes its value only: its default stays the factory one. Other
+ * pairs keep both values, except an f1 of -1 ("no second value" in the programs' calls). */
 int32_t eac_SetData(int32_t type, int32_t quale, float f0, float f1) {
     if (type < 0 || type >= N_TYPES || quale < 0 || quale >= N_QUALE) return -1;
-#ifdef TYPEDATA_SYSTEM
     if (type == TYPEDATA_SYSTEM) {
         int s = system_setup(quale);
         if (s >= 0) { type = TYPEDATA_VALUE; quale = s; }
     }
-#endif
     pthread_mutex_lock(&yf_lock);
     yf_table[type][quale].f0 = f0;
-    if (f1 != -1.0f) yf_table[type][quale].f1 = f1;
+    if (type != TYPEDATA_VALUE && f1 != -1.0f) yf_table[type][quale].f1 = f1;
     yf_table[type][quale].set = 1;
     pthread_mutex_unlock(&yf_lock);
     return 0;

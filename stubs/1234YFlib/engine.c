@@ -15,10 +15,6 @@
 #define ADC_MS 500
 #define CLOCK_MS 1000
 
-/* Parameter of IOPROC.SERVICE that asks for the start-up sensor test (wMain STARTUP). */
-#ifndef SERVICE_PARAM_STARTUP
-#define SERVICE_PARAM_STARTUP IOPRM_SERVICE_STARTUP
-#endif
 
 enum op {
     OP_END,       /* the script is over: the board stays in the procedure, idle */
@@ -45,7 +41,7 @@ static const step *script_for(int proc, int param) {
     case IOPROC_IDLE: return NULL;
     case IOPROC_STANDBY: return s_standby;
     case IOPROC_AIRPURGE: return s_airpurge;
-    case IOPROC_SERVICE: return param == SERVICE_PARAM_STARTUP ? s_startup : s_generic;
+    case IOPROC_SERVICE: return param == StartupTest_startup_test ? s_startup : s_generic;
     default: return s_generic;
     }
 }

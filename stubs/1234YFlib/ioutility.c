@@ -8,12 +8,22 @@
  *  - GETVERSION: the board's firmware version byte (board.txt version);
  *  - power-board programming: nothing to program here, the loop reports "done" with the board's version;
  *  - digital outputs and ADC reads; the refrigerant identifier (RI_*) answers as a connected device whose
- *    analysis results come from sensors.txt (ri_<gas>=percent). */
+ *    analysis results come from sensors.txt (ri_<gas>=percent);
+ *  - the codes the VB side added (27 onwards, CODES.md) map onto the above: DIGITAL_POT and
+ *    TARATURA_DIGITAL_POT are the digital-pot cell read and write, CHANGE_POWER_BOARD the programming start,
+ *    SET/TOGGLE_CTL/doWriteDig/IOSETDIGOUT set one output (p1 = IODIG number, p2 = on/off), the others are
+ *    kept as state. */
 #include "yf.h"
 #include <sys/syscall.h>
 #include <time.h>
 
-static struct { int buzzer, light, lcd, ri_connected, ri_type, ri_error; } st = {0, 0, 1, 0, 0, 0};
+static struct { int buzzer, light, lcd, ri_connected, ri_type, ri_error, keypad, alarm, cpumode; } st = {0, 0, 1};
+
+static void set_output(int bit, int on) {
+    uint32_t o = yf_outputs();
+    if (bit < 0 || bit > 31) return;
+    yf_set_outputs(on ? o | 1u << bit : o & ~(1u << bit));
+}
 
 /* This machine's clock, read past any clock stand-in preloaded in the process (the board has its own). */
 static time_t machine_now(void) {
@@ -87,6 +97,52 @@ int32_t eac_IoUtility(int32_t quale, uint8_t *p0, uint16_t *p1, uint16_t *p2, ui
     case IOUTILITY_LCDON: st.lcd = 1; return 0;
     case IOUTILITY_KEYBUZZER:
     case IOUTILITY_REQ_SND_BLINK: return 0;
+    case IOUTILITY_LIGHT_ON: st.light = 1; return 0;
+    case IOUTILITY_LIGHT_OFF: st.light = 0; return 0;
+    case IOUTILITY_KEYPAD_SHOW: st.keypad = 1; return 0;
+    case IOUTILITY_KEYPAD_HIDE: st.keypad = 0; return 0;
+    case IOUTILITY_alarmStart:
+    case IOUTILITY_alarmBeep: st.alarm = 1; return 0;
+    case IOUTILITY_alarmReset: st.alarm = 0; st.buzzer = 0; return 0;
+    case IOUTILITY_CPUMODE: st.cpumode++; return 0;
+    case IOUTILITY_LCD_BACKLIGHT_SETUP:
+    case IOUTILITY_BS_BACKLIGHT:
+        if (p1) return yf_board_set("backlight", *p1) ? 0 : -1;
+        if (p0) return yf_board_set("backlight", *p0) ? 0 : -1;
+        return -1;
+    case IOUTILITY_SET:
+    case IOUTILITY_TOGGLE_CTL:
+    case IOUTILITY_doWriteDig:
+    case IOUTILITY_IOSETDIGOUT:
+        if (!p1 || !p2) return -1;
+        set_output(*p1, *p2 != 0);
+        return 0;
+    case IOUTILITY_VALVE_CLOSE:
+    case IOUTILITY_RESETTERMINALI:
+        yf_set_outputs(0);
+        return 0;
+    case IOUTILITY_APRI_TERMINALI:
+    case IOUTILITY_VALVOLA_H:
+    case IOUTILITY_VALVOLA_L:
+    case IOUTILITY_COMMAND:
+    case IOUTILITY_DEVICEVERSION:
+    case IOUTILITY_MEM_MSGBOXALARM:
+    case IOUTILITY_Print_Kill:
+    case IOUTILITY_UserEnd:
+    case IOUTILITY_shutdown:
+    case IOUTILITY_DISABLE_FILTER:
+        return 0;
+    case IOUTILITY_RI_DPN:
+    case IOUTILITY_RI_MISC:
+    case IOUTILITY_RI_QUANTITY:
+    case IOUTILITY_RI_SYSTEM:
+        if (p1) *p1 = (uint16_t)(st.ri_connected ? 0 : 5);
+        return 0;
+    case IOUTILITY_ADC_READ: {
+        int n = 0;
+        for (int ch = 0; ch < N_ADC; ch++) n += read_adc(ch) == 0;
+        return n;
+    }
     case IOUTILITY_BACKLIGHTSET:
         if (!p0) return -1;
         return yf_board_set("backlight", *p0) ? 0 : -1;
@@ -130,15 +186,18 @@ int32_t eac_IoUtility(int32_t quale, uint8_t *p0, uint16_t *p1, uint16_t *p2, ui
         if (p0) *p0 = (uint8_t)yf_board_get("version", 10);
         return 0;
     case IOUTILITY_READEEPROM_DP:
+    case IOUTILITY_DIGITAL_POT:
         if (!p1 || !p2) return -1;
         dp_key(*p1, k, sizeof k);
         *p2 = (uint16_t)yf_board_get(k, 0);
         return 0;
     case IOUTILITY_WRITEEEPROM_DP:
+    case IOUTILITY_TARATURA_DIGITAL_POT:
         if (!p1 || !p2) return -1;
         dp_key(*p1, k, sizeof k);
         return yf_board_set(k, *p2) ? 0 : -1;
     case IOUTILITY_PROGRAM_POWER_BOARD_START:
+    case IOUTILITY_CHANGE_POWER_BOARD:
         /* no new firmware for the power board here: nothing to program */
         if (p1) *p1 = 0;
         if (p2) *p2 = 0;

@@ -14,7 +14,7 @@ char yf_phase_text[256] = "IDLE";
 static struct { int mode; } lib_handle;
 
 /* Values the app hands over with eac_SetValue (IOTODLL). */
-static float to_dll[IOTODLL_last];
+static float to_dll[16];
 
 intptr_t eac_InitLibrary(int32_t mode, int32_t *verMajor, int32_t *verMinor) {
     yf_reading r[N_ADC];
@@ -96,9 +96,14 @@ int32_t eac_Notify(int32_t cosa, int32_t param1, int32_t param2, int32_t param3)
 uint32_t yf_outputs(void) { return outputs; }
 void yf_set_outputs(uint32_t v) { outputs = v; }
 
+int32_t eac_SetData(int32_t type, int32_t quale, float f0, float f1);
+
+/* quale: IOTODLL. AD_USER is the operator's answer to the running procedure; every value is also readable
+ * with eac_GetData(TYPEDATA.USERDEFINITED, quale). */
 int32_t eac_SetValue(int32_t quale, float val) {
-    if (quale < 0 || quale >= IOTODLL_last) return -1;
+    if (quale < 0 || quale >= (int)(sizeof to_dll / sizeof to_dll[0])) return -1;
     to_dll[quale] = val;
+    eac_SetData(TYPEDATA_USERDEFINITED, quale, val, -1.0f);
     if (quale == IOTODLL_AD_USER) yf_engine_user((int)val);
     return 0;
 }
