@@ -1,6 +1,6 @@
 /* Plain stand-in for the unit's EEPROM and power board library "\Windows\1234YF_io.dll" (a device; not the
  * real thing). It keeps what the programs store in the EEPROM in a plain text file of the unit,
- * <unit root>/eeprom.txt, one "key=value" a line (see stubs/README.md for the keys), and answers from it.
+ * <unit root>/eeprom.txt, one "key=value" a line (see stubs/NATIVE.md for the keys), and answers from it.
  * It checks no code: eepromIsRacValid always refuses, and only eepromSetProductRegistration (called by the
  * program's own code) changes the registration. Firmware, OS and logo updates can't be flashed here: they
  * are recorded in the file and reported done. */

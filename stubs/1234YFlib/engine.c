@@ -32,7 +32,8 @@ typedef struct { enum op op; int a, b; const char *s; } step;
 
 static const step s_standby[] = {START, {OP_END}};
 static const step s_airpurge[] = {START, {OP_WAIT_KEY, 10, 0, "airpurge_seconds"}, COMPLETE(PCID_OK), {OP_IDLE}};
-static const step s_startup[] = {START, {OP_WARNINGS, 0, 0, "startup_warnings"}, COMPLETE(PCID_OK), {OP_IDLE}};
+static const step s_startup[] = {START, {OP_WAIT_KEY, 2, 0, "startup_test_seconds"},
+                                 {OP_WARNINGS, 0, 0, "startup_warnings"}, COMPLETE(PCID_OK), {OP_IDLE}};
 /* Procedures without a script of their own yet: they start, and wait for the page. */
 static const step s_generic[] = {START, {OP_END}};
 
@@ -181,11 +182,13 @@ static void *board_thread(void *arg) {
         long long t = now_ms();
         force_adc = 0;
         pthread_mutex_unlock(&yf_lock);
+        /* After a new procedure the readings go first: a page that has just opened drops its first few
+         * messages (app_LanciaAutoma, gblnOnChangePag), and they must not be the procedure's. */
+        if (force || t >= next_adc) { adc_pass(force); next_adc = t + ADC_MS; }
         for (int i = 0; i < n; i++) {
             if (p[i].logic) yf_post_logic(p[i].msg, p[i].lp);
             else yf_post_value(p[i].msg, p[i].lp);
         }
-        if (force || t >= next_adc) { adc_pass(force); next_adc = t + ADC_MS; }
         if (t >= next_clock) { yf_post_value(IOMSG_ORARIO1SEC, 0); next_clock += CLOCK_MS; if (next_clock < t) next_clock = t + CLOCK_MS; }
         pthread_mutex_lock(&yf_lock);
     }

@@ -40,8 +40,8 @@ static void write_template(const char *p) {
                "# name; <name>.raw=<counts> sets the converter counts (otherwise value x 100).\n");
     for (int i = 0; i < NCH; i++)
         fprintf(f, "%s=%.2f\t# %s (%s)\n", channels[i].plain, channels[i].def, channels[i].vb, channels[i].unit);
-    fprintf(f, "# Procedures: startup_warnings=<Errori codes, comma separated> reported by the start-up test;\n"
-               "# airpurge_seconds=<n> length of the automatic air purge.\n");
+    fprintf(f, "# Procedures: startup_test_seconds=<n> length of the start-up sensor test; startup_warnings=<wMain\n"
+               "# Errori codes, comma separated> that it reports; airpurge_seconds=<n> length of the air purge.\n");
     fclose(f);
 }
 
