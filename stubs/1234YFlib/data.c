@@ -94,6 +94,12 @@ static int system_setup(int quale) {
         {DATVAL_FLAGUNITCONFIGURATION, "fUnitConfiguration"},
         {DATVAL_FLAGCHARGEFINISHENABLE, "bChargeFinishEnable"},
         {DATVAL_FLAGSAEREFRIGERANTINDENTIFIER, "bSAERefrigerantIdentifier"},
+        /* the scale tares, read at start-up into gauTare (modMain GBLTARAID) */
+        {DATVAL_SHF_REF_TARA, "fTankTare"},
+        {DATVAL_STSFEAL_TARA0, "fOilInTare"},
+        {DATVAL_NOT_USED_TARAINT, "fOilOutTare"},
+        {DATVAL_DIGITAL_TARA_DT, "fDyeTare"},
+        {DATVAL_PIN_COUNTER, "fOilIn2Tare"},
     };
     for (size_t i = 0; i < sizeof map / sizeof map[0]; i++)
         if (map[i].datval == quale) return setup_index(map[i].setup);
