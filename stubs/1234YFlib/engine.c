@@ -78,6 +78,32 @@ void yf_post_value(int msg, intptr_t lparam) { register_msgs(); stub_PostSelf(ms
 void yf_post_logic(int msg, intptr_t lparam) { register_msgs(); stub_PostSelf(msg_logic, msg, lparam); }
 void yf_post_key(intptr_t key) { register_msgs(); stub_PostSelf(msg_keyb, key, 0); }
 
+/* Writes a reading into the app's ADC element. The app writes these elements only before it hands them
+ * over (io_Init), so an element that no longer holds what the library last wrote there has moved: the
+ * runtime's garbage collector moves arrays that are not pinned. The library then stops writing into the
+ * app's memory (it would write into memory that is no longer the array) and says so once on stderr. */
+static int32_t last_a[N_ADC];
+static float last_s[N_ADC];
+static int written[N_ADC];
+
+void yf_adc_forget(int ch) { written[ch] = 0; }
+
+void yf_adc_write(int ch, int32_t a, float v) {
+    static int warned;
+    UDT_IOVAL *p = yf_adc[ch];
+    if (!p) return;
+    if (written[ch] && (p->a != last_a[ch] || p->s != last_s[ch])) {
+        for (int i = 0; i < N_ADC; i++) yf_adc[i] = NULL;
+        if (!warned) fprintf(stderr, "1234YFlib stand-in: the app's ADC array has moved (not pinned); "
+                                     "readings are no longer written into it\n");
+        warned = 1;
+        return;
+    }
+    p->a = last_a[ch] = a;
+    p->s = last_s[ch] = v;
+    written[ch] = 1;
+}
+
 /* The readings into the app's ADC array; changed channels (all when forced) are announced. */
 static void adc_pass(int force) {
     static yf_reading last[N_ADC];
@@ -90,7 +116,7 @@ static void adc_pass(int force) {
         changed[i] = 0;
         if (!r[i].valid) continue;
         if (force || !have_last || last[i].value != r[i].value || last[i].raw != r[i].raw || !last[i].valid) {
-            if (yf_adc[i]) { yf_adc[i]->a = r[i].raw; yf_adc[i]->s = r[i].value; }
+            yf_adc_write(i, r[i].raw, r[i].value);
             changed[i] = 1;
         }
     }

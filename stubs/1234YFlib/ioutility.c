@@ -66,7 +66,7 @@ static int read_adc(int ch) {
     yf_sensors_read(r);
     if (!r[ch].valid) return -1;
     pthread_mutex_lock(&yf_lock);
-    if (yf_adc[ch]) { yf_adc[ch]->a = r[ch].raw; yf_adc[ch]->s = r[ch].value; }
+    yf_adc_write(ch, r[ch].raw, r[ch].value);
     pthread_mutex_unlock(&yf_lock);
     yf_post_value(IOMSG_ADCVALUECHANGED, ch);
     return 0;

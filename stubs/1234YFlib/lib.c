@@ -49,6 +49,7 @@ int32_t eac_SetMemoryAdcVal(UDT_IOVAL *p, int32_t id) {
     if (id < 0 || id >= N_ADC) return -1;
     pthread_mutex_lock(&yf_lock);
     yf_adc[id] = p;
+    yf_adc_forget(id);
     pthread_mutex_unlock(&yf_lock);
     return 0;
 }
