@@ -389,6 +389,7 @@ enum Errori {
 #define PRN_DOUBLE_W 0x2
 #define PRN_IMAGE_PATH 0x40
 #define PRN_LF 0x80
+#define PRN_DASHED 0x100 /* uAnagrafica PRN_CODE.TRATTEGGIATO (CODES-screens.md) */
 #define PRN_RESET 0x8000
 
 /* uDbase/modDb ABILITATION: SoftwareProtection modes. */

@@ -198,9 +198,10 @@ int32_t eac_IoUtility(int32_t quale, uint8_t *p0, uint16_t *p1, uint16_t *p2, ui
         return yf_board_set(k, *p2) ? 0 : -1;
     case IOUTILITY_PROGRAM_POWER_BOARD_START:
     case IOUTILITY_CHANGE_POWER_BOARD:
-        /* no new firmware for the power board here: nothing to program */
+        /* no new firmware for the power board here: nothing to program (p1 total, p2 done, p3 step 0) */
         if (p1) *p1 = 0;
         if (p2) *p2 = 0;
+        if (p3 && quale == IOUTILITY_CHANGE_POWER_BOARD) *p3 = 0;
         return 0;
     case IOUTILITY_PROGRAM_POWER_BOARD_LOOP:
         /* p0 = step as a digit character ('0': done), p1/p2 = total/done, p3 = the board's version */

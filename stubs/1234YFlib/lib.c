@@ -110,11 +110,14 @@ int32_t eac_SetValue(int32_t quale, float val) {
 }
 
 /* quale 0: the current phase's description; IOUTILITY.HSTSsReadDevice: the board's device name
- * (board.txt "device"). Written into the caller's string (at most its length). */
+ * (board.txt "device"); IOUTILITY.DEVICEVERSION: the library's version. Written into the caller's string
+ * (at most its length). */
 int32_t eac_GetString(int32_t quale, char *s) {
     char v[256];
     if (quale == IOUTILITY_HSTSsReadDevice) {
         if (!yf_board_text("device", v, sizeof v)) snprintf(v, sizeof v, "1234YF");
+    } else if (quale == IOUTILITY_DEVICEVERSION) {
+        snprintf(v, sizeof v, "%d.%d", LIB_VER_MAJOR, LIB_VER_MINOR);
     } else {
         pthread_mutex_lock(&yf_lock);
         snprintf(v, sizeof v, "%s", yf_phase_text);

@@ -1,7 +1,8 @@
 /* I/O board library stand-in (1234YFlib.dll; not the real thing): the unit's ticket printer. Lines added
  * with eacPrnAddLine are printed by eacPrnPrint as one ticket appended to a text file of the unit,
  * <unit root>/printer.txt; each ticket starts with a separator line. ModePrn flags: PRN_LF prints the
- * number of empty lines the text gives, PRN_IMAGE_PATH prints "[image <path>]"; the other size flags
+ * number of empty lines the text gives, &H100 (uAnagrafica PRN_CODE.TRATTEGGIATO) as many dashed lines,
+ * PRN_IMAGE_PATH prints "[image <path>]"; the other size flags
  * have no meaning in a text file. Printer firmware (eacPrnProgram) and code pages are kept, not sent. */
 #include "yf.h"
 #include <time.h>
@@ -44,6 +45,9 @@ int32_t eacPrnAddLine(uint16_t FormatLine, const char *strLine) {
     if (FormatLine & PRN_LF) {
         int n = strLine ? atoi(strLine) : 1;
         for (int i = 0; i < (n > 0 ? n : 1) && i < 50; i++) add("");
+    } else if (FormatLine & PRN_DASHED) {
+        int n = strLine ? atoi(strLine) : 1;
+        for (int i = 0; i < (n > 0 ? n : 1) && i < 50; i++) add("------------------------");
     } else if (FormatLine & PRN_IMAGE_PATH) {
         snprintf(buf, sizeof buf, "[image %s]", strLine ? strLine : "");
         add(buf);
