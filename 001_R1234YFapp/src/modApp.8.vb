@@ -124,7 +124,35 @@ Partial Module modApp
         GOTOSTS
         KEYPC
         IOMESSAGE
+        ' Names some pages give to the same four calls of app_LanciaAutoma.
+        NOP = none
+        STARTSTS = INIT
+        RESETSTS = GOTOSTS
+        sts = GOTOSTS
+        BUTTON = KEYPC
+        BTNPRESSED = KEYPC
+        resCall = KEYPC
+        KEY = IOMESSAGE
+        IOPARAM = IOMESSAGE
+        taskCmd = IOMESSAGE
     End Enum
+
+    ' Automa calls (as AUTOMA) and "no value" markers of the pages driven by app_LanciaAutoma.
+    Public Const FORCE_START As Integer = AUTOMA.INIT
+    Public Const FORCE_GO As Integer = AUTOMA.GOTOSTS
+    Public Const FORCE_USER As Integer = AUTOMA.KEYPC
+    Public Const FORCE_TIMER As Integer = AUTOMA.IOMESSAGE
+    Public Const FORCE_NONE_UN As Integer = -1
+    Public Const FORCE_NONEL As Integer = -1
+    Public Const FORCE_NONE_DK As Integer = -1
+    Public Const FORCE_UNDEFINED As Integer = -2
+    Public Const FORCE_ON As Boolean = True
+    Public Const FORCE_OFF As Boolean = False
+    Public Const FORCE_FLDOFF As Boolean = False
+    ''' <summary>app_VerifyAndProgramPrinter(_mPLUS2) return value when the printer is set.</summary>
+    Public Const ER_NONE As Integer = 0
+    Public Const C_SECTION_KEY_LNGG As Integer = GINIKEY.LANGUAGE
+    Public Const C_SECTION_KEY_LOGO As Integer = GINIKEY.LOGO
 
     Public Enum EVNT
         VAIA = -1
@@ -255,6 +283,40 @@ Partial Module modApp
         ''' last equals the number of keys before it.
         ''' </summary>
         last
+
+        ' Other names the code gives to the keys above.
+        GARAGE1 = NAME
+        GARAGE2 = ADDRESS
+        GARAGE3 = CITY
+        GARAGE4 = TEL
+        GARAGE5 = FAX
+        GARAGE6 = MAIL
+        lay = BRAND
+    End Enum
+
+    ' Names of gauIni keys (GINIKEY) used by some pages.
+    Public Enum INI
+        PROD = GINIKEY.PT
+        MARKET = GINIKEY.MARKET
+        subbrand = GINIKEY.SUBBRAND
+        ALARM_BEEP = GINIKEY.BUZZER
+        url_activation_page = GINIKEY.REGISTERSITE
+    End Enum
+
+    Public Enum INISETTINGS
+        NumEsc = GINIKEY.BUZZER
+        CHECKSUM = GINIKEY.CHECKSUM
+        DAYNIGHT = GINIKEY.BACKLIGHT
+    End Enum
+
+    Public Enum IDINIVAL
+        chksumfsgz = GINIKEY.CHECKSUM
+        lastactiveProc = GINIKEY.PROCNAME
+        Procstatus = GINIKEY.PROCSTATUS
+    End Enum
+
+    Public Enum gauINItag
+        BEEP_ON_KEYPRESS = GINIKEY.BUZZER
     End Enum
 
     Public Enum GSUBBRAND
@@ -263,6 +325,7 @@ Partial Module modApp
         ''' saved value is recognised.
         ''' </summary>
         DALRODEX_VALROFEN
+        OPEL_VAUXHALL
 
         last
     End Enum
@@ -279,6 +342,7 @@ Partial Module modApp
     Public Enum GMARKET
         USA
         EMEA
+        EU
 
         last
     End Enum
@@ -286,6 +350,7 @@ Partial Module modApp
     Public Enum GMETRICA
         EU
         EN
+        US
 
         last
     End Enum
@@ -296,6 +361,7 @@ Partial Module modApp
         INIT
         EULA
         USER
+        READY
 
         last
     End Enum
@@ -540,6 +606,11 @@ Partial Module modApp
         CHRYSLER = 600
         DALRODEX_VALROFEN = 700
         TESLA = 800
+        ' 700 is read as OPEL_VAUXHALL (modMain); the other three are codes no unit sets.
+        OPEL_VAUXHALL = DALRODEX_VALROFEN
+        WELRATIX = 400
+        PRIVIBEX = 500
+        TALVEDEX = 900
     End Enum
 
     Public Class SIPINFO

@@ -26,10 +26,6 @@ Partial Module modApp
     ''' </summary>
     Public Const WM_SETTINGCHANGE As Long = 26
     ''' <summary>
-    ''' Decimal value of the Windows close-window message, sent with PostMessage.
-    ''' </summary>
-    Private Const WM_CLOSE As Integer = 16
-    ''' <summary>
     ''' Passed to WaitForSingleObject, -1 sets all bits, so the wait has no timeout.
     ''' </summary>
     Private Const INFINITE As Integer = -1
@@ -350,11 +346,6 @@ Partial Module modApp
     Public gstrMsgProcedure As String = ""
     Public gblnDrawRemote As Boolean = False
 #End Region
-    ''' <summary>
-    ''' The R suffix makes this a Double literal, which is narrowed to Long as a constant. The value
-    ''' stays exactly 3000000.
-    ''' </summary>
-    Public Const MAX_SIZE_REPORT_FILE As Long = 3000000R
 
 #Region " ASANET "
     Public gblnAsanetProcedure As Boolean = False   'ASATEST
@@ -385,60 +376,6 @@ Partial Module modApp
 #End Region
 
 #Region " SISTEMA "
-    ''' <summary>
-    ''' Values are implicit and start at 0, so inserting or reordering members renumbers every later
-    ''' member.
-    ''' </summary>
-    Public Enum SHUTDOWN            ''' <summary>arresto sistema</summary>
-        [ON] = 0
-        OFF
-        KEEP_SCREEN
-        ON_ERROR
-        REBOOT
-    End Enum
-
-
-    ''' <summary>
-    ''' stato del 1234YFlib (funzionale+procedure)
-    ''' </summary>
-    Public Enum GUNITSTATUS
-        INITFIRST
-        INIT
-        INITUP
-        INITSERVICE1
-        INITSERVICE2
-        INITSERVICE3
-        STARTUP
-        WAIT1
-        WAIT1_0
-        WAIT1_2
-        WAIT1_E
-        WAIT2
-        WAIT2_0
-        WAIT3
-        WAIT4
-        WAIT5
-        WAIT6
-        RECOVERY
-        DRAINOIL
-        VACUUM
-        AIRPURGE
-        INJECTOILCYCLIC
-        CHARGE
-        READY
-        SERVICE
-        SERVICE_ALREADY_ENTERED
-        SERVICE_LOGIN_FROM_PROD_TEST
-        MAINTANANCE_ALREADY_ENTERED
-    End Enum
-
-
-    Public Enum GDPSTATUS
-        none
-        PowerOn
-    End Enum
-
-
     Public gShutDown As SHUTDOWN
     ''' <summary>
     ''' The unit state starts at INITFIRST until the startup sequence moves it on.
@@ -457,26 +394,6 @@ Partial Module modApp
     Public aKeySelected() As Byte
     Public gblnKeyboardDisabled As Boolean = False
 #End Region
-
-    Public Enum GMETRICA
-        EU = 0
-        US
-    End Enum
-
-    Public Enum GMARKET
-        USA = 0
-        EU
-        KO
-        JP
-        CN
-    End Enum
-
-    Public Enum GSUBBRAND
-        DALRODEX_VALROFEN = 0
-        TALVEDEX_DODGE
-        TALVEDEX_JEEP
-        TALVEDEX_RAM
-    End Enum
 
     ''' <summary>
     ''' These defaults hold until the configuration assigns them. Metric defaults to EU while market
@@ -505,13 +422,6 @@ Partial Module modApp
 #End Region
 
 #Region " udt "
-    ''' <summary>struttura per pagine dependent</summary>
-    Public Structure UDT_INI
-        Dim uscr As VIDEO
-        Dim uspw As SPWI
-        Dim usky As SKEY
-        Dim usso As SSET
-    End Structure
 #End Region
 
 #Region " variabili "
@@ -527,15 +437,6 @@ Partial Module modApp
 
 
 #Region " UDT "
-
-
-    ''' <summary>
-    ''' owner and maxelement describe the log list held in uLstLog.
-    ''' </summary>
-    Public Structure UDT_LST
-        Dim owner As Boolean
-        Dim maxelement As Integer
-    End Structure
 
 
     Public App As UDT_APP
