@@ -137,22 +137,6 @@ Partial Module modApp
         taskCmd = IOMESSAGE
     End Enum
 
-    ' Automa calls (as AUTOMA) and "no value" markers of the pages driven by app_LanciaAutoma.
-    Public Const FORCE_START As Integer = AUTOMA.INIT
-    Public Const FORCE_GO As Integer = AUTOMA.GOTOSTS
-    Public Const FORCE_USER As Integer = AUTOMA.KEYPC
-    Public Const FORCE_TIMER As Integer = AUTOMA.IOMESSAGE
-    Public Const FORCE_NONE_UN As Integer = -1
-    Public Const FORCE_NONEL As Integer = -1
-    Public Const FORCE_NONE_DK As Integer = -1
-    Public Const FORCE_UNDEFINED As Integer = -2
-    Public Const FORCE_ON As Boolean = True
-    Public Const FORCE_OFF As Boolean = False
-    Public Const FORCE_FLDOFF As Boolean = False
-    ''' <summary>app_VerifyAndProgramPrinter(_mPLUS2) return value when the printer is set.</summary>
-    Public Const ER_NONE As Integer = 0
-    Public Const C_SECTION_KEY_LNGG As Integer = GINIKEY.LANGUAGE
-    Public Const C_SECTION_KEY_LOGO As Integer = GINIKEY.LOGO
 
     Public Enum EVNT
         VAIA = -1
