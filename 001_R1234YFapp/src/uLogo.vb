@@ -18,6 +18,19 @@ Module uLogo
         BTNOK
         last
     End Enum
+    ' Values of intMode, the parameter markers and the switches used by this page's automa.
+    Private Const FORCE_START As Integer = 1
+    Private Const FORCE_GO As Integer = 2
+    Private Const FORCE_USER As Integer = 3
+    Private Const FORCE_TIMER As Integer = 4
+    Private Const FORCE_NONE_UN As Integer = -1
+    Private Const FORCE_NONE_DK As Integer = -1
+    Private Const FORCE_NONEL As Integer = -1
+    Private Const FORCE_UNDEFINED As Integer = -2
+    Private Const FORCE_ON As Boolean = True
+    Private Const FORCE_OFF As Boolean = False
+    Private Const FORCE_FLDOFF As Boolean = False
+    Private Const C_SECTION_KEY_LOGO As Integer = GINIKEY.LOGO
 
     ''' <summary>
     ''' Recreated in every CtlSetup, so it is empty and unselected on each visit.

@@ -81,6 +81,24 @@ Module wCollaudi
 
 #Region "DEFINE"
     Private Const SEPARATOR = "------------------------"
+    ' intMode of wCollaudi_Automa (1 restarts at init).
+    Private Const MODE_IDLE As Integer = 0
+    Private Const MODE_SM As Integer = 2
+    Private Const MODE_IO As Integer = 3
+    Private Const MODE_MSG As Integer = 4
+    Private Const VALORE_DEFAULT As Integer = -1
+    Private Const STRDLL_FILE_RAMINI As Integer = 0
+    ' Channels shown by the timer: LP, HP, TK, T1, T3.
+    Private Const AD_ADCIP1 As Integer = ADCVAL.P1_LP
+    Private Const AD_ADCIP2 As Integer = ADCVAL.P4_HP
+    Private Const AD_ADCIP3 As Integer = ADCVAL.P3_BOMBOLA
+    Private Const AD_ADCTS1 As Integer = ADCVAL.T1_AMBIENT
+    Private Const AD_ADCTS3 As Integer = ADCVAL.T3_BOMBOLA
+    ' gauDat slot read by the library: .a = 0 while the output step test drives the outputs.
+    Private Const iOUTOFF As Integer = DATVAL.VALORE11
+    Private Const INI_DDPTITLE_EN As Integer = GINIKEY.ACNAME
+    Private Const INI_DDPCOMPANY As Integer = GINIKEY.MANUFACTURER
+    Private Const INI_DDPADDRESS1 As Integer = GINIKEY.INTERNETSITE
 
 #End Region
 

@@ -54,6 +54,15 @@ Module wHoseFlush
     ''' true.
     ''' </summary>
     Private blnViewSeparatorOn As Boolean = False
+    Private Const C_NOPARAM As Integer = -1
+    Private Const C_NULL As Integer = -2
+    Private Const C_LF As String = vbLf
+    Private Const C_SLASH As String = "/"
+    Private Const C_SEMICOLON As String = ";"
+    Private Const C_SEPARATORMESS As String = ";"
+    Private Const C_NEXTALARMMESS As String = "#"
+    Private Const GRFX_POSX_VALPRESSIONI As Integer = 107
+    Private Const GRFX_POSY_VALPRESSIONI As Integer = 199
 
     'EVENT Handler
     Public Sub OnEvent_AppLayout(ByVal code As EVNT, ByVal param1 As Integer, ByVal param2 As Integer)

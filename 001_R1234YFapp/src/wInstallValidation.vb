@@ -21,6 +21,8 @@ Module wInstallValidation
         WAITFINALE
         done
     End Enum
+    Private Const gCINT_NOPARAM As Integer = -1
+    Private Const gCINT_NOI As Integer = -2
     Private intSts As STS
     Private sng As Single
     Private str As String

@@ -25,6 +25,15 @@ Module wProductionTestList
         done = 3
     End Enum
 
+    'MODO DI CHIAMATA
+    Private Enum eMODE As Integer
+        setNothing = 0
+        init = 1
+        forceStatus = 2
+        inputCmd = 3
+        inputIo = 4
+    End Enum
+
     'COSTANTI
     Private Const LAY_SPUNTAW = 20                  'spunta width
     Private Const LAY_SPUNTAX = 10
