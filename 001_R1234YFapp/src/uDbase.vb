@@ -36,6 +36,32 @@ Module uDbase
     End Enum
 
     ''' <summary>
+    ''' The same gCtl.Ctl indexes as CTL, named by role: MODIFY is the OK button.
+    ''' </summary>
+    Private Enum BTN
+        TITOLO = CTL.LBLTITLE
+        Esc = CTL.BTNESC
+        DB = CTL.BTNDB
+        MODIFY = CTL.BTNOK
+    End Enum
+
+    ''' <summary>
+    ''' Position in gauDbIds: Pis is the first database listed by db_GetDBList.
+    ''' </summary>
+    Private Enum DBID
+        Pis = 0
+    End Enum
+
+    ''' <summary>
+    ''' Slots of gastrCliente: 1 make, 2 model, 6 charge.
+    ''' </summary>
+    Private Enum LencI
+        Marca = 1
+        Modello = 2
+        Carica = 6
+    End Enum
+
+    ''' <summary>
     ''' Return codes of the native database loader. OK is 0 and the errors follow in order from 1.
     ''' </summary>
     Public Enum dbRetValue

@@ -19,6 +19,10 @@ Module uInitPage
     End Enum
     Private intSts As STS
     Private intCountErrorInputCode As Integer
+    ' Layout: first row and row spacing of the key fields, and the size factor.
+    Private Const Y_STD As Integer = 45
+    Private Const STEP_STD As Integer = 35
+    Private Const DIM_PERCENT As Integer = 1
     Private Enum CTL
         LBLCODDES
         TXTCOD

@@ -13,6 +13,15 @@ Module uKeypad
         USERINPUT_PRODTEST
         done
     End Enum
+    ''' <summary>
+    ''' intMode of the automa: 1 restarts, 2 sets the state, 3 passes a key, 4 an IO message.
+    ''' </summary>
+    Private Enum MODE
+        init = 1
+        sts = 2
+        key = 3
+        msg = 4
+    End Enum
     Private Enum KEYPAD
         K1
         K2

@@ -15,6 +15,23 @@ Module uSerialN
         USERINPUT
         done
     End Enum
+    ''' <summary>
+    ''' intMode of the automa: 1 restarts, 2 sets the state, 3 passes a control, 4 an IO message.
+    ''' </summary>
+    Private Enum MODE
+        init = 1
+        [set] = 2
+        cmd = 3
+        iocmd = 4
+    End Enum
+    Private Const [ON] As Boolean = True
+    Private Const OFF As Boolean = False
+    ''' <summary>
+    ''' Serial-number flag in gauDat: 0 is a valid serial.
+    ''' </summary>
+    Private Enum RESULT
+        OK = 0
+    End Enum
     Private intSts As STS
     Private str As String
     ''' <summary>

@@ -11,6 +11,17 @@ Module uSubBrand
         USERINPUT
         done
     End Enum
+    ''' <summary>
+    ''' intMode of the automa: 1 restarts, 2 sets the state, 3 passes a control, 4 an IO message.
+    ''' </summary>
+    Private Enum MODE
+        init = 1
+        [set] = 2
+        cmd = 3
+        iocmd = 4
+    End Enum
+    Private Const [ON] As Boolean = True
+    Private Const OFF As Boolean = False
     Private intSts As STS
     Private lstM As clsLstMobile
 

@@ -1695,6 +1695,37 @@ Module wAutomatica
         last
     End Enum
 
+    ''' <summary>
+    ''' Slots of gauDat shared with the library for the automatic procedure.
+    ''' </summary>
+    Private Enum IDDATI
+        p1peso_tempo_vuoto = 0
+        p2bombola = 1
+        p3_portata = 2
+        p4_pesoOlio = 3
+        p7_pbg_min_oil = 4
+        p8_pbg_min_oilpoe = 5
+        p9_pbg_min_tracc = 6
+        p24_pbg_max = 7
+        ctrlv_tempovuoto = 8
+    End Enum
+
+    ''' <summary>
+    ''' Button flags in the upper 16 bits of _ERROR and _WARNING messages.
+    ''' </summary>
+    Private Enum IOOPT
+        SHOWOK = &H10000
+        SHOWCANCEL = &H20000
+    End Enum
+
+    ''' <summary>
+    ''' Warning codes in the lower 16 bits of _WARNING messages.
+    ''' </summary>
+    Private Enum IOWARNINGOPT
+        CHECKOILTYPE = 0
+        SHOW_INTERVALTIMETEXT = 1
+    End Enum
+
     Private blnRealFirstTime As Boolean = True
 
 

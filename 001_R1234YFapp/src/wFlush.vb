@@ -67,6 +67,51 @@ Module wFlush
         DATA_CHANGE_RECOVER_GAS_TIME
         DATA_CHANGE_RECOVER_GAS_TIME_LP
     End Enum
+    ''' <summary>
+    ''' Codes in the low 16 bits of _ERROR (ERR) and _WARNING (WARN, WAR) messages. They share one
+    ''' range so that no code is handled twice; 1 (filter) and 65 (full tank) are matched as numbers.
+    ''' </summary>
+    Private Enum ERR As Integer
+        LEAKTEST_FAILED_RECOVER_EMPTY_VOIDROOM = 2
+        VACUUMLEAK_TEST_SUCCESS = 3
+        VACUUMLEAK_TEST_FAIL = 4
+        SOLENOID_VALVE = 5
+        FLUSH_CLEAR_FILTER_FAILED = 6
+        CHARGE_FAILED_SLOW = 7
+        HIGH_PRESSURE_DURING_CHARGE = 8
+        FILTER_MAXLIFEREACHED = 9
+        DRAIN_OIL_FAILED = 10
+        LeakTestHighPressurePhase_REAR_EVAPORATOR_PURGE = 11
+        LEAKTEST_FAIL = 12
+        LEAKTEST_VDA_FAILED = 13
+        LEAKTEST_VDA_FAILED_GO_RECOVER = 14
+        PREVACUUM_LEAKTEST_FAIL = 15
+        PREVACUUM_LEAKTEST_FAIL1 = 16
+        LEAKTEST_FAILED_RECOVER_EMPTY = 17
+        IDENTIFIER_TOUCH_BOTTLE = 18
+        AUTOMATIC_POPup = 19
+        RECOVER_PRESSURE_TOO_LOW = 20
+        OPERATION_ABORTED = 21
+    End Enum
+    Private Enum WARN As Integer
+        HIGHPRESSURE = 22
+        PRESSIONE_SISTEMA_MOLTO_ALTA = 23
+        UNVALIDCHARGEVALUE_DATA0 = 24
+        DYE_MISSING = 25
+        DRAINEDOILBOTTLE_LOW = 26
+        CONNECT_SERVICE_HOSES_AND_VALVE = 27
+        FILTER_CLOGGED_POSSIBLE_REPLACE_it = 28
+        REPLACE_FILTER = 29
+        IVD_LEAK_TEST_SERVICE_COND = 30
+        IVD_LEAK_TEST_SERVICE_COND_LEAK_FOUND = 31
+        IVD_LEAK_TEST_SERVICE_COND_IS_AUX_EVAPORATOR_PRESENT = 32
+        IVD_LEAK_TEST_SERVICE_COND_AUXILIARY_EVAPORATOR = 33
+        IVD_LEAK_TEST_SERVICE_COND_ISFAILED_GO_RECOVER = 34
+        LEAKTEST_FAILED = 35
+    End Enum
+    Private Enum WAR As Integer
+        OIL_VACUUMPUMP = 36
+    End Enum
     Private intStsValue As STSVALUE
     Private sng, sng1 As Single
     Private str As String

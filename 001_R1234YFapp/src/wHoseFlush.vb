@@ -42,6 +42,30 @@ Module wHoseFlush
         DATA_CHANGE_RECOVER_GAS_TIME_LP
         DATA_TIME
     End Enum
+    ''' <summary>
+    ''' Reason codes in PROCEDURECOMPLETE, _WARNING and _ERROR messages. PROCEDURECOMPLETE treats
+    ''' ABORT_USER and the codes above it as an abort.
+    ''' </summary>
+    Private Enum PROCCOMPLETE
+        RECOVER_END = 0
+        RECOVER_FLUSH_HOSES = 1
+        ABORT_USER = 2
+        FILTER_WARNING = 3
+        RECOVER_NO_FLOW = 4
+        RECOVER_FILTER_WARNING = 5
+        CLEARING_NO_FLOW = 6
+        RECOVER_NO_INLET_PRESSURE = 7
+        FILTER_AREADY_COMPLETE = 8
+        TEST_FAIL = 9
+        FILTER_FAIL = 10
+        MAIN_SOLENOID_VALVE_ON = 11
+    End Enum
+    ''' <summary>
+    ''' Slot of gauDat with the LP pressure, as in the flushing page.
+    ''' </summary>
+    Private Enum DATGBL
+        PRESSIONE = 2
+    End Enum
     Private intSts As STS
 	Private intNumVoci As Integer
     Private intStsValue As STSVALUE

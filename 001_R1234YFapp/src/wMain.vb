@@ -103,6 +103,32 @@ Module wMain
         SERVICE = 0
         PRODUZIONE
     End Enum
+
+    ''' <summary>
+    ''' Parameter of IOPROC.SERVICE that runs the power-on sensor test.
+    ''' </summary>
+    Private Enum StartupTest
+        startup_test = 2
+    End Enum
+
+    ''' <summary>
+    ''' Warning codes in the low 16 bits of _WARNING messages: the power-on sensor test and the
+    ''' remote (IXTEVIO) task.
+    ''' </summary>
+    Private Enum Errori
+        err_startup_pb_leak = 0
+        err_startup_pb_leak_offset = 1
+        err_startup_pres_leak = 2
+        err_startup_pres_leak_offset = 3
+        err_startup_psp_leak = 4
+        err_startup_psp_leak_offset = 5
+        err_startup_airpurge = 6
+        err_startup_cylinderfull = 7
+        err_IXTEVIO_cylinderempty = 8
+        err_IXTEVIO_lowlowpressure = 9
+        err_IXTEVIO_pbvalmalfunct = 10
+        err_IXTEVIO_airpurge = 11
+    End Enum
     ' Corpo
     Private Const LAY_YBASE As Integer = 70
     ''' <summary>

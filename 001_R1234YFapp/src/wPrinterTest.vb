@@ -25,6 +25,27 @@ Module wPrinterTest
         last
     End Enum
 
+    ''' <summary>
+    ''' Line formats passed to prn_AddLine; the values are the ModePrn flags.
+    ''' </summary>
+    Private Enum SETPRINT
+        normal = ModePrn.PRN_NORMAL
+        empaty_line = ModePrn.PRN_LF
+        smallCharacter = ModePrn.PRN_42COL
+        centered = ModePrn.PRN_24COL
+    End Enum
+
+    Private Enum SETCODEPAGE As Byte
+        SW_CP_1252_WEST_EUROPE = 0
+        SW_CP_1250_CENTRAL_EUROPE
+        SW_CP_1251_CYRILLIC
+        SW_CP_1253_GREEK
+        SW_CP_1254_TURKISH
+        SW_CP_936_SIMPLE_CHINE
+        SW_CP_949_KOREAN
+        SW_CP_932_JAPANESE
+    End Enum
+
     Private intSts As STS
     Private lstM As clsLstMobile
     Private aulstMdata() As UDT_LSTCOLITEM
