@@ -6,7 +6,7 @@ Imports System.Windows.Forms
 Imports System.Runtime.InteropServices
 
 
-Imports asaNet = uAsanet.AsanetRunningService
+Imports asaNet = R1234YFapp.uAsanet
 
 Partial Module modApp
 
@@ -58,9 +58,9 @@ Partial Module modApp
         major = -1
         minor = -1
 
-        If File.Exists(strPath & NF_PRODUCTVERSION) = True Then
+        If File.Exists(App.strPath & NF_PRODUCTVERSION) = True Then
 
-            sAns = app_ReadTextFile(strPath & NF_PRODUCTVERSION, False)
+            sAns = app_ReadTextFile(App.strPath & NF_PRODUCTVERSION, False)
 
             tmp1 = sAns
             values = tmp1.Split(CChar(" "))
@@ -102,7 +102,7 @@ Partial Module modApp
         Dim strNFG As String
         Dim strValue As String
 
-        strNFG = strPath & NF_INIGZ
+        strNFG = App.strPath & NF_INIGZ
         If mode = False Then   ' bar
             strValue = "-4.3125;0.00000263"
         Else                   ' psi
@@ -110,7 +110,7 @@ Partial Module modApp
         End If
 
         app_IniWriteValGeneral("P1_LP", strValue, strNFG)
-        intD = app_FileChksum(strPath & NF_INIGZ)
+        intD = app_FileChksum(App.strPath & NF_INIGZ)
         gauIni(IDINIVAL.chksumfsgz).Val = CStr(intD)
         app_IniWriteVal(IDINIVAL.chksumfsgz)
 
@@ -457,7 +457,7 @@ Partial Module modApp
 
 #Region "Asanet"
     Public Sub app_removeSTOPFile()
-        Dim strOrdine As String = asaNet.ordine.Replace("/", "_")
+        Dim strOrdine As String = asaNet.AsanetRunningService.ordine.Replace("/", "_")
         Dim strFile As String = "\NANDFlash\ac\" & strOrdine & ".STOP"
         If IO.File.Exists(strFile) Then IO.File.Delete(strFile)
     End Sub

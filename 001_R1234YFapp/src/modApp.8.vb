@@ -138,6 +138,24 @@ Partial Module modApp
     End Enum
 
 
+    ''' <summary>
+    ''' Printer character tables (gCodePage, eacPrnSelectPrinterCodePage): the printer's table
+    ''' numbers, 16 for Windows-1252, 45 to 48 for Windows-1250, 1251, 1253 and 1254.
+    ''' </summary>
+    Public Enum CODEPAGE As Byte
+        C1252 = 16
+        C1250 = 45
+        C1251 = 46
+        C1253 = 47
+        C1254 = 48
+        TABLE_46_UTF_Cyrillic_from_Russian = 46
+        TABLE_47_UTF_Greek = 47
+        TABLE_48_UTF_Turkish = 48
+        TABLE_100_UTF_Simplified_Chinese = 100
+        TABLE_101_UTF_Korean = 101
+        TABLE_103_UTF_Japanese_kana = 103
+    End Enum
+
     Public Enum EVNT
         VAIA = -1
         UDMPRESSIONI = 0
@@ -362,6 +380,7 @@ Partial Module modApp
     ''' </summary>
     Public Enum LAUCHTESTPAGEVACUUM
         NORMAL = 0
+        AIRPURGE_AUTOMATIC = 1
         FROM_MENU = 2
         FROM_PRODTEST = 3
     End Enum
@@ -509,6 +528,7 @@ Partial Module modApp
         COWO
         ASANET
         last
+        VF0
     End Enum
 
     Public Enum PRODUCTION_TESTS

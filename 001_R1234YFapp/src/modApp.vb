@@ -45,6 +45,7 @@ Partial Module modApp
     ''' pattern CreateFile expects.
     ''' </summary>
     Private Const GENERIC_READ As Integer = &H80000000
+    Private Const GENERIC_WRITE As Integer = &H40000000
     Private Const OPEN_EXISTING As Integer = 3
     ''' <summary>
     ''' Decimal form of the NDIS rebind-adapter IOCTL, sent through DeviceIoControl to make the
@@ -507,7 +508,7 @@ Partial Module modApp
     ''' Only mode -1 is handled; any other mode leaves page and state untouched. The automaton is
     ''' always restarted after the new page is set.
     ''' </summary>
-    Public Sub app_StartPag(ByVal dapag As Integer, ByVal mode As Integer, ByVal intparam As Integer)
+    Public Sub app_StartPag(ByVal dapag As Integer, Optional ByVal mode As Integer = -1, Optional ByVal intparam As Integer = -1)
 
         Select Case mode
 

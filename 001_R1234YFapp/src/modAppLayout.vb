@@ -155,6 +155,7 @@ Module modAppLayout
         H1 = 3
         H2 = 4
         last = 5
+        no_map = -1
     End Enum
 
     Public Enum CTLTYP
@@ -184,6 +185,8 @@ Module modAppLayout
         LBLM = 15
         INPUTBARCODEREADER = 16
         INPUTIME = 17
+        BTN = 18
+        MSGSUP_EXT = 19
     End Enum
 
     Public Enum MSGBOXTYP
@@ -191,6 +194,8 @@ Module modAppLayout
         INFO = 1
         ALARM = 2
         INPUT = 3
+        WAIT = 4
+        WARNING = 5
     End Enum
 
     Public Enum INPUTBOXTYP
@@ -231,6 +236,11 @@ Module modAppLayout
         TEMPERATURA = 8
         PERCENTUALE = 9
         FREQUENZA = 10
+        ' Gauge numbers (idDimension of app_ValVideo, Param2 of EVNT.UDMPRESSIONI).
+        ATMOSFERE = 0
+        BAR = 1
+        PSIA = 2
+        PSIR = 3
     End Enum
 
     Public Enum PRESSURE
@@ -338,7 +348,7 @@ Module modAppLayout
     ''' registered, so a second add is ignored until a remove. Setting FIRTS makes app_ValVideo
     ''' reset its cached pressure signs on its next call.
     ''' </summary>
-    Public Sub app_EventLayout(ByVal tipo As EVNT, ByRef responseevent As evnt_AppLayoutEventHandler, ByVal blnAddRemove As Boolean)
+    Public Sub app_EventLayout(ByVal tipo As EVNT, ByRef responseevent As evnt_AppLayoutEventHandler, Optional ByVal blnAddRemove As Boolean = False)
         Select Case tipo
 
             Case EVNT.UDMPRESSIONI
@@ -558,7 +568,7 @@ Module modAppLayout
     ''' out-of-range val and clamps it. In every case gintPrgBarVal mirrors the bar's value after
     ''' the call.
     ''' </summary>
-    Public Sub app_ProgressBar(ByVal come As Boolean, Optional ByVal modo As PROGRESSTYP = PROGRESSTYP.SETUP, Optional ByVal val As Integer = 0, Optional ByVal max As Integer = 100)
+    Public Sub app_ProgressBar(Optional ByVal come As Boolean = False, Optional ByVal modo As PROGRESSTYP = PROGRESSTYP.SETUP, Optional ByVal val As Integer = 0, Optional ByVal max As Integer = 100)
 
         Dim intVal As Integer
 
@@ -607,7 +617,7 @@ Module modAppLayout
     ''' for atempo ms, then closes itself. type must be INFO or ALARM unless an earlier call already
     ''' set uMsgBox.bmp, because the icon height sizes the panel.
     ''' </summary>
-    Public Sub app_MsgBox(ByVal come As Boolean, Optional ByVal type As MSGBOXTYP = MSGBOXTYP.INFO, Optional ByVal msg As String = "", Optional ByVal atempo As Integer = -1, Optional ByVal blnHelp As Boolean = False, Optional ByVal strHelp As String = "")
+    Public Sub app_MsgBox(Optional ByVal come As Boolean = False, Optional ByVal type As MSGBOXTYP = MSGBOXTYP.INFO, Optional ByVal msg As String = "", Optional ByVal atempo As Integer = -1, Optional ByVal blnHelp As Boolean = False, Optional ByVal strHelp As String = "")
 
         Dim strTmp() As String
         Dim strTmpAll As String
@@ -929,7 +939,7 @@ Module modAppLayout
     ''' txtMobInput is removed and set to Nothing, so a second close throws. The title layout
     ''' follows app_MsgBox, and the panel gets an extra 55 px for the edit field.
     ''' </summary>
-    Public Sub app_InputBox(ByVal come As Boolean, Optional ByVal quale As INPUTBOXTYP = INPUTBOXTYP.ALFANUMERIC,
+    Public Sub app_InputBox(Optional ByVal come As Boolean = False, Optional ByVal quale As INPUTBOXTYP = INPUTBOXTYP.ALFANUMERIC,
                             Optional ByVal msg As String = "", Optional ByVal maxlen As Integer = -1, Optional ByVal pwd As Boolean = False,
                             Optional ByVal strmask As String = "")
 
@@ -1247,7 +1257,7 @@ Module modAppLayout
     ''' gCtl.Ctl(id).Text must be set first. A w or h of -1 takes the type's default size. A tipo
     ''' with no case returns 0 and builds nothing.
     ''' </summary>
-    Public Function app_LayoutAndSetCtl(ByVal id As Integer, ByVal tipo As CTLLAYOUTTYPE, ByVal x As Integer, ByVal y As Integer,
+    Public Function app_LayoutAndSetCtl(ByVal id As Integer, ByVal tipo As CTLLAYOUTTYPE, Optional ByVal x As Integer = 0, Optional ByVal y As Integer = 0,
                                         Optional ByVal w As Integer = -1, Optional ByVal h As Integer = -1,
                                         Optional ByVal btnmap As BTNHORMAP = BTNHORMAP.last,
                                         Optional ByVal col As CODCOLOR = CODCOLOR.BLACK, Optional ByVal editmaxlen As Integer = -1,
@@ -2445,7 +2455,7 @@ Module modAppLayout
     ''' Korean uses the system input panel; every other language shows the in-app clsSipMobile
     ''' keyboard.
     ''' </summary>
-    Public Sub app_SipMobile(ByVal come As Boolean, ByVal ctlbuddy As Control)
+    Public Sub app_SipMobile(ByVal come As Boolean, Optional ByVal ctlbuddy As Control = Nothing)
 
         Dim mysip As New SIPINFO
         Dim tmp, tmp2, SipAdj As Integer

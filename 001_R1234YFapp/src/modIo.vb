@@ -194,6 +194,16 @@ Module modIo
         P5_VACUUM
         B5_OLIOIN2
         last
+        ' Other names of the channels above; none is "no channel".
+        none = -1
+        HUMIDITY = H_HUMIDITY
+        TEMPERATURE = T1_AMBIENT
+        P203_PRESS_BP = P1_LP
+        UDM_ref = P2_SEPARATORE
+        MONITOR_ENVTEMP = B5_OLIOIN2
+        ' Operator answers sent with io_SetValue(IOTODLL.AD_USER, ...): 1 OK, 2 ESC.
+        UTENTE_OK = 1
+        UTENTE_ESC = 2
     End Enum
     Public Enum DATVAL
         VALORE1
@@ -208,6 +218,49 @@ Module modIo
         VALORE10
         VALORE11
         last
+        ' gauDat slots as the procedure pages name them.
+        REC_FREON = VALORE1
+        REC_TIMEVUOTO = VALORE2
+        PRESSIONE = VALORE3
+        PESOCARICATO = VALORE1
+        PSA_JOULE = VALORE2
+        PESORICARICA = VALORE1
+        ' System items, read with io_GetData(TYPEDATA.SYSTEM, ...).
+        FLAGDYE = 12
+        FLAGOILINJECTION
+        FLAGOILOUT
+        FLAGOILIN2
+        FLAGMANUAL_MODE
+        FLAGSEPARATOR
+        FLAGREFRIGERANTTYPE
+        FLAGSAEENABLE
+        DEBUG_MODE_PROC
+        FLAGTUVMODE
+        FLAGTUVPARAM
+        FLAGGAS_ANALYSER
+        FLAGEXTERNALGASANALISYS
+        FLAGOIL_TYPE
+        FLAGVDACHARGETEST
+        FLAGVINMODULEENABLE
+        SOFTWARE_MODULE_ENABLE
+        WARRANTYCODE
+        FLAGLANCONFIG
+        FLAGUSAFEATURES
+        FLAGBTFUNCTIONENABLE
+        FLAGBTMENÙENABLE
+        FLAGWIFIMENÙENABLE
+        FLAGCOREFUNCTION
+        CODE_REFERENCEID
+        FLAGCHARGEMAX15BAR
+        FLAGTANKDEAD_SPACE
+        FLAGUNITCONFIGURATION
+        FLAGCHARGEFINISHENABLE
+        FLAGSAEREFRIGERANTINDENTIFIER
+        PIN_COUNTER
+        NOT_USED_TARAINT
+        STSFEAL_TARA0
+        SHF_REF_TARA
+        DIGITAL_TARA_DT
     End Enum
     ''' <summary>
     ''' One slot per weighed item in gauTare, indices 0 to 4. The first four values equal the
@@ -254,6 +307,9 @@ Module modIo
         AD_FLOATVALUE3
         AD_FLOATVALUE4
         last
+        AD_LP
+        ADJ_FILTER
+        LIFE_STOREPURGE
     End Enum
     Enum IOUTILITY
         BUZZEROFF
@@ -283,12 +339,51 @@ Module modIo
         RI_GETRIERROR
         READADC
         RI_SETTYPE
+        ' 70 to 73 are the updater's (003 modIo).
+        ADC_READ = 27
+        APRI_TERMINALI
+        RESETTERMINALI
+        [SET]
+        COMMAND
+        CPUMODE
+        DEVICEVERSION
+        DIGITAL_POT
+        TARATURA_DIGITAL_POT
+        KEYPAD_SHOW
+        KEYPAD_HIDE
+        LIGHT_ON
+        LIGHT_OFF
+        LCD_BACKLIGHT_SETUP
+        BS_BACKLIGHT
+        RI_DPN
+        RI_MISC
+        RI_QUANTITY
+        RI_SYSTEM
+        TOGGLE_CTL
+        VALVE_CLOSE
+        VALVOLA_H
+        VALVOLA_L
+        alarmBeep
+        alarmReset
+        alarmStart
+        doWriteDig
+        IOSETDIGOUT
+        MEM_MSGBOXALARM
+        Print_Kill
+        UserEnd
+        shutdown
+        CHANGE_POWER_BOARD
+        DISABLE_FILTER
     End Enum
     Enum TYPEDATA
         VALUE
         ADCVAL
         VALUEDEF
         last
+        SYSTEM
+        USERDEFINITED
+        UNIT
+        P00
     End Enum
 
     Enum NMWRITEFILE
@@ -562,6 +657,13 @@ Module modIo
         OILINJECTTEST_START
         OILINJECTTEST_CHECK_PRESS
         last
+        REPLACEF_REMOVE_FILTER
+        REPLACEF_REMOVE_FILTER_ALT
+        REPLACEF_ENTER_SERIAL_ERR
+        CHECK_lAST_REPLACE_FILTER_ALT
+        EWID_PROCEDURE_COMPLETED
+        EWID_PROCEDURE_COMPLETED_STOP_MOTOR
+        EWID_PROCEDURE_REACHED_FILTER_END
     End Enum
 
     Public Enum IOPRM
@@ -796,6 +898,28 @@ Module modIo
         EWID_BUTTON_TIME = &H40000
         EWID_BUTTON_PRINT = &H80000
     End Enum
+    ''' <summary>
+    ''' The same button bits as EWIDButton, as the production test pages name them.
+    ''' </summary>
+    Enum ERRFIELDCOMANDBIT
+        b16_OK = EWIDButton.EWID_BUTTON_OK
+        b17_ESC = EWIDButton.EWID_BUTTON_ESC
+    End Enum
+    ' EWID codes of the production test (wCollaudi), as that page names them.
+    Public Const ERR_PRESSOSTAT_PROTECTION As Integer = EWID.VACUUM_HIGHPRESSURE
+    Public Const ERR_ASKEVAC As Integer = EWID.VACUUM_LEAKFAIL_END
+    Public Const INFO_ASKEVAC As Integer = EWID.VACUUM_LEAK_OK
+    Public Const ERR_VACUUM_NOT_OK As Integer = EWID.VACUUM_LEAKFAIL
+    Public Const WAItOK_VACUUM_EXIT As Integer = EWID.VACUUM_END_MSG
+    Public Const ERR_PRESS_TOO_HIGH As Integer = EWID.TEST_DRAIN_OIL_TANK_PRESSURE_TOO_HIGH
+    Public Const WRN_CHARGE_DOIT As Integer = EWID.TEST_CARICA_WAIT_MESSAGE
+    Public Const WRN_CHARGE_COMPLETED As Integer = EWID.TEST_CARICA_OK
+    Public Const WRN_DRAINOIL_DOIT As Integer = EWID.TEST_DRAIN_OIL_MSG_INIT
+    Public Const WRN_DRAINOIL_IN_OIL_PRESS As Integer = EWID.TEST_DRAIN_OIL_MSG_PRESSURIZING
+    Public Const WRN_DRAINOIL_IN_VENTING As Integer = EWID.TEST_DRAIN_OIL_MSG_VENTING
+    Public Const WRN_DRAINOIL_COMPLETED As Integer = EWID.TEST_DRAIN_OIL_COMPLETE
+    Public Const WRN_OUTPUT_DOIT As Integer = EWID.TEST_OUTPUT_INIT
+    Public Const WRN_OUTPUT_COMPLETED As Integer = EWID.TEST_OUTPUT_COMLETED
     Enum IOSETUPVAL
         fCompressorRunTime
         fVacuumRunTime
@@ -948,6 +1072,18 @@ Module modIo
         _ERROR
         _WARNING
         last
+        _NONE = none
+        FASE_STOP = 12
+        EXITPAG_SCAN
+        SCANCHANGED
+        MARPOSS_START
+        MARPOSS_STOP
+        ' Job starts sent by the server program (MSG_AC_EU_LOGIC).
+        DXPSERVICE = 95     ' automatic
+        DXPRECOVERY = 96
+        DXPEVAC = 97        ' charge
+        DXPFLUSHING = 98
+        DXPEMPTY = 99       ' vacuum
     End Enum
     ''' <summary>
     ''' Starts at 1, so 0 is not a notification kind. IODIG is 2, and it is the kind whose bit
@@ -1460,7 +1596,7 @@ Module modIo
         Return ret
     End Function
 
-    Public Function io_GoProcedure(ByVal quale As IOPROC, ByVal param As Integer) As Integer
+    Public Function io_GoProcedure(ByVal quale As IOPROC, Optional ByVal param As Integer = 0) As Integer
         Dim ret As Integer
         Try
             ret = eac_GoProcedure(quale, param)
@@ -1492,7 +1628,7 @@ Module modIo
         Return ret
     End Function
 
-    Public Function io_GetData(ByVal type As TYPEDATA, ByVal quale As Integer, ByRef s0 As Single, ByRef s1 As Single) As Integer
+    Public Function io_GetData(ByVal type As TYPEDATA, ByVal quale As Integer, ByRef s0 As Single, Optional ByRef s1 As Single = 0) As Integer
         Dim ret As Integer
         Try
             ret = eac_GetData(type, quale, s0, s1)
@@ -1505,7 +1641,7 @@ Module modIo
         Return ret
     End Function
 
-    Public Function io_SetData(ByVal type As TYPEDATA, ByVal quale As Integer, ByVal s0 As Single, ByVal s1 As Single) As Integer
+    Public Function io_SetData(ByVal type As TYPEDATA, ByVal quale As Integer, ByVal s0 As Single, Optional ByVal s1 As Single = 0) As Integer
         Dim ret As Integer
         Try
             ret = eac_SetData(type, quale, s0, s1)
@@ -1857,7 +1993,7 @@ Module modIo
         End If
     End Sub
 
-    Public Function io_IniWriteValueString(ByVal strFile As String, ByVal strSection As String, ByVal strKey As String, ByVal strValue As String) As Boolean
+    Public Function io_IniWriteValueString(ByVal strFile As String, Optional ByVal strSection As String = "", Optional ByVal strKey As String = "", Optional ByVal strValue As String = "") As Boolean
         Dim blnRet As Boolean = True
         Dim intErr As Integer
         Try
@@ -2007,7 +2143,7 @@ Module modIo
 
 #Region "Perform WiFi"
 
-    Public Sub WF_Callback(ByVal intVal As Integer, ByVal intParam As Integer, ByVal str As String)
+    Public Sub WF_Callback(ByVal intVal As Integer, Optional ByVal intParam As Integer = 0, Optional ByVal str As String = "")
         ' These counters persist between callbacks and point at the last entry added to each list;
         ' -1 means that list is empty.
         Static intCountAvail As Integer = -1

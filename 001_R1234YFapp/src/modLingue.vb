@@ -43,6 +43,7 @@ Module modLingue
         CA
         EU
         ARA
+        VI
         last
     End Enum
     ''' <summary>

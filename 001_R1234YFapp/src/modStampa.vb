@@ -4,6 +4,8 @@ Imports StoreDataModule
 
 Module modStampa
 
+    ''' <summary>Return value of the eacPrn* calls when they succeed.</summary>
+    Private Const ERR_SUCCESS As Int32 = 0
 
     Private Declare Function eacPrnInit Lib "1234YFlib.dll" () As Boolean
     Declare Function eacPrnClose Lib "1234YFlib.dll" () As Boolean
@@ -472,7 +474,7 @@ Module modStampa
         prn_Printer_ID = retVal
 
     End Function
-    Function prn_Intestazione(ByVal blnLogo As Boolean, ByVal blnOperator As Boolean) As Int32
+    Function prn_Intestazione(Optional ByVal blnLogo As Boolean = True, Optional ByVal blnOperator As Boolean = False) As Int32
         Dim iErr As Int32 = ERR_SUCCESS
         Dim strData As String
         Dim strOra As String
