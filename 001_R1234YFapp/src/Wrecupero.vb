@@ -39,6 +39,12 @@ Module wRecupero
         done
     End Enum
    
+    ''' <summary>
+    ''' Value of an on/off setting written with io_SetData.
+    ''' </summary>
+    Private Enum FLG
+        OFF = 0
+    End Enum
     Private WithEvents tmrRec As Timer              'Timer generico
     ''' <summary>
     ''' intOldSts holds the phase interrupted by a pause or test prompt, or init when none is saved.

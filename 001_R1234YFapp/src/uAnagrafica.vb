@@ -46,6 +46,23 @@ Module uAnagrafica
         init
         LAYOUT
         USERINPUT
+    ''' <summary>
+    ''' Slots of gastrGarage, in the order of the fields.
+    ''' </summary>
+    Private Enum CFGCLIENT
+        garage = 0
+        indirizzo = 1
+        citta = 2
+        tel = 3
+        fax = 4
+        web = 5
+    End Enum
+    ''' <summary>
+    ''' Line format for prn_AddLine: a dashed line, repeated as many times as the text says.
+    ''' </summary>
+    Private Enum PRN_CODE
+        TRATTEGGIATO = &H100
+    End Enum
         done
     End Enum
     Private intSts As STS

@@ -35,6 +35,34 @@ Module uConfigurationsUserLevel
         last
     End Enum
 
+    ''' <summary>
+    ''' intMode of the automa, as UI.MODE.
+    ''' </summary>
+    Private NotInheritable Class UI
+        Public Enum MODE
+            INIT = 1
+            OPEN = 2
+            INPUTRESULT = 3
+            KEYCODE = 4
+        End Enum
+    End Class
+
+    ''' <summary>
+    ''' Control index passed with UI.MODE.INPUTRESULT: the Esc and OK buttons.
+    ''' </summary>
+    Private Enum MSG
+        USRBTN01 = CTL.BTNESC
+        USRBTN02 = CTL.BTNOK
+    End Enum
+
+    ''' <summary>
+    ''' Refrigerant identifier setting: no bit, or bit D2 for the external analyser.
+    ''' </summary>
+    Private Enum BITMASK
+        ALL_OFF = 0
+        D2_ON = &H4
+    End Enum
+
 
     Private intSts As STS
     Private lstM As clsLstMobile

@@ -23,6 +23,16 @@ Module uMarket
     End Enum
 
 
+    ''' <summary>
+    ''' Setting ids written with io_SetData(TYPEDATA.VALUE): the IOSETUPVAL ids of the same names.
+    ''' </summary>
+    Private Enum DEVVAL
+        NoLoadCellOilOut = IOSETUPVAL.bNoLoadCellOilOut
+        NoLoadCellDye = IOSETUPVAL.bNoLoadCellDye
+        NoLoadCellOilIn = IOSETUPVAL.bNoLoadCellOilIn
+        NoLoadCellOilIn2 = IOSETUPVAL.bNoLoadCellOilIn2
+        ManualOilDye = IOSETUPVAL.bManualOilDye
+    End Enum
     Private intSts As STS
 
     Private lstM As clsLstMobile

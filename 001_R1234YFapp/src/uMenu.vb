@@ -18,6 +18,14 @@ Module uMenu
         Dim voci() As UDT_VOCEMENU
     End Structure
     '	
+    ''' <summary>
+    ''' Test modes that menu entries pass to the production test page (GIDTRIAL values).
+    ''' </summary>
+    Private Enum CFTRIAL
+        PRECHGREFR = GIDTRIAL.CHARGE_FROM_MENU
+        PRODSTEPTEST = GIDTRIAL.OUTPUT_TEST
+        SERVICESCALEOIL = GIDTRIAL.DRAIN_OIL_FROM_MENU
+    End Enum
     Private Enum DIRECTPROC
         PREPARETOSHIP
         SETUPBUZZER

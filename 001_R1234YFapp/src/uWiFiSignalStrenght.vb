@@ -38,6 +38,12 @@ Module uWiFiSignalStrenght
         POSTCONNECT
         done
     End Enum
+    ''' <summary>
+    ''' Return code of the Wi-Fi library calls: 0 is success.
+    ''' </summary>
+    Private Enum RCERR As Integer
+        NOERR = 0
+    End Enum
 
     Private Function CtlSetup() As Integer
 

@@ -17,6 +17,31 @@ Module wAirPurge
         last
     End Enum
 
+    ''' <summary>
+    ''' PROCEDURECOMPLETE code of an aborted procedure, as on the other pages.
+    ''' </summary>
+    Private Enum PROCEDURERESULT
+        ABORTED = 2
+    End Enum
+
+    ''' <summary>
+    ''' Button flags in the upper 16 bits of _ERROR and _WARNING messages, and the warning code
+    ''' in the lower 16 bits.
+    ''' </summary>
+    Private Enum ROUTCONTROL
+        EWID_VALVEBYPASSTIMEOUT = 0
+        EWID_OK = &H10000
+        EWID_EXIT = &H20000
+    End Enum
+
+    ''' <summary>
+    ''' Buttons that choose the purge speed: OK sends 1 (slow), Esc sends 2 (fast).
+    ''' </summary>
+    Private Enum PROCEDURESECUREWAYINFO
+        USERINPUT_ASLOW = CTL.BTNOK
+        USERINPUT_ASFAST = CTL.BTNESC
+    End Enum
+
     Private Enum STS
         init = 0
         LAYOUT

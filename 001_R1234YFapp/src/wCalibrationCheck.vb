@@ -19,6 +19,27 @@ Module wCalibrationCheck
         BTNOK
         last
     End Enum
+    ''' <summary>
+    ''' intMode of the automa.
+    ''' </summary>
+    Private Enum PAGE_MODE
+        OPEN = 1
+        SET_SUBMODE = 2
+        KEY_SOFTMENU = 3
+        EXTCALL = 4
+    End Enum
+    ''' <summary>
+    ''' Codes in the low 16 bits of _ERROR (ALARM) and _WARNING (WARNING) messages.
+    ''' </summary>
+    Private Enum ALARM
+        CALIBRATION_CHECK_ERROR = 0
+        CALIBRATION_CHECK_REJECTED = 1
+    End Enum
+    Private Enum WARNING
+        CALIBRATION_CHECK_PAN_ON_SCALE = 0
+        CALIBRATION_CHECK_STARTED = 1
+        CALIBRATION_CHECK_COMPLETE = 2
+    End Enum
     Private i As Integer
     Private sngFilterWeight As Single
     Private Function CtlSetup() As Integer

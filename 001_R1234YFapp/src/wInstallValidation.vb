@@ -21,6 +21,18 @@ Module wInstallValidation
         WAITFINALE
         done
     End Enum
+    ''' <summary>
+    ''' io_GetString index of the phase description.
+    ''' </summary>
+    Private Enum IIS
+        FASE_DESCRIZIONE = 0
+    End Enum
+    ''' <summary>
+    ''' Slot of gauDat with the elapsed time; DATVALUECHANGED carries the same number.
+    ''' </summary>
+    Private Enum READINGDAT
+        TIME = 0
+    End Enum
     Private Const gCINT_NOPARAM As Integer = -1
     Private Const gCINT_NOI As Integer = -2
     Private intSts As STS

@@ -188,6 +188,31 @@ Module wManualAirPurge
         WAITFINALE_ABORT
         done
     End Enum
+    ''' <summary>
+    ''' Cylinder channels of gauAdc shown on this page.
+    ''' </summary>
+    Private Enum ADC
+        _CYL_PRESS = ADCVAL.P3_BOMBOLA
+        _CYL_TEMP = ADCVAL.T3_BOMBOLA
+    End Enum
+    ''' <summary>
+    ''' PROCEDURECOMPLETE codes from ADMIN_FROZEN up are aborts, as on the other pages.
+    ''' </summary>
+    Private Enum IOABORT
+        ADMIN_FROZEN = 2
+    End Enum
+    ''' <summary>
+    ''' Parameter of IOPROC.SERVICE for the manual air purge.
+    ''' </summary>
+    Private Enum IOPROCSERVICE
+        AIR_PURGE = 3
+    End Enum
+    ''' <summary>
+    ''' Output driven by IOUTILITY.SET: the air purge valve.
+    ''' </summary>
+    Private Enum IOVALVEMAP
+        AIR_BOTTLE_OUT = IODIG.EV15
+    End Enum
     Sub wManualAirPurge_Automa(Optional ByVal intMode As Integer = 0, Optional ByVal intParam As Integer = -1, Optional ByVal intOption As Integer = -1)
         '
         Dim Cfg As Boolean

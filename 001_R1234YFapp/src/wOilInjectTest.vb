@@ -57,6 +57,30 @@ Friend Module wOilInjectTest
         WAITFINALE
         done
     End Enum
+    ''' <summary>
+    ''' Button flags in the upper 16 bits of _ERROR, _WARNING and FASE_START messages.
+    ''' </summary>
+    Private Enum PHASEMASK
+        CONTINUE = &H10000
+        ESC = &H20000
+    End Enum
+    ''' <summary>
+    ''' Codes in the low 16 bits of _ERROR and _WARNING messages.
+    ''' </summary>
+    Private Enum PHCODE
+        PRESSIONE_TROPPO_ALTA_4_INI_PROVA = 0
+        OIL_INJECT_TEST_4_INI_PROVA = 1
+        VERIFY_PRESS_SETUP_4_INI_PROVA = 2
+        VERIFY_OIL_INJECT_1_IN_VACUUM = 3
+        VERIFY_OIL_INJECT_2_IN_VACUUM = 4
+        VERIFY_DYE_INJECT_IN_VACUUM = 5
+    End Enum
+    ''' <summary>
+    ''' PROCEDURECOMPLETE codes from ABORT up are aborts, as on the other pages.
+    ''' </summary>
+    Private Enum PROC
+        ABORT = 2
+    End Enum
     Dim intSts As STS
 
     Dim str As String

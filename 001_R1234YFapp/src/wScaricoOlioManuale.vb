@@ -25,6 +25,28 @@ Module wScaricoOlioManuale
 
         done = 9
     End Enum
+    ''' <summary>
+    ''' Button flags in the upper 16 bits of _ERROR, _WARNING and FASE_START messages.
+    ''' </summary>
+    Private Enum WIN_PARAM_BTN
+        OK = &H10000
+        ESC = &H20000
+    End Enum
+    ''' <summary>
+    ''' io_GetString index of the library debug text.
+    ''' </summary>
+    Private Enum IOTOAPP
+        DBGSTRING = 0
+    End Enum
+    ''' <summary>
+    ''' Operator answer sent with IOTODLL.AD_USER.
+    ''' </summary>
+    Private Enum USER_CHOICE
+        OP_CONFERMA = 1
+        OP_UNDO = 2
+        OP_VALVOLA_SCARICO_SEPARATORE_OLIO_APRI = 3
+        OP_VALVOLA_SCARICO_SEPARATORE_OLIO_CHIUDI = 4
+    End Enum
 
     Private str As String
     Private i As Integer

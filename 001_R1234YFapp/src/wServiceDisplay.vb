@@ -26,6 +26,15 @@ Module wServiceDisplay
         LOADCELLS
     End Enum
     Public gModeServiceDisplay As GIDSERVICEDISPLAY
+    ''' <summary>
+    ''' List row whose unit is refreshed for each pressure unit.
+    ''' </summary>
+    Private Enum LSTDATITEM
+        ATMOSFERE = 0
+        PSIA = 1
+        PSIR = 2
+        BAR = 3
+    End Enum
     Private Const LAY_SPUNTAW = 20
     Private Const LAY_SPUNTAX = 10
     Private Const LAY_MENUYBASE = 60

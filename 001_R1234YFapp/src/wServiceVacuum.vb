@@ -28,6 +28,26 @@ Module wServiceVacuum
 
     '   public
     '   private
+    ''' <summary>
+    ''' Button flags in the upper 16 bits of _ERROR, _WARNING and FASE_START messages.
+    ''' </summary>
+    Private Enum FASE_START_PARAM
+        CONFIRM_ENABLE = &H10000
+        ABORT_ENABLE = &H20000
+    End Enum
+    ''' <summary>
+    ''' io_GetString index of the library message text.
+    ''' </summary>
+    Private Enum GETSTRINGS
+        MSGFROMDLL = 0
+    End Enum
+    ''' <summary>
+    ''' Operator answer sent with IOTODLL.AD_USER.
+    ''' </summary>
+    Private Enum IFCODEVALUE
+        CONFIRM = 1
+        ABORT = 2
+    End Enum
     Private intSts As STS
     Private str As String
     Private i As Integer

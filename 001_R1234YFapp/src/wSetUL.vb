@@ -32,6 +32,31 @@ Module wSetUL
         done
     End Enum
 
+    ''' <summary>
+    ''' Codes in the low 16 bits of _WARNING and _ERROR messages of the UL calibration.
+    ''' </summary>
+    Private Enum ECD
+        CAL_MIN = 0
+        CAL_CONFIRM = 1
+        CAL_MEASUREMENT = 2
+        WAITSENSOR_RESET = 3
+        ERR_NO_POT = 4
+        ERR_OVER_LIMIT = 5
+        ERR_WRONG_CALIBRATION_WEIGHT = 6
+    End Enum
+    ''' <summary>
+    ''' io_GetString index of the library message text.
+    ''' </summary>
+    Private Enum IOD
+        MSG_PREVENT = 0
+    End Enum
+    ''' <summary>
+    ''' Operator answer sent with IOTODLL.AD_USER.
+    ''' </summary>
+    Private Enum IO_USER
+        OK = 1
+        ESC = 2
+    End Enum
     Private intSts As STS
     Private str As String
     Private i As Integer

@@ -39,6 +39,27 @@ Module wTUVFilterLeakCheck
         DATA_TIME
     End Enum
 
+    ''' <summary>
+    ''' Codes in the low 16 bits of _WARNING messages, and the bit numbers of the OK and Esc
+    ''' permissions in the upper 16 bits.
+    ''' </summary>
+    Private Enum FSEXITR
+        STEP2_FILTER_ERROR = 0
+        STEP2_FILTER_ERROR_PRESSURE = 1
+        NEEDED_CHANGE_OIL = 2
+        USER_SELECT_PAUSE = 3
+        VIEW_OKPERMIT = 16
+        VIEW_ESCPERMIT = 17
+    End Enum
+
+    ''' <summary>
+    ''' Operator answer sent with IOTODLL.AD_USER: ONE continues, TWO stops.
+    ''' </summary>
+    Private Enum LOGIC
+        ONE = 1
+        TWO = 2
+    End Enum
+
     Private intStsValue As STSVALUE
     Private strMsg As String
     Private iMin As Integer

@@ -43,6 +43,12 @@ Module wTUVPowerOnLeakTest
     End Enum
 
     Private Const NULLFSID As Integer = -1
+    ''' <summary>
+    ''' Slot of gauDat with the elapsed time in seconds.
+    ''' </summary>
+    Private Enum DTIN
+        TEMPO = 0
+    End Enum
 
     '-------------------------------------------------------------------------------
     '   STATUS

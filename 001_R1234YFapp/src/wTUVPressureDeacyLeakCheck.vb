@@ -43,6 +43,41 @@ Module wTUVPressureDeacyLeakCheck
     Private Enum STSVALUE As Integer
         DATA_TIME
     End Enum
+    ''' <summary>
+    ''' intMode of the automa.
+    ''' </summary>
+    Private Enum Modalita As Integer
+        Init = 1
+        GestioneStp = 2
+        gestioneLayout = 3
+        messaggioIo = 4
+    End Enum
+    ''' <summary>
+    ''' Slots of gauDat: the elapsed time in seconds, and the result flag in .a (2 passed, above 0
+    ''' the system must be purged).
+    ''' </summary>
+    Private Enum DATO As Integer
+        DTMINUTI = 0
+        DTECC = 1
+    End Enum
+    ''' <summary>
+    ''' Codes in the low 16 bits of _WARNING messages.
+    ''' </summary>
+    Private Enum WARNINGV As Integer
+        __ATTIVA_ERRCONNESSIONE_ALIMENTAZIONE = 0
+        __ATTIVA_OPERATION_FAILED = 1
+        __ATTIVA_TOOLOWTEMPERATURE = 2
+        __ATTIVA_TOOHIGHPRESSURE = 3
+        __ATTIVA_TEST_PASSED = 4
+        __ATTIVA_PAUSA = 5
+    End Enum
+    ''' <summary>
+    ''' Values of the fTUVflag setting; the recovery page returns here when it reads PURGING.
+    ''' </summary>
+    Private Enum IOTUVstatus As Integer
+        notset = 0
+        PURGING = 3
+    End Enum
 
     Public Sub OnEvent_AppLayout(ByVal code As EVNT, ByVal param1 As Integer, ByVal param2 As Integer)
         Select Case code

@@ -27,6 +27,18 @@ Module wTestElio
         WAITFINALE
         done
     End Enum
+    ' intMode of the automa.
+    Private Const ASK_AUTOMA_INIT As Integer = 1
+    Private Const ASK_AUTOMA_CHANGESTS As Integer = 2
+    Private Const ASK_AUTOMA_KEY As Integer = 3
+    Private Const ASK_AUTOMA_MSG As Integer = 4
+    ''' <summary>
+    ''' Operator answer sent with IOTODLL.AD_USER.
+    ''' </summary>
+    Private Enum AD_USER As Integer
+        OK = 1
+        ESCAPE = 2
+    End Enum
     Private intSts As STS
 
     Private str As String 'stringa generica

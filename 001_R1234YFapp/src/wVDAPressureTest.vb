@@ -26,6 +26,14 @@ Module wVDAPressureTest
 
     done
   End Enum
+  ''' <summary>
+  ''' Codes in the low 16 bits of _WARNING messages.
+  ''' </summary>
+  Private Enum VDAUSEREID
+    VDAPRESSURE_STDBY = 0
+    VDAPRESSURE_WAITFINALEVENT = 1
+    GENERIC_PAUSE = 2
+  End Enum
   Private intSts As STS
   Private str As String
   Private Function CtlSetup() As Integer

@@ -25,6 +25,22 @@ Module wVentUnit
         WAITFINALE 'termine procedure
         done   'automa concluso
     End Enum
+    ''' <summary>
+    ''' Key codes accepted as commands: the control indexes of Esc and OK, between none and last.
+    ''' </summary>
+    Private Enum CMDINPUT As Integer
+        none = CTL.LBLTITLE
+        ESC = CTL.BTNESC
+        OK = CTL.BTNOK
+        last = CTL.last
+    End Enum
+    ''' <summary>
+    ''' Operator answer sent with IOTODLL.AD_USER.
+    ''' </summary>
+    Private Enum USER_INPUT As Integer
+        ENTER = 1
+        ESC = 2
+    End Enum
 #End Region
 
 #Region " Variabili "

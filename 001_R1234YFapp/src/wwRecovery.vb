@@ -1,5 +1,11 @@
 Module wwRecovery
     Private str As String 'reserved string
+    ''' <summary>
+    ''' Value read after the oil drain: 1 when the recovery must end with vacuum and air purge.
+    ''' </summary>
+    Private Enum VALUEDATA
+        AIRPURGE_REQUEST = IOSETUPVAL.bExitAirPurgeRecovery
+    End Enum
 
     '****************************************************************************************************
     '*                                      wwRecovery_Automa
