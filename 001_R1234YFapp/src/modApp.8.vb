@@ -124,7 +124,19 @@ Partial Module modApp
         GOTOSTS
         KEYPC
         IOMESSAGE
+        ' Names some pages give to the same four calls of app_LanciaAutoma.
+        NOP = none
+        STARTSTS = INIT
+        RESETSTS = GOTOSTS
+        sts = GOTOSTS
+        BUTTON = KEYPC
+        BTNPRESSED = KEYPC
+        resCall = KEYPC
+        KEY = IOMESSAGE
+        IOPARAM = IOMESSAGE
+        taskCmd = IOMESSAGE
     End Enum
+
 
     Public Enum EVNT
         VAIA = -1
@@ -255,6 +267,40 @@ Partial Module modApp
         ''' last equals the number of keys before it.
         ''' </summary>
         last
+
+        ' Other names the code gives to the keys above.
+        GARAGE1 = NAME
+        GARAGE2 = ADDRESS
+        GARAGE3 = CITY
+        GARAGE4 = TEL
+        GARAGE5 = FAX
+        GARAGE6 = MAIL
+        lay = BRAND
+    End Enum
+
+    ' Names of gauIni keys (GINIKEY) used by some pages.
+    Public Enum INI
+        PROD = GINIKEY.PT
+        MARKET = GINIKEY.MARKET
+        subbrand = GINIKEY.SUBBRAND
+        ALARM_BEEP = GINIKEY.BUZZER
+        url_activation_page = GINIKEY.REGISTERSITE
+    End Enum
+
+    Public Enum INISETTINGS
+        NumEsc = GINIKEY.BUZZER
+        CHECKSUM = GINIKEY.CHECKSUM
+        DAYNIGHT = GINIKEY.BACKLIGHT
+    End Enum
+
+    Public Enum IDINIVAL
+        chksumfsgz = GINIKEY.CHECKSUM
+        lastactiveProc = GINIKEY.PROCNAME
+        Procstatus = GINIKEY.PROCSTATUS
+    End Enum
+
+    Public Enum gauINItag
+        BEEP_ON_KEYPRESS = GINIKEY.BUZZER
     End Enum
 
     Public Enum GSUBBRAND
@@ -263,6 +309,7 @@ Partial Module modApp
         ''' saved value is recognised.
         ''' </summary>
         DALRODEX_VALROFEN
+        OPEL_VAUXHALL
 
         last
     End Enum
@@ -279,6 +326,7 @@ Partial Module modApp
     Public Enum GMARKET
         USA
         EMEA
+        EU
 
         last
     End Enum
@@ -286,6 +334,7 @@ Partial Module modApp
     Public Enum GMETRICA
         EU
         EN
+        US
 
         last
     End Enum
@@ -296,6 +345,7 @@ Partial Module modApp
         INIT
         EULA
         USER
+        READY
 
         last
     End Enum
@@ -540,6 +590,11 @@ Partial Module modApp
         CHRYSLER = 600
         DALRODEX_VALROFEN = 700
         TESLA = 800
+        ' 700 is read as OPEL_VAUXHALL (modMain); the other three are codes no unit sets.
+        OPEL_VAUXHALL = DALRODEX_VALROFEN
+        WELRATIX = 400
+        PRIVIBEX = 500
+        TALVEDEX = 900
     End Enum
 
     Public Class SIPINFO
