@@ -46,6 +46,8 @@ Module uAnagrafica
         init
         LAYOUT
         USERINPUT
+        done
+    End Enum
     ''' <summary>
     ''' Slots of gastrGarage, in the order of the fields.
     ''' </summary>
@@ -62,8 +64,6 @@ Module uAnagrafica
     ''' </summary>
     Private Enum PRN_CODE
         TRATTEGGIATO = &H100
-    End Enum
-        done
     End Enum
     Private intSts As STS
 

@@ -99,6 +99,8 @@ Module wCollaudi
     Private Const INI_DDPTITLE_EN As Integer = GINIKEY.ACNAME
     Private Const INI_DDPCOMPANY As Integer = GINIKEY.MANUFACTURER
     Private Const INI_DDPADDRESS1 As Integer = GINIKEY.INTERNETSITE
+    ' _WARNING code of the vacuum pump check, apart from the modIo.WRN_* codes.
+    Private Const ERR_PUMP_VACUUM_NOT_OK As Integer = 16
 
 #End Region
 

@@ -61,7 +61,7 @@ Friend Module wOilInjectTest
     ''' Button flags in the upper 16 bits of _ERROR, _WARNING and FASE_START messages.
     ''' </summary>
     Private Enum PHASEMASK
-        CONTINUE = &H10000
+        [CONTINUE] = &H10000
         ESC = &H20000
     End Enum
     ''' <summary>
