@@ -36,6 +36,33 @@ Public Class clsSipMobile
         Public keysnonstandard As Integer
     End Structure
 
+    ''' <summary>
+    ''' Key layouts, chosen by the language (LNGG) passed to New; the *_LAT layouts serve the
+    ''' languages that share them. Languages not named here get the Italian layout.
+    ''' </summary>
+    Private Enum eSETKEY
+        ITALIANO = LNGG.IT
+        INGLESE_LAT = LNGG.EN
+        FRANCESE = LNGG.FR
+        ESPANA = LNGG.ES
+        PORTOGHESE = LNGG.PR
+        BELGIO = LNGG.NL
+        REPCECA = LNGG.CZ
+        SLOVAKIA = LNGG.SL
+        SLOVAKIA_LAT = LNGG.CR
+        GRECO = LNGG.GR
+        UNGHERIA = LNGG.HU
+        POLONIA = LNGG.PL
+        SVEZIA = LNGG.SW
+        FINLANDIA = LNGG.FI
+        NORVEGIA = LNGG.NO
+        DANIMARCA = LNGG.DA
+        RUSSIAN_LAT = LNGG.BG
+        RUSSIAN = LNGG.RU
+        KOREANO = LNGG.KO
+        FRANCESE_LAT = LNGG.CA
+    End Enum
+
     Private Enum eCHARTYPE
         standard
         NUMERIC

@@ -38,7 +38,7 @@ Public Class fmsgWindow
                 cnt = cnt + 1
                 If msg.WParam = 3 Then cntDev = cntDev + 1
                 If gblnModeLayout Then
-                    msgform.lblDbg.Text = "MV=" & msg.WParam & "," & msg.LParam & ":" & cnt & ":" & i
+                    msgform.lblDbg.Text = "MV=" & msg.WParam.ToString & "," & msg.LParam.ToString & ":" & cnt & ":" & i
                     i = i + 1
                 End If
                 app_LanciaAutoma(AUTOMA.IOMESSAGE, msg.WParam, msg.LParam)
@@ -61,7 +61,7 @@ Public Class fmsgWindow
                 cnt = cnt + 1
                 If msg.WParam = 3 Then cntDev = cntDev + 1
                 If gblnModeLayout Then
-                    msgform.lblDbg.Text = "ML=" & msg.WParam & "," & msg.LParam & ":" & cnt & ":" & i
+                    msgform.lblDbg.Text = "ML=" & msg.WParam.ToString & "," & msg.LParam.ToString & ":" & cnt & ":" & i
                     i = i + 1
                 End If
                 ' Outside standby, these codes mark the procedure busy and notify the server
@@ -83,7 +83,7 @@ Public Class fmsgWindow
                 cnt = cnt + 1
                 If msg.WParam = 3 Then cntDev = cntDev + 1
                 If gblnModeLayout Then
-                    msgform.lblDbg.Text = "MK=" & msg.WParam & "," & msg.LParam & ":" & cnt & ":" & i
+                    msgform.lblDbg.Text = "MK=" & msg.WParam.ToString & "," & msg.LParam.ToString & ":" & cnt & ":" & i
                     i = i + 1
                 End If
                 app_OnKey(msg.WParam)

@@ -156,6 +156,27 @@ Partial Module modApp
         TABLE_103_UTF_Japanese_kana = 103
     End Enum
 
+    ''' <summary>
+    ''' Modes of the pages that name the app_LanciaAutoma calls this way.
+    ''' </summary>
+    Public Enum AUTOMAIN_MODE
+        RESET = AUTOMA.INIT
+        FORCE = AUTOMA.GOTOSTS
+        WKEY = AUTOMA.KEYPC
+        WMSG = AUTOMA.IOMESSAGE
+    End Enum
+
+    ''' <summary>
+    ''' Keys as those pages receive them: ESC and OK are the ids their Esc and OK buttons have in
+    ''' their CTL (LBLTITLE, BTNESC, BTNOK), the arrows arrive as their key codes.
+    ''' </summary>
+    Public Enum BTNHCODMAP
+        ESC = 1
+        OK = 2
+        LEFT = Keys.Left
+        RIGHT = Keys.Right
+    End Enum
+
     Public Enum EVNT
         VAIA = -1
         UDMPRESSIONI = 0

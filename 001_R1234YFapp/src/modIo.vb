@@ -899,6 +899,18 @@ Module modIo
         EWID_BUTTON_PRINT = &H80000
     End Enum
     ''' <summary>
+    ''' Values the procedure pages read: gauDat slots, and settings read or written with
+    ''' io_GetData/io_SetData(TYPEDATA.VALUE, ...).
+    ''' </summary>
+    Enum DAT
+        TUV_TEMPO_FILTERLEAK = DATVAL.VALORE1
+        _P0 = DATVAL.VALORE1
+        serialn = DATVAL.VALORE7
+        Pressure_UDM = IOSETUPVAL.bVacuumSensorPresent
+        Oil_timeLeft = IOSETUPVAL.fVacuumOilTime
+        fLeakTimeTest = IOSETUPVAL.fTimeLeakTest_VDA
+    End Enum
+    ''' <summary>
     ''' The same button bits as EWIDButton, as the production test pages name them.
     ''' </summary>
     Enum ERRFIELDCOMANDBIT

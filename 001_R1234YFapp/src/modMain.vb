@@ -8,6 +8,16 @@ Imports StoreDataModule
 
 Module modMain
     ''' <summary>
+    ''' Slots of gauTare (GAU_TARE) that the start-up fills with the tares kept by the library.
+    ''' </summary>
+    Private Enum GBLTARAID
+        REFRIGERANTE = GAU_TARE.TARE_B1_REFRIGERANTE
+        TARA0 = GAU_TARE.TARE_B2_OLIOIN
+        NONE = GAU_TARE.TARE_B4_TRACCIANTE
+        TARA1INT = GAU_TARE.TARE_B3_OLIOOUT
+        TARA1EXT = GAU_TARE.TARE_B5_OLIOIN2
+    End Enum
+    ''' <summary>
     ''' RecoveryOldValues loops from RECOVERY to UPDATE, so member order sets the pass order and
     ''' "last" is never processed.
     ''' </summary>

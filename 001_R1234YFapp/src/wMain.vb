@@ -70,6 +70,23 @@ Module wMain
     End Enum
 
     ''' <summary>
+    ''' Keys of the standby page as app_OnKey hands them on: Esc and Enter as the buttons on the
+    ''' ESC and OK slots, the keypad's function keys as their key codes (F1 Database, F2 Automatic,
+    ''' F3 Recovery, F4 Vacuum, F5 Charge, F6 Help, F7 Menu; see uKeypad).
+    ''' </summary>
+    Private Enum CMD
+        ESCAPE = CTL.BTNESC
+        OK = CTL.BTNOK
+        MENUDBASE = Keys.F1
+        STARTAUTO = Keys.F2
+        CARICOBOMBOLA = Keys.F3
+        CARICOSISTEMA = Keys.F4
+        RECUPEROREF = Keys.F5
+        SERVICEPWD = Keys.F6
+        MENUMAIN = Keys.F7
+    End Enum
+
+    ''' <summary>
     ''' Identificatori controlli statici della finestra principale
     ''' </summary>
     Public Enum CTLBASE

@@ -17,6 +17,12 @@ Module wProductionTestList
         last
     End Enum
 
+    ' Keys as app_OnKey hands them on: the buttons on the ESC and OK slots.
+    Private Enum CMD As Integer
+        ESCAPE = CTL.BTNESC
+        OK = CTL.BTNOK
+    End Enum
+
     'STATUS MACCHINA
     Private Enum STS As Integer
         init = 0
