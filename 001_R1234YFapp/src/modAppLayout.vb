@@ -1727,6 +1727,122 @@ Module modAppLayout
 
     End Sub
 
+    ''' <summary>
+    ''' Date at GXDATA and time at GXORA, on the GYDATAORA line, from gstrData and gstrOra. FONDO
+    ''' clears both, FONDOTESTO clears them and writes the current values, TESTO writes them.
+    ''' </summary>
+    Public Sub app_PaintDataOra(ByVal come As GMODEDRAW)
+
+        Dim brv As Brush
+        Dim brb As Brush
+        Dim h As Integer
+
+        If gGra Is Nothing Then Exit Sub
+        brv = New SolidBrush(gColForeColor)
+        brb = New SolidBrush(gColBackground)
+        h = CInt(gGra.MeasureString("0", gFnt).Height) + 1
+
+        If come = GMODEDRAW.FONDO Or come = GMODEDRAW.FONDOTESTO Then
+            gGra.FillRectangle(brb, GXDATA, GYDATAORA, GXVERSION - GXDATA, h)
+            gGra.FillRectangle(brb, GXORA, GYDATAORA, fMain.ClientSize.Width - GXORA, h)
+        End If
+        If come = GMODEDRAW.TESTO Or come = GMODEDRAW.FONDOTESTO Then
+            gGra.DrawString(gstrData, gFnt, brv, GXDATA, GYDATAORA, sfnc)
+            gGra.DrawString(gstrOra, gFnt, brv, GXORA, GYDATAORA, sfnc)
+        End If
+
+    End Sub
+
+    ''' <summary>
+    ''' Separator pressure at x, y: the value text and its unit. udm is the unit as a DIMENSION
+    ''' (the code of EVNT.UDMPRESSIONI, PRESSIONE_ENNEG or PRESSIONE_ENPOS); -1 keeps the unit shown
+    ''' last, at first the pressure unit of the metric. FONDO clears the area and forgets the unit,
+    ''' FONDOTESTO clears it and writes, FONDODISABLED does the same in gray, TESTO writes.
+    ''' </summary>
+    Public Sub app_PaintPressureSeparator(ByVal x As Integer, ByVal y As Integer, ByVal come As GMODEDRAW, Optional ByVal strVal As String = "", Optional ByVal udm As Integer = -1)
+
+        Static intUdm As Integer = -1
+        Dim brv As Brush
+        Dim brb As Brush
+        Dim sz As SizeF
+
+        If gGra Is Nothing Then Exit Sub
+        If udm > -1 Then intUdm = udm
+        If intUdm < 0 Then
+            intUdm = IIf(gidMetrica = GMETRICA.EN, DIMENSION.PRESSIONE_ENPOS, DIMENSION.PRESSIONE)
+        End If
+        brv = New SolidBrush(gColForeColor)
+        brb = New SolidBrush(gColBackground)
+        sz = gGra.MeasureString("-000.00 inHg", gFnt)
+        If come = GMODEDRAW.FONDODISABLED Then brv = New SolidBrush(Color.Gray)
+
+        If come = GMODEDRAW.FONDO Or come = GMODEDRAW.FONDOTESTO Or come = GMODEDRAW.FONDODISABLED Then
+            gGra.FillRectangle(brb, x, y, CInt(sz.Width) + 2, CInt(sz.Height) + 1)
+        End If
+        If come = GMODEDRAW.TESTO Or come = GMODEDRAW.FONDOTESTO Or come = GMODEDRAW.FONDODISABLED Then
+            gGra.DrawString(strVal & " " & app_GetsUdm(intUdm), gFnt, brv, x, y, sfnc)
+        End If
+        If come = GMODEDRAW.FONDO Then intUdm = -1
+
+    End Sub
+
+    ''' <summary>
+    ''' Header of an ASAnetwork order: the title at GX_ASANETWORK_ORDER/GY_ASANETWORK, the order at
+    ''' GY_ORDER and the plate at GX_TARGA/GY_TARGA. FONDO clears the header band.
+    ''' </summary>
+    Public Sub app_PaintAsanetService(ByVal come As GMODEDRAW, ByVal service As uAsanet.AsanetServiceRunning)
+
+        Dim brv As Brush
+        Dim brb As Brush
+        Dim h As Integer
+
+        If gGra Is Nothing Then Exit Sub
+        brv = New SolidBrush(gColForeColor)
+        brb = New SolidBrush(gColBackground)
+        h = CInt(gGra.MeasureString("0", gFnt).Height) + 1
+
+        If come = GMODEDRAW.FONDO Or come = GMODEDRAW.FONDOTESTO Then
+            gGra.FillRectangle(brb, 0, GY_ASANETWORK, fMain.ClientSize.Width, GY_ORDER + h - GY_ASANETWORK)
+        End If
+        If come = GMODEDRAW.TESTO Or come = GMODEDRAW.FONDOTESTO Then
+            gGra.DrawString("ASANETWORK", gFnt, brv, GX_ASANETWORK_ORDER, GY_ASANETWORK, sfnc)
+            gGra.DrawString(service.ordine, gFnt, brv, GX_ASANETWORK_ORDER, GY_ORDER, sfnc)
+            gGra.DrawString(service.targa, gFnt, brv, GX_TARGA, GY_TARGA, sfnc)
+        End If
+
+    End Sub
+
+    ''' <summary>
+    ''' Header of a job started by IXTEVIO: its logo (when loaded), the title at GY_IXTEVIO, the
+    ''' procedure at GY_IXTEVIO_JOB and the plate at GX_TARGA/GY_IXTEVIO_TARGA. The texts start
+    ''' right of the logo. FONDO hides the logo and clears the header band.
+    ''' </summary>
+    Public Sub app_PaintIXTEVIOService(ByVal come As GMODEDRAW)
+
+        Dim brv As Brush
+        Dim brb As Brush
+        Dim h As Integer
+        Dim x As Integer = GX_IXTEVIO_TASK
+
+        If gGra Is Nothing Then Exit Sub
+        brv = New SolidBrush(gColForeColor)
+        brb = New SolidBrush(gColBackground)
+        h = CInt(gGra.MeasureString("0", gFnt).Height) + 1
+        If Not IsNothing(gBmpIXTEVIOLogo) Then x = fMain.picLogoIXTEVIO.Right + GX_IXTEVIO_TASK
+
+        If come = GMODEDRAW.FONDO Or come = GMODEDRAW.FONDOTESTO Then
+            gGra.FillRectangle(brb, 0, GY_IXTEVIO, fMain.ClientSize.Width, GY_IXTEVIO_JOB + h - GY_IXTEVIO)
+        End If
+        If come = GMODEDRAW.FONDO Then fMain.picLogoIXTEVIO.Visible = False
+        If come = GMODEDRAW.TESTO Or come = GMODEDRAW.FONDOTESTO Then
+            fMain.picLogoIXTEVIO.Visible = Not IsNothing(gBmpIXTEVIOLogo)
+            gGra.DrawString("IXTEVIO", gFnt, brv, x, GY_IXTEVIO, sfnc)
+            gGra.DrawString(gstrTitleProcedure, gFnt, brv, x, GY_IXTEVIO_JOB, sfnc)
+            gGra.DrawString(IXTEVIORunningService.targa, gFnt, brv, GX_TARGA, GY_IXTEVIO_TARGA, sfnc)
+        End If
+
+    End Sub
+
 #Region "Header"
 
     ' Windows CE API declarations:
