@@ -93,15 +93,15 @@ Partial Module modApp
         '----------------------------
         ' GARAGE
         '---------------------------------
-        For n = GINIKEY.GARAGE1 To GINIKEY.GARAGE6
+        For n = GINIKEY.NAME To GINIKEY.MAIL
             sVal = app_IniGetVal(n, "")
             Select Case n
-                Case GINIKEY.GARAGE1 : gastrGarage(0) = sVal
-                Case GINIKEY.GARAGE2 : gastrGarage(1) = sVal
-                Case GINIKEY.GARAGE3 : gastrGarage(2) = sVal
-                Case GINIKEY.GARAGE4 : gastrGarage(3) = sVal
-                Case GINIKEY.GARAGE5 : gastrGarage(4) = sVal
-                Case GINIKEY.GARAGE6 : gastrGarage(5) = sVal
+                Case GINIKEY.NAME : gastrGarage(0) = sVal
+                Case GINIKEY.ADDRESS : gastrGarage(1) = sVal
+                Case GINIKEY.CITY : gastrGarage(2) = sVal
+                Case GINIKEY.TEL : gastrGarage(3) = sVal
+                Case GINIKEY.FAX : gastrGarage(4) = sVal
+                Case GINIKEY.MAIL : gastrGarage(5) = sVal
             End Select
         Next
 
@@ -799,23 +799,23 @@ Partial Module modApp
 
         strFontStyle = "0"
 
-        gauIni(GINIKEY.GARAGE1).Val = ""
-        app_IniWriteVal(GINIKEY.GARAGE1)
+        gauIni(GINIKEY.NAME).Val = ""
+        app_IniWriteVal(GINIKEY.NAME)
 
-        gauIni(GINIKEY.GARAGE2).Val = ""
-        app_IniWriteVal(GINIKEY.GARAGE2)
+        gauIni(GINIKEY.ADDRESS).Val = ""
+        app_IniWriteVal(GINIKEY.ADDRESS)
 
-        gauIni(GINIKEY.GARAGE3).Val = ""
-        app_IniWriteVal(GINIKEY.GARAGE3)
+        gauIni(GINIKEY.CITY).Val = ""
+        app_IniWriteVal(GINIKEY.CITY)
 
-        gauIni(GINIKEY.GARAGE4).Val = ""
-        app_IniWriteVal(GINIKEY.GARAGE4)
+        gauIni(GINIKEY.TEL).Val = ""
+        app_IniWriteVal(GINIKEY.TEL)
 
-        gauIni(GINIKEY.GARAGE5).Val = ""
-        app_IniWriteVal(GINIKEY.GARAGE5)
+        gauIni(GINIKEY.FAX).Val = ""
+        app_IniWriteVal(GINIKEY.FAX)
 
-        gauIni(GINIKEY.GARAGE6).Val = ""
-        app_IniWriteVal(GINIKEY.GARAGE6)
+        gauIni(GINIKEY.MAIL).Val = ""
+        app_IniWriteVal(GINIKEY.MAIL)
     End Sub
 
     Function app_GetOSTime(ByRef lngDate As Long) As Boolean

@@ -306,15 +306,6 @@ Partial Module modApp
         ''' last equals the number of keys before it.
         ''' </summary>
         last
-
-        ' Other names the code gives to the keys above.
-        GARAGE1 = NAME
-        GARAGE2 = ADDRESS
-        GARAGE3 = CITY
-        GARAGE4 = TEL
-        GARAGE5 = FAX
-        GARAGE6 = MAIL
-        lay = BRAND
     End Enum
 
     ' Names of gauIni keys (GINIKEY) used by some pages.

@@ -188,8 +188,8 @@ BOF:
                                     Next
                                     ' Stores the upper-case name with no extension, which is what
                                     ' GetBrands compares against.
-                                    gauIni(GINIKEY.lay).Val = aulstMdata(itemselected).des
-                                    Call app_IniWriteVal(GINIKEY.lay)
+                                    gauIni(GINIKEY.BRAND).Val = aulstMdata(itemselected).des
+                                    Call app_IniWriteVal(GINIKEY.BRAND)
                                     blnSelectedOk = True
                                 Else
                                     ' Nothing is written, blnSelectedOk stays False, and the
@@ -206,8 +206,8 @@ BOF:
                                     gauIni(k).Val = strVal2
                                     Call app_IniWriteVal(k)
                                 Next
-                                gauIni(GINIKEY.lay).Val = ""
-                                Call app_IniWriteVal(GINIKEY.lay)
+                                gauIni(GINIKEY.BRAND).Val = ""
+                                Call app_IniWriteVal(GINIKEY.BRAND)
                             End If
 
 
@@ -312,7 +312,7 @@ FORLOOP:
             aulstMdata(k).des = tfile.Name.Replace(".lay", "").ToUpper
             aulstMdata(k).dat = tfile.Name
             ' seleziona quello impostato
-            If gauIni(GINIKEY.lay).Val = aulstMdata(k).des Then idselect = k
+            If gauIni(GINIKEY.BRAND).Val = aulstMdata(k).des Then idselect = k
         Next
 
 RESULT:
