@@ -124,6 +124,57 @@ Partial Module modApp
         GOTOSTS
         KEYPC
         IOMESSAGE
+        ' Names some pages give to the same four calls of app_LanciaAutoma.
+        NOP = none
+        STARTSTS = INIT
+        RESETSTS = GOTOSTS
+        sts = GOTOSTS
+        BUTTON = KEYPC
+        BTNPRESSED = KEYPC
+        resCall = KEYPC
+        KEY = IOMESSAGE
+        IOPARAM = IOMESSAGE
+        taskCmd = IOMESSAGE
+    End Enum
+
+
+    ''' <summary>
+    ''' Printer character tables (gCodePage, eacPrnSelectPrinterCodePage): the printer's table
+    ''' numbers, 16 for Windows-1252, 45 to 48 for Windows-1250, 1251, 1253 and 1254.
+    ''' </summary>
+    Public Enum CODEPAGE As Byte
+        C1252 = 16
+        C1250 = 45
+        C1251 = 46
+        C1253 = 47
+        C1254 = 48
+        TABLE_46_UTF_Cyrillic_from_Russian = 46
+        TABLE_47_UTF_Greek = 47
+        TABLE_48_UTF_Turkish = 48
+        TABLE_100_UTF_Simplified_Chinese = 100
+        TABLE_101_UTF_Korean = 101
+        TABLE_103_UTF_Japanese_kana = 103
+    End Enum
+
+    ''' <summary>
+    ''' Modes of the pages that name the app_LanciaAutoma calls this way.
+    ''' </summary>
+    Public Enum AUTOMAIN_MODE
+        RESET = AUTOMA.INIT
+        FORCE = AUTOMA.GOTOSTS
+        WKEY = AUTOMA.KEYPC
+        WMSG = AUTOMA.IOMESSAGE
+    End Enum
+
+    ''' <summary>
+    ''' Keys as those pages receive them: ESC and OK are the ids their Esc and OK buttons have in
+    ''' their CTL (LBLTITLE, BTNESC, BTNOK), the arrows arrive as their key codes.
+    ''' </summary>
+    Public Enum BTNHCODMAP
+        ESC = 1
+        OK = 2
+        LEFT = Keys.Left
+        RIGHT = Keys.Right
     End Enum
 
     Public Enum EVNT
@@ -257,12 +308,38 @@ Partial Module modApp
         last
     End Enum
 
+    ' Names of gauIni keys (GINIKEY) used by some pages.
+    Public Enum INI
+        PROD = GINIKEY.PT
+        MARKET = GINIKEY.MARKET
+        subbrand = GINIKEY.SUBBRAND
+        ALARM_BEEP = GINIKEY.BUZZER
+        url_activation_page = GINIKEY.REGISTERSITE
+    End Enum
+
+    Public Enum INISETTINGS
+        NumEsc = GINIKEY.BUZZER
+        CHECKSUM = GINIKEY.CHECKSUM
+        DAYNIGHT = GINIKEY.BACKLIGHT
+    End Enum
+
+    Public Enum IDINIVAL
+        chksumfsgz = GINIKEY.CHECKSUM
+        lastactiveProc = GINIKEY.PROCNAME
+        Procstatus = GINIKEY.PROCSTATUS
+    End Enum
+
+    Public Enum gauINItag
+        BEEP_ON_KEYPRESS = GINIKEY.BUZZER
+    End Enum
+
     Public Enum GSUBBRAND
         ''' <summary>
         ''' The member name is compared with the SUBBRAND ini text, so renaming it changes which
         ''' saved value is recognised.
         ''' </summary>
         DALRODEX_VALROFEN
+        OPEL_VAUXHALL
 
         last
     End Enum
@@ -279,6 +356,7 @@ Partial Module modApp
     Public Enum GMARKET
         USA
         EMEA
+        EU
 
         last
     End Enum
@@ -286,6 +364,7 @@ Partial Module modApp
     Public Enum GMETRICA
         EU
         EN
+        US
 
         last
     End Enum
@@ -296,6 +375,7 @@ Partial Module modApp
         INIT
         EULA
         USER
+        READY
 
         last
     End Enum
@@ -312,6 +392,7 @@ Partial Module modApp
     ''' </summary>
     Public Enum LAUCHTESTPAGEVACUUM
         NORMAL = 0
+        AIRPURGE_AUTOMATIC = 1
         FROM_MENU = 2
         FROM_PRODTEST = 3
     End Enum
@@ -459,6 +540,7 @@ Partial Module modApp
         COWO
         ASANET
         last
+        VF0
     End Enum
 
     Public Enum PRODUCTION_TESTS
@@ -540,6 +622,11 @@ Partial Module modApp
         CHRYSLER = 600
         DALRODEX_VALROFEN = 700
         TESLA = 800
+        ' 700 is read as OPEL_VAUXHALL (modMain); the other three are codes no unit sets.
+        OPEL_VAUXHALL = DALRODEX_VALROFEN
+        WELRATIX = 400
+        PRIVIBEX = 500
+        TALVEDEX = 900
     End Enum
 
     Public Class SIPINFO

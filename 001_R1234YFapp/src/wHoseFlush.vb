@@ -42,6 +42,30 @@ Module wHoseFlush
         DATA_CHANGE_RECOVER_GAS_TIME_LP
         DATA_TIME
     End Enum
+    ''' <summary>
+    ''' Reason codes in PROCEDURECOMPLETE, _WARNING and _ERROR messages. PROCEDURECOMPLETE treats
+    ''' ABORT_USER and the codes above it as an abort.
+    ''' </summary>
+    Private Enum PROCCOMPLETE
+        RECOVER_END = 0
+        RECOVER_FLUSH_HOSES = 1
+        ABORT_USER = 2
+        FILTER_WARNING = 3
+        RECOVER_NO_FLOW = 4
+        RECOVER_FILTER_WARNING = 5
+        CLEARING_NO_FLOW = 6
+        RECOVER_NO_INLET_PRESSURE = 7
+        FILTER_AREADY_COMPLETE = 8
+        TEST_FAIL = 9
+        FILTER_FAIL = 10
+        MAIN_SOLENOID_VALVE_ON = 11
+    End Enum
+    ''' <summary>
+    ''' Slot of gauDat with the LP pressure, as in the flushing page.
+    ''' </summary>
+    Private Enum DATGBL
+        PRESSIONE = 2
+    End Enum
     Private intSts As STS
 	Private intNumVoci As Integer
     Private intStsValue As STSVALUE
@@ -54,6 +78,15 @@ Module wHoseFlush
     ''' true.
     ''' </summary>
     Private blnViewSeparatorOn As Boolean = False
+    Private Const C_NOPARAM As Integer = -1
+    Private Const C_NULL As Integer = -2
+    Private Const C_LF As String = vbLf
+    Private Const C_SLASH As String = "/"
+    Private Const C_SEMICOLON As String = ";"
+    Private Const C_SEPARATORMESS As String = ";"
+    Private Const C_NEXTALARMMESS As String = "#"
+    Private Const GRFX_POSX_VALPRESSIONI As Integer = 107
+    Private Const GRFX_POSY_VALPRESSIONI As Integer = 199
 
     'EVENT Handler
     Public Sub OnEvent_AppLayout(ByVal code As EVNT, ByVal param1 As Integer, ByVal param2 As Integer)

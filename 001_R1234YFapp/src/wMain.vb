@@ -70,6 +70,23 @@ Module wMain
     End Enum
 
     ''' <summary>
+    ''' Keys of the standby page as app_OnKey hands them on: Esc and Enter as the buttons on the
+    ''' ESC and OK slots, the keypad's function keys as their key codes (F1 Database, F2 Automatic,
+    ''' F3 Recovery, F4 Vacuum, F5 Charge, F6 Help, F7 Menu; see uKeypad).
+    ''' </summary>
+    Private Enum CMD
+        ESCAPE = CTL.BTNESC
+        OK = CTL.BTNOK
+        MENUDBASE = Keys.F1
+        STARTAUTO = Keys.F2
+        CARICOBOMBOLA = Keys.F3
+        CARICOSISTEMA = Keys.F4
+        RECUPEROREF = Keys.F5
+        SERVICEPWD = Keys.F6
+        MENUMAIN = Keys.F7
+    End Enum
+
+    ''' <summary>
     ''' Identificatori controlli statici della finestra principale
     ''' </summary>
     Public Enum CTLBASE
@@ -102,6 +119,32 @@ Module wMain
     Private Enum PWDSEL
         SERVICE = 0
         PRODUZIONE
+    End Enum
+
+    ''' <summary>
+    ''' Parameter of IOPROC.SERVICE that runs the power-on sensor test.
+    ''' </summary>
+    Private Enum StartupTest
+        startup_test = 2
+    End Enum
+
+    ''' <summary>
+    ''' Warning codes in the low 16 bits of _WARNING messages: the power-on sensor test and the
+    ''' remote (IXTEVIO) task.
+    ''' </summary>
+    Private Enum Errori
+        err_startup_pb_leak = 0
+        err_startup_pb_leak_offset = 1
+        err_startup_pres_leak = 2
+        err_startup_pres_leak_offset = 3
+        err_startup_psp_leak = 4
+        err_startup_psp_leak_offset = 5
+        err_startup_airpurge = 6
+        err_startup_cylinderfull = 7
+        err_IXTEVIO_cylinderempty = 8
+        err_IXTEVIO_lowlowpressure = 9
+        err_IXTEVIO_pbvalmalfunct = 10
+        err_IXTEVIO_airpurge = 11
     End Enum
     ' Corpo
     Private Const LAY_YBASE As Integer = 70

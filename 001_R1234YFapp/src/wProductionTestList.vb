@@ -17,12 +17,27 @@ Module wProductionTestList
         last
     End Enum
 
+    ' Keys as app_OnKey hands them on: the buttons on the ESC and OK slots.
+    Private Enum CMD As Integer
+        ESCAPE = CTL.BTNESC
+        OK = CTL.BTNOK
+    End Enum
+
     'STATUS MACCHINA
     Private Enum STS As Integer
         init = 0
         LAYOUT = 1
         USERINPUT = 2
         done = 3
+    End Enum
+
+    'MODO DI CHIAMATA
+    Private Enum eMODE As Integer
+        setNothing = 0
+        init = 1
+        forceStatus = 2
+        inputCmd = 3
+        inputIo = 4
     End Enum
 
     'COSTANTI
