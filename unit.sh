@@ -29,7 +29,12 @@ case $prog in
        exe="$root/SDMemory/updR1234YF.exe" ;;
   *) echo "usage: $0 001|002|003 [unit folder]"; exit 2 ;;
 esac
-export UNIT_ROOT="$root" LD_PRELOAD="$out/libunitfs.so" MONO_CONFIG="$out/mono.config" MONO_PATH="$root/Windows"
+# The registry of the unit's operating system, with the keys it has from the start.
+reg="$root/.ce/registry"
+mkdir -p "$reg/home/.mono/registry/CurrentUser/controlpanel" "$reg/LocalMachine/comm/fec1/parms/tcpip" \
+  "$reg/LocalMachine/software/microsoft/bluetooth/pan"
+export UNIT_ROOT="$root" LD_PRELOAD="$out/libunitfs.so" MONO_CONFIG="$out/mono.config" MONO_PATH="$root/Windows" \
+  HOME="$reg/home" MONO_REGISTRY_PATH="$reg"
 cd "$root"
 if [ -z "$DISPLAY" ]; then exec xvfb-run -a -s "-screen 0 800x600x24" mono "$exe"; fi
 exec mono "$exe"

@@ -1473,6 +1473,10 @@ Module modIo
     ''' refrigerant values are left as they are.
     ''' </summary>
     Public Sub io_Init()
+        ' The library keeps the addresses of these buffers (io_SetMemory*), so they must not move.
+        System.Runtime.InteropServices.GCHandle.Alloc(gauAdc, System.Runtime.InteropServices.GCHandleType.Pinned)
+        System.Runtime.InteropServices.GCHandle.Alloc(gauDat, System.Runtime.InteropServices.GCHandleType.Pinned)
+        System.Runtime.InteropServices.GCHandle.Alloc(gauRefrigerantDataValues, System.Runtime.InteropServices.GCHandleType.Pinned)
         For intI As Integer = 0 To ADCVAL.last - 1
             gauAdc(intI).a = GIOVAL_INIT
             gauAdc(intI).s = 0
@@ -1720,7 +1724,10 @@ Module modIo
 
         Select Case quale
             ' These commands carry no data; literal 1s fill the four slots.
-            Case IOUTILITY.BUZZEROFF, IOUTILITY.LIGHTNOTIFOFF, IOUTILITY.BUZZERON, IOUTILITY.LIGHTNOTIFON, IOUTILITY.LCDOFF, IOUTILITY.LCDON, IOUTILITY.KEYBUZZER
+            Case IOUTILITY.BUZZEROFF, IOUTILITY.LIGHTNOTIFOFF, IOUTILITY.BUZZERON, IOUTILITY.LIGHTNOTIFON, IOUTILITY.LCDOFF, IOUTILITY.LCDON, IOUTILITY.KEYBUZZER, _
+                 IOUTILITY.VALVE_CLOSE, IOUTILITY.alarmBeep, IOUTILITY.alarmReset, IOUTILITY.alarmStart, IOUTILITY.MEM_MSGBOXALARM, IOUTILITY.KEYPAD_SHOW, IOUTILITY.KEYPAD_HIDE, _
+                 IOUTILITY.LIGHT_ON, IOUTILITY.LIGHT_OFF, IOUTILITY.UserEnd, IOUTILITY.CPUMODE, IOUTILITY.shutdown, IOUTILITY.Print_Kill, _
+                 IOUTILITY.VALVOLA_H, IOUTILITY.VALVOLA_L, IOUTILITY.APRI_TERMINALI, IOUTILITY.RESETTERMINALI
                 Try
                     intRet = eac_IoUtility(quale, 1, 1, 1, 1)
                 Catch ex As Exception
@@ -1734,6 +1741,36 @@ Module modIo
                     ' i1 goes through the Byte slot, so it must be 0 to 255. Whatever the library
                     ' leaves in that byte is copied back to i1.
                     intRet = eac_IoUtility(quale, i1, 1, 1, 1)
+                Catch ex As Exception
+                    intRet = Err.Number
+                    gstrDbgLog = "EX! eac_IoUtility(" & quale.ToString() & ") Error " & Err.Number & vbCrLf & Err.Description
+                    io_DebugString(gstrDbgLog, True)
+                    MessageBox.Show(gstrDbgLog)
+                End Try
+            Case IOUTILITY.DEVICEVERSION, IOUTILITY.COMMAND
+                Try
+                    ' The text the library answers is read back into s.
+                    intRet = eac_IoUtility(quale, 1, 1, 1, 1)
+                    s = io_GetString(quale, s).Trim()
+                Catch ex As Exception
+                    intRet = Err.Number
+                    gstrDbgLog = "EX! eac_IoUtility(" & quale.ToString() & ") Error " & Err.Number & vbCrLf & Err.Description
+                    io_DebugString(gstrDbgLog, True)
+                    MessageBox.Show(gstrDbgLog)
+                End Try
+            Case IOUTILITY.ADC_READ, IOUTILITY.SET, IOUTILITY.DIGITAL_POT, IOUTILITY.TARATURA_DIGITAL_POT, IOUTILITY.CHANGE_POWER_BOARD, _
+                 IOUTILITY.LCD_BACKLIGHT_SETUP, IOUTILITY.BS_BACKLIGHT, IOUTILITY.TOGGLE_CTL, IOUTILITY.doWriteDig, IOUTILITY.IOSETDIGOUT, _
+                 IOUTILITY.RI_DPN, IOUTILITY.RI_MISC, IOUTILITY.RI_QUANTITY, IOUTILITY.RI_SYSTEM, IOUTILITY.DISABLE_FILTER
+                Try
+                    ' i1 to i3 go in through the three 16-bit slots; those given (0 or more) are
+                    ' copied back, so the library answers through them.
+                    uVal1 = i1 And &HFFFF
+                    uVal2 = i2 And &HFFFF
+                    uVal3 = i3 And &HFFFF
+                    intRet = eac_IoUtility(quale, 1, uVal1, uVal2, uVal3)
+                    If i1 >= 0 Then i1 = uVal1
+                    If i2 >= 0 Then i2 = uVal2
+                    If i3 >= 0 Then i3 = uVal3
                 Catch ex As Exception
                     intRet = Err.Number
                     gstrDbgLog = "EX! eac_IoUtility(" & quale.ToString() & ") Error " & Err.Number & vbCrLf & Err.Description
@@ -2008,6 +2045,8 @@ Module modIo
     Public Function io_IniWriteValueString(ByVal strFile As String, Optional ByVal strSection As String = "", Optional ByVal strKey As String = "", Optional ByVal strValue As String = "") As Boolean
         Dim blnRet As Boolean = True
         Dim intErr As Integer
+        ' The marshaller cannot pass Nothing for a String; the library reads "" as no section.
+        If strSection Is Nothing Then strSection = ""
         Try
             blnRet = eac_IniWriteValueString(strFile, strSection, strKey, strValue)
         Catch ex As Exception
@@ -2028,6 +2067,7 @@ Module modIo
         ' Same 251-character prefill as io_GetString. Afterwards NULs and then spaces are trimmed,
         ' so a value the call does not fill comes back as "".
         Dim strValue As String = New String(" "c, 251)
+        If strSection Is Nothing Then strSection = ""
         Try
             blnRet = eac_IniGetValueString(strFile, strSection, strKey, strValue)
         Catch ex As Exception
