@@ -500,7 +500,8 @@ Module modAppLayout
         Dim i, j As Integer
 
         If blnCaricaBitmap Then
-            bmp = ce_GetBitmap(strNfBitmap)
+            ' Mono keeps a GIF indexed, where SetPixel throws (CE decodes it to a device bitmap): a 32-bit copy.
+            bmp = New Bitmap(ce_GetBitmap(strNfBitmap))
         End If
         If blnPaint Then
             For i = 0 To bmp.Width - 1

@@ -305,10 +305,7 @@ int AlphaBlend(intptr_t d, int x, int y, int w, int h, intptr_t s, int sx, int s
 intptr_t LocalAlloc(int flags, int bytes) { return (intptr_t)calloc(1, bytes > 0 ? bytes : 1); }
 intptr_t LocalFree(intptr_t p) { free((void *)p); return 0; }
 
-/* ---- libraries: the unit's resource libraries are not loaded here ---- */
-intptr_t LoadLibrary(const char *name) { return 0; }
-int FreeLibrary(intptr_t h) { return 1; }
-int LoadString(intptr_t h, unsigned id, void *buf, int n) { return 0; }
+/* ---- libraries: the unit's resource (string) libraries, see library.c ---- */
 
 /* ---- the network adapter (NDS0:) and other devices: plain ---- */
 intptr_t CreateFile(const void *name, int access, int share, intptr_t sa, int disp, int flags, intptr_t tmpl) {
