@@ -1633,7 +1633,10 @@ Module modAppLayout
         ' Focus moves to the logo first, so no control being removed still holds focus.
         fMain.picLogo.Focus()
         Try
-            For Each ctl In f.Controls
+            ' Mono's enumerator skips the control after each one removed (CE's goes on): a copy is walked.
+            Dim actl(f.Controls.Count - 1) As Control
+            f.Controls.CopyTo(actl, 0)
+            For Each ctl In actl
                 ' A control with no Tag converts to 0 here and is treated as entry 0. A
                 ' non-numeric Tag throws and ends the loop through the Catch. Controls that must
                 ' stay on the form need a Tag of -1 or one outside gCtl.Ctl.

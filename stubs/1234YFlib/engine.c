@@ -16,19 +16,7 @@
 #define CLOCK_MS 1000
 
 
-enum op {
-    OP_END,       /* the script is over: the board stays in the procedure, idle */
-    OP_LOGIC,     /* post MSG_AC_EU_LOGIC (a = IOMSG, b = parameter) */
-    OP_WAIT_MS,   /* wait a ms */
-    OP_WAIT_KEY,  /* wait sensors.txt key s seconds (a = default seconds) */
-    OP_WAIT_USER, /* wait for the operator's answer (eac_SetValue AD_USER) */
-    OP_WARNINGS,  /* for each code listed in sensors.txt key s: post _WARNING code, wait for the answer */
-    OP_IDLE,      /* the procedure is over: back to IDLE */
-};
-typedef struct { enum op op; int a, b; const char *s; } step;
-
-#define START {OP_LOGIC, IOMSG_PROCEDURESTART, 0, NULL}
-#define COMPLETE(r) {OP_LOGIC, IOMSG_PROCEDURECOMPLETE, r, NULL}
+#include "script.h"
 
 static const step s_standby[] = {START, {OP_END}};
 static const step s_airpurge[] = {START, {OP_WAIT_KEY, 10, 0, "airpurge_seconds"}, COMPLETE(PCID_OK), {OP_IDLE}};
@@ -42,7 +30,7 @@ static const step *script_for(int proc, int param) {
     case IOPROC_IDLE: return NULL;
     case IOPROC_STANDBY: return s_standby;
     case IOPROC_AIRPURGE: return s_airpurge;
-    case IOPROC_SERVICE: return param == StartupTest_startup_test ? s_startup : s_generic;
+    case IOPROC_SERVICE: return param == StartupTest_startup_test ? s_startup : param == IOPRM_SERVICE_INSTALL ? yf_s_install : s_generic;
     default: return s_generic;
     }
 }
@@ -59,6 +47,7 @@ static const step *script;
 static int pc;               /* current step */
 static long long step_until; /* ms deadline of a waiting step */
 static int warn_index;       /* next entry of the OP_WARNINGS list */
+static int count_left = -1;  /* seconds left of an OP_COUNTDOWN */
 static int user_answer = -1; /* AD_USER value not yet taken */
 static int force_adc;        /* post every channel at the next pass */
 
@@ -163,6 +152,21 @@ static int script_pass(pending *out, int max) {
             step_until = 0;
             pc++;
             break;
+        case OP_COUNTDOWN:
+            if (count_left < 0) {
+                float sec = (float)s->b;
+                yf_sensor_extra(s->s, &sec);
+                count_left = (int)sec;
+                step_until = t;
+            }
+            if (t < step_until) return n;
+            if (s->a >= 0 && s->a < N_DAT && yf_dat[s->a]) { yf_dat[s->a]->a = count_left; yf_dat[s->a]->s = (float)count_left; }
+            out[n++] = (pending){0, IOMSG_DATVALUECHANGED, s->a};
+            if (count_left-- > 0) { step_until = t + 1000; return n; }
+            count_left = -1;
+            step_until = 0;
+            pc++;
+            break;
         case OP_WAIT_USER:
             if (user_answer < 0) return n;
             user_answer = -1;
@@ -263,8 +267,11 @@ int yf_engine_go(int p, int param) {
     pc = 0;
     step_until = 0;
     warn_index = 0;
+    count_left = -1;
     user_answer = -1;
-    force_adc = 1;
+    /* Not on IDLE: a page that leaves goes IDLE, and a burst of readings then reaches the sequencer
+     * (ww*_Automa) that picks the next page, which runs again on each message it gets. */
+    force_adc = p != IOPROC_IDLE;
     snprintf(yf_phase_text, sizeof yf_phase_text, "procedure %d (%d)", p, param);
     pthread_cond_broadcast(&wake);
     pthread_mutex_unlock(&yf_lock);
