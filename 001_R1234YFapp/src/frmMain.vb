@@ -184,6 +184,12 @@ Partial Public Class frmMain
     Private Sub picLogo_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picLogo.MouseDown
         Dim bmpLogo As Bitmap = DirectCast(Me.picLogo.Image, Bitmap)
         Dim pixel As Color = bmpLogo.GetPixel(e.X, e.Y)
+        ' The tap on the logo is the hidden debug "Esci" button (both carry CTLBASE.PICLOGO).
+        BtnDbg_Click(btnEsc, e)
+    End Sub
+    Private Sub frmMain_ControlRemoved(ByVal sender As Object, ByVal e As ControlEventArgs) Handles MyBase.ControlRemoved
+        ' Mono leaves the keyboard on a control taken off the form (CE gives it back to the form).
+        If e.Control.ContainsFocus Then Me.Focus()
     End Sub
     Private Sub frmMain_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyUp
         blnEnableKey = False
@@ -191,6 +197,7 @@ Partial Public Class frmMain
 
 	Public Sub frmMain_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
         Dim NoTextBox As Boolean = False
+        io_DebugString("DBGKEY " & e.KeyValue & " dis=" & gblnKeyboardDisabled & " en=" & blnEnableKey & " int=" & gblnInternalButton & " pag=" & gPag.ToString, False)
         If gblnKeyboardDisabled Then Exit Sub
         For Each ctrl As Control In fMain.Controls
             If ctrl.Focused Then
@@ -233,7 +240,8 @@ Partial Public Class frmMain
             gblnInternalButton = False
             Exit Sub
         End If
-        Select Case e.KeyValue
+        ' KeyCode: Mono's KeyValue keeps the modifier bits (Ctrl+F1 = &H20070), .NET's is the key alone.
+        Select Case CInt(e.KeyCode)
             Case 112    ' F1 HELP
                 If e.Modifiers = Keys.Control Then
                     Dim strPath As String = Nothing

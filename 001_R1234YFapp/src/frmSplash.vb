@@ -45,6 +45,11 @@ Partial Public Class frmSplash
         System.Threading.Thread.Sleep(100)
     End Sub
 
+    Private Sub frmSplash_VisibleChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.VisibleChanged
+        ' Mono leaves the keyboard on a splash that hides (CE gives it back to the main window).
+        If Not Me.Visible AndAlso fMain IsNot Nothing Then fMain.Focus()
+    End Sub
+
     Private Sub frmSplash_Resize(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Resize
         Cursor.Hide()
         System.Threading.Thread.Sleep(100)

@@ -2505,7 +2505,10 @@ Module modAppLayout
         g.Dispose()
 
         buffer.Save(strnf & ".jpg", ImageFormat.Jpeg)
+        Dim ctlFocus As Control = f.ActiveControl
         If blnmsgbox Then MessageBox.Show("saved image: " & Chr(13) & Chr(10) & strnf)
+        ' Mono leaves the keyboard with the closed box (CE gives it back to the form).
+        If ctlFocus IsNot Nothing AndAlso ctlFocus.Visible Then ctlFocus.Focus() Else f.Focus()
 
 
     End Sub

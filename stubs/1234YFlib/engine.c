@@ -14,6 +14,7 @@
 #define TICK_MS 100
 #define ADC_MS 500
 #define CLOCK_MS 1000
+#define GO_DELAY_MS 500
 
 
 #include "script.h"
@@ -48,6 +49,7 @@ static int pc;               /* current step */
 static long long step_until; /* ms deadline of a waiting step */
 static int warn_index;       /* next entry of the OP_WARNINGS list */
 static int count_left = -1;  /* seconds left of an OP_COUNTDOWN */
+static long long go_until;   /* the procedure asked for starts at this time (ms) */
 static int user_answer = -1; /* AD_USER value not yet taken */
 static int force_adc;        /* post every channel at the next pass */
 
@@ -208,9 +210,13 @@ static void *board_thread(void *arg) {
         if (quit) break;
         if (!running) continue;
         pending p[16];
-        int n = script_pass(p, 16), force = force_adc;
         long long t = now_ms();
-        force_adc = 0;
+        /* A procedure just asked for starts after GO_DELAY_MS, as the board takes a moment: its messages
+         * then reach the page once it is laid out, not while it still clears the old one (a page that
+         * asks for its procedure first would run again on each message it gets meanwhile). */
+        int held = t < go_until;
+        int n = held ? 0 : script_pass(p, 16), force = held ? 0 : force_adc;
+        if (!held) force_adc = 0;
         pthread_mutex_unlock(&yf_lock);
         /* After a new procedure the readings go first: a page that has just opened drops its first few
          * messages (app_LanciaAutoma, gblnOnChangePag), and they must not be the procedure's. */
@@ -272,6 +278,7 @@ int yf_engine_go(int p, int param) {
     /* Not on IDLE: a page that leaves goes IDLE, and a burst of readings then reaches the sequencer
      * (ww*_Automa) that picks the next page, which runs again on each message it gets. */
     force_adc = p != IOPROC_IDLE;
+    go_until = now_ms() + GO_DELAY_MS;
     snprintf(yf_phase_text, sizeof yf_phase_text, "procedure %d (%d)", p, param);
     pthread_cond_broadcast(&wake);
     pthread_mutex_unlock(&yf_lock);

@@ -296,9 +296,6 @@ int SipShowIM(int f) { return 1; }
 int AddFontResource(const char *f) { return 1; }
 int RemoveFontResource(const char *f) { return 1; }
 int SetSystemPowerState(const char *s, int f, int o) { return 0; }
-intptr_t GetDC(intptr_t h) { return 0; }
-int ReleaseDC(intptr_t h, intptr_t dc) { return 1; }
-int BitBlt(intptr_t d, int x, int y, int w, int h, intptr_t s, int sx, int sy, int rop) { return 0; }
 int AlphaBlend(intptr_t d, int x, int y, int w, int h, intptr_t s, int sx, int sy, int sw, int sh, int32_t bf) { return 0; }
 
 /* ---- memory ---- */
