@@ -1593,6 +1593,8 @@ empty:
         If gShutDown <> SHUTDOWN.NORMAL Then
             fSplash.lblMsg.Text = gShutDown.ToString
             fSplash.lblMsg.Refresh()
+            ' Mono puts a refreshed label on the screen only at the next pass of the message loop.
+            Application.DoEvents()
             Threading.Thread.Sleep(5500)
 
         End If
