@@ -603,6 +603,16 @@ ByVal dwExtraInfo As Integer)
 
     End Sub
 
+    ''' <summary>
+    ''' Port of a channel whose port the code does not fix: key strK of section [Ports] in
+    ''' \Server\FEC1.cfg, else intDefault.
+    ''' </summary>
+    Public Function app_ReadPortSetting(ByVal strK As String, ByVal intDefault As Integer) As Integer
+        Dim strV As String = app_ReadIni("\Server\FEC1.cfg", "Ports", strK)
+        If IsNumeric(strV) Then Return CInt(strV)
+        Return intDefault
+    End Function
+
     Public Sub app_Renew_Network()
 
         Dim intBytesReturned As Integer = 0
@@ -854,7 +864,7 @@ ByVal dwExtraInfo As Integer)
                 sn = astr(0)
                 os = astr(1)
                 hw = astr(2)
-                app = astr(3)
+                app = If(readToLine > 3, astr(3), "")
             Else
                 sn = "NO_SN"
                 os = "NO_OS"
