@@ -623,7 +623,8 @@ ByVal dwExtraInfo As Integer)
         Dim str As String = "NDS0:"
         hand = CreateFile(str, &H80000000 Or &H40000000, 0, 0, OPEN_EXISTING, 0, 0)
         Try
-            DeviceIoControl(hand, IOCTL_NDIS_REBIND_ADAPTER, szAdapt, Marshal.SizeOf(szAdapt), outBuff, 0, intBytesReturned, IntPtr.Zero)
+            ' The input size is the adapter name's bytes in UTF-16 with its NUL.
+            DeviceIoControl(hand, IOCTL_NDIS_REBIND_ADAPTER, szAdapt, (szAdapt.Length + 1) * 2, outBuff, 0, intBytesReturned, IntPtr.Zero)
         Catch ex As Exception
 
         End Try
