@@ -228,12 +228,13 @@ Public Class ACSPCSocketListener
         End Using
         If Encoding.UTF8.GetString(byteHead) = gstrSN Then
             CreateFileNotSigned(strTemp, PATH_APPLICATION & strDownloadName, gstrSN, True)
+            blnComunicationAppDownload = False
             Send(s, "PUTFILE;OK")
         Else
             File.Delete(strTemp)
+            blnComunicationAppDownload = False
             Send(s, "PUTFILE;ERROR")
         End If
-        blnComunicationAppDownload = False
     End Sub
 
     Private Shared Sub Send(ByVal s As Socket, ByVal strData As String)

@@ -1,12 +1,18 @@
 ' S1, bootstrap: what frmTcpCE reads at start.
+<Collection("Server")>
 Public Class BootstrapTests
+    Private ReadOnly unit As ServerUnit
+
+    Public Sub New(ByVal unit As ServerUnit)
+        Me.unit = unit
+    End Sub
 
     <Fact>
     Public Sub UnitInfoWithThreeLinesGivesTheSerialNumber()
-        TestUnit.Prepare()
-        Dim strKeep As String() = File.ReadAllLines("\Server\unitinfo.txt")
+        Dim strFile As String = unit.U.Host("Server/unitinfo.txt")
+        Dim strKeep As String() = File.ReadAllLines(strFile)
         Try
-            File.WriteAllLines("\Server\unitinfo.txt", New String() {"SN3LINES", "OS", "HW"})
+            File.WriteAllLines(strFile, New String() {"SN3LINES", "OS", "HW"})
             Dim sn As String = "", hw As String = "", os As String = "", app As String = "x"
             app_GetInfoUnit(sn, hw, os, app, False)
             Assert.Equal("SN3LINES", sn)
@@ -14,14 +20,13 @@ Public Class BootstrapTests
             Assert.Equal("HW", hw)
             Assert.Equal("", app)
         Finally
-            File.WriteAllLines("\Server\unitinfo.txt", strKeep)
+            File.WriteAllLines(strFile, strKeep)
         End Try
     End Sub
 
     <Fact>
     Public Sub PortsComeFromFEC1cfgElseTheDefaults()
-        TestUnit.Prepare()
-        Assert.Equal(TestUnit.PORT_ASANET_TCP, app_ReadPortSetting("AsanetTcp", 3026))
+        Assert.Equal(ServerUnit.PORT_ASANET_TCP, app_ReadPortSetting("AsanetTcp", 3026))
         Assert.Equal(3999, app_ReadPortSetting("NoSuchPort", 3999))
     End Sub
 

@@ -1,27 +1,27 @@
 ' S2, S3, S4: UDP discovery on the three channels; the reply carries the serial number of \Server\unitinfo.txt.
+<Collection("Server")>
 Public Class DiscoveryTests
+    Private Const REPLY As String = "SPXACSTATION#UDP#AC1234#" & ServerUnit.SN & "#" & ServerUnit.VERSION
 
-    Private Shared ReadOnly strReply As String = "SPXACSTATION#UDP#AC1234#" & TestUnit.SN & "#" & TestUnit.VERSION
+    Public Sub New(ByVal unit As ServerUnit)
+    End Sub
 
     <Fact>
     Public Sub InterfaceChannelAnswersOn3005()
-        TestUnit.Prepare()
         UDPTestBroadcastInterface.LaunchInterfaceUdpThread()
-        Assert.Equal(strReply, TestUnit.Discover(3004, 3005))
+        Assert.Equal(REPLY, Client.Discover(3004, 3005))
     End Sub
 
     <Fact>
     Public Sub ACSPCChannelAnswersOn3015()
-        TestUnit.Prepare()
         UDPTestBroadcastACSPC.LaunchInterfaceUdpThread()
-        Assert.Equal(strReply, TestUnit.Discover(3014, 3015))
+        Assert.Equal(REPLY, Client.Discover(3014, 3015))
     End Sub
 
     <Fact>
     Public Sub AsanetChannelAnswersOnItsSendPort()
-        TestUnit.Prepare()
         UDPTestBroadcastAsanet.LaunchAsanetUdpThread()
-        Assert.Equal(strReply, TestUnit.Discover(TestUnit.PORT_ASANET_UDP_LISTEN, TestUnit.PORT_ASANET_UDP_SEND))
+        Assert.Equal(REPLY, Client.Discover(ServerUnit.PORT_ASANET_UDP_LISTEN, ServerUnit.PORT_ASANET_UDP_SEND))
     End Sub
 
 End Class

@@ -1,31 +1,36 @@
 ' S5, the Interface (IXTEVIO) TCP channel: a job packet becomes \Server\TaskIXTEVIODetails.txt and a job for
-' the main application; the job's status (TODXP_MESSAGE) goes back to the client.
+' the main application (MSG_AC_EU_LOGIC); the job's status that the main application reports (TODXP_MESSAGE)
+' goes back to the client.
+<Collection("Server")>
 Public Class InterfaceTests
+    Private ReadOnly unit As ServerUnit
 
-    Private Shared Function Client() As TcpClient
-        TestUnit.Prepare()
+    Public Sub New(ByVal unit As ServerUnit)
+        Me.unit = unit
+    End Sub
+
+    Private Shared Function Connect() As TcpClient
         AsynchronousSocketListener.LaunchListeningInterface()
-        Return TestUnit.Connect(TestUnit.PORT_INTERFACE_TCP, Function() AsynchronousSocketListener.handler)
+        Return Client.Connect(ServerUnit.PORT_INTERFACE_TCP, Function() AsynchronousSocketListener.handler)
     End Function
 
     <Fact>
-    Public Sub JobPacketWritesTheTaskDetails()
-        Using cl As TcpClient = Client()
-            TestUnit.SendLine(cl, "SPXACSTATION;JOB;RECOVERY;Mario Rossi;Fiat;Panda;AB123CD;12000;ZFA31200000123456")
-            ' OK once the main application got the job (MSG_AC_EU_LOGIC 96); ERROR while the coredll stand-in
-            ' is not there to carry the message.
-            Assert.StartsWith("SPXACSTATION;JOB;96;", TestUnit.ReadLine(cl))
+    Public Sub JobPacketWritesTheTaskDetailsAndStartsTheJob()
+        Using cl As TcpClient = Connect()
+            Client.SendLine(cl, "SPXACSTATION;JOB;RECOVERY;Mario Rossi;Fiat;Panda;AB123CD;12000;ZFA31200000123456")
+            Assert.Equal("SPXACSTATION;JOB;96;OK", Client.ReadLine(cl))
             Assert.Equal(New String() {"Mario Rossi", "Fiat", "Panda", "AB123CD", "12000", "ZFA31200000123456"},
-                         File.ReadAllLines("\Server\TaskIXTEVIODetails.txt"))
+                         File.ReadAllLines(unit.U.Host("Server/TaskIXTEVIODetails.txt")))
+            Assert.True(Client.WaitFor(Function() unit.AppWindow.Seen(MSG_IXTEVIO_RECOVERY)))
 
-            TestUnit.SendLine(cl, "SPXACSTATION;JOB;TEA;Mario Rossi;Fiat;Panda;AB123CD;12000;ZFA31200000123456")
-            Assert.Equal("SPXACSTATION;JOB;0;ERROR", TestUnit.ReadLine(cl))
+            Client.SendLine(cl, "SPXACSTATION;JOB;TEA;Mario Rossi;Fiat;Panda;AB123CD;12000;ZFA31200000123456")
+            Assert.Equal("SPXACSTATION;JOB;0;ERROR", Client.ReadLine(cl))
         End Using
     End Sub
 
     <Fact>
     Public Sub JobStatusGoesBackToTheClient()
-        File.WriteAllLines(PATH_APPLICATION & NF_IXTEVIO_XML, New String() {
+        File.WriteAllLines(unit.U.Host("NANDFlash/ac/ResultIXTEVIO.xml"), New String() {
             "<?xml version=""1.0"" encoding=""ISO-8859-1""?>",
             "<RESULTS VERSION=""5.0"">",
             "  <RESULT OBJECT=""AIRCONDITION"">",
@@ -44,14 +49,15 @@ Public Class InterfaceTests
             "    </SECTION>",
             "  </RESULT>",
             "</RESULTS>"})
-        Using cl As TcpClient = Client()
-            TestUnit.SendLine(cl, "SPXACSTATION;JOB;VACUUM;Mario Rossi;Fiat;Panda;AB123CD;12000;ZFA31200000123456")
-            Assert.StartsWith("SPXACSTATION;JOB;99;", TestUnit.ReadLine(cl))
+        Using cl As TcpClient = Connect()
+            Client.SendLine(cl, "SPXACSTATION;JOB;VACUUM;Mario Rossi;Fiat;Panda;AB123CD;12000;ZFA31200000123456")
+            Assert.Equal("SPXACSTATION;JOB;99;OK", Client.ReadLine(cl))
 
-            AsynchronousSocketListener.SendJobStatusToIXTEVIO("VUOTO", "PRC_START")
-            Assert.Equal("TODXP_MESSAGE;VUOTO;PRC_START;", TestUnit.ReadLine(cl))
-            AsynchronousSocketListener.SendJobStatusToIXTEVIO("VUOTO", "PRC_END")
-            Assert.Equal("TODXP_MESSAGE;VUOTO;PRC_END;1", TestUnit.ReadLine(cl))
+            ' What 001's app_SendIXTEVIOMessageToServerApp sends.
+            MainAppWindow.SendEventData("TODXP_MESSAGE;VUOTO;PRC_START;")
+            Assert.Equal("TODXP_MESSAGE;VUOTO;PRC_START;", Client.ReadLine(cl))
+            MainAppWindow.SendEventData("TODXP_MESSAGE;VUOTO;PRC_END;")
+            Assert.Equal("TODXP_MESSAGE;VUOTO;PRC_END;1", Client.ReadLine(cl))
         End Using
     End Sub
 
