@@ -155,6 +155,7 @@ Module modAppLayout
         H1 = 3
         H2 = 4
         last = 5
+        no_map = -1
     End Enum
 
     Public Enum CTLTYP
@@ -184,6 +185,8 @@ Module modAppLayout
         LBLM = 15
         INPUTBARCODEREADER = 16
         INPUTIME = 17
+        BTN = 18
+        MSGSUP_EXT = 19
     End Enum
 
     Public Enum MSGBOXTYP
@@ -191,6 +194,8 @@ Module modAppLayout
         INFO = 1
         ALARM = 2
         INPUT = 3
+        WAIT = 4
+        WARNING = 5
     End Enum
 
     Public Enum INPUTBOXTYP
@@ -231,6 +236,11 @@ Module modAppLayout
         TEMPERATURA = 8
         PERCENTUALE = 9
         FREQUENZA = 10
+        ' Gauge numbers (idDimension of app_ValVideo, Param2 of EVNT.UDMPRESSIONI).
+        ATMOSFERE = 0
+        BAR = 1
+        PSIA = 2
+        PSIR = 3
     End Enum
 
     Public Enum PRESSURE
@@ -338,7 +348,7 @@ Module modAppLayout
     ''' registered, so a second add is ignored until a remove. Setting FIRTS makes app_ValVideo
     ''' reset its cached pressure signs on its next call.
     ''' </summary>
-    Public Sub app_EventLayout(ByVal tipo As EVNT, ByRef responseevent As evnt_AppLayoutEventHandler, ByVal blnAddRemove As Boolean)
+    Public Sub app_EventLayout(ByVal tipo As EVNT, ByRef responseevent As evnt_AppLayoutEventHandler, Optional ByVal blnAddRemove As Boolean = False)
         Select Case tipo
 
             Case EVNT.UDMPRESSIONI
@@ -558,7 +568,7 @@ Module modAppLayout
     ''' out-of-range val and clamps it. In every case gintPrgBarVal mirrors the bar's value after
     ''' the call.
     ''' </summary>
-    Public Sub app_ProgressBar(ByVal come As Boolean, Optional ByVal modo As PROGRESSTYP = PROGRESSTYP.SETUP, Optional ByVal val As Integer = 0, Optional ByVal max As Integer = 100)
+    Public Sub app_ProgressBar(Optional ByVal come As Boolean = False, Optional ByVal modo As PROGRESSTYP = PROGRESSTYP.SETUP, Optional ByVal val As Integer = 0, Optional ByVal max As Integer = 100)
 
         Dim intVal As Integer
 
@@ -607,7 +617,7 @@ Module modAppLayout
     ''' for atempo ms, then closes itself. type must be INFO or ALARM unless an earlier call already
     ''' set uMsgBox.bmp, because the icon height sizes the panel.
     ''' </summary>
-    Public Sub app_MsgBox(ByVal come As Boolean, Optional ByVal type As MSGBOXTYP = MSGBOXTYP.INFO, Optional ByVal msg As String = "", Optional ByVal atempo As Integer = -1, Optional ByVal blnHelp As Boolean = False, Optional ByVal strHelp As String = "")
+    Public Sub app_MsgBox(Optional ByVal come As Boolean = False, Optional ByVal type As MSGBOXTYP = MSGBOXTYP.INFO, Optional ByVal msg As String = "", Optional ByVal atempo As Integer = -1, Optional ByVal blnHelp As Boolean = False, Optional ByVal strHelp As String = "")
 
         Dim strTmp() As String
         Dim strTmpAll As String
@@ -929,7 +939,7 @@ Module modAppLayout
     ''' txtMobInput is removed and set to Nothing, so a second close throws. The title layout
     ''' follows app_MsgBox, and the panel gets an extra 55 px for the edit field.
     ''' </summary>
-    Public Sub app_InputBox(ByVal come As Boolean, Optional ByVal quale As INPUTBOXTYP = INPUTBOXTYP.ALFANUMERIC,
+    Public Sub app_InputBox(Optional ByVal come As Boolean = False, Optional ByVal quale As INPUTBOXTYP = INPUTBOXTYP.ALFANUMERIC,
                             Optional ByVal msg As String = "", Optional ByVal maxlen As Integer = -1, Optional ByVal pwd As Boolean = False,
                             Optional ByVal strmask As String = "")
 
@@ -1247,7 +1257,7 @@ Module modAppLayout
     ''' gCtl.Ctl(id).Text must be set first. A w or h of -1 takes the type's default size. A tipo
     ''' with no case returns 0 and builds nothing.
     ''' </summary>
-    Public Function app_LayoutAndSetCtl(ByVal id As Integer, ByVal tipo As CTLLAYOUTTYPE, ByVal x As Integer, ByVal y As Integer,
+    Public Function app_LayoutAndSetCtl(ByVal id As Integer, ByVal tipo As CTLLAYOUTTYPE, Optional ByVal x As Integer = 0, Optional ByVal y As Integer = 0,
                                         Optional ByVal w As Integer = -1, Optional ByVal h As Integer = -1,
                                         Optional ByVal btnmap As BTNHORMAP = BTNHORMAP.last,
                                         Optional ByVal col As CODCOLOR = CODCOLOR.BLACK, Optional ByVal editmaxlen As Integer = -1,
@@ -1714,6 +1724,122 @@ Module modAppLayout
                     gGra.DrawString(gstrRelApp, gFnt, brb, GXVERSION, GYVERSION, sfnc)
                 End If
         End Select
+
+    End Sub
+
+    ''' <summary>
+    ''' Date at GXDATA and time at GXORA, on the GYDATAORA line, from gstrData and gstrOra. FONDO
+    ''' clears both, FONDOTESTO clears them and writes the current values, TESTO writes them.
+    ''' </summary>
+    Public Sub app_PaintDataOra(ByVal come As GMODEDRAW)
+
+        Dim brv As Brush
+        Dim brb As Brush
+        Dim h As Integer
+
+        If gGra Is Nothing Then Exit Sub
+        brv = New SolidBrush(gColForeColor)
+        brb = New SolidBrush(gColBackground)
+        h = CInt(gGra.MeasureString("0", gFnt).Height) + 1
+
+        If come = GMODEDRAW.FONDO Or come = GMODEDRAW.FONDOTESTO Then
+            gGra.FillRectangle(brb, GXDATA, GYDATAORA, GXVERSION - GXDATA, h)
+            gGra.FillRectangle(brb, GXORA, GYDATAORA, fMain.ClientSize.Width - GXORA, h)
+        End If
+        If come = GMODEDRAW.TESTO Or come = GMODEDRAW.FONDOTESTO Then
+            gGra.DrawString(gstrData, gFnt, brv, GXDATA, GYDATAORA, sfnc)
+            gGra.DrawString(gstrOra, gFnt, brv, GXORA, GYDATAORA, sfnc)
+        End If
+
+    End Sub
+
+    ''' <summary>
+    ''' Separator pressure at x, y: the value text and its unit. udm is the unit as a DIMENSION
+    ''' (the code of EVNT.UDMPRESSIONI, PRESSIONE_ENNEG or PRESSIONE_ENPOS); -1 keeps the unit shown
+    ''' last, at first the pressure unit of the metric. FONDO clears the area and forgets the unit,
+    ''' FONDOTESTO clears it and writes, FONDODISABLED does the same in gray, TESTO writes.
+    ''' </summary>
+    Public Sub app_PaintPressureSeparator(ByVal x As Integer, ByVal y As Integer, ByVal come As GMODEDRAW, Optional ByVal strVal As String = "", Optional ByVal udm As Integer = -1)
+
+        Static intUdm As Integer = -1
+        Dim brv As Brush
+        Dim brb As Brush
+        Dim sz As SizeF
+
+        If gGra Is Nothing Then Exit Sub
+        If udm > -1 Then intUdm = udm
+        If intUdm < 0 Then
+            intUdm = IIf(gidMetrica = GMETRICA.EN, DIMENSION.PRESSIONE_ENPOS, DIMENSION.PRESSIONE)
+        End If
+        brv = New SolidBrush(gColForeColor)
+        brb = New SolidBrush(gColBackground)
+        sz = gGra.MeasureString("-000.00 inHg", gFnt)
+        If come = GMODEDRAW.FONDODISABLED Then brv = New SolidBrush(Color.Gray)
+
+        If come = GMODEDRAW.FONDO Or come = GMODEDRAW.FONDOTESTO Or come = GMODEDRAW.FONDODISABLED Then
+            gGra.FillRectangle(brb, x, y, CInt(sz.Width) + 2, CInt(sz.Height) + 1)
+        End If
+        If come = GMODEDRAW.TESTO Or come = GMODEDRAW.FONDOTESTO Or come = GMODEDRAW.FONDODISABLED Then
+            gGra.DrawString(strVal & " " & app_GetsUdm(intUdm), gFnt, brv, x, y, sfnc)
+        End If
+        If come = GMODEDRAW.FONDO Then intUdm = -1
+
+    End Sub
+
+    ''' <summary>
+    ''' Header of an ASAnetwork order: the title at GX_ASANETWORK_ORDER/GY_ASANETWORK, the order at
+    ''' GY_ORDER and the plate at GX_TARGA/GY_TARGA. FONDO clears the header band.
+    ''' </summary>
+    Public Sub app_PaintAsanetService(ByVal come As GMODEDRAW, ByVal service As uAsanet.AsanetServiceRunning)
+
+        Dim brv As Brush
+        Dim brb As Brush
+        Dim h As Integer
+
+        If gGra Is Nothing Then Exit Sub
+        brv = New SolidBrush(gColForeColor)
+        brb = New SolidBrush(gColBackground)
+        h = CInt(gGra.MeasureString("0", gFnt).Height) + 1
+
+        If come = GMODEDRAW.FONDO Or come = GMODEDRAW.FONDOTESTO Then
+            gGra.FillRectangle(brb, 0, GY_ASANETWORK, fMain.ClientSize.Width, GY_ORDER + h - GY_ASANETWORK)
+        End If
+        If come = GMODEDRAW.TESTO Or come = GMODEDRAW.FONDOTESTO Then
+            gGra.DrawString("ASANETWORK", gFnt, brv, GX_ASANETWORK_ORDER, GY_ASANETWORK, sfnc)
+            gGra.DrawString(service.ordine, gFnt, brv, GX_ASANETWORK_ORDER, GY_ORDER, sfnc)
+            gGra.DrawString(service.targa, gFnt, brv, GX_TARGA, GY_TARGA, sfnc)
+        End If
+
+    End Sub
+
+    ''' <summary>
+    ''' Header of a job started by IXTEVIO: its logo (when loaded), the title at GY_IXTEVIO, the
+    ''' procedure at GY_IXTEVIO_JOB and the plate at GX_TARGA/GY_IXTEVIO_TARGA. The texts start
+    ''' right of the logo. FONDO hides the logo and clears the header band.
+    ''' </summary>
+    Public Sub app_PaintIXTEVIOService(ByVal come As GMODEDRAW)
+
+        Dim brv As Brush
+        Dim brb As Brush
+        Dim h As Integer
+        Dim x As Integer = GX_IXTEVIO_TASK
+
+        If gGra Is Nothing Then Exit Sub
+        brv = New SolidBrush(gColForeColor)
+        brb = New SolidBrush(gColBackground)
+        h = CInt(gGra.MeasureString("0", gFnt).Height) + 1
+        If Not IsNothing(gBmpIXTEVIOLogo) Then x = fMain.picLogoIXTEVIO.Right + GX_IXTEVIO_TASK
+
+        If come = GMODEDRAW.FONDO Or come = GMODEDRAW.FONDOTESTO Then
+            gGra.FillRectangle(brb, 0, GY_IXTEVIO, fMain.ClientSize.Width, GY_IXTEVIO_JOB + h - GY_IXTEVIO)
+        End If
+        If come = GMODEDRAW.FONDO Then fMain.picLogoIXTEVIO.Visible = False
+        If come = GMODEDRAW.TESTO Or come = GMODEDRAW.FONDOTESTO Then
+            fMain.picLogoIXTEVIO.Visible = Not IsNothing(gBmpIXTEVIOLogo)
+            gGra.DrawString("IXTEVIO", gFnt, brv, x, GY_IXTEVIO, sfnc)
+            gGra.DrawString(gstrTitleProcedure, gFnt, brv, x, GY_IXTEVIO_JOB, sfnc)
+            gGra.DrawString(IXTEVIORunningService.targa, gFnt, brv, GX_TARGA, GY_IXTEVIO_TARGA, sfnc)
+        End If
 
     End Sub
 
@@ -2445,7 +2571,7 @@ Module modAppLayout
     ''' Korean uses the system input panel; every other language shows the in-app clsSipMobile
     ''' keyboard.
     ''' </summary>
-    Public Sub app_SipMobile(ByVal come As Boolean, ByVal ctlbuddy As Control)
+    Public Sub app_SipMobile(ByVal come As Boolean, Optional ByVal ctlbuddy As Control = Nothing)
 
         Dim mysip As New SIPINFO
         Dim tmp, tmp2, SipAdj As Integer
