@@ -37,8 +37,8 @@ Public Class ACSPCTests
 
     <Fact>
     Public Sub DateAndTimeSetTheUnitsClock()
-        ' The unit's clock, which the stand-ins keep apart from this machine's: ten minutes on, then back.
-        Dim d As Date = Now.AddMinutes(10)
+        ' The unit's clock, which the stand-ins keep apart from this machine's: two minutes on, then back.
+        Dim d As Date = Now.AddMinutes(2)
         d = New Date(d.Year, d.Month, d.Day, d.Hour, d.Minute, 0)
         Try
             Using cl As TcpClient = Connect()
