@@ -15,7 +15,7 @@ bin() { ls -d "$here"/$1/src/bin/*/net48 2>/dev/null | head -1; }
 mkdir -p "$root/NANDFlash/ac" "$root/SDMemory" "$root/USBDisk" "$root/Server" "$root/Windows" "$root/.ce"
 # \Windows holds the system: the stand-in assemblies of the Windows CE framework and other libraries.
 for f in "$(bin 001_R1234YFapp)" "$(bin 002_SERVER1234YF)" "$(bin 003_updR1234YF)"; do
-  [ -d "$f" ] && for dll in Microsoft.WindowsCE.Forms OwnerDrawnListBox CodeBetter.Json; do
+  [ -d "$f" ] && for dll in Microsoft.WindowsCE.Forms OwnerDrawnListBox CodeBetter.Json Rebex.Networking; do
     [ -f "$f/$dll.dll" ] && cp "$f/$dll.dll" "$root/Windows/"; done
 done
 case $prog in
