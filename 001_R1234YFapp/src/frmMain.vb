@@ -197,7 +197,6 @@ Partial Public Class frmMain
 
 	Public Sub frmMain_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
         Dim NoTextBox As Boolean = False
-        io_DebugString("DBGKEY " & e.KeyValue & " dis=" & gblnKeyboardDisabled & " en=" & blnEnableKey & " int=" & gblnInternalButton & " pag=" & gPag.ToString, False)
         If gblnKeyboardDisabled Then Exit Sub
         For Each ctrl As Control In fMain.Controls
             If ctrl.Focused Then

@@ -338,7 +338,6 @@ Partial Module modApp
 
         Dim intButton As Integer = -1
         Dim keyCompare As Integer
-        io_DebugString("DBGONKEY " & intKey & " last=" & gLastKeyDown & " chg=" & gblnOnChangePag, False)
 
         ' o devono essere entrambe down oppure entrambe up altrimenti errore
         If intKey <> gLastKeyDown Then

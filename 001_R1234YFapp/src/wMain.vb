@@ -1358,9 +1358,6 @@ empty:
                                     End If
 
                                     intContAdcEvent = 0
-                                    Static dbgN As Integer = 0
-                                    dbgN += 1
-                                    If dbgN < 4 Then io_DebugString("DBGFOCUS act=" & If(Form.ActiveForm Is Nothing, "none", Form.ActiveForm.Name) & " cf=" & fMain.ContainsFocus & " f=" & fMain.Focused & " ac=" & If(fMain.ActiveControl Is Nothing, "none", fMain.ActiveControl.Name) & " spl=" & fSplash.Visible & fSplash.IsDisposed, False)
                                     app_CheckWireless()
 
                                     actualTime = Now

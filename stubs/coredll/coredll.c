@@ -277,7 +277,6 @@ intptr_t CloseHandle(intptr_t h) { return 1; }
 
 /* ---- shell, display, input, power: plain ---- */
 int EnableWindow(intptr_t h, int e) { return 1; }
-int ShowWindow(intptr_t h, int c) { return 1; }
 int SetForegroundWindow(intptr_t h) { return 1; }
 int MoveWindow(intptr_t h, int x, int y, int w, int hh, int r) { return 1; }
 typedef struct { int32_t l, t, r, b; } RECT;

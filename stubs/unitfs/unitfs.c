@@ -2,7 +2,8 @@
  * Preloaded (LD_PRELOAD) into the programs, it maps the unit's paths onto one folder, the unit's root
  * (environment UNIT_ROOT): "\NANDFlash\ac\x" and root-relative "NANDFlash\ac\x" become
  * <root>/NANDFlash/ac/x; names are matched without regard to case, as on CE. Paths without a
- * backslash outside the root are left alone, so the rest of the system is untouched.
+ * backslash outside the root are left alone, so the rest of the system is untouched, except "/Server/x"
+ * and the like (the unit's top folders, when this machine has no such path: Mono's spelling of "\Server\x").
  * The unit's clock is this machine's clock plus an offset kept in <root>/.ce/clock (seconds), which the
  * coredll stand-in's SetLocalTime writes: the machine's own clock is never set.
  * Without UNIT_ROOT the library does nothing. */
@@ -90,6 +91,17 @@ static void fold_case(char *p) {
     }
 }
 
+/* "/Server/x": a unit path whose backslashes were already turned into slashes (Mono does so for a
+ * program to start), when its first folder is one of the unit's and the machine has no such path. */
+static int unit_top(const char *p) {
+    static const char *const top[] = {"NANDFlash", "SDMemory", "USBDisk", "Server", "Windows"};
+    const char *e = strchr(p + 1, '/');
+    size_t n = e ? (size_t)(e - p - 1) : strlen(p + 1);
+    for (size_t i = 0; i < sizeof top / sizeof top[0]; i++)
+        if (strlen(top[i]) == n && strncasecmp(p + 1, top[i], n) == 0) return !exists(p);
+    return 0;
+}
+
 /* Returns the mapped path in buf, or the path itself when it is not the unit's. */
 static const char *map(const char *path, char *buf) {
     unitfs_root();
@@ -108,9 +120,16 @@ static const char *map(const char *path, char *buf) {
         size_t n = rooted ? snprintf(buf, PATH_MAX, "%s/%s", root, start) : snprintf(buf, PATH_MAX, "%s", path);
         if (n >= PATH_MAX) return path;
         for (char *c = buf; *c; c++) if (*c == '\\') *c = '/';
-        if (!rooted && strncmp(buf, root, rootlen) != 0) return buf;
+        if (!rooted && strncmp(buf, root, rootlen) != 0) {
+            if (buf[0] != '/' || !unit_top(buf)) return buf;
+            char tmp[PATH_MAX];
+            snprintf(tmp, sizeof tmp, "%s", buf);
+            if ((size_t)snprintf(buf, PATH_MAX, "%s%s", root, tmp) >= PATH_MAX) return path;
+        }
     } else if (strncmp(path, root, rootlen) == 0 && (path[rootlen] == '/' || !path[rootlen])) {
         snprintf(buf, PATH_MAX, "%s", path);
+    } else if (path[0] == '/' && unit_top(path)) {
+        if ((size_t)snprintf(buf, PATH_MAX, "%s%s", root, path) >= PATH_MAX) return path;
     } else {
         return path;
     }
