@@ -181,6 +181,8 @@ static int script_pass(pending *out, int max) {
                 user_answer = -1;
                 out[n++] = (pending){1, IOMSG_WARNING, code};
                 warn_index++;
+                /* a full cylinder is only reported (wMain asks the operator nothing, hose clearing follows) */
+                if (code == Errori_err_startup_cylinderfull) warn_index++;
             } else {
                 if (user_answer < 0) return n;
                 user_answer = -1;

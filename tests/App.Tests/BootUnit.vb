@@ -1,0 +1,130 @@
+Imports System.IO
+Imports System.Threading
+Imports System.Windows.Forms
+Imports R1234YFapp
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' The station application started on a unit as unit.sh starts it: the unit's files as 001 ships them
+''' (001_R1234YFapp/unit), changed by the test, and the program's own Sub main on a thread of its own (its UI
+''' thread). The program lies where the unit has it: this project's output folder is the unit's
+''' NANDFlash\ac (App.Tests.vbproj), so the unit's root is two folders up. Keys go in as the keypad sends
+''' them (io_Notify KEYB); the test reads the program's state.
+''' </summary>
+Friend Class BootUnit
+    Implements IDisposable
+
+    Public ReadOnly Root As String
+    Private ReadOnly mainDone As New ManualResetEvent(False)
+
+    Public Sub New(Optional ByVal prepare As Action(Of BootUnit) = Nothing)
+        ' The program's folder as the program reads it (modCe ce_AppAttributi: its CodeBase).
+        Dim app As String = Path.GetDirectoryName(New Uri(GetType(frmMain).Assembly.CodeBase).LocalPath)
+        Root = Path.GetFullPath(Path.Combine(app, "..", ".."))
+        ' What an earlier run left goes; the build stays.
+        For Each f In Directory.GetFiles(app)
+            If Array.IndexOf({".dll", ".exe", ".pdb", ".json", ".config", ".xml"}, Path.GetExtension(f).ToLower) < 0 Then File.Delete(f)
+        Next
+        For Each d In {"SDMemory", "USBDisk", "Server", "Windows", ".ce"}
+            If Directory.Exists(Host(d)) Then Directory.Delete(Host(d), True)
+            Directory.CreateDirectory(Host(d))
+        Next
+        For Each f In Directory.GetFiles(Root)
+            File.Delete(f)
+        Next
+        Dim shipped As String = app
+        Do Until Directory.Exists(Path.Combine(shipped, "001_R1234YFapp", "unit"))
+            shipped = Path.GetDirectoryName(shipped)
+        Loop
+        shipped = Path.Combine(shipped, "001_R1234YFapp", "unit")
+        For Each f In Directory.GetFiles(shipped, "*", SearchOption.AllDirectories)
+            Dim target As String = Host(f.Substring(shipped.Length + 1))
+            Directory.CreateDirectory(Path.GetDirectoryName(target))
+            File.Copy(f, target, True)
+        Next
+        Environment.SetEnvironmentVariable("UNIT_ROOT", Root)
+        Environment.CurrentDirectory = Root
+        If prepare IsNot Nothing Then prepare(Me)
+        Dim t As New Thread(Sub()
+                                Try
+                                    modMain.main()
+                                Finally
+                                    mainDone.Set()
+                                End Try
+                            End Sub)
+        t.SetApartmentState(ApartmentState.STA)
+        t.IsBackground = True
+        t.Start()
+    End Sub
+
+    ''' <summary>A file of the unit by its path on this machine, relative to the root.</summary>
+    Public Function Host(ByVal relative As String) As String
+        Return Path.Combine(Root, relative)
+    End Function
+
+    ''' <summary>Sets key = value in a "key=value" or "key = value" file of the unit.</summary>
+    Public Sub SetKey(ByVal relative As String, ByVal key As String, ByVal value As String)
+        Dim lines As New List(Of String)(File.ReadAllLines(Host(relative)))
+        Dim i As Integer = lines.FindIndex(Function(l) l.Split("="c)(0).Trim() = key)
+        If i < 0 Then lines.Add(key & "=" & value) Else lines(i) = lines(i).Split("="c)(0) & "=" & If(lines(i).Contains(" = "), " ", "") & value
+        File.WriteAllLines(Host(relative), lines)
+    End Sub
+
+    ''' <summary>Waits up to the given seconds for the program to reach a state.</summary>
+    Public Function WaitFor(ByVal reached As Func(Of Boolean), Optional ByVal seconds As Integer = 60) As Boolean
+        Dim sw As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
+        Do Until reached()
+            If sw.Elapsed.TotalSeconds > seconds OrElse mainDone.WaitOne(0) Then Return reached()
+            Thread.Sleep(100)
+        Loop
+        Return True
+    End Function
+
+    ''' <summary>Standby waits for the operator (its procedure runs, the splash is gone).</summary>
+    Public Function InStandby() As Boolean
+        Return WaitFor(Function() gPag = PAG.STBY AndAlso wMain.intStsMain = wMain.STSMAIN.INPUT AndAlso Not gblnOkSplash)
+    End Function
+
+    ''' <summary>A key of the keypad, as frmMain_KeyDown hands it on.</summary>
+    Public Sub Press(ByVal key As Keys)
+        ' As a person does: once the page has settled (a page takes no keys while it lays itself out).
+        Thread.Sleep(1500)
+        gLastKeyDown = key
+        io_Notify(IONOTIFY.KEYB, key, 0, 0)
+        Thread.Sleep(1500)
+    End Sub
+
+    ''' <summary>Runs code on the program's UI thread.</summary>
+    Public Function UI(Of T)(ByVal f As Func(Of T)) As T
+        Return CType(fMain.Invoke(f), T)
+    End Function
+
+    ''' <summary>The texts of the message box the program shows (read as they stand, not on the UI thread).</summary>
+    Public Function MsgBoxText() As String
+        Return fMain.lblMsgBox.Text & vbLf & fMain.lblMsgBox0.Text
+    End Function
+
+    Public Function Ended(Optional ByVal seconds As Integer = 30) As Boolean
+        Return mainDone.WaitOne(seconds * 1000)
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        ' As the debug exit closes it once confirmed.
+        If Not mainDone.WaitOne(0) AndAlso fMain IsNot Nothing AndAlso fMain.IsHandleCreated AndAlso Not fMain.IsDisposed Then
+            fMain.BeginInvoke(New MethodInvoker(Sub()
+                                                    fMain.Done()
+                                                    fMain.Close()
+                                                End Sub))
+        End If
+        Dim ended As Boolean = mainDone.WaitOne(20000)
+        Environment.CurrentDirectory = Path.GetTempPath()
+        ' The test process goes on after the program (on the unit the process ends with it): its message
+        ' window goes, and the next program's message windows get their own thread (the stand-in hands
+        ' messages to the thread of the first message window of the process).
+        Dim msgWin As Object = GetType(frmMain).GetField("fmsgWin", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fMain)
+        If msgWin IsNot Nothing Then CType(msgWin, IDisposable).Dispose()
+        GetType(Microsoft.WindowsCE.Forms.MessageWindow).GetField("invoker", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+        Assert.True(ended, "the program ends (" & gstrDbgLog & ")")
+    End Sub
+End Class
