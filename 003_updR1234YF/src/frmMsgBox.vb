@@ -41,6 +41,9 @@ Public Class frmMsgBox
         Dim nMax As Integer = 0
         Dim msgStr As String = gMsgBoxStr
         Dim msgTyp As MSGBOXTYP = gMsgBoxTyp
+        ' On the unit ShowDialog blocks the main form's input but leaves its Enabled state, which
+        ' KeyDown reads through cmd0 and cmd1. Mono's ShowDialog clears it, so it is put back.
+        fMain.Enabled = True
         bmpMsgboxInfo = ce_GetBitmap(NFR_INFO)
         bmpMsgboxAlarm = ce_GetBitmap(NFR_ALARM)
         ' Resetting to none here means the ALARM and INFO cases below always load their bitmap.

@@ -632,7 +632,7 @@ Module modApp
         If strData <> "" Then
             strCrypt = XorCrypt(by, 55)
         End If
-        swSplash.WriteLine("CRYPT" & strCrypt)
+        swSplash.Write("CRYPT" & strCrypt & vbCrLf)
         swSplash.Close()
 
         If gblnOSUpdated = True Then
@@ -1455,7 +1455,7 @@ Module modApp
 
                 strCrypt = XorCrypt(bFileBuff, intKey)
 
-                swStream.WriteLine("CRYPT" & strCrypt)
+                swStream.Write("CRYPT" & strCrypt & vbCrLf)
                 swStream.Close()
             Else
                 File.Copy(strNf, strNewNf, True)
@@ -2140,7 +2140,7 @@ Module modApp
                             End If
                             If strTitle = StrApp Then blnOkOs = True
 
-                            If Convert.ToInt32(app_ReadIni(PATH_INSTALL & NF_INI_VALUES_APP, "SERVICE", "Unitstatus")) < 2 AndAlso StrApp = "" Then blnOkOs = True
+                            If Val(app_ReadIni(PATH_INSTALL & NF_INI_VALUES_APP, "SERVICE", "Unitstatus")) < 2 AndAlso StrApp = "" Then blnOkOs = True
 
                             ' test obbligo OS
                             If strOSVer <> "" Then
@@ -2212,7 +2212,6 @@ Module modApp
             If strNewList.Length > 0 Then
                 fMain.lst.SelectedIndex = 0
                 fMain.cmd1.Visible = True
-                fMain.Enabled = False
             End If
             fMain.lst.Visible = True
             fMain.lst.BringToFront()
@@ -2423,7 +2422,7 @@ Module modApp
             End If
             If strTitle = StrApp Then blnOkOs = True
 
-            If Convert.ToInt32(app_ReadIni(PATH_INSTALL & NF_INI_VALUES_APP, "SERVICE", "Unitstatus")) < 2 AndAlso StrApp = "" Then blnOkOs = True
+            If Val(app_ReadIni(PATH_INSTALL & NF_INI_VALUES_APP, "SERVICE", "Unitstatus")) < 2 AndAlso StrApp = "" Then blnOkOs = True
 
             strOSAccetted = "NO_CONVERSION"
             Try
