@@ -963,10 +963,11 @@ Module modIo
 
     ''' <summary>
     ''' The library writes into s, so callers must pass a string already long enough, as
-    ''' io_GetString does.
+    ''' io_GetString does. It goes by reference so that what the library writes comes back, as on
+    ''' the unit, where the library wrote into the string's own buffer.
     ''' </summary>
     <DllImport("1234YFlib.dll")>
-    Private Function eac_GetString(ByVal quale As Integer, ByVal s As String) As Integer
+    Private Function eac_GetString(ByVal quale As Integer, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef s As String) As Integer
     End Function
 
     <DllImport("1234YFlib.dll")>
