@@ -33,6 +33,7 @@ Friend Class Keypad
         ' As main() does before it shows the window (the S/N as read from the EEPROM).
         modCe.ce_AppAttributi(GetType(frmMain).Assembly, Nothing)
         modMain.gstrSerialNumber = "AB12345678901"
+        CardPaths()
         modMain.gblnUnitEmpty = False
         modMain.gblnInstallSkipControls = False
         modIo.gblnIoOk = True
@@ -58,11 +59,27 @@ Friend Class Keypad
     ''' <summary>A key of the keypad pressed on the updater's window, with the answers to the dialogs it opens.</summary>
     Public Sub Press(ByVal key As Keys, ParamArray answers() As String)
         Answer(answers)
-        GetType(Control).GetMethod("OnKeyDown", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(modMain.fMain, {New KeyEventArgs(key)})
+        KeyDown(key)
         Application.DoEvents()
     End Sub
 
+    Private Sub KeyDown(ByVal key As Keys)
+        GetType(Control).GetMethod("OnKeyDown", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(modMain.fMain, {New KeyEventArgs(key)})
+    End Sub
+
+    ''' <summary>Esc on the menu as soon as the updater's window is up with no dialog open.</summary>
+    Public ExitWhenIdle As Boolean
+
     Private Sub tmr_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles tmr.Tick
+        If ExitWhenIdle AndAlso Application.OpenForms.Count = 1 AndAlso modMain.fMain IsNot Nothing AndAlso modMain.fMain.Visible Then
+            If shown.Contains(modMain.fMain) Then
+                ExitWhenIdle = False
+                KeyDown(Keys.Escape)
+            Else
+                shown.Add(modMain.fMain)
+            End If
+            Return
+        End If
         For Each f As Form In Application.OpenForms
             ' A dialog is answered once it is up (its Load, which pumps messages, is over).
             If Not (f.Visible AndAlso f.IsHandleCreated) OrElse Not shown.Contains(f) Then
@@ -123,7 +140,17 @@ Friend Class Keypad
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The card's folders as the program starts with them (main() turns them to \USBDisk\ when the updater
+    ''' does not run from \SDMemory\, as in the test host).
+    ''' </summary>
+    Private Shared Sub CardPaths()
+        modApp.NP_SDMEMORY = "\SDMemory\" : modApp.PATH_INSTALL = "SDMemory\i\"
+        modApp.PATH_UPGRADE = "SDMemory\u\" : modApp.PATH_RECOVERY = "SDMemory\r\"
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
+        CardPaths()
         tmr.Stop()
         If modMain.fMain IsNot Nothing AndAlso Not modMain.fMain.IsDisposed Then modMain.fMain.Dispose()
         U.Dispose()
