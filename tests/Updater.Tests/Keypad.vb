@@ -50,6 +50,14 @@ Friend Class Keypad
         Next
     End Sub
 
+    Public Sub Wait(ByVal ms As Integer)
+        Dim sw = Diagnostics.Stopwatch.StartNew()
+        Do While sw.ElapsedMilliseconds < ms
+            Application.DoEvents()
+            Threading.Thread.Sleep(10)
+        Loop
+    End Sub
+
     Public Sub Answer(ParamArray answers() As String)
         For Each a In answers
             Me.answers.Enqueue(a)
@@ -91,6 +99,8 @@ Friend Class Keypad
                 f.Close()
                 Exit For
             ElseIf TypeOf f Is frmMsgBox Then
+                ' This one takes no key: the program closes it when the operating system is written.
+                If modApp.gMsgBoxStr.StartsWith("Waiting for OS update") Then Continue For
                 Boxes.Add(modApp.gMsgBoxStr)
                 modApp.gMsgBoxKey = If(Next_() = "ESC", modApp.KEY_MSGBOX.ESC, modApp.KEY_MSGBOX.OK)
                 f.Close()
@@ -121,12 +131,11 @@ Friend Class Keypad
     End Sub
 
     ''' <summary>
-    ''' A package zip in sw_updates: desc_pack.xml (title, HW, OS and APP lists) at its root and the given
-    ''' files under i/, with R1234YF_values.ini in the CRYPT form.
+    ''' A package zip in sw_updates: the given files under i/ and, after them, desc_pack.xml (title, HW, OS and
+    ''' APP lists) at its root, with R1234YF_values.ini in the CRYPT form.
     ''' </summary>
     Public Sub Package(ByVal name As String, ByVal hw As String, ByVal os As String, ByVal app As String, ByVal files As Dictionary(Of String, String))
         Using zip As New ZipFile()
-            zip.AddEntry("desc_pack.xml", "<" & name & ">" & vbCrLf & "<HW>" & vbCrLf & hw & vbCrLf & "<OS>" & vbCrLf & os & vbCrLf & "<APP>" & vbCrLf & app & vbCrLf)
             For Each f In files
                 If f.Key.EndsWith(".ini") Then
                     Crypted("SDMemory/" & f.Key, f.Value)
@@ -136,6 +145,7 @@ Friend Class Keypad
                     zip.AddEntry("i/" & f.Key, f.Value)
                 End If
             Next
+            zip.AddEntry("desc_pack.xml", "<" & name & ">" & vbCrLf & "<HW>" & vbCrLf & hw & vbCrLf & "<OS>" & vbCrLf & os & vbCrLf & "<APP>" & vbCrLf & app & vbCrLf)
             zip.Save(U.Host("SDMemory/sw_updates/" & name & ".zip"))
         End Using
     End Sub
