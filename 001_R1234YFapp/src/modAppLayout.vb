@@ -500,7 +500,8 @@ Module modAppLayout
         Dim i, j As Integer
 
         If blnCaricaBitmap Then
-            bmp = ce_GetBitmap(strNfBitmap)
+            ' Mono keeps a GIF indexed, where SetPixel throws (CE decodes it to a device bitmap): a 32-bit copy.
+            bmp = New Bitmap(ce_GetBitmap(strNfBitmap))
         End If
         If blnPaint Then
             For i = 0 To bmp.Width - 1
@@ -1632,7 +1633,10 @@ Module modAppLayout
         ' Focus moves to the logo first, so no control being removed still holds focus.
         fMain.picLogo.Focus()
         Try
-            For Each ctl In f.Controls
+            ' Mono's enumerator skips the control after each one removed (CE's goes on): a copy is walked.
+            Dim actl(f.Controls.Count - 1) As Control
+            f.Controls.CopyTo(actl, 0)
+            For Each ctl In actl
                 ' A control with no Tag converts to 0 here and is treated as entry 0. A
                 ' non-numeric Tag throws and ends the loop through the Catch. Controls that must
                 ' stay on the form need a Tag of -1 or one outside gCtl.Ctl.
@@ -2501,7 +2505,10 @@ Module modAppLayout
         g.Dispose()
 
         buffer.Save(strnf & ".jpg", ImageFormat.Jpeg)
+        Dim ctlFocus As Control = f.ActiveControl
         If blnmsgbox Then MessageBox.Show("saved image: " & Chr(13) & Chr(10) & strnf)
+        ' Mono leaves the keyboard with the closed box (CE gives it back to the form).
+        If ctlFocus IsNot Nothing AndAlso ctlFocus.Visible Then ctlFocus.Focus() Else f.Focus()
 
 
     End Sub
