@@ -18,6 +18,8 @@ for f in "$(bin 001_R1234YFapp)" "$(bin 002_SERVER1234YF)" "$(bin 003_updR1234YF
   [ -d "$f" ] && for dll in Microsoft.WindowsCE.Forms OwnerDrawnListBox CodeBetter.Json Rebex.Networking; do
     [ -f "$f/$dll.dll" ] && cp "$f/$dll.dll" "$root/Windows/"; done
 done
+# The shell's launcher, which the application starts when it ends for an update.
+cp "$(ls -d "$here"/stubs/launch/bin/*/net48 2>/dev/null | head -1)/launch.exe" "$root/Windows/" 2>/dev/null || true
 case $prog in
   001) cp -r "$(bin 001_R1234YFapp)"/. "$root/NANDFlash/ac/"
        [ -d "$here/001_R1234YFapp/unit" ] && cp -rn "$here/001_R1234YFapp/unit"/. "$root/"
