@@ -10,7 +10,8 @@
  *  - digital outputs and ADC reads; the refrigerant identifier (RI_*) answers as a connected device whose
  *    analysis results come from sensors.txt (ri_<gas>=percent);
  *  - the codes the VB side added (27 onwards, CODES.md) map onto the above: DIGITAL_POT and
- *    TARATURA_DIGITAL_POT are the digital-pot cell read and write, CHANGE_POWER_BOARD the programming start,
+ *    TARATURA_DIGITAL_POT are the digital-pot cell read and write, CHANGE_POWER_BOARD the programming start
+ *    (power.c),
  *    SET/TOGGLE_CTL/doWriteDig/IOSETDIGOUT set one output (p1 = IODIG number, p2 = on/off), the others are
  *    kept as state. */
 #include "yf.h"
@@ -51,13 +52,6 @@ static int rtc_set(int is_date, int a, int b, int c) {
 }
 
 static void dp_key(int addr, char *k, size_t n) { snprintf(k, n, "eeprom_dp_%d", addr); }
-
-/* The power board's version as four digits (eeprom.txt of the EEPROM stand-in, default 1000). */
-static int power_board_version(void) {
-    char p[PATH_MAX];
-    uf_path("eeprom.txt", p, sizeof p);
-    return (int)(uf_get_long(p, "power_board_version", 1000) % 10000);
-}
 
 /* One channel read again into the app's ADC array, announced like the thread's readings. */
 static int read_adc(int ch) {
@@ -198,18 +192,11 @@ int32_t eac_IoUtility(int32_t quale, uint8_t *p0, uint16_t *p1, uint16_t *p2, ui
         return yf_board_set(k, *p2) ? 0 : -1;
     case IOUTILITY_PROGRAM_POWER_BOARD_START:
     case IOUTILITY_CHANGE_POWER_BOARD:
-        /* no new firmware for the power board here: nothing to program (p1 total, p2 done, p3 step 0) */
-        if (p1) *p1 = 0;
-        if (p2) *p2 = 0;
-        if (p3 && quale == IOUTILITY_CHANGE_POWER_BOARD) *p3 = 0;
-        return 0;
+        /* the programming of the power board's firmware (power.c): p1 total, p2 done, p3 step */
+        return yf_power_change(p1, p2, quale == IOUTILITY_CHANGE_POWER_BOARD ? p3 : NULL);
     case IOUTILITY_PROGRAM_POWER_BOARD_LOOP:
-        /* p0 = step as a digit character ('0': done), p1/p2 = total/done, p3 = the board's version */
-        if (p0) *p0 = '0';
-        if (p1) *p1 = 0;
-        if (p2) *p2 = 0;
-        if (p3) *p3 = (uint16_t)power_board_version();
-        return 0;
+        /* p0 = step as a digit character ('0': done), p1/p2 = total/done, p3 = the version */
+        return yf_power_loop(p0, p1, p2, p3);
     case IOUTILITY_READADC:
         return p1 ? read_adc(*p1) : -1;
     case IOUTILITY_RI_CONNECT:

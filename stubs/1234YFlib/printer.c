@@ -3,7 +3,9 @@
  * <unit root>/printer.txt; each ticket starts with a separator line. ModePrn flags: PRN_LF prints the
  * number of empty lines the text gives, &H100 (uAnagrafica PRN_CODE.TRATTEGGIATO) as many dashed lines,
  * PRN_IMAGE_PATH prints "[image <path>]"; the other size flags
- * have no meaning in a text file. Printer firmware (eacPrnProgram) and code pages are kept, not sent. */
+ * have no meaning in a text file. Printer firmware (eacPrnProgram, a file of the unit) and the printer's code
+ * page (eacPrnSelectPrinterCodePage) are not sent: what the printer was given is kept in board.txt
+ * (printer_firmware, printer_codepage). */
 #include "yf.h"
 #include <time.h>
 
@@ -93,9 +95,12 @@ int32_t eacPrnPrinterId(void) { return STSID_mPLUS2; }
 
 /* Printer firmware/font file: 0 when the file is there (nothing to send it to). */
 int32_t eacPrnProgram(const char *strFileFW) {
-    char p[PATH_MAX];
+    char p[PATH_MAX], b[PATH_MAX];
     uf_map(strFileFW, APP_DIR, p, sizeof p);
-    return access(p, R_OK) == 0 ? 0 : 2;
+    if (access(p, R_OK) != 0) return 2;
+    yf_board_file(b, sizeof b);
+    uf_set(b, "printer_firmware", strFileFW, BOARD_HEADER);
+    return 0;
 }
 
 int32_t eacPrnSetCodepage(uint16_t cp) {
@@ -105,5 +110,5 @@ int32_t eacPrnSetCodepage(uint16_t cp) {
 
 int32_t eacPrnSelectPrinterCodePage(uint8_t CodePage) {
     printer_codepage = CodePage;
-    return 0;
+    return yf_board_set("printer_codepage", CodePage) ? 0 : -1;
 }
