@@ -41,6 +41,7 @@ int yf_config_load(void) {
         yf_table[TYPEDATA_VALUEDEF][i].f1 = defaults[i];
     }
     int n = load_file("R1234YF_values.ini", 0);
+    yf_config_files();
     pthread_mutex_unlock(&yf_lock);
     return n;
 }

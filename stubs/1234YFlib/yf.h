@@ -64,6 +64,9 @@ long yf_board_get(const char *key, long def);
 int yf_board_set(const char *key, long v);
 int yf_board_text(const char *key, char *out, size_t n);
 
+/* config.c: the configuration files the library writes when they are missing */
+void yf_config_files(void);
+
 /* power.c: programming of the power board's firmware */
 int yf_power_change(uint16_t *p1, uint16_t *p2, uint16_t *p3);
 int yf_power_loop(uint8_t *p0, uint16_t *p1, uint16_t *p2, uint16_t *p3);

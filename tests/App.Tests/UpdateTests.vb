@@ -5,16 +5,17 @@ Imports R1234YFapp
 ' The station's update jobs as its start-up runs them (modMain.main).
 Public Class UpdateTests
     ''' <summary>
-    ''' U03: the updater left a pending update in \NANDFlash\ (the unit's settings in clear, the package's
-    ''' settings as .iniupd in the CRYPT form, another file) and a protected database (.dba). At start the
-    ''' settings are decrypted and merged key by key into the application's own (kept, then updated), the
-    ''' other file is put into the application folder, \NANDFlash\ is emptied and the database is listed.
+    ''' U03: the updater left a pending update in \NANDFlash\ (the unit's settings and calibration in clear,
+    ''' the package's settings as .iniupd in the CRYPT form, another file) and a protected database (.dba).
+    ''' At start the settings are decrypted and merged key by key into the files the library writes (kept,
+    ''' then updated), the other file is put into the application folder, \NANDFlash\ is emptied and the
+    ''' database is listed.
     ''' </summary>
     <Fact>
     Public Sub PendingUpdateIsMergedAtStart()
         Using u As New Unit()
-            File.WriteAllText(u.Host("NANDFlash/ac/R1234YF_values.ini"), "fTimeVacuum=15.00" & vbCrLf & "fTimeLeakTest=5.00" & vbCrLf & "fAdjustFill=5.00" & vbCrLf)
-            File.WriteAllText(u.Host("NANDFlash/R1234YF_values.ini"), "fTimeVacuum=20.00" & vbCrLf)
+            File.WriteAllText(u.Host("NANDFlash/R1234YF_values.ini"), "fTimeVacuum=20.00" & vbCrLf & "fTimeLeakTest=5.00" & vbCrLf)
+            File.WriteAllText(u.Host("NANDFlash/R1234YF_gz.ini"), "P1_LP = -4.3125;0.00000263" & vbCrLf)
             File.WriteAllText(u.Host("NANDFlash/upd.plain"), "fAdjustFill=7.00" & vbCrLf)
             updR1234YF.modApp.CryptFile(u.Host("NANDFlash/upd.plain"), 55, u.Host("NANDFlash/R1234YF_values.iniupd"))
             File.Delete(u.Host("NANDFlash/upd.plain"))
@@ -23,10 +24,12 @@ Public Class UpdateTests
             modApp.App.strPath = "\NANDFlash\ac\"
             gblnRefrigerantType = False
 
-            ' As main: decrypt, settings table, splash, then the merge (update files present) and the DB list.
+            ' As main: decrypt, settings table, the library's configuration (it writes the files the update
+            ' moved away), the merge (update files present), the DB list.
             app_DecryptINIUpdates()
             app_IniSetup()
             gstrNfIni = modApp.App.strPath & "R1234YFapp.ini"
+            io_Readconfiguration(0)
             modMain.fSplash = New frmSplash()
             GetType(frmMain).Assembly.GetType("R1234YFapp.modMain").GetMethod("RecoveryOldValues", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, Nothing)
             Assert.True(db_GetDBList())
@@ -34,7 +37,8 @@ Public Class UpdateTests
             Dim values As String = File.ReadAllText(u.Host("NANDFlash/ac/R1234YF_values.ini"))
             Assert.Contains("fTimeVacuum = 20.00", values)
             Assert.Contains("fAdjustFill = 7.00", values)
-            Assert.Contains("fTimeLeakTest=5.00", values)
+            Assert.Contains("fTimeLeakTest = 5.00", values)
+            Assert.Contains("P1_LP = -4.3125;0.00000263", File.ReadAllText(u.Host("NANDFlash/ac/R1234YF_gz.ini")))
             Assert.Equal("new", File.ReadAllText(u.Host("NANDFlash/ac/newfile.txt")))
             Assert.Empty(Directory.GetFiles(u.Host("NANDFlash")))
             Assert.Equal("dbecold.db", gauDbIds(0).strNf)
