@@ -31,6 +31,12 @@ static const step *script_for(int proc, int param) {
     case IOPROC_STANDBY: return s_standby;
     case IOPROC_AIRPURGE: return s_airpurge;
     case IOPROC_SERVICE: return param == StartupTest_startup_test ? s_startup : param == IOPRM_SERVICE_INSTALL ? yf_s_install : s_generic;
+    case IOPROC_VACUUM: return yf_s_vacuum;
+    case IOPROC_RECUPERO: return yf_s_recovery;
+    case IOPROC_SCARICOOLIO: return yf_s_draining;
+    case IOPROC_AUTOMATIC: return yf_s_automatic;
+    case IOPROC_CHARGE: return yf_s_charge;
+    case IOPROC_FLUSH: return yf_s_flush;
     default: return s_generic;
     }
 }
@@ -50,6 +56,9 @@ static int warn_index;       /* next entry of the OP_WARNINGS list */
 static int count_left = -1;  /* seconds left of an OP_COUNTDOWN */
 static int user_answer = -1; /* AD_USER value not yet taken */
 static int force_adc;        /* post every channel at the next pass */
+static unsigned gen;         /* counts the procedures started (and aborted) */
+static int call_started;     /* the OP_CALL step has been called before */
+static long long call_timer; /* start of the OP_CALL step's timer (yf_script_elapsed), 0: none */
 
 static long long now_ms(void) {
     struct timespec t;
@@ -130,6 +139,51 @@ static int list_item(const char *key, int index) {
  * the lock is released (pending list). */
 typedef struct { int logic, msg; intptr_t lp; } pending;
 
+/* The messages of the OP_CALL step being run (board thread only). */
+static pending *call_out;
+static int call_n, call_max;
+
+void yf_script_post(int logic, int msg, intptr_t lp) {
+    if (call_out && call_n < call_max) call_out[call_n++] = (pending){logic, msg, lp};
+}
+
+int yf_script_first(void) { return !call_started; }
+
+int yf_script_answer(void) {
+    pthread_mutex_lock(&yf_lock);
+    int v = user_answer;
+    user_answer = -1;
+    pthread_mutex_unlock(&yf_lock);
+    return v;
+}
+
+int yf_script_elapsed(long long ms) {
+    long long t = now_ms();
+    pthread_mutex_lock(&yf_lock);
+    if (!call_timer) call_timer = t;
+    int r = t - call_timer >= ms;
+    if (r) call_timer = 0;
+    pthread_mutex_unlock(&yf_lock);
+    return r;
+}
+
+void yf_script_dat(int slot, float v) {
+    pthread_mutex_lock(&yf_lock);
+    if (slot >= 0 && slot < N_DAT && yf_dat[slot]) yf_dat[slot]->s = v;
+    pthread_mutex_unlock(&yf_lock);
+}
+
+float yf_script_dat_get(int slot) {
+    float v = 0;
+    pthread_mutex_lock(&yf_lock);
+    if (slot >= 0 && slot < N_DAT && yf_dat[slot]) v = yf_dat[slot]->s;
+    pthread_mutex_unlock(&yf_lock);
+    return v;
+}
+
+int yf_script_proc(void) { return proc; }
+int yf_script_param(void) { return proc_param; }
+
 static int script_pass(pending *out, int max) {
     int n = 0;
     long long t = now_ms();
@@ -186,6 +240,25 @@ static int script_pass(pending *out, int max) {
             }
             break;
         }
+        case OP_CALL: {
+            unsigned g = gen;
+            int r;
+            call_out = out;
+            call_n = n;
+            call_max = max;
+            pthread_mutex_unlock(&yf_lock);
+            r = s->fn(s);
+            pthread_mutex_lock(&yf_lock);
+            call_out = NULL;
+            call_started = 1;
+            if (g != gen) return n; /* a procedure started meanwhile: what this step posted is dropped */
+            n = call_n;
+            if (!r) return n;
+            call_started = 0;
+            call_timer = 0;
+            pc++;
+            break;
+        }
         case OP_IDLE:
             proc = IOPROC_IDLE;
             script = NULL;
@@ -207,8 +280,8 @@ static void *board_thread(void *arg) {
         pthread_cond_timedwait(&wake, &yf_lock, &until);
         if (quit) break;
         if (!running) continue;
-        pending p[16];
-        int n = script_pass(p, 16), force = force_adc;
+        pending p[32];
+        int n = script_pass(p, 32), force = force_adc;
         long long t = now_ms();
         force_adc = 0;
         pthread_mutex_unlock(&yf_lock);
@@ -269,6 +342,10 @@ int yf_engine_go(int p, int param) {
     warn_index = 0;
     count_left = -1;
     user_answer = -1;
+    gen++;
+    call_started = 0;
+    call_timer = 0;
+    yf_service_go(p, param);
     /* Not on IDLE: a page that leaves goes IDLE, and a burst of readings then reaches the sequencer
      * (ww*_Automa) that picks the next page, which runs again on each message it gets. */
     force_adc = p != IOPROC_IDLE;
@@ -292,6 +369,7 @@ void yf_engine_abort(void) {
     if (proc != IOPROC_IDLE && proc != IOPROC_STANDBY && script) {
         proc = IOPROC_IDLE;
         script = NULL;
+        gen++;
         post = 1;
     }
     pthread_mutex_unlock(&yf_lock);

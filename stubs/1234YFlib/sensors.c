@@ -41,7 +41,13 @@ static void write_template(const char *p) {
     for (int i = 0; i < NCH; i++)
         fprintf(f, "%s=%.2f\t# %s (%s)\n", channels[i].plain, channels[i].def, channels[i].vb, channels[i].unit);
     fprintf(f, "# Procedures: startup_test_seconds=<n> length of the start-up sensor test; startup_warnings=<wMain\n"
-               "# Errori codes, comma separated> that it reports; airpurge_seconds=<n> length of the air purge.\n");
+               "# Errori codes, comma separated> that it reports; airpurge_seconds=<n> length of the air purge.\n"
+               "# Service procedures: the vehicle's A/C system and how long the phases last.\n"
+               "vehicle_refrigerant=0.60\t# kg in the vehicle's system (a recovery takes them, a charge adds)\n"
+               "vehicle_oil=12\t# g of oil a recovery's oil drain takes from the vehicle\n"
+               "leak_mbar=0\t# pressure rise of the vehicle's system in a leak test (fails above 5)\n"
+               "phase_seconds=1\t# short phases\ntransfer_seconds=3\t# moving refrigerant or oil\n"
+               "minute_seconds=1\t# seconds one minute of vacuum or leak test lasts here\n");
     fclose(f);
 }
 
@@ -111,4 +117,23 @@ int yf_sensor_extra(const char *key, float *v) {
     if (!yf_sensor_text(key, s, sizeof s)) return 0;
     if (v) *v = strtof(s, NULL);
     return 1;
+}
+
+/* A key of sensors.txt as a number, def when absent. */
+float yf_sensor_num(const char *key, float def) {
+    float v = def;
+    yf_sensor_extra(key, &v);
+    return v;
+}
+
+/* Writes a key of sensors.txt (a procedure moves refrigerant and oil between the vehicle and the unit's
+ * tank and bottles); the readings follow at the next pass. 1 on success. */
+int yf_sensor_set(const char *key, float v) {
+    char p[PATH_MAX], s[64];
+    sensors_path(p, sizeof p);
+    snprintf(s, sizeof s, "%.3f", v);
+    pthread_mutex_lock(&sens_lock);
+    int ok = uf_set(p, key, s, NULL);
+    pthread_mutex_unlock(&sens_lock);
+    return ok;
 }

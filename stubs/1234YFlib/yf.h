@@ -44,6 +44,8 @@ typedef struct { float value; int32_t raw; int valid; } yf_reading;
 void yf_sensors_read(yf_reading out[N_ADC]);
 int yf_sensor_extra(const char *key, float *v);
 int yf_sensor_text(const char *key, char *out, size_t n);
+float yf_sensor_num(const char *key, float def);
+int yf_sensor_set(const char *key, float v);
 
 /* engine.c */
 void yf_post_value(int msg, intptr_t lparam);
