@@ -2,19 +2,33 @@ Imports System.Windows.Forms
 Imports R1234YFapp
 
 ' P01-P05: each service procedure from its standby key through its pages (sequencer and page automata)
-' to the results page, with the I/O board stand-in playing the unit; the results, the ticket and the
+' to the results page, with the I/O board stand-in playing the unit: the results, the ticket and the
 ' service log row follow from sensors.txt and the amounts entered.
 Public Class ProcedureTests
+
+    ' Vehicle data page (IUP): its OK opens after its 3-s timer.
+    Private Shared Sub VehicleData()
+        Station.WaitPage(PAG.IUP)
+        Station.Wait(Function() False, 3.5)
+        Station.Press(Keys.Enter)
+    End Sub
+
+    ' Results page: OK prints the ticket, Esc (once the buttons are back, 2 s) leaves.
+    Private Shared Sub PrintAndLeave()
+        Station.Press(Keys.Enter)
+        Station.Wait(Function() False, 2.5)
+        Station.Press(Keys.Escape)
+    End Sub
 
     <Fact>
     Public Sub P03_Vacuum_runs_the_time_entered_and_the_leak_test()
         Station.Run(Sub()
                         Station.Standby()
+                        Station.Sensor("low_pressure", "0")
+                        Station.Sensor("leak_mbar", "0")
                         Dim rows = Station.ReportRows()
                         Station.Press(Keys.F4)
-                        Station.WaitPage(PAG.IUP)
-                        Station.Wait(Function() False, 3.5) ' the page opens its OK after its timer
-                        Station.Press(Keys.Enter)
+                        VehicleData()
                         Station.WaitPage(PAG.V00)
                         Station.Wait(Function() Station.Shown().Contains("15"))
                         Station.Press(Keys.Enter) ' the time proposed
@@ -22,13 +36,72 @@ Public Class ProcedureTests
                         Station.Press(Keys.Enter) ' leak test: yes
                         Station.WaitPage(PAG.ESI, 30)
                         Assert.Contains("15:00", Station.Shown())
-                        Station.Press(Keys.Enter) ' print
-                        Station.Wait(Function() False, 2.5) ' the buttons come back after 2 s
-                        Assert.Contains("15:00 min", Station.Printed())
-                        Station.Press(Keys.Escape)
+                        PrintAndLeave()
                         Station.WaitPage(PAG.STBY)
+                        Assert.Contains("15:00 min", Station.Printed())
                         Assert.Equal(rows + 1, Station.ReportRows())
                         Assert.EndsWith(";;;;;15;1", Station.LastReportRow())
+                    End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub P02_Recovery_moves_the_vehicle_refrigerant_and_oil()
+        Station.Run(Sub()
+                        Station.Standby()
+                        Station.Sensor("vehicle_refrigerant", "0.45")
+                        Station.Sensor("vehicle_oil", "15")
+                        Station.Sensor("tank_weight", "8")
+                        Station.Sensor("oil_out", "40")
+                        Station.Sensor("airpurge_seconds", "4")
+                        Station.Press(Keys.F3)
+                        VehicleData()
+                        Station.WaitPage(PAG.R00)
+                        Station.WaitPage(PAG.ESI, 30)
+                        Assert.Equal(0.45, wRecupero.gsngRefrigeranteRecuperato, 3)
+                        Assert.Equal(15, wScaricoOlio.gsngOlioRecuperato, 3)
+                        Station.Press(Keys.Enter) ' print; the air purge then ends the page
+                        Station.WaitPage(PAG.STBY, 20)
+                        Assert.EndsWith(";0.450;;15;;;1", Station.LastReportRow())
+                        Assert.Equal(8.45, Station.SensorValue("tank_weight"), 3)
+                        Assert.Equal(55, Station.SensorValue("oil_out"), 3)
+                        Assert.Equal(0, Station.SensorValue("vehicle_refrigerant"), 3)
+                    End Sub)
+    End Sub
+
+    ' An amount typed into a page's edit box (gCtl index), then confirmed with OK.
+    Private Shared Sub Amount(ByVal button As Keys, ByVal box As Integer, ByVal value As String)
+        Station.Press(button)
+        gCtl.Ctl(box).ctl.Text = value
+        Station.Press(Keys.Enter)
+    End Sub
+
+    <Fact>
+    Public Sub P04_Charge_injects_oil_and_dye_and_charges_the_amount_entered()
+        Station.Run(Sub()
+                        Station.Standby()
+                        Station.Sensor("low_pressure", "0")
+                        Station.Sensor("vehicle_refrigerant", "0")
+                        Station.Sensor("vehicle_oil", "0")
+                        Station.Sensor("tank_weight", "9")
+                        Station.Sensor("oil_in", "200")
+                        Station.Sensor("dye", "100")
+                        Station.Press(Keys.F5)
+                        VehicleData()
+                        Station.WaitPage(PAG.C00)
+                        Station.Wait(Function() Station.Shown().Contains("Ok"))
+                        Station.Press(Keys.D3)             ' HP+LP
+                        Amount(Keys.D4, 14, "650")          ' refrigerant, g
+                        Amount(Keys.D5, 16, "20")           ' oil
+                        Amount(Keys.D7, 20, "6")            ' dye
+                        Station.Press(Keys.Enter)           ' start
+                        Station.WaitPage(PAG.ESI, 30)
+                        Assert.Equal(0.65, wCarica.gsngRefrigeranteCaricato, 3)
+                        PrintAndLeave()
+                        Station.WaitPage(PAG.STBY)
+                        Assert.Matches(";;0\.650;;\d+;;1$", Station.LastReportRow())
+                        Assert.Equal(8.35, Station.SensorValue("tank_weight"), 3)
+                        Assert.Equal(0.65, Station.SensorValue("vehicle_refrigerant"), 3)
+                        Assert.True(Station.SensorValue("oil_in") < 200 And Station.SensorValue("dye") < 100)
                     End Sub)
     End Sub
 End Class
