@@ -31,6 +31,7 @@ static const step *script_for(int proc, int param) {
     case IOPROC_STANDBY: return s_standby;
     case IOPROC_AIRPURGE: return s_airpurge;
     case IOPROC_SERVICE: return param == StartupTest_startup_test ? s_startup : param == IOPRM_SERVICE_INSTALL ? yf_s_install : s_generic;
+    case IOPROC_TANKREFILL: return yf_s_tankrefill;
     default: return s_generic;
     }
 }
@@ -50,6 +51,8 @@ static int warn_index;       /* next entry of the OP_WARNINGS list */
 static int count_left = -1;  /* seconds left of an OP_COUNTDOWN */
 static int user_answer = -1; /* AD_USER value not yet taken */
 static int force_adc;        /* post every channel at the next pass */
+static int asked;            /* an OP_ASK question is out */
+static int step_first = 1;   /* the current step has not run yet (OP_CALL) */
 
 static long long now_ms(void) {
     struct timespec t;
@@ -130,8 +133,28 @@ static int list_item(const char *key, int index) {
  * the lock is released (pending list). */
 typedef struct { int logic, msg; intptr_t lp; } pending;
 
+static pending *step_out;
+static int step_n, step_max;
+
+void yf_step_logic(int msg, intptr_t lp) { if (step_n < step_max) step_out[step_n++] = (pending){1, msg, lp}; }
+void yf_step_value(int msg, intptr_t lp) { if (step_n < step_max) step_out[step_n++] = (pending){0, msg, lp}; }
+
+/* The operator's answer (1 OK, 2 Esc), taken; -1 while there is none. */
+int yf_step_answer(void) {
+    int a = user_answer;
+    if (a != AD_USER_OK && a != AD_USER_ESC) return -1;
+    user_answer = -1;
+    return a;
+}
+
+static void go_idle(void) {
+    proc = IOPROC_IDLE;
+    script = NULL;
+    snprintf(yf_phase_text, sizeof yf_phase_text, "IDLE");
+}
+
 static int script_pass(pending *out, int max) {
-    int n = 0;
+    int n = 0, r;
     long long t = now_ms();
     while (script && n < max) {
         const step *s = &script[pc];
@@ -187,10 +210,37 @@ static int script_pass(pending *out, int max) {
             break;
         }
         case OP_IDLE:
-            proc = IOPROC_IDLE;
-            script = NULL;
-            snprintf(yf_phase_text, sizeof yf_phase_text, "IDLE");
+            go_idle();
             return n;
+        case OP_ASK:
+            if (!asked) {
+                user_answer = -1;
+                out[n++] = (pending){1, s->a, s->b};
+                asked = 1;
+            }
+            if ((r = yf_step_answer()) < 0) return n;
+            asked = 0;
+            if (r == AD_USER_ESC) {
+                out[n++] = (pending){1, IOMSG_PROCEDURECOMPLETE, PCID_ABORT};
+                go_idle();
+                return n;
+            }
+            pc++;
+            break;
+        case OP_CALL: {
+            yf_step c = {t, step_first, proc_param};
+            step_out = out;
+            step_n = n;
+            step_max = max;
+            step_first = 0;
+            r = s->fn(&c);
+            n = step_n;
+            if (r == STAY) return n;
+            step_first = 1;
+            if (r == DONE) { go_idle(); return n; }
+            pc += r;
+            break;
+        }
         }
     }
     return n;
@@ -269,6 +319,8 @@ int yf_engine_go(int p, int param) {
     warn_index = 0;
     count_left = -1;
     user_answer = -1;
+    asked = 0;
+    step_first = 1;
     /* Not on IDLE: a page that leaves goes IDLE, and a burst of readings then reaches the sequencer
      * (ww*_Automa) that picks the next page, which runs again on each message it gets. */
     force_adc = p != IOPROC_IDLE;
