@@ -383,7 +383,8 @@ Module modIo
         SYSTEM
         USERDEFINITED
         UNIT
-        P00
+        ' wReplaceFilter reads the filter's life (IOSETUPVAL.fFilterWeight) under this name.
+        P00 = VALUE
     End Enum
 
     Enum NMWRITEFILE

@@ -53,5 +53,10 @@ float yf_step_reading(int ch, float def);
 float yf_step_key(const char *key, float def);
 extern const step yf_s_install[];
 extern const step yf_s_tankrefill[];
+extern const step yf_s_introcheck[];
+extern const step yf_s_hoseflush[];
+extern const step yf_s_replacefilter[];
+extern const step yf_s_changevacuumoil[];
+extern const step yf_s_manualairpurge[];
 #pragma GCC visibility pop
 #endif
