@@ -31,7 +31,12 @@ static const step *script_for(int proc, int param) {
     case IOPROC_IDLE: return NULL;
     case IOPROC_STANDBY: return s_standby;
     case IOPROC_AIRPURGE: return s_airpurge;
-    case IOPROC_SERVICE: return param == StartupTest_startup_test ? s_startup : param == IOPRM_SERVICE_INSTALL ? yf_s_install : s_generic;
+    case IOPROC_SERVICE: return param == StartupTest_startup_test ? s_startup : param == IOPRM_SERVICE_INSTALL ? yf_s_install : param == IOPRM_SERVICE_AIRPURGE ? yf_s_manualairpurge : s_generic;
+    case IOPROC_TANKREFILL: return yf_s_tankrefill;
+    case IOPROC_INTROCHECK: return yf_s_introcheck;
+    case IOPROC_HOSEFLUSH: return yf_s_hoseflush;
+    case IOPROC_REPLACEFILTER: return yf_s_replacefilter;
+    case IOPROC_CHANGEVACUUMOIL: return yf_s_changevacuumoil;
     case IOPROC_VACUUM: return yf_s_vacuum;
     case IOPROC_RECUPERO: return yf_s_recovery;
     case IOPROC_SCARICOOLIO: return yf_s_draining;
@@ -58,9 +63,8 @@ static int count_left = -1;  /* seconds left of an OP_COUNTDOWN */
 static long long go_until;   /* the procedure asked for starts at this time (ms) */
 static int user_answer = -1; /* AD_USER value not yet taken */
 static int force_adc;        /* post every channel at the next pass */
-static unsigned gen;         /* counts the procedures started (and aborted) */
-static int call_started;     /* the OP_CALL step has been called before */
-static long long call_timer; /* start of the OP_CALL step's timer (yf_script_elapsed), 0: none */
+static int asked;            /* an OP_ASK question is out */
+static int step_first = 1;   /* the current step has not run yet (OP_CALL) */
 
 static long long now_ms(void) {
     struct timespec t;
@@ -141,53 +145,28 @@ static int list_item(const char *key, int index) {
  * the lock is released (pending list). */
 typedef struct { int logic, msg; intptr_t lp; } pending;
 
-/* The messages of the OP_CALL step being run (board thread only). */
-static pending *call_out;
-static int call_n, call_max;
+static pending *step_out;
+static int step_n, step_max;
 
-void yf_script_post(int logic, int msg, intptr_t lp) {
-    if (call_out && call_n < call_max) call_out[call_n++] = (pending){logic, msg, lp};
-}
+void yf_step_logic(int msg, intptr_t lp) { if (step_n < step_max) step_out[step_n++] = (pending){1, msg, lp}; }
+void yf_step_value(int msg, intptr_t lp) { if (step_n < step_max) step_out[step_n++] = (pending){0, msg, lp}; }
 
-int yf_script_first(void) { return !call_started; }
-
-int yf_script_answer(void) {
-    pthread_mutex_lock(&yf_lock);
-    int v = user_answer;
+/* The operator's answer (1 OK, 2 Esc, 3 the recovery page's vacuum button), taken; -1 while there is none. */
+int yf_step_answer(void) {
+    int a = user_answer;
+    if (a != AD_USER_OK && a != AD_USER_ESC && a != 3) return -1;
     user_answer = -1;
-    pthread_mutex_unlock(&yf_lock);
-    return v;
+    return a;
 }
 
-int yf_script_elapsed(long long ms) {
-    long long t = now_ms();
-    pthread_mutex_lock(&yf_lock);
-    if (!call_timer) call_timer = t;
-    int r = t - call_timer >= ms;
-    if (r) call_timer = 0;
-    pthread_mutex_unlock(&yf_lock);
-    return r;
+static void go_idle(void) {
+    proc = IOPROC_IDLE;
+    script = NULL;
+    snprintf(yf_phase_text, sizeof yf_phase_text, "IDLE");
 }
-
-void yf_script_dat(int slot, float v) {
-    pthread_mutex_lock(&yf_lock);
-    if (slot >= 0 && slot < N_DAT && yf_dat[slot]) yf_dat[slot]->s = v;
-    pthread_mutex_unlock(&yf_lock);
-}
-
-float yf_script_dat_get(int slot) {
-    float v = 0;
-    pthread_mutex_lock(&yf_lock);
-    if (slot >= 0 && slot < N_DAT && yf_dat[slot]) v = yf_dat[slot]->s;
-    pthread_mutex_unlock(&yf_lock);
-    return v;
-}
-
-int yf_script_proc(void) { return proc; }
-int yf_script_param(void) { return proc_param; }
 
 static int script_pass(pending *out, int max) {
-    int n = 0;
+    int n = 0, r;
     long long t = now_ms();
     while (script && n < max) {
         const step *s = &script[pc];
@@ -242,30 +221,38 @@ static int script_pass(pending *out, int max) {
             }
             break;
         }
-        case OP_CALL: {
-            unsigned g = gen;
-            int r;
-            call_out = out;
-            call_n = n;
-            call_max = max;
-            pthread_mutex_unlock(&yf_lock);
-            r = s->fn(s);
-            pthread_mutex_lock(&yf_lock);
-            call_out = NULL;
-            call_started = 1;
-            if (g != gen) return n; /* a procedure started meanwhile: what this step posted is dropped */
-            n = call_n;
-            if (!r) return n;
-            call_started = 0;
-            call_timer = 0;
+        case OP_IDLE:
+            go_idle();
+            return n;
+        case OP_ASK:
+            if (!asked) {
+                user_answer = -1;
+                out[n++] = (pending){1, s->a, s->b};
+                asked = 1;
+            }
+            if ((r = yf_step_answer()) < 0) return n;
+            asked = 0;
+            if (r == AD_USER_ESC) {
+                out[n++] = (pending){1, IOMSG_PROCEDURECOMPLETE, PCID_ABORT};
+                go_idle();
+                return n;
+            }
             pc++;
             break;
+        case OP_CALL: {
+            yf_step c = {t, step_first, proc_param};
+            step_out = out;
+            step_n = n;
+            step_max = max;
+            step_first = 0;
+            r = s->fn(&c);
+            n = step_n;
+            if (r == STAY) return n;
+            step_first = 1;
+            if (r == DONE) { go_idle(); return n; }
+            pc += r;
+            break;
         }
-        case OP_IDLE:
-            proc = IOPROC_IDLE;
-            script = NULL;
-            snprintf(yf_phase_text, sizeof yf_phase_text, "IDLE");
-            return n;
         }
     }
     return n;
@@ -348,14 +335,13 @@ int yf_engine_go(int p, int param) {
     warn_index = 0;
     count_left = -1;
     user_answer = -1;
-    gen++;
-    call_started = 0;
-    call_timer = 0;
-    yf_service_go(p, param);
+    asked = 0;
+    step_first = 1;
     /* Not on IDLE: a page that leaves goes IDLE, and a burst of readings then reaches the sequencer
      * (ww*_Automa) that picks the next page, which runs again on each message it gets. */
     force_adc = p != IOPROC_IDLE;
     go_until = now_ms() + GO_DELAY_MS;
+    yf_service_go(p, param);
     snprintf(yf_phase_text, sizeof yf_phase_text, "procedure %d (%d)", p, param);
     pthread_cond_broadcast(&wake);
     pthread_mutex_unlock(&yf_lock);
@@ -376,7 +362,6 @@ void yf_engine_abort(void) {
     if (proc != IOPROC_IDLE && proc != IOPROC_STANDBY && script) {
         proc = IOPROC_IDLE;
         script = NULL;
-        gen++;
         post = 1;
     }
     pthread_mutex_unlock(&yf_lock);

@@ -14,34 +14,34 @@
 enum { A_ENTRY, A_ENTRY_WAIT, A_POE_WAIT, A_GO };
 static int st;
 
-static int automatic(const step *s) {
+static int automatic(yf_step *c) {
     int a;
-    if (yf_script_first()) st = A_ENTRY;
+    if (c->first) st = A_ENTRY;
     switch (st) {
     case A_ENTRY: {
         float minutes = yf_setup("fTimeVacuum", 15);
         memset(&yf_auto, 0, sizeof yf_auto);
-        yf_script_dat(1, yf_last_recovered > 0 ? yf_last_recovered : 0.5f);
-        yf_script_dat(8, minutes);
-        yf_script_dat(0, minutes);
-        yf_script_dat(2, yf_last_drained);
-        yf_script_dat(3, 0);
-        yf_script_dat(4, yf_get("oil_in", 250));
-        yf_script_dat(5, yf_get("oil_in2", 250));
-        yf_script_dat(6, yf_get("dye", 150));
-        yf_script_dat(7, yf_get("tank_weight", 10) - yf_setup("fTankDeadSpace", 0));
+        yf_step_dat(1, yf_last_recovered > 0 ? yf_last_recovered : 0.5f);
+        yf_step_dat(8, minutes);
+        yf_step_dat(0, minutes);
+        yf_step_dat(2, yf_last_drained);
+        yf_step_dat(3, 0);
+        yf_step_dat(4, yf_get("oil_in", 250));
+        yf_step_dat(5, yf_get("oil_in2", 250));
+        yf_step_dat(6, yf_get("dye", 150));
+        yf_step_dat(7, yf_get("tank_weight", 10) - yf_setup("fTankDeadSpace", 0));
         yf_phase(FSID_AUTOMATIC_ENTER_VALUE);
         st = A_ENTRY_WAIT;
         return 0;
     }
     case A_ENTRY_WAIT:
-        if ((a = yf_script_answer()) < 0) return 0;
+        if ((a = yf_step_answer()) < 0) return 0;
         if (a != 1) { yf_complete(PCID_ABORT); return 1; }
-        yf_auto.kg = yf_script_dat_get(1) / 1000.0f;
-        yf_auto.minutes = yf_script_dat_get(0);
-        yf_auto.oil = yf_script_dat_get(2);
-        yf_auto.dye = yf_script_dat_get(3);
-        yf_auto.mode = (int)yf_script_dat_get(8);
+        yf_auto.kg = yf_step_dat_get(1) / 1000.0f;
+        yf_auto.minutes = yf_step_dat_get(0);
+        yf_auto.oil = yf_step_dat_get(2);
+        yf_auto.dye = yf_step_dat_get(3);
+        yf_auto.mode = (int)yf_step_dat_get(8);
         if (yf_auto.minutes <= 0) yf_auto.minutes = yf_setup("fTimeVacuum", 15);
         yf_auto.active = 1;
         if (yf_setup("bOilType", 0) > 0.5f && yf_setup("bSAE", 0) < 0.5f) {
@@ -51,7 +51,7 @@ static int automatic(const step *s) {
             st = A_GO;
         return 0;
     case A_POE_WAIT:
-        if ((a = yf_script_answer()) < 0) return 0;
+        if ((a = yf_step_answer()) < 0) return 0;
         if (a == 1) { yf_phase(FSID_AUTOMATIC_GO_HOSEFLUSH); return 1; }
         st = A_GO;
         return 0;
@@ -65,4 +65,4 @@ static int automatic(const step *s) {
     return 1;
 }
 
-const step yf_s_automatic[] = {START, {OP_CALL, 0, 0, NULL, automatic}, {OP_IDLE}};
+const step yf_s_automatic[] = {START, CALL(automatic), {OP_IDLE}};

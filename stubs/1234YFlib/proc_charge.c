@@ -49,41 +49,41 @@ static int transfer(float base, float amount, float *now) {
     return f >= 1;
 }
 
-static int charge(const step *s) {
+static int charge(yf_step *c) {
     int a, show;
     float f, now;
-    if (yf_script_first()) st = C_START;
+    if (c->first) st = C_START;
     switch (st) {
     case C_START:
         done_kg = pre_kg = 0;
         if (yf_auto.active) {
             job = yf_auto;
             st = C_CHECK;
-        } else if (yf_charge_job.active && yf_script_param() == 1) {
+        } else if (yf_charge_job.active && c->param == 1) {
             job = yf_charge_job;
             st = C_CHECK;
         } else {
-            yf_script_dat(0, yf_last_recovered > 0 ? yf_last_recovered : 0.5f);
-            yf_script_dat(1, yf_last_drained);
-            yf_script_dat(2, 0);
-            yf_script_dat(7, yf_get("oil_in", 250));
-            yf_script_dat(8, yf_get("oil_in2", 250));
-            yf_script_dat(9, yf_get("dye", 150));
-            yf_script_dat(10, available());
+            yf_step_dat(0, yf_last_recovered > 0 ? yf_last_recovered : 0.5f);
+            yf_step_dat(1, yf_last_drained);
+            yf_step_dat(2, 0);
+            yf_step_dat(7, yf_get("oil_in", 250));
+            yf_step_dat(8, yf_get("oil_in2", 250));
+            yf_step_dat(9, yf_get("dye", 150));
+            yf_step_dat(10, available());
             yf_phase(FSID_CARICA_START_IN_KG);
             st = C_ENTRY_WAIT;
         }
         return 0;
     case C_ENTRY_WAIT:
-        if ((a = yf_script_answer()) < 0) return 0;
+        if ((a = yf_step_answer()) < 0) return 0;
         if (a != 1) { yf_complete(PCID_ABORT); return 1; }
         memset(&job, 0, sizeof job);
         job.active = 1;
-        job.kg = yf_script_dat_get(0) / 1000.0f;
-        job.oil = yf_script_dat_get(1);
-        job.dye = yf_script_dat_get(2);
-        job.mode = (int)yf_script_dat_get(3);
-        if (yf_script_param() == 0 && yf_setup("bOilType", 0) > 0.5f) {
+        job.kg = yf_step_dat_get(0) / 1000.0f;
+        job.oil = yf_step_dat_get(1);
+        job.dye = yf_step_dat_get(2);
+        job.mode = (int)yf_step_dat_get(3);
+        if (c->param == 0 && yf_setup("bOilType", 0) > 0.5f) {
             yf_charge_job = job;
             yf_phase(FSID_CARICA_GO_HOSEFLUSH);
             return 1;
@@ -99,7 +99,7 @@ static int charge(const step *s) {
             st = yf_auto.active ? C_OIL : C_PV_START;
         return 0;
     case C_DENIED_WAIT:
-        if (yf_script_answer() < 0) return 0;
+        if (yf_step_answer() < 0) return 0;
         yf_complete(PCID_ABORT);
         return 1;
     case C_PV_START:
@@ -107,7 +107,7 @@ static int charge(const step *s) {
         st = C_PV_PULL;
         return 0;
     case C_PV_PULL:
-        if (!yf_script_elapsed(yf_phase_ms())) return 0;
+        if (!yf_wait(yf_phase_ms())) return 0;
         yf_phase(FSID_PRECHARGE_VACUUM_PULLING);
         yf_timer_start(&tm);
         st = C_PV_LEAK;
@@ -133,7 +133,7 @@ static int charge(const step *s) {
         st = C_PV_FAIL_WAIT;
         return 0;
     case C_PV_FAIL_WAIT:
-        if ((a = yf_script_answer()) < 0) return 0;
+        if ((a = yf_step_answer()) < 0) return 0;
         if (a != 1) { yf_complete(PCID_ABORT); return 1; }
         yf_phase(FSID_PRECHARGE_VACUUM_LEAK_TEST); /* again */
         yf_timer_start(&tm);
@@ -177,7 +177,7 @@ static int charge(const step *s) {
         }
         if (yf_setup("bEnablePreCharge", 0) > 0.5f) {
             pre_kg = job.kg * yf_setup("fPreChargePercent", 10) / 100.0f;
-            yf_script_dat(0, 0);
+            yf_step_dat(0, 0);
             yf_phase(FSID_PRECARICA_START_REFRIGERANTE);
             yf_timer_start(&tm);
             st = C_PRE_RUN;
@@ -185,7 +185,7 @@ static int charge(const step *s) {
             st = C_CHARGE;
         return 0;
     case C_LOW_WAIT:
-        if (yf_script_answer() < 0) return 0;
+        if (yf_step_answer() < 0) return 0;
         st = C_CHARGE;
         return 0;
     case C_PRE_RUN:
@@ -206,12 +206,12 @@ static int charge(const step *s) {
         return 0;
     }
     case C_DECAY_WAIT:
-        if ((a = yf_script_answer()) < 0) return 0;
+        if ((a = yf_step_answer()) < 0) return 0;
         if (a != 1) { yf_complete(PCID_ABORT); return 1; }
         st = C_CHARGE;
         return 0;
     case C_CHARGE:
-        yf_script_dat(0, done_kg);
+        yf_step_dat(0, done_kg);
         yf_phase(FSID_CARICA_START_REFRIGERANTE);
         yf_timer_start(&tm);
         st = C_CHARGE_RUN;
@@ -230,14 +230,14 @@ static int charge(const step *s) {
         st = C_CLEAR_WAIT;
         return 0;
     case C_CLEAR_WAIT:
-        if (!yf_script_elapsed(yf_phase_ms())) return 0;
-        yf_script_dat(0, done_kg);
-        yf_script_dat(1, job.oil > 0 ? job.oil : 0);
-        yf_script_dat(2, job.dye > 0 ? job.dye : 0);
+        if (!yf_wait(yf_phase_ms())) return 0;
+        yf_step_dat(0, done_kg);
+        yf_step_dat(1, job.oil > 0 ? job.oil : 0);
+        yf_step_dat(2, job.dye > 0 ? job.dye : 0);
         yf_complete(PCID_OK);
         return 1;
     }
     return 1;
 }
 
-const step yf_s_charge[] = {START, {OP_CALL, 0, 0, NULL, charge}, {OP_IDLE}};
+const step yf_s_charge[] = {START, CALL(charge), {OP_IDLE}};

@@ -12,17 +12,17 @@ static yf_timer tm;
 
 float yf_last_drained;
 
-static int draining(const step *s) {
+static int draining(yf_step *c) {
     int a, show;
     float f, max;
-    if (yf_script_first()) st = D_CHECK;
+    if (c->first) st = D_CHECK;
     switch (st) {
     case D_CHECK:
         yf_phase(FSID_DRAIN_OIL_CHKBOTT);
         st = D_CHECK_WAIT;
         return 0;
     case D_CHECK_WAIT:
-        if (!yf_script_elapsed(yf_phase_ms())) return 0;
+        if (!yf_wait(yf_phase_ms())) return 0;
         max = yf_setup("fDrainOil_OilOut_max", 0);
         if (max > 0 && yf_get("oil_out", 50) > max) {
             yf_warning(EWID_DRAINOIL_OUTOIL, BTN_OK | BTN_ESC);
@@ -31,7 +31,7 @@ static int draining(const step *s) {
             st = D_RUN_START;
         return 0;
     case D_FULL_WAIT:
-        if ((a = yf_script_answer()) < 0) return 0;
+        if ((a = yf_step_answer()) < 0) return 0;
         if (a != 1) { yf_complete(PCID_ABORT); return 1; }
         st = D_RUN_START;
         return 0;
@@ -48,12 +48,12 @@ static int draining(const step *s) {
         yf_put("oil_out", yf_get("oil_out", 50) + g);
         yf_put("vehicle_oil", 0);
         yf_last_drained = g;
-        yf_script_dat(1, g);
-        yf_script_dat(2, g);
+        yf_step_dat(1, g);
+        yf_step_dat(2, g);
         yf_complete(PCID_OK);
         return 1;
     }
     return 1;
 }
 
-const step yf_s_draining[] = {START, {OP_CALL, 0, 0, NULL, draining}, {OP_IDLE}};
+const step yf_s_draining[] = {START, CALL(draining), {OP_IDLE}};

@@ -20,34 +20,34 @@ static int st, cycle, cycles, leak_ok;
 static float minutes, amount, recover, oil;
 static yf_timer tm;
 
-static int flush(const step *s) {
+static int flush(yf_step *c) {
     int a, show;
     float f;
-    if (yf_script_first()) st = F_HELP;
+    if (c->first) st = F_HELP;
     switch (st) {
     case F_HELP:
         yf_phase(FSID_FLUSH_START_HELP);
         st = F_HELP_WAIT;
         return 0;
     case F_HELP_WAIT:
-        if ((a = yf_script_answer()) < 0) return 0;
+        if ((a = yf_step_answer()) < 0) return 0;
         if (a != 1) { yf_complete(PCID_ABORT); return 1; }
         yf_phase(FSID_FLUSH_START_CHECK_PRESSURE);
         st = F_PRESSURE;
         return 0;
     case F_PRESSURE:
-        if (!yf_script_elapsed(yf_phase_ms())) return 0;
+        if (!yf_wait(yf_phase_ms())) return 0;
         yf_phase(FSID_VUOTO_CHECK_PRESSURE);
         st = F_VCHECK;
         return 0;
     case F_VCHECK:
-        if (!yf_script_elapsed(yf_phase_ms())) return 0;
-        yf_script_dat(0, yf_setup("fVacuumTimeMinFlush", yf_setup("fTimeVacuum", 15)));
+        if (!yf_wait(yf_phase_ms())) return 0;
+        yf_step_dat(0, yf_setup("fVacuumTimeMinFlush", yf_setup("fTimeVacuum", 15)));
         yf_phase(FSID_VUOTO_TIME_REQUESTE);
         st = F_TIME_WAIT;
         return 0;
     case F_TIME_WAIT:
-        if ((a = yf_script_answer()) < 0) return 0;
+        if ((a = yf_step_answer()) < 0) return 0;
         if (a != 1) { yf_complete(PCID_ABORT); return 1; }
         minutes = yf_user_value(IOTODLL_AD_FLOATVALUE1);
         if (minutes <= 0) minutes = yf_setup("fTimeVacuum", 15);
@@ -58,7 +58,7 @@ static int flush(const step *s) {
     case F_VAC:
         f = yf_timer_progress(&tm, yf_minutes_ms(minutes), &show);
         if (show) {
-            yf_script_dat(1, yf_vacuum_bar() * (f * 4 > 1 ? 1 : f * 4));
+            yf_step_dat(1, yf_vacuum_bar() * (f * 4 > 1 ? 1 : f * 4));
             yf_show(0, f * minutes * 60);
         }
         if (f < 1) return 0;
@@ -86,17 +86,17 @@ static int flush(const step *s) {
         return 0;
     }
     case F_LEAK_FAIL_WAIT:
-        if (yf_script_answer() < 0) return 0;
+        if (yf_step_answer() < 0) return 0;
         st = F_CHARGE;
         return 0;
     case F_CHARGE:
-        if (!yf_script_elapsed(yf_phase_ms() > 300 ? yf_phase_ms() : 300)) return 0;
-        yf_script_dat(0, leak_ok ? 1 : 0); /* the page takes the leak result with the first charge */
+        if (!yf_wait(yf_phase_ms() > 300 ? yf_phase_ms() : 300)) return 0;
+        yf_step_dat(0, leak_ok ? 1 : 0); /* the page takes the leak result with the first charge */
         yf_phase(FSID_CARICA_START_REFRIGERANTE);
         st = F_CHARGE_WAIT;
         return 0;
     case F_CHARGE_WAIT:
-        if (!yf_script_elapsed(300)) return 0; /* the page has read gauDat(0) */
+        if (!yf_wait(300)) return 0; /* the page has read gauDat(0) */
         yf_timer_start(&tm);
         st = F_CHARGE_RUN;
         return 0;
@@ -109,14 +109,14 @@ static int flush(const step *s) {
         st = F_RCHECK;
         return 0;
     case F_RCHECK:
-        if (!yf_script_elapsed(yf_phase_ms() > 300 ? yf_phase_ms() : 300)) return 0;
+        if (!yf_wait(yf_phase_ms() > 300 ? yf_phase_ms() : 300)) return 0;
         recover = amount;
         if (cycle == 0) {
             float v = yf_get("vehicle_refrigerant", 0.6f);
             recover += v > 0 ? v : 0;
             yf_put("vehicle_refrigerant", 0);
         }
-        yf_script_dat(0, 0);
+        yf_step_dat(0, 0);
         yf_phase(FSID_RECUPERO);
         yf_timer_start(&tm);
         st = F_REC_RUN;
@@ -135,7 +135,7 @@ static int flush(const step *s) {
     case F_RVAC:
         f = yf_timer_progress(&tm, yf_phase_ms(), &show);
         if (show) {
-            yf_script_dat(2, yf_vacuum_bar() * f);
+            yf_step_dat(2, yf_vacuum_bar() * f);
             yf_show(1, f * yf_phase_ms() / 1000.0f);
         }
         if (f < 1) return 0;
@@ -148,7 +148,7 @@ static int flush(const step *s) {
         st = F_FINAL;
         return 0;
     case F_FINAL:
-        if (!yf_script_elapsed(yf_phase_ms())) return 0;
+        if (!yf_wait(yf_phase_ms())) return 0;
         oil = yf_get("vehicle_oil", 12);
         if (oil < 0) oil = 0;
         yf_phase(FSID_DRAIN_OIL);
@@ -160,13 +160,13 @@ static int flush(const step *s) {
         if (f < 1) return 0;
         yf_put("oil_out", yf_get("oil_out", 50) + oil);
         yf_put("vehicle_oil", 0);
-        yf_script_dat(0, minutes);
-        yf_script_dat(1, oil);
-        yf_script_dat(2, oil);
+        yf_step_dat(0, minutes);
+        yf_step_dat(1, oil);
+        yf_step_dat(2, oil);
         yf_complete(PCID_OK);
         return 1;
     }
     return 1;
 }
 
-const step yf_s_flush[] = {START, {OP_CALL, 0, 0, NULL, flush}, {OP_IDLE}};
+const step yf_s_flush[] = {START, CALL(flush), {OP_IDLE}};

@@ -16,17 +16,17 @@ static yf_timer tm;
 /* Kilograms the last recovery took from the vehicle (the charge proposes them). */
 float yf_last_recovered;
 
-static int recovery(const step *s) {
+static int recovery(yf_step *c) {
     int a, show;
     float f;
-    if (yf_script_first()) st = R_CHECK;
+    if (c->first) st = R_CHECK;
     switch (st) {
     case R_CHECK:
         yf_phase(FSID_RECUPERO_CHKPRESSURE);
         st = R_CHECK_WAIT;
         return 0;
     case R_CHECK_WAIT:
-        if (!yf_script_elapsed(yf_phase_ms())) return 0;
+        if (!yf_wait(yf_phase_ms())) return 0;
         kg = yf_get("vehicle_refrigerant", 0.6f);
         p0 = yf_get("low_pressure", 0);
         if (kg < 0) kg = 0;
@@ -37,13 +37,13 @@ static int recovery(const step *s) {
             st = R_RUN_START;
         return 0;
     case R_EMPTY_WAIT:
-        if ((a = yf_script_answer()) < 0) return 0;
+        if ((a = yf_step_answer()) < 0) return 0;
         if (a == 3) { yf_phase(FSID_RECUPERO_CALL_VACUUM); return 1; }
         if (a != 1) { yf_complete(PCID_ABORT); return 1; }
         st = R_RUN_START;
         return 0;
     case R_RUN_START:
-        yf_script_dat(0, 0);
+        yf_step_dat(0, 0);
         yf_phase(FSID_RECUPERO);
         yf_timer_start(&tm);
         st = R_RUN;
@@ -88,7 +88,7 @@ static int recovery(const step *s) {
         st = R_FINAL_WAIT;
         return 0;
     case R_FINAL_WAIT:
-        if (!yf_script_elapsed(yf_phase_ms())) return 0;
+        if (!yf_wait(yf_phase_ms())) return 0;
         yf_show(0, kg);
         yf_complete(PCID_OK);
         return 1;
@@ -96,4 +96,4 @@ static int recovery(const step *s) {
     return 1;
 }
 
-const step yf_s_recovery[] = {START, {OP_CALL, 0, 0, NULL, recovery}, {OP_IDLE}};
+const step yf_s_recovery[] = {START, CALL(recovery), {OP_IDLE}};

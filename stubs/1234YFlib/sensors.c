@@ -119,13 +119,6 @@ int yf_sensor_extra(const char *key, float *v) {
     return 1;
 }
 
-/* A key of sensors.txt as a number, def when absent. */
-float yf_sensor_num(const char *key, float def) {
-    float v = def;
-    yf_sensor_extra(key, &v);
-    return v;
-}
-
 /* Writes a key of sensors.txt (a procedure moves refrigerant and oil between the vehicle and the unit's
  * tank and bottles); the readings follow at the next pass. 1 on success. */
 int yf_sensor_set(const char *key, float v) {

@@ -5,13 +5,10 @@
 #include "service.h"
 #include <time.h>
 
-int32_t eac_GetData(int32_t type, int32_t quale, float *f0, float *f1);
-int32_t eac_SetData(int32_t type, int32_t quale, float f0, float f1);
-
 yf_job yf_auto, yf_charge_job;
 
 static long long seconds_ms(const char *key, float def) {
-    float s = yf_sensor_num(key, def);
+    float s = yf_step_key(key, def);
     return s > 0 ? (long long)(s * 1000) : 0;
 }
 
@@ -19,45 +16,51 @@ long long yf_phase_ms(void) { return seconds_ms("phase_seconds", 1); }
 long long yf_transfer_ms(void) { return seconds_ms("transfer_seconds", 3); }
 long long yf_minutes_ms(float minutes) { return (long long)(minutes * seconds_ms("minute_seconds", 1)); }
 
-void yf_phase(int fsid) { yf_script_post(1, IOMSG_FASE_START, fsid); }
-void yf_warning(int code, int buttons) { yf_script_post(1, IOMSG_WARNING, buttons | code); }
-void yf_error(int code, int buttons) { yf_script_post(1, IOMSG_ERROR, buttons | code); }
-void yf_complete(int pcid) { yf_script_post(1, IOMSG_PROCEDURECOMPLETE, pcid); }
+static long long wait_from;
 
-void yf_show(int slot, float v) {
-    yf_script_dat(slot, v);
-    yf_script_post(0, IOMSG_DATVALUECHANGED, slot);
+int yf_wait(long long ms) {
+    long long t = yf_ms();
+    if (!wait_from) wait_from = t;
+    if (t - wait_from < ms) return 0;
+    wait_from = 0;
+    return 1;
 }
 
-static int setup_index(const char *name) {
-    for (int i = 0; i < IOSETUPVAL_COUNT; i++)
-        if (strcmp(IOSETUPVAL_NAMES[i], name) == 0) return i;
-    return -1;
+void yf_phase(int fsid) { yf_step_logic(IOMSG_FASE_START, fsid); }
+void yf_warning(int code, int buttons) { yf_step_logic(IOMSG_WARNING, buttons | code); }
+void yf_error(int code, int buttons) { yf_step_logic(IOMSG_ERROR, buttons | code); }
+void yf_complete(int pcid) { yf_step_logic(IOMSG_PROCEDURECOMPLETE, pcid); }
+
+void yf_show(int slot, float v) {
+    yf_step_dat(slot, v);
+    yf_step_value(IOMSG_DATVALUECHANGED, slot);
 }
 
 float yf_setup(const char *name, float def) {
-    float v = 0;
-    int i = setup_index(name);
-    if (i < 0) return def;
-    eac_GetData(TYPEDATA_VALUE, i, &v, NULL);
+    float v = yf_step_setup(yf_setup_id(name));
     return v != 0 ? v : def;
 }
 
 void yf_setup_add(const char *name, float v) {
-    float old = 0;
-    int i = setup_index(name);
-    if (i < 0) return;
-    eac_GetData(TYPEDATA_VALUE, i, &old, NULL);
-    eac_SetData(TYPEDATA_VALUE, i, old + v, -1.0f);
+    int i = yf_setup_id(name);
+    yf_step_setup_set(i, yf_step_setup(i) + v);
 }
 
-float yf_user_value(int quale) {
-    float v = 0;
-    eac_GetData(TYPEDATA_USERDEFINITED, quale, &v, NULL);
-    return v;
+float yf_user_value(int quale) { return quale >= 0 && quale < N_QUALE ? yf_table[TYPEDATA_USERDEFINITED][quale].f0 : 0; }
+
+/* The channels of sensors.txt by their plain names (the readings, whichever name the file uses). */
+static const struct { const char *name; int ch; } channels[] = {
+    {"tank_weight", ADCVAL_B1_REFRIGERANTE}, {"oil_in", ADCVAL_B2_OLIOIN}, {"dye", ADCVAL_B4_TRACCIANTE},
+    {"oil_out", ADCVAL_B3_OLIOOUT}, {"tank_pressure", ADCVAL_P3_BOMBOLA}, {"high_pressure", ADCVAL_P4_HP},
+    {"low_pressure", ADCVAL_P1_LP}, {"vacuum", ADCVAL_P5_VACUUM}, {"oil_in2", ADCVAL_B5_OLIOIN2},
+};
+
+float yf_get(const char *key, float def) {
+    for (size_t i = 0; i < sizeof channels / sizeof channels[0]; i++)
+        if (strcmp(channels[i].name, key) == 0) return yf_step_reading(channels[i].ch, def);
+    return yf_step_key(key, def);
 }
 
-float yf_get(const char *key, float def) { return yf_sensor_num(key, def); }
 void yf_put(const char *key, float v) { yf_sensor_set(key, v); }
 
 void yf_system_pressure(float bar) {
@@ -95,6 +98,7 @@ float yf_timer_progress(yf_timer *t, long long total, int *show) {
 
 /* Called by the engine when a procedure starts: back in standby, a service is over. */
 void yf_service_go(int proc, int param) {
+    wait_from = 0;
     if (proc == IOPROC_STANDBY) {
         memset(&yf_auto, 0, sizeof yf_auto);
         memset(&yf_charge_job, 0, sizeof yf_charge_job);

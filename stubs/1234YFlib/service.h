@@ -5,7 +5,6 @@
 #ifndef YF_SERVICE_H
 #define YF_SERVICE_H
 #include "script.h"
-#include "phases.h"
 
 #pragma GCC visibility push(hidden)
 
@@ -16,11 +15,15 @@
 /* A leak test fails when the system's pressure rises more than this during the test (mbar). */
 #define LEAK_LIMIT_MBAR 5.0f
 
+/* The steps run by the board's thread with the library's lock held (OP_CALL, script.h). */
+
 /* Times (ms) from sensors.txt: phase_seconds (short phases, 1), transfer_seconds (moving refrigerant or
  * oil, 3), minute_seconds (how long one minute of vacuum or leak test lasts here, 1). */
 long long yf_phase_ms(void);
 long long yf_transfer_ms(void);
 long long yf_minutes_ms(float minutes);
+/* 1 once ms have passed since the first call after the last 1 (one wait at a time). */
+int yf_wait(long long ms);
 
 /* Messages of the procedure scripts (posted after the step). */
 void yf_phase(int fsid);                  /* FASE_START */
