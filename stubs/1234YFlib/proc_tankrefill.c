@@ -4,10 +4,11 @@
  * hose (_WARNING 113), for enough pressure at it (sensors.txt source_pressure, bar, 6 when absent: at 0 or
  * below _WARNING 68, OK looks again), then for the amount (_WARNING 114: the page writes it into setup
  * value fTankFillAmount, 47). Nothing to fill (0 or less) ends the procedure as an abort. It then fills
- * (FASE_START TREFILL_RUN) sensors.txt refill_rate kg a second (0.25) into gauDat(0), posted with
- * DATVALUECHANGED, until the amount is in; the source bottle holds sensors.txt source_tank kg (12): when it
- * is empty _ERROR 66 asks for a full one (OK goes on with it, Esc aborts); when the unit's tank reaches
- * its capacity (tank_weight - fTankTare + filled >= fTankCapacity) _WARNING 116 ends the fill. Then it
+ * (FASE_START TREFILL_RUN) sensors.txt refill_rate kg a second (0.25), the amount so far in gauDat(0)
+ * posted with DATVALUECHANGED, until the amount is in: the refrigerant leaves the source bottle
+ * (sensors.txt source_tank, kg, 12 when absent) and goes into the unit's tank (tank_weight). When the
+ * source bottle is empty _ERROR 66 asks for a full one (OK: source_tank is read again, Esc aborts); when
+ * the unit's tank reaches its capacity (tank_weight - fTankTare at fTankCapacity) _WARNING 116 ends the fill. Then it
  * clears the hoses (FASE_START TREFILL_CLEARING, sensors.txt tankrefill_clearing_seconds, 3), asks for the
  * low-side hose off the source (_WARNING 67), adds the amount to fRefrigerant_Replenished and completes. */
 #include "script.h"
@@ -46,7 +47,7 @@ static int take_amount(yf_step *c) {
 }
 
 static int fill(yf_step *c) {
-    static int waiting; /* 1: source empty asked, 2: tank full said */
+    static int waiting; /* 1: source empty said, 2: tank full said */
     if (c->first) { waiting = 0; next_tick = c->now + 1000; }
     if (waiting) {
         int a = yf_step_answer();
@@ -54,20 +55,22 @@ static int fill(yf_step *c) {
         if (waiting == 2) return NEXT;
         if (a == AD_USER_ESC) { yf_step_logic(IOMSG_PROCEDURECOMPLETE, PCID_ABORT); return DONE; }
         waiting = 0;
-        source_left = yf_step_key("source_tank", 12.0f);
+        source_left = yf_step_key("source_tank", 12.0f); /* the bottle connected now */
         next_tick = c->now + 1000;
-        return STAY;
     }
     if (c->now < next_tick) return STAY;
     next_tick += 1000;
+    float tank = yf_step_reading(ADCVAL_B1_REFRIGERANTE, 0);
+    float room = yf_step_setup(yf_setup_id("fTankCapacity")) - (tank - yf_step_setup(yf_setup_id("fTankTare")));
     float step = yf_step_key("refill_rate", 0.25f);
-    float room = yf_step_setup(yf_setup_id("fTankCapacity")) -
-                 (yf_step_reading(ADCVAL_B1_REFRIGERANTE, 0) - yf_step_setup(yf_setup_id("fTankTare"))) - filled;
     if (step > amount - filled) step = amount - filled;
     if (step > source_left) step = source_left;
     if (step > room) step = room > 0 ? room : 0;
     filled += step;
     source_left -= step;
+    /* the refrigerant goes from the source bottle into the unit's tank */
+    yf_sensor_set("tank_weight", tank + step);
+    yf_sensor_set("source_tank", source_left);
     yf_step_dat(0, filled);
     yf_step_value(IOMSG_DATVALUECHANGED, 0);
     if (filled >= amount - 0.0005f) return NEXT;
