@@ -19,7 +19,7 @@ static int reset(yf_step *c) {
     return NEXT;
 }
 
-const step yf_s_changevacuumoil[] = {START,
+const step yf_s_changevacuumoil[] = {START, SETTLE,
                                      ASK(IOMSG_FASE_START, 0x30000 | FSID_CHANGEVACUUMOIL_TIME),
                                      {OP_LOGIC, IOMSG_FASE_START, FSID_CHANGEVACUUMOIL_START},
                                      {OP_COUNTDOWN, 0, 10, "changeoil_seconds"},

@@ -37,7 +37,7 @@ static int checks(yf_step *c) {
     return NEXT;
 }
 
-const step yf_s_hoseflush[] = {START,
+const step yf_s_hoseflush[] = {START, SETTLE,
                                ASK(IOMSG_WARNING, 0x30000 | HF_FILTER_WARNING),
                                CALL(checks),
                                {OP_LOGIC, IOMSG_FASE_START, FSID_HOSEFLUSH_FLUSHING_HOSES},

@@ -34,4 +34,4 @@ static int tank(yf_step *c) {
     return warn_if(c, bad, EWID_TANK_LEVEL_LOW);
 }
 
-const step yf_s_introcheck[] = {START, CALL(ambient), CALL(tank), COMPLETE(PCID_OK), {OP_IDLE}};
+const step yf_s_introcheck[] = {START, SETTLE, CALL(ambient), CALL(tank), COMPLETE(PCID_OK), {OP_IDLE}};

@@ -39,7 +39,7 @@ static int serial(yf_step *c) {
     return NEXT;
 }
 
-const step yf_s_replacefilter[] = {START,
+const step yf_s_replacefilter[] = {START, SETTLE,
                                    ASK(IOMSG_WARNING, 0x30000 | FSID_CHECK_lAST_REPLACE_FILTER_ALT),
                                    {OP_LOGIC, IOMSG_FASE_START, FSID_REPLACEF_CLEAR},
                                    {OP_WAIT_KEY, 5, 0, "replacefilter_clearing_seconds"},

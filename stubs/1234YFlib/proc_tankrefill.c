@@ -90,7 +90,7 @@ static int count(yf_step *c) {
     return NEXT;
 }
 
-const step yf_s_tankrefill[] = {START,
+const step yf_s_tankrefill[] = {START, SETTLE,
                                 {OP_LOGIC, IOMSG_FASE_START, FSID_TREFILL_TEST_PRESSURE},
                                 ASK(IOMSG_WARNING, 0x30000 | EWID_CONNECT_HOSES_SOURCE_TANK),
                                 CALL(source_pressure),

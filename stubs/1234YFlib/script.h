@@ -33,6 +33,9 @@ typedef struct { enum op op; int a, b; const char *s; int (*fn)(yf_step *); } st
 
 #define START {OP_LOGIC, IOMSG_PROCEDURESTART, 0, NULL}
 #define COMPLETE(r) {OP_LOGIC, IOMSG_PROCEDURECOMPLETE, r, NULL}
+/* The board's first message after PROCEDURESTART comes a little later: a page takes PROCEDURESTART in a
+ * call that lets further messages through (Application.DoEvents) before it has moved on to wait for them. */
+#define SETTLE {OP_WAIT_MS, 500}
 #define CALL(f) {OP_CALL, 0, 0, NULL, f}
 #define ASK(msg, code) {OP_ASK, msg, code, NULL}
 
