@@ -119,11 +119,11 @@ Public Class ProcedureMaintenanceTests
                         WaitMsg(lng_Gets(IDS.Connect_source_tank_to_fill_hose))
                         Station.Press(Keys.Enter)
                         Station.Wait(Function() gblnInputBoxView)
-                        txtMobInput.Text = "7"                 ' more than the fill limit (fAdjustFill, 5 kg): asked again
+                        txtMobInput.Text = Format(7.0F, "00.000") ' more than the fill limit (fAdjustFill, 5 kg): asked again
                         Station.Press(Keys.Enter)
                         Station.Wait(Function() False, 0.5)
                         Assert.True(gblnInputBoxView)
-                        txtMobInput.Text = "2.5"
+                        txtMobInput.Text = Format(2.5F, "00.000")
                         Station.Press(Keys.Enter)
                         WaitMsg(lng_Gets(IDS.Close_LS_coupler_valve_and_remove_LS_hose_from_source_tank))
                         Station.Press(Keys.Enter)
@@ -212,8 +212,10 @@ Public Class ProcedureMaintenanceTests
                             Station.Wait(Function() False, 3.5)   ' OK opens after its timer
                             gCtl.Ctl(11).ctl.Text = "WVWZZZ1JZ3W38675"  ' TXTVIN, 16 characters
                             Station.Press(Keys.Enter)
-                            WaitMsg(lng_Gets(IDS.WCode_A_correct_VIN_requires_17_digit))
+                            ' refused: the page stays, its VIN label in red (the 3-s message closes at the next reading)
+                            Station.Wait(Function() False, 1)
                             Assert.Equal(PAG.IUP, gPag)
+                            Assert.Equal(Drawing.Color.Red, gCtl.Ctl(10).ctl.ForeColor)
                             gCtl.Ctl(11).ctl.Text = "WVWZZZ1JZ3W386752"
                             Station.Press(Keys.Enter)
                             Station.WaitPage(PAG.C00)
