@@ -1072,6 +1072,9 @@ Module wEsiti
                     End If
 
                     If fMain.lblMsgBottom.Visible Then fMain.lblMsgBottom.Visible = False
+                    ' The page can end (the recovery's air purge) before the OK print's timer gives the buttons
+                    ' back; its tick would then reach the next page's controls.
+                    If tmrEsiti IsNot Nothing Then tmrEsiti.Enabled = False
 
                     ' -1 is not an STS member. Later calls therefore land on Case -1 until an INIT
                     ' or GOTOSTS call sets a real state. ix = -2 forces the next state change to

@@ -104,4 +104,64 @@ Public Class ProcedureTests
                         Assert.True(Station.SensorValue("oil_in") < 200 And Station.SensorValue("dye") < 100)
                     End Sub)
     End Sub
+
+    <Fact>
+    Public Sub P01_Automatic_recovers_drains_evacuates_and_charges_what_A00_asks()
+        Station.Run(Sub()
+                        Station.Standby()
+                        Station.Sensor("vehicle_refrigerant", "0.5")
+                        Station.Sensor("vehicle_oil", "10")
+                        Station.Sensor("low_pressure", "3")
+                        Station.Sensor("leak_mbar", "0")
+                        Station.Sensor("tank_weight", "9")
+                        Station.Press(Keys.F2)
+                        VehicleData()
+                        Station.WaitPage(PAG.A00)
+                        Station.Wait(Function() Station.Shown().Contains("Ok"))
+                        Station.Press(Keys.D3)             ' HP+LP
+                        Amount(Keys.D4, 16, "700")          ' refrigerant, g
+                        Amount(Keys.D5, 18, "10")           ' oil
+                        Amount(Keys.D8, 24, "20")           ' vacuum, min
+                        Station.Press(Keys.Enter)           ' start
+                        Station.WaitPage(PAG.R00)
+                        Station.WaitPage(PAG.ESI, 60)
+                        Assert.Equal(0.5, wRecupero.gsngRefrigeranteRecuperato, 3)
+                        Assert.Equal(10, wScaricoOlio.gsngOlioRecuperato, 3)
+                        Assert.Equal(0.7, wCarica.gsngRefrigeranteCaricato, 3)
+                        Assert.True(wVacuum.gblnExecLeakTest And wVacuum.gblnEsitoLeakTest)
+                        PrintAndLeave()
+                        Station.WaitPage(PAG.STBY)
+                        Assert.Matches(";0\.500;0\.700;10;\d+;20;1$", Station.LastReportRow())
+                        Assert.Equal(8.8, Station.SensorValue("tank_weight"), 3)
+                        Assert.Equal(0.7, Station.SensorValue("vehicle_refrigerant"), 3)
+                    End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub P05_Flushing_cycles_refrigerant_through_the_system()
+        Station.Run(Sub()
+                        Station.Standby()
+                        Station.Sensor("vehicle_refrigerant", "0")
+                        Station.Sensor("vehicle_oil", "30")
+                        Station.Sensor("oil_out", "50")
+                        Station.Sensor("low_pressure", "0")
+                        Station.Sensor("leak_mbar", "0")
+                        Station.Sensor("tank_weight", "9")
+                        Station.Press(Keys.F7)
+                        Station.WaitPage(PAG.MENUMAIN)
+                        Station.Press(Keys.D4)              ' Flushing
+                        VehicleData()
+                        Station.WaitPage(PAG.F00)
+                        Station.Wait(Function() Station.Shown().Contains("Ok"))
+                        Station.Press(Keys.Enter)           ' instructions read
+                        Station.Wait(Function() Station.Shown().Contains("15"))
+                        Station.Press(Keys.Enter)           ' vacuum time proposed
+                        Station.WaitPage(PAG.ESI, 60)
+                        PrintAndLeave()
+                        Station.WaitPage(PAG.STBY)
+                        Assert.EndsWith(";;;30;;15;1", Station.LastReportRow())
+                        Assert.Equal(9, Station.SensorValue("tank_weight"), 3)
+                        Assert.Equal(80, Station.SensorValue("oil_out"), 3)
+                    End Sub)
+    End Sub
 End Class

@@ -84,7 +84,7 @@ Friend NotInheritable Class Station
             Environment.CurrentDirectory = Root
             AddHandler AppDomain.CurrentDomain.ProcessExit, Sub(o, e)
                                                                 Try
-                                                                    IO.Directory.Delete(Root, True)
+                                                                    If Environment.GetEnvironmentVariable("STATION_KEEP") = "" Then IO.Directory.Delete(Root, True)
                                                                 Catch
                                                                 End Try
                                                             End Sub
