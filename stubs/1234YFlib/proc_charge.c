@@ -40,13 +40,17 @@ static float available(void) {
     return kg > 0 ? kg : 0;
 }
 
-/* Amount moved in a timed transfer, shown in gauDat(0) from base; 1 at the end. */
-static int transfer(float base, float amount, float *now) {
+/* Amount moved in a timed transfer from one sensors.txt key to another, shown in gauDat(0) from base; 1
+ * at the end (then written to the file). */
+static int transfer(const char *from, const char *to, float base, float amount, float *now) {
     int show;
     float f = yf_timer_progress(&tm, yf_transfer_ms(), &show);
     *now = base + amount * f;
     if (show) yf_show(0, *now);
-    return f >= 1;
+    yf_moving(from, to, amount * f);
+    if (f < 1) return 0;
+    yf_moved();
+    return 1;
 }
 
 static int charge(yf_step *c) {
@@ -149,9 +153,7 @@ static int charge(yf_step *c) {
         return 0;
     case C_OIL_RUN: {
         const char *bottle = yf_setup("bOilType", 0) > 0.5f ? "oil_in2" : "oil_in";
-        if (!transfer(0, job.oil, &now)) return 0;
-        yf_put(bottle, yf_get(bottle, 250) - job.oil);
-        yf_put("vehicle_oil", yf_get("vehicle_oil", 12) + job.oil);
+        if (!transfer(bottle, "vehicle_oil", 0, job.oil, &now)) return 0;
         st = C_DYE;
         return 0;
     }
@@ -164,8 +166,7 @@ static int charge(yf_step *c) {
             st = C_PRE;
         return 0;
     case C_DYE_RUN:
-        if (!transfer(0, job.dye, &now)) return 0;
-        yf_put("dye", yf_get("dye", 150) - job.dye);
+        if (!transfer("dye", "", 0, job.dye, &now)) return 0;
         st = C_PRE;
         return 0;
     case C_PRE:
@@ -189,7 +190,7 @@ static int charge(yf_step *c) {
         st = C_CHARGE;
         return 0;
     case C_PRE_RUN:
-        if (!transfer(0, pre_kg, &now)) return 0;
+        if (!transfer("tank_weight", "vehicle_refrigerant", 0, pre_kg, &now)) return 0;
         done_kg = pre_kg;
         yf_phase(FSID_CARICA_PRESSURE_CHECK);
         yf_timer_start(&tm);
@@ -217,10 +218,8 @@ static int charge(yf_step *c) {
         st = C_CHARGE_RUN;
         return 0;
     case C_CHARGE_RUN:
-        if (!transfer(pre_kg, job.kg - pre_kg, &now)) return 0;
+        if (!transfer("tank_weight", "vehicle_refrigerant", pre_kg, job.kg - pre_kg, &now)) return 0;
         done_kg = job.kg;
-        yf_put("tank_weight", yf_get("tank_weight", 10) - job.kg);
-        yf_put("vehicle_refrigerant", yf_get("vehicle_refrigerant", 0.6f) + job.kg);
         yf_system_pressure(yf_get("tank_pressure", 6));
         yf_setup_add("fRefrigerant_Charged", job.kg);
         st = C_CLEAR;

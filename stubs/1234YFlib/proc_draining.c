@@ -44,9 +44,9 @@ static int draining(yf_step *c) {
         return 0;
     case D_RUN:
         f = yf_timer_progress(&tm, yf_transfer_ms(), &show);
+        yf_moving("vehicle_oil", "oil_out", g * f);
         if (f < 1) return 0;
-        yf_put("oil_out", yf_get("oil_out", 50) + g);
-        yf_put("vehicle_oil", 0);
+        yf_moved();
         yf_last_drained = g;
         yf_step_dat(1, g);
         yf_step_dat(2, g);

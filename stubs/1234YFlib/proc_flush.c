@@ -103,19 +103,16 @@ static int flush(yf_step *c) {
     case F_CHARGE_RUN:
         f = yf_timer_progress(&tm, yf_transfer_ms(), &show);
         if (show) yf_show(0, amount * f);
+        yf_moving("tank_weight", "vehicle_refrigerant", amount * f);
         if (f < 1) return 0;
-        yf_put("tank_weight", yf_get("tank_weight", 10) - amount);
+        yf_moved();
         yf_phase(FSID_RECUPERO_CHKPRESSURE); /* the page keeps gauDat(0) as this cycle's charge */
         st = F_RCHECK;
         return 0;
     case F_RCHECK:
         if (!yf_wait(yf_phase_ms() > 300 ? yf_phase_ms() : 300)) return 0;
-        recover = amount;
-        if (cycle == 0) {
-            float v = yf_get("vehicle_refrigerant", 0.6f);
-            recover += v > 0 ? v : 0;
-            yf_put("vehicle_refrigerant", 0);
-        }
+        recover = yf_get("vehicle_refrigerant", 0.6f); /* this cycle's charge, and what the vehicle held */
+        if (recover < 0) recover = 0;
         yf_step_dat(0, 0);
         yf_phase(FSID_RECUPERO);
         yf_timer_start(&tm);
@@ -124,8 +121,9 @@ static int flush(yf_step *c) {
     case F_REC_RUN:
         f = yf_timer_progress(&tm, yf_transfer_ms(), &show);
         if (show) yf_show(0, recover * f);
+        yf_moving("vehicle_refrigerant", "tank_weight", recover * f);
         if (f < 1) return 0;
-        yf_put("tank_weight", yf_get("tank_weight", 10) + recover);
+        yf_moved();
         yf_setup_add("fFilterWeight", recover);
         yf_setup_add("fRefrigerant_Recovered", recover);
         yf_phase(FSID_RECUPERO_VUOTO);
@@ -157,9 +155,9 @@ static int flush(yf_step *c) {
         return 0;
     case F_DRAIN_RUN:
         f = yf_timer_progress(&tm, yf_transfer_ms(), &show);
+        yf_moving("vehicle_oil", "oil_out", oil * f);
         if (f < 1) return 0;
-        yf_put("oil_out", yf_get("oil_out", 50) + oil);
-        yf_put("vehicle_oil", 0);
+        yf_moved();
         yf_step_dat(0, minutes);
         yf_step_dat(1, oil);
         yf_step_dat(2, oil);

@@ -51,9 +51,9 @@ static int recovery(yf_step *c) {
     case R_RUN:
         f = yf_timer_progress(&tm, yf_transfer_ms(), &show);
         if (show) yf_show(0, kg * f);
+        yf_moving("vehicle_refrigerant", "tank_weight", kg * f);
         if (f < 1) return 0;
-        yf_put("tank_weight", yf_get("tank_weight", 10) + kg);
-        yf_put("vehicle_refrigerant", 0);
+        yf_moved();
         yf_system_pressure(0);
         yf_setup_add("fFilterWeight", kg);
         yf_setup_add("fRefrigerant_Recovered", kg);

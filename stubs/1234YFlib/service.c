@@ -63,6 +63,36 @@ float yf_get(const char *key, float def) {
 
 void yf_put(const char *key, float v) { yf_sensor_set(key, v); }
 
+/* What the unit's bottles, tank and the vehicle hold when sensors.txt does not say (its template's). */
+static float level(const char *key) {
+    static const struct { const char *key; float def; } defs[] = {
+        {"tank_weight", 10}, {"oil_in", 250}, {"oil_in2", 250}, {"dye", 150}, {"oil_out", 50},
+        {"vehicle_refrigerant", 0.6f}, {"vehicle_oil", 12},
+    };
+    for (size_t i = 0; i < sizeof defs / sizeof defs[0]; i++)
+        if (strcmp(defs[i].key, key) == 0) return yf_get(key, defs[i].def);
+    return yf_get(key, 0);
+}
+
+static struct { char from[32], to[32]; float moved; int active; } mv;
+
+void yf_moving(const char *from, const char *to, float moved) {
+    snprintf(mv.from, sizeof mv.from, "%s", from);
+    snprintf(mv.to, sizeof mv.to, "%s", to);
+    mv.moved = moved;
+    mv.active = 1;
+}
+
+void yf_moved(void) {
+    if (!mv.active) return;
+    mv.active = 0;
+    if (mv.from[0]) {
+        float v = level(mv.from) - mv.moved;
+        yf_put(mv.from, v > 0 ? v : 0);
+    }
+    if (mv.to[0]) yf_put(mv.to, level(mv.to) + mv.moved);
+}
+
 void yf_system_pressure(float bar) {
     yf_put("low_pressure", bar);
     yf_put("high_pressure", bar);
@@ -99,6 +129,7 @@ float yf_timer_progress(yf_timer *t, long long total, int *show) {
 /* Called by the engine when a procedure starts: back in standby, a service is over. */
 void yf_service_go(int proc, int param) {
     wait_from = 0;
+    yf_moved();
     if (proc == IOPROC_STANDBY) {
         memset(&yf_auto, 0, sizeof yf_auto);
         memset(&yf_charge_job, 0, sizeof yf_charge_job);

@@ -46,6 +46,11 @@ float yf_get(const char *key, float def);
 void yf_put(const char *key, float v);
 /* The system's pressure after a procedure (bar, relative): both service ports read it. */
 void yf_system_pressure(float bar);
+/* Refrigerant or oil on its way from one sensors.txt key to another (an empty name: none): yf_moving
+ * records how much has moved so far, yf_moved writes it into the file. A procedure that ends before
+ * (an abort) leaves what had moved: it is written when the next procedure starts. */
+void yf_moving(const char *from, const char *to, float moved);
+void yf_moved(void);
 /* Pressure (bar, relative) a vacuum reaches. */
 float yf_vacuum_bar(void);
 int yf_leak_ok(void);

@@ -164,4 +164,51 @@ Public Class ProcedureTests
                         Assert.Equal(80, Station.SensorValue("oil_out"), 3)
                     End Sub)
     End Sub
+
+    <Fact>
+    Public Sub P03_Esc_at_the_vacuum_time_ends_the_vacuum_without_a_log_row()
+        Station.Run(Sub()
+                        Station.Standby()
+                        Station.Sensor("low_pressure", "0")
+                        Dim rows = Station.ReportRows()
+                        Station.Press(Keys.F4)
+                        VehicleData()
+                        Station.WaitPage(PAG.V00)
+                        Station.Wait(Function() Station.Shown().Contains("15"))
+                        Station.Press(Keys.Escape)
+                        Station.Wait(Function() gblnMsgBoxView)
+                        Assert.True(gblnAbortProc)          ' "cancelled (program)", as the page says
+                        Station.Press(Keys.Escape)
+                        Station.WaitPage(PAG.STBY)
+                        Assert.Equal(rows, Station.ReportRows())
+                    End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub P02_Stop_key_during_the_recovery_aborts_it_and_logs_what_was_recovered()
+        Station.Run(Sub()
+                        Station.Standby()
+                        Station.Sensor("vehicle_refrigerant", "0.8")
+                        Station.Sensor("tank_weight", "8")
+                        Station.Sensor("transfer_seconds", "4")
+                        Try
+                            Station.Press(Keys.F3)
+                            VehicleData()
+                            Station.WaitPage(PAG.R00)
+                            Station.Wait(Function() wRecupero.gsngRefrigeranteRecuperato > 0.1)
+                            Station.Press(Keys.F8)
+                            Station.Wait(Function() gblnMsgBoxView)
+                            Assert.True(gblnAbortUser)
+                            Station.Press(Keys.Escape)
+                            Station.WaitPage(PAG.STBY)
+                        Finally
+                            Station.Sensor("transfer_seconds", "0")
+                        End Try
+                        Dim recovered = wRecupero.gsngRefrigeranteRecuperato
+                        Assert.InRange(recovered, 0.1, 0.79)
+                        Assert.EndsWith(String.Format(Globalization.CultureInfo.InvariantCulture, ";{0:F3};;0;;;1", recovered), Station.LastReportRow())
+                        Assert.Equal(8 + recovered, Station.SensorValue("tank_weight"), 2)
+                        Assert.Equal(0.8 - recovered, Station.SensorValue("vehicle_refrigerant"), 2)
+                    End Sub)
+    End Sub
 End Class
