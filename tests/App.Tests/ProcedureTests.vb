@@ -211,4 +211,35 @@ Public Class ProcedureTests
                         Assert.Equal(0.8 - recovered, Station.SensorValue("vehicle_refrigerant"), 2)
                     End Sub)
     End Sub
+
+    <Fact>
+    Public Sub Vehicle_data_refuses_a_16_character_VIN_when_the_VIN_module_is_on()
+        Station.Run(Sub()
+                        Station.Standby()
+                        gblnVinModuleEnable = True
+                        Try
+                            Station.Press(Keys.F4)
+                            Station.WaitPage(PAG.IUP)
+                            Station.Wait(Function() False, 3.5)
+                            gCtl.Ctl(11).ctl.Text = "WF0XXXGCDX1234567".Substring(0, 16)
+                            Station.Press(Keys.Enter)
+                            Station.Wait(Function() False, 1)
+                            Assert.Equal(PAG.IUP, gPag)
+                            Assert.Equal(16, gastrCliente(5).Length)
+                            Assert.Equal(Drawing.Color.Red, gCtl.Ctl(10).ctl.ForeColor) ' the VIN label
+                            Station.Wait(Function() Not gblnMsgBoxView, 5)
+                            gCtl.Ctl(11).ctl.Text = "WF0XXXGCDX1234567"
+                            Station.Press(Keys.Enter)
+                            Station.WaitPage(PAG.V00)
+                            Assert.Equal("WF0XXXGCDX1234567", gastrCliente(5))
+                            Station.Wait(Function() Station.Shown().Contains("15"))
+                            Station.Press(Keys.Escape)
+                            Station.Wait(Function() gblnMsgBoxView)
+                            Station.Press(Keys.Escape)
+                            Station.WaitPage(PAG.STBY)
+                        Finally
+                            gblnVinModuleEnable = False
+                        End Try
+                    End Sub)
+    End Sub
 End Class
