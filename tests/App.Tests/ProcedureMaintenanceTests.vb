@@ -138,6 +138,52 @@ Public Class ProcedureMaintenanceTests
     End Sub
 
     <Fact>
+    Public Sub P07_VDA_charge_test_charges_the_test_bottle_and_prints_its_ticket()
+        Station.Run(Sub()
+                        Station.Standby()
+                        Station.Sensor("low_pressure", "0")
+                        Station.Sensor("vehicle_refrigerant", "0")
+                        Station.Sensor("tank_weight", "9")
+                        ' a unit with the VDA charge test enabled (setup bEnableVDAChargeTest, read at boot)
+                        io_SetData(TYPEDATA.VALUE, IOSETUPVAL.bEnableVDAChargeTest, 1, -1)
+                        gblnVDAChargeTest = True
+                        Try
+                            Station.Press(Keys.F7)
+                            Station.WaitPage(PAG.MENUMAIN)
+                            Station.Press(Keys.D2)                ' Functions
+                            Station.WaitPage(PAG.MENUFUNCTIONS)
+                            Station.Press(Keys.Right)
+                            Station.Wait(Function() False, 0.5)
+                            Station.Press(Keys.D1)                ' VDA charge test
+                            WaitMsg(lng_Gets(IDS.VDA_Charge_Test_only_EXCLAMATION))
+                            Station.Press(Keys.Enter)
+                            Station.WaitPage(PAG.C00)             ' no vehicle data
+                            Assert.Equal(1.0F, Setup(IOSETUPVAL.bEnableVDATestBottle))
+                            Station.Wait(Function() Station.Shown().Contains("Ok"))
+                            Station.Press(Keys.D3)                ' HP+LP
+                            Station.Press(Keys.D4)                ' refrigerant, g
+                            gCtl.Ctl(14).ctl.Text = "500"
+                            Station.Press(Keys.Enter)
+                            Station.Press(Keys.Enter)             ' start
+                            Station.WaitPage(PAG.ESI, 30)
+                            Assert.Contains(lng_Gets(IDS.VDA_Test_Bottle), Station.Shown())
+                            Assert.Equal(0.5, wCarica.gsngRefrigeranteCaricato, 3)
+                            Station.Press(Keys.Enter)             ' print
+                            Station.Wait(Function() Station.Printed().Contains(lng_Gets(IDS.VDA_Test_Bottle_Si)), 10)
+                            Station.Wait(Function() False, 2.5)
+                            Station.Press(Keys.Escape)
+                            Station.WaitPage(PAG.STBY)
+                            Assert.Contains(lng_Gets(IDS.VDA_Test_Bottle) & vbLf, Station.Printed().Replace(vbCrLf, vbLf))
+                            Assert.Equal(0.0F, Setup(IOSETUPVAL.bEnableVDATestBottle))
+                            Assert.Equal(8.5, Station.SensorValue("tank_weight"), 3)
+                        Finally
+                            gblnVDAChargeTest = False
+                            io_SetData(TYPEDATA.VALUE, IOSETUPVAL.bEnableVDAChargeTest, 0, -1)
+                        End Try
+                    End Sub)
+    End Sub
+
+    <Fact>
     Public Sub P08_HoseFlush_needs_room_in_the_tank_then_flushes()
         Station.Run(Sub()
                         Station.Standby()
