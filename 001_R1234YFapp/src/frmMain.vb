@@ -191,6 +191,11 @@ Partial Public Class frmMain
         ' Mono leaves the keyboard on a control taken off the form (CE gives it back to the form).
         If e.Control.ContainsFocus Then Me.Focus()
     End Sub
+    Protected Overrides Function ProcessDialogKey(ByVal keyData As Keys) As Boolean
+        ' The keypad's arrows reach the pages as keys (as on CE); Mono would move the focus with them instead.
+        If (keyData And Keys.KeyCode) >= Keys.Left And (keyData And Keys.KeyCode) <= Keys.Down Then Return False
+        Return MyBase.ProcessDialogKey(keyData)
+    End Function
     Private Sub frmMain_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyUp
         blnEnableKey = False
     End Sub
