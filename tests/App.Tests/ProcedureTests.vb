@@ -216,6 +216,7 @@ Public Class ProcedureTests
     Public Sub Vehicle_data_refuses_a_16_character_VIN_when_the_VIN_module_is_on()
         Station.Run(Sub()
                         Station.Standby()
+                        Station.Sensor("low_pressure", "0")
                         gblnVinModuleEnable = True
                         Try
                             Station.Press(Keys.F4)
