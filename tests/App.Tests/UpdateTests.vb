@@ -4,6 +4,27 @@ Imports R1234YFapp
 
 ' The station's update jobs as its start-up runs them (modMain.main).
 Public Class UpdateTests
+    ' Each test runs in a unit of its own. The program's globals and the I/O library's configuration are
+    ' the process's, shared with the station other tests bring up (Station.vb): they are put back after.
+    Private Shared Sub OwnUnit(ByVal body As Action(Of Unit))
+        Dim ini = If(gauIni Is Nothing, Nothing, CType(gauIni.Clone(), UDT_INI()))
+        Dim nfIni = gstrNfIni, path = modApp.App.strPath, refrigerant = gblnRefrigerantType
+        Dim dbs = gauDbIds, online = gblnDbOnLine, language = modLingue.gidLngg, codePage = gCodePage, splash = modMain.fSplash
+        Try
+            Using u As New Unit()
+                body(u)
+            End Using
+        Finally
+            gauIni = ini : gstrNfIni = nfIni : modApp.App.strPath = path : gblnRefrigerantType = refrigerant
+            gauDbIds = dbs : gblnDbOnLine = online : modLingue.gidLngg = language : gCodePage = codePage
+            modMain.fSplash = splash
+            If Station.Root IsNot Nothing Then Station.Run(Sub()
+                                                               io_Readconfiguration(0)
+                                                               app_VerifyAndProgramPrinter_mPLUS2()
+                                                           End Sub)
+        End Try
+    End Sub
+
     ''' <summary>
     ''' U03: the updater left a pending update in \NANDFlash\ (the unit's settings and calibration in clear,
     ''' the package's settings as .iniupd in the CRYPT form, another file) and a protected database (.dba).
@@ -13,7 +34,7 @@ Public Class UpdateTests
     ''' </summary>
     <Fact>
     Public Sub PendingUpdateIsMergedAtStart()
-        Using u As New Unit()
+        OwnUnit(Sub(u)
             File.WriteAllText(u.Host("NANDFlash/R1234YF_values.ini"), "fTimeVacuum=20.00" & vbCrLf & "fTimeLeakTest=5.00" & vbCrLf)
             File.WriteAllText(u.Host("NANDFlash/R1234YF_gz.ini"), "P1_LP = -4.3125;0.00000263" & vbCrLf)
             File.WriteAllText(u.Host("NANDFlash/upd.plain"), "fAdjustFill=7.00" & vbCrLf)
@@ -43,7 +64,7 @@ Public Class UpdateTests
             Assert.Empty(Directory.GetFiles(u.Host("NANDFlash")))
             Assert.Equal("dbecold.db", gauDbIds(0).strNf)
             Assert.True(File.Exists(u.Host("NANDFlash/ac/dbecold.db")))
-        End Using
+        End Sub)
     End Sub
 
     ''' <summary>
@@ -53,7 +74,7 @@ Public Class UpdateTests
     ''' </summary>
     <Fact>
     Public Sub PowerBoardIsProgrammedWithTheLibrarysFirmware()
-        Using u As New Unit()
+        OwnUnit(Sub(u)
             File.WriteAllText(u.Host("board.txt"), "power_board_firmware=1001" & vbLf)
             File.WriteAllText(u.Host("eeprom.txt"), "power_board_version=1000" & vbLf)
             Assert.Equal("1.0.0.0", io_getVersionPowerBoard())
@@ -74,19 +95,19 @@ Public Class UpdateTests
             io_IoUtility(IOUTILITY.CHANGE_POWER_BOARD, "", total, done, stp)
             io_IoUtility(IOUTILITY.PROGRAM_POWER_BOARD_LOOP, version, total, done, stp)
             Assert.Equal(0, stp)
-        End Using
+        End Sub)
     End Sub
 
     ''' <summary>U05: a language change gives the printer the code page of the language.</summary>
     <Fact>
     Public Sub PrinterGetsTheCodePageOfTheLanguage()
-        Using u As New Unit()
+        OwnUnit(Sub(u)
             modLingue.gidLngg = modLingue.LNGG.RU
             Assert.Equal(0, app_VerifyAndProgramPrinter_mPLUS2())
             Assert.Contains("printer_codepage=46", File.ReadAllText(u.Host("board.txt")))
             modLingue.gidLngg = modLingue.LNGG.PL
             app_VerifyAndProgramPrinter_mPLUS2()
             Assert.Contains("printer_codepage=45", File.ReadAllText(u.Host("board.txt")))
-        End Using
+        End Sub)
     End Sub
 End Class
