@@ -307,8 +307,9 @@ Module modIo
         AD_FLOATVALUE3
         AD_FLOATVALUE4
         last
-        AD_LP
-        ADJ_FILTER
+        ' read with io_GetData(TYPEDATA.VALUE): the vacuum sensor setting, as wVacuum reads it (DAT.Pressure_UDM)
+        AD_LP = IOSETUPVAL.bVacuumSensorPresent
+        ADJ_FILTER = 7
         LIFE_STOREPURGE
     End Enum
     Enum IOUTILITY
