@@ -90,13 +90,13 @@ static int flush(yf_step *c) {
         st = F_CHARGE;
         return 0;
     case F_CHARGE:
-        if (!yf_wait(yf_phase_ms() > 300 ? yf_phase_ms() : 300)) return 0;
+        if (!yf_wait(yf_phase_ms() > 500 ? yf_phase_ms() : 500)) return 0;
         yf_step_dat(0, leak_ok ? 1 : 0); /* the page takes the leak result with the first charge */
         yf_phase(FSID_CARICA_START_REFRIGERANTE);
         st = F_CHARGE_WAIT;
         return 0;
     case F_CHARGE_WAIT:
-        if (!yf_wait(300)) return 0; /* the page has read gauDat(0) */
+        if (!yf_wait(500)) return 0; /* the page has read gauDat(0) */
         yf_timer_start(&tm);
         st = F_CHARGE_RUN;
         return 0;
@@ -110,7 +110,7 @@ static int flush(yf_step *c) {
         st = F_RCHECK;
         return 0;
     case F_RCHECK:
-        if (!yf_wait(yf_phase_ms() > 300 ? yf_phase_ms() : 300)) return 0;
+        if (!yf_wait(yf_phase_ms() > 500 ? yf_phase_ms() : 500)) return 0;
         recover = yf_get("vehicle_refrigerant", 0.6f); /* this cycle's charge, and what the vehicle held */
         if (recover < 0) recover = 0;
         yf_step_dat(0, 0);
