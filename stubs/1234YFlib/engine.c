@@ -31,6 +31,9 @@ static const step *script_for(int proc, int param) {
     case IOPROC_STANDBY: return s_standby;
     case IOPROC_AIRPURGE: return s_airpurge;
     case IOPROC_SERVICE: return param == StartupTest_startup_test ? s_startup : param == IOPRM_SERVICE_INSTALL ? yf_s_install : s_generic;
+    case IOPROC_TARATURE: return yf_s_cal_scale;
+    case IOPROC_TARATURETEMPERATURA: return yf_s_cal_temperature;
+    case IOPROC_TARATUREVELOCI: return yf_s_cal_autozero;
     default: return s_generic;
     }
 }
@@ -49,6 +52,8 @@ static long long step_until; /* ms deadline of a waiting step */
 static int warn_index;       /* next entry of the OP_WARNINGS list */
 static int count_left = -1;  /* seconds left of an OP_COUNTDOWN */
 static int user_answer = -1; /* AD_USER value not yet taken */
+static float to_dll[IOTODLL_last]; /* other values the program handed over (eac_SetValue) */
+static int to_dll_new[IOTODLL_last];
 static int force_adc;        /* post every channel at the next pass */
 
 static long long now_ms(void) {
@@ -129,6 +134,29 @@ static int list_item(const char *key, int index) {
 /* Runs the script's steps that are due; called by the thread with yf_lock held. Messages are posted after
  * the lock is released (pending list). */
 typedef struct { int logic, msg; intptr_t lp; } pending;
+typedef struct { pending *p; int n, max; } pending_list;
+
+void yf_emit(yf_ctx *c, int logic, int msg, intptr_t lp) {
+    pending_list *l = c->out;
+    if (l->n < l->max) l->p[l->n++] = (pending){logic, msg, lp};
+}
+
+int yf_take_user(void) {
+    int v = user_answer;
+    user_answer = -1;
+    return v;
+}
+
+int yf_take_value(int quale, float *v) {
+    if (quale < 0 || quale >= IOTODLL_last || !to_dll_new[quale]) return 0;
+    to_dll_new[quale] = 0;
+    if (v) *v = to_dll[quale];
+    return 1;
+}
+
+void yf_dat_write(int i, int32_t a, float s) {
+    if (i >= 0 && i < N_DAT && yf_dat[i]) { yf_dat[i]->a = a; yf_dat[i]->s = s; }
+}
 
 static int script_pass(pending *out, int max) {
     int n = 0;
@@ -184,6 +212,15 @@ static int script_pass(pending *out, int max) {
                 user_answer = -1;
                 warn_index++;
             }
+            break;
+        }
+        case OP_CALL: {
+            pending_list l = {out, n, max};
+            yf_ctx c = {proc, proc_param, pc, pc + 1, s, t, &l};
+            int done = s->fn(&c);
+            n = l.n;
+            if (!done) return n;
+            if (script != NULL && proc != IOPROC_IDLE) pc = c.next;
             break;
         }
         case OP_IDLE:
@@ -269,6 +306,7 @@ int yf_engine_go(int p, int param) {
     warn_index = 0;
     count_left = -1;
     user_answer = -1;
+    memset(to_dll_new, 0, sizeof to_dll_new);
     /* Not on IDLE: a page that leaves goes IDLE, and a burst of readings then reaches the sequencer
      * (ww*_Automa) that picks the next page, which runs again on each message it gets. */
     force_adc = p != IOPROC_IDLE;
@@ -279,8 +317,14 @@ int yf_engine_go(int p, int param) {
 }
 
 void yf_engine_user(int value) {
+    yf_engine_value(IOTODLL_AD_USER, (float)value);
+}
+
+/* A value the program hands to the board (eac_SetValue): AD_USER is the operator's answer. */
+void yf_engine_value(int quale, float value) {
     pthread_mutex_lock(&yf_lock);
-    user_answer = value;
+    if (quale == IOTODLL_AD_USER) user_answer = (int)value;
+    else if (quale > 0 && quale < IOTODLL_last) { to_dll[quale] = value; to_dll_new[quale] = 1; }
     pthread_cond_broadcast(&wake);
     pthread_mutex_unlock(&yf_lock);
 }

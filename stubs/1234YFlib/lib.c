@@ -105,7 +105,7 @@ int32_t eac_SetValue(int32_t quale, float val) {
     if (quale < 0 || quale >= (int)(sizeof to_dll / sizeof to_dll[0])) return -1;
     to_dll[quale] = val;
     eac_SetData(TYPEDATA_USERDEFINITED, quale, val, -1.0f);
-    if (quale == IOTODLL_AD_USER) yf_engine_user((int)val);
+    yf_engine_value(quale, val);
     return 0;
 }
 

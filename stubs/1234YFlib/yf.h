@@ -54,6 +54,7 @@ void yf_engine_stop(void);
 void yf_engine_run(int run);
 int yf_engine_go(int proc, int param);
 void yf_engine_user(int value);
+void yf_engine_value(int quale, float value);
 void yf_engine_abort(void);
 void yf_adc_write(int ch, int32_t a, float v); /* under yf_lock */
 void yf_adc_forget(int ch);                    /* under yf_lock: a new element was handed over */
