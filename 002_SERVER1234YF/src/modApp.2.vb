@@ -603,6 +603,16 @@ ByVal dwExtraInfo As Integer)
 
     End Sub
 
+    ''' <summary>
+    ''' Port of a channel whose port the code does not fix: key strK of section [Ports] in
+    ''' \Server\FEC1.cfg, else intDefault.
+    ''' </summary>
+    Public Function app_ReadPortSetting(ByVal strK As String, ByVal intDefault As Integer) As Integer
+        Dim strV As String = app_ReadIni("\Server\FEC1.cfg", "Ports", strK)
+        If IsNumeric(strV) Then Return CInt(strV)
+        Return intDefault
+    End Function
+
     Public Sub app_Renew_Network()
 
         Dim intBytesReturned As Integer = 0
@@ -613,7 +623,8 @@ ByVal dwExtraInfo As Integer)
         Dim str As String = "NDS0:"
         hand = CreateFile(str, &H80000000 Or &H40000000, 0, 0, OPEN_EXISTING, 0, 0)
         Try
-            DeviceIoControl(hand, IOCTL_NDIS_REBIND_ADAPTER, szAdapt, Marshal.SizeOf(szAdapt), outBuff, 0, intBytesReturned, IntPtr.Zero)
+            ' The input size is the adapter name's bytes in UTF-16 with its NUL.
+            DeviceIoControl(hand, IOCTL_NDIS_REBIND_ADAPTER, szAdapt, (szAdapt.Length + 1) * 2, outBuff, 0, intBytesReturned, IntPtr.Zero)
         Catch ex As Exception
 
         End Try
@@ -854,7 +865,7 @@ ByVal dwExtraInfo As Integer)
                 sn = astr(0)
                 os = astr(1)
                 hw = astr(2)
-                app = astr(3)
+                app = If(readToLine > 3, astr(3), "")
             Else
                 sn = "NO_SN"
                 os = "NO_OS"
