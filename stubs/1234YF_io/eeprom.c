@@ -168,7 +168,7 @@ int32_t eepromGetLastErrorNumber(void) { return last_error; }
 
 int32_t eepromGetVersion(uint16_t *version) {
     if (!version) return 0;
-    *version = (uint16_t)get_num("eeprom_version", 1);
+    *version = (uint16_t)get_num("eeprom_version", 513);
     return 1;
 }
 
