@@ -89,7 +89,9 @@ int32_t eacPrnPrint(void) {
 
 int32_t eacPrnStatus(void) { return status; }
 
-int32_t eacPrnPrinterId(void) { return STSID_mPLUS2; }
+/* The printer model: board.txt printer_id (STSID_mPLUS2 when absent; STSID_MiniPLUS for the model that is
+ * programmed with the PLUS_CP*.PSW code-page files). */
+int32_t eacPrnPrinterId(void) { return (int32_t)yf_board_get("printer_id", STSID_mPLUS2); }
 
 /* Printer firmware/font file: 0 when the file is there (nothing to send it to). */
 int32_t eacPrnProgram(const char *strFileFW) {
