@@ -1,6 +1,6 @@
-' Generator of the unit's vehicle A/C database file (dbecold.db) from a plain text source, in the binary
-' layout that the app's reader defines (001_R1234YFapp/src/modDb.vb: db_ReadHeader, app_ReadLevel,
-' app_ReadVoceList, app_ReadData, ReadMsg). Numbers are big-endian.
+' Generator of the unit's vehicle A/C database files (dbecold.db, dbecold1234yf.db) from a plain text
+' source, in the binary layout that the app's reader defines (001_R1234YFapp/src/modDb.vb: db_ReadHeader,
+' app_ReadLevel, app_ReadVoceList, app_ReadData, ReadMsg). Numbers are big-endian.
 '   header, 44 bytes: TypeDB u16, VersioneDB u16, DimDB u32 (file size), DimAreaPtr u32 (44), then the u32
 '     pointers ptrAreaMSGValori, ptrAreaSelezioneAuto, ptrAreaDatiAuto, ptrAreaDiagnostica_1105,
 '     ptrAreaDiagnostica, ptrAreaEsiti, ptrAreaMSGLingua, ptrTblBlockMsg; the areas that nothing reads

@@ -25,7 +25,7 @@ Public Class DbTests
             Assert.Equal({"2013-2015", "2016-2023"}, d)
 
             Assert.Equal(3, modDb.db_DbScroll(modDb.DBAUTO_NEXTLVL.DATA, 1, 4, d, v))
-            Assert.Equal({"Refrigerant R1234yf (g)", "Compressor oil (ml)", "Oil type"}, d)
+            Assert.Equal({"Refrigerant (g)", "Compressor oil (ml)", "Oil type"}, d)
             Assert.Equal({"400", "80", "PAG 46 YF"}, v)
             Assert.Equal(400, modDb.uDati.intCarica) ' the charge the page passes to the procedure
 
