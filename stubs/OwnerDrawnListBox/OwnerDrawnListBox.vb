@@ -37,14 +37,15 @@ Public Class OwnerDrawnListBox
     End Property
 
     ''' <summary>
-    ''' Selecting a row scrolls it into view and repaints the list; -1 selects nothing.
+    ''' Selecting a row scrolls it into view and repaints the list; -1 selects nothing. An index
+    ''' past the rows is kept as it is (the pages set it before they fill the list or while the list
+    ''' still holds another level, as uDbase does); no row is then shown selected.
     ''' </summary>
     Public Property SelectedIndex() As Integer
         Get
             Return m_selectedIndex
         End Get
         Set(ByVal value As Integer)
-            If value < -1 OrElse value >= m_items.Count Then value = -1
             m_selectedIndex = value
             If value < 0 OrElse Not EnsureVisible(value) Then Refresh()
         End Set
@@ -151,6 +152,18 @@ Public Class OwnerDrawnListBox
         Focus()
         MyBase.OnMouseDown(e)
     End Sub
+
+    ''' <summary>
+    ''' The arrow keys reach the list (and, through the form's key preview, the page), as on the
+    ''' unit; a desktop form would spend them on moving the focus.
+    ''' </summary>
+    Protected Overrides Function IsInputKey(ByVal keyData As Keys) As Boolean
+        Select Case keyData
+            Case Keys.Up, Keys.Down, Keys.Left, Keys.Right
+                Return True
+        End Select
+        Return MyBase.IsInputKey(keyData)
+    End Function
 
     Protected Overrides Sub OnKeyDown(ByVal e As KeyEventArgs)
         If blnKeysEvent Then
