@@ -185,6 +185,12 @@ Partial Public Class frmMain
         Dim bmpLogo As Bitmap = DirectCast(Me.picLogo.Image, Bitmap)
         Dim pixel As Color = bmpLogo.GetPixel(e.X, e.Y)
     End Sub
+    ' The arrow keys reach KeyDown (the focused control's and, by the key preview, this form's), as on
+    ' the unit; the desktop framework would spend them on moving the focus.
+    Protected Overrides Function ProcessDialogKey(ByVal keyData As Keys) As Boolean
+        If keyData = Keys.Left Or keyData = Keys.Right Or keyData = Keys.Up Or keyData = Keys.Down Then Return False
+        Return MyBase.ProcessDialogKey(keyData)
+    End Function
     Private Sub frmMain_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyUp
         blnEnableKey = False
     End Sub
