@@ -93,6 +93,14 @@ Partial Public Class frmMain
 
             fmsgWin = New fmsgWindow(Me)
 
+            ' Mono: the message box panel gets its window during boot (CreateGraphics in app_MsgBox),
+            ' before this form has one, and Mono leaves such a window outside the form; taken off and put
+            ' back, it is placed on the form and shows.
+            If pnlMsgBox.IsHandleCreated Then
+                Me.Controls.Remove(pnlMsgBox)
+                Me.Controls.Add(pnlMsgBox)
+            End If
+
             wMain.wStby_Automa(1, -1, -1)
 		End If
 

@@ -18,6 +18,10 @@
 #include "script.h"
 #include <math.h>
 
+/* The board answers a value after a while (REPLY_MS), as its measurement takes: a page that is still
+ * handling the key (a message box pumps the messages) must not get the answer before it waits for it. */
+#define REPLY_MS 1000
+
 static const char *adc_name(int ch) {
     switch (ch) {
     case ADCVAL_B1_REFRIGERANTE: return "B1_REFRIGERANTE";
@@ -36,7 +40,7 @@ static int write_factors(int ch, float offset, float gain) {
     const char *name = adc_name(ch);
     if (!name) return 0;
     uf_map("R1234YF_gz.ini", APP_DIR, path, sizeof path);
-    snprintf(v, sizeof v, "%.6g;%.8g", offset, gain);
+    snprintf(v, sizeof v, "%.6g;%.7g", offset, gain);
     return yf_ini_set(path, NULL, name, v);
 }
 
@@ -47,7 +51,7 @@ static yf_reading reading(int ch) {
 }
 
 /* ---- scales ---- */
-enum { SC_BEGIN = 1, SC_WEIGHTS, SC_COMPUTE, SC_ACCEPTED, SC_DONE, SC_REFUSED = 7 };
+enum { SC_BEGIN = 1, SC_WEIGHTS, SC_WAIT, SC_COMPUTE, SC_ACCEPTED, SC_OK, SC_DONE, SC_REFUSED };
 static struct { int ch, check, k; float w[3]; int32_t raw[3]; } sc;
 
 static int sc_begin(yf_ctx *c) {
@@ -100,33 +104,38 @@ static int sc_refused(yf_ctx *c) {
 const step yf_s_cal_scale[] = {START,                          /* 0 */
                                CALL(sc_begin),                 /* SC_BEGIN */
                                CALL(sc_weights),               /* SC_WEIGHTS */
+                               {OP_WAIT_MS, REPLY_MS},         /* SC_WAIT */
                                CALL(sc_compute),               /* SC_COMPUTE */
                                {OP_WAIT_USER},                 /* SC_ACCEPTED */
-                               COMPLETE(PCID_OK),              /* 5 */
-                               {OP_IDLE},                      /* SC_DONE = 6 */
+                               COMPLETE(PCID_OK),              /* SC_OK */
+                               {OP_IDLE},                      /* SC_DONE */
                                CALL(sc_refused)};              /* SC_REFUSED */
 
 /* ---- temperature probes ---- */
-enum { TE_DONE = 3 };
+enum { TE_DONE = 5 };
 static struct { long long next_shown; float ref, offset; } te;
 
 static int te_reference(yf_ctx *c) {
-    float v;
     yf_reading r = reading(c->param >= 0 && c->param < N_ADC ? c->param : ADCVAL_T1_AMBIENT);
     if (c->now >= te.next_shown) {
         yf_dat_write(0, (int32_t)r.value, r.value);
         yf_emit(c, 0, IOMSG_DATVALUECHANGED, 0);
         te.next_shown = c->now + 1000;
     }
-    if (!yf_take_value(IOTODLL_AD_FLOATVALUE1, &v)) return 0;
+    if (!yf_take_value(IOTODLL_AD_FLOATVALUE1, &te.ref)) return 0;
     te.next_shown = 0;
+    return 1;
+}
+
+static int te_check(yf_ctx *c) {
+    float v = te.ref;
+    yf_reading r = reading(c->param >= 0 && c->param < N_ADC ? c->param : ADCVAL_T1_AMBIENT);
     if (!r.valid || !adc_name(c->param) || fabsf(v - r.value) > 10.0f) {
         yf_emit(c, 1, IOMSG_ERROR, 0);
         yf_emit(c, 1, IOMSG_PROCEDURECOMPLETE, PCID_ABORT);
         c->next = TE_DONE;
         return 1;
     }
-    te.ref = v;
     te.offset = v - 0.01f * (float)r.raw;
     yf_emit(c, 1, IOMSG_FASE_START, 6);
     return 1;
@@ -141,13 +150,20 @@ static int te_confirm(yf_ctx *c) {
     return 1;
 }
 
-const step yf_s_cal_temperature[] = {START, CALL(te_reference), CALL(te_confirm), {OP_IDLE}};
+const step yf_s_cal_temperature[] = {START, CALL(te_reference), {OP_WAIT_MS, REPLY_MS}, CALL(te_check), CALL(te_confirm),
+                                     {OP_IDLE}};
 
 /* ---- autozero of the small scales ---- */
+static int az_user;
+
+static int az_answer(yf_ctx *c) {
+    (void)c;
+    return (az_user = yf_take_user()) >= 0;
+}
+
 static int az_confirm(yf_ctx *c) {
     static const int scales[] = {ADCVAL_B2_OLIOIN, ADCVAL_B5_OLIOIN2, ADCVAL_B3_OLIOOUT, ADCVAL_B4_TRACCIANTE};
-    int u = yf_take_user(), ok = 1;
-    if (u < 0) return 0;
+    int u = az_user, ok = 1;
     if (u == 1) {
         char path[PATH_MAX], v[64];
         uf_map("R1234YF_gz.ini", APP_DIR, path, sizeof path);
@@ -163,4 +179,4 @@ static int az_confirm(yf_ctx *c) {
     return 1;
 }
 
-const step yf_s_cal_autozero[] = {START, CALL(az_confirm), {OP_IDLE}};
+const step yf_s_cal_autozero[] = {START, CALL(az_answer), {OP_WAIT_MS, REPLY_MS}, CALL(az_confirm), {OP_IDLE}};

@@ -41,19 +41,28 @@ Public Class Station
         Dim ini As String = Host("NANDFlash/ac/R1234YFapp.ini")
         IO.File.WriteAllText(ini, Text.RegularExpressions.Regex.Replace(IO.File.ReadAllText(ini), "Unitstatus = \d+", "Unitstatus = " & CInt(GUNITSTATUS.USER)))
 
+        If Environment.GetEnvironmentVariable("STATION_LOG") = "1" Then
+            Dim vals As String = Host("NANDFlash/ac/R1234YF_values.ini")
+            IO.File.WriteAllText(vals, IO.File.ReadAllText(vals).Replace("bSDMemoryLOGVB=0.00", "bSDMemoryLOGVB=1.00"))
+        End If
         Dim ui As New Thread(Sub() modMain.main())
         ui.IsBackground = True
         ui.SetApartmentState(ApartmentState.STA)
         ui.Start()
         ' The trial reminder of a unit not yet activated: Esc (remind me later), then OK.
         WaitUntil(Function() modMain.fMain IsNot Nothing AndAlso modMain.fMain.IsHandleCreated, 90)
-        WaitUntil(Function() gPag = PAG.INITPAGE OrElse gPag = PAG.STBY, 60)
-        If gPag = PAG.INITPAGE Then
+        ' Standby may show for a moment before the reminder; it counts once it stays.
+        Dim stays As Integer = 0
+        For i As Integer = 1 To 90
             Thread.Sleep(1000)
-            Key(Keys.Escape)
-            Thread.Sleep(1000)
-            Key(Keys.Enter)
-        End If
+            If gPag = PAG.INITPAGE Then
+                stays = 0
+                If Screen().Contains("Exiting") Then Key(Keys.Enter) Else Key(Keys.Escape)
+            ElseIf gPag = PAG.STBY Then
+                stays += 1
+                If stays >= 4 Then Exit For
+            End If
+        Next
         WaitPag(PAG.STBY, 30)
     End Sub
 
