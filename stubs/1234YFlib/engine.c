@@ -2,7 +2,7 @@
  * One native thread, started by eac_InitThreadIO and driven by eac_PilotaThread, does what the board does
  * for the app while it runs: every 500 ms it takes the sensor readings (sensors.c), writes the changed ones
  * into the app's ADC array (UDT_IOVAL a = counts, s = value) and posts MSG_AC_EU_VALUE
- * (IOMSG.ADCVALUECHANGED, channel); every second it posts MSG_AC_EU_VALUE (IOMSG.ORARIO1SEC). It also steps
+ * (IOMSG.ADCVALUECHANGED, channel); every second, while a procedure runs (not IDLE), it posts MSG_AC_EU_VALUE (IOMSG.ORARIO1SEC). It also steps
  * the procedure that eac_GoProcedure started: a procedure is a short script of steps (post a message,
  * wait, wait for the operator's answer through eac_SetValue(AD_USER), ...), see the scripts below.
  * The thread never calls into the program: it only posts messages (stub_PostSelf of the coredll stand-in)
@@ -14,6 +14,7 @@
 #define TICK_MS 100
 #define ADC_MS 500
 #define CLOCK_MS 1000
+#define GO_DELAY_MS 500
 
 
 #include "script.h"
@@ -30,7 +31,18 @@ static const step *script_for(int proc, int param) {
     case IOPROC_IDLE: return NULL;
     case IOPROC_STANDBY: return s_standby;
     case IOPROC_AIRPURGE: return s_airpurge;
-    case IOPROC_SERVICE: return param == StartupTest_startup_test ? s_startup : param == IOPRM_SERVICE_INSTALL ? yf_s_install : s_generic;
+    case IOPROC_SERVICE: return param == StartupTest_startup_test ? s_startup : param == IOPRM_SERVICE_INSTALL ? yf_s_install : param == IOPRM_SERVICE_AIRPURGE ? yf_s_manualairpurge : s_generic;
+    case IOPROC_TANKREFILL: return yf_s_tankrefill;
+    case IOPROC_INTROCHECK: return yf_s_introcheck;
+    case IOPROC_HOSEFLUSH: return yf_s_hoseflush;
+    case IOPROC_REPLACEFILTER: return yf_s_replacefilter;
+    case IOPROC_CHANGEVACUUMOIL: return yf_s_changevacuumoil;
+    case IOPROC_VACUUM: return yf_s_vacuum;
+    case IOPROC_RECUPERO: return yf_s_recovery;
+    case IOPROC_SCARICOOLIO: return yf_s_draining;
+    case IOPROC_AUTOMATIC: return yf_s_automatic;
+    case IOPROC_CHARGE: return yf_s_charge;
+    case IOPROC_FLUSH: return yf_s_flush;
     case IOPROC_TARATURE: return yf_s_cal_scale;
     case IOPROC_TARATURETEMPERATURA: return yf_s_cal_temperature;
     case IOPROC_TARATUREVELOCI: return yf_s_cal_autozero;
@@ -51,10 +63,13 @@ static int pc;               /* current step */
 static long long step_until; /* ms deadline of a waiting step */
 static int warn_index;       /* next entry of the OP_WARNINGS list */
 static int count_left = -1;  /* seconds left of an OP_COUNTDOWN */
+static long long go_until;   /* the procedure asked for starts at this time (ms) */
 static int user_answer = -1; /* AD_USER value not yet taken */
-static float to_dll[IOTODLL_last]; /* other values the program handed over (eac_SetValue) */
-static int to_dll_new[IOTODLL_last];
 static int force_adc;        /* post every channel at the next pass */
+static int asked;            /* an OP_ASK question is out */
+static float to_dll[IOTODLL_last]; /* other values the program handed over (eac_SetValue), not yet taken */
+static int to_dll_new[IOTODLL_last];
+static int step_first = 1;   /* the current step has not run yet (OP_CALL) */
 
 static long long now_ms(void) {
     struct timespec t;
@@ -134,32 +149,38 @@ static int list_item(const char *key, int index) {
 /* Runs the script's steps that are due; called by the thread with yf_lock held. Messages are posted after
  * the lock is released (pending list). */
 typedef struct { int logic, msg; intptr_t lp; } pending;
-typedef struct { pending *p; int n, max; } pending_list;
 
-void yf_emit(yf_ctx *c, int logic, int msg, intptr_t lp) {
-    pending_list *l = c->out;
-    if (l->n < l->max) l->p[l->n++] = (pending){logic, msg, lp};
-}
+static pending *step_out;
+static int step_n, step_max;
 
-int yf_take_user(void) {
-    int v = user_answer;
-    user_answer = -1;
-    return v;
-}
+void yf_step_logic(int msg, intptr_t lp) { if (step_n < step_max) step_out[step_n++] = (pending){1, msg, lp}; }
+void yf_step_value(int msg, intptr_t lp) { if (step_n < step_max) step_out[step_n++] = (pending){0, msg, lp}; }
 
-int yf_take_value(int quale, float *v) {
-    if (quale < 0 || quale >= IOTODLL_last || !to_dll_new[quale]) return 0;
+/* A value the program handed over with eac_SetValue(quale) (AD_FLOATVALUE1 ...) since it was last taken: 1
+ * and the value. */
+int yf_step_take_value(int quale, float *v) {
+    if (quale <= 0 || quale >= IOTODLL_last || !to_dll_new[quale]) return 0;
     to_dll_new[quale] = 0;
     if (v) *v = to_dll[quale];
     return 1;
 }
 
-void yf_dat_write(int i, int32_t a, float s) {
-    if (i >= 0 && i < N_DAT && yf_dat[i]) { yf_dat[i]->a = a; yf_dat[i]->s = s; }
+/* The operator's answer (1 OK, 2 Esc, 3 the recovery page's vacuum button), taken; -1 while there is none. */
+int yf_step_answer(void) {
+    int a = user_answer;
+    if (a != AD_USER_OK && a != AD_USER_ESC && a != 3) return -1;
+    user_answer = -1;
+    return a;
+}
+
+static void go_idle(void) {
+    proc = IOPROC_IDLE;
+    script = NULL;
+    snprintf(yf_phase_text, sizeof yf_phase_text, "IDLE");
 }
 
 static int script_pass(pending *out, int max) {
-    int n = 0;
+    int n = 0, r;
     long long t = now_ms();
     while (script && n < max) {
         const step *s = &script[pc];
@@ -214,20 +235,38 @@ static int script_pass(pending *out, int max) {
             }
             break;
         }
+        case OP_IDLE:
+            go_idle();
+            return n;
+        case OP_ASK:
+            if (!asked) {
+                user_answer = -1;
+                out[n++] = (pending){1, s->a, s->b};
+                asked = 1;
+            }
+            if ((r = yf_step_answer()) < 0) return n;
+            asked = 0;
+            if (r == AD_USER_ESC) {
+                out[n++] = (pending){1, IOMSG_PROCEDURECOMPLETE, PCID_ABORT};
+                go_idle();
+                return n;
+            }
+            pc++;
+            break;
         case OP_CALL: {
-            pending_list l = {out, n, max};
-            yf_ctx c = {proc, proc_param, pc, pc + 1, s, t, &l};
-            int done = s->fn(&c);
-            n = l.n;
-            if (!done) return n;
-            if (script != NULL && proc != IOPROC_IDLE) pc = c.next;
+            yf_step c = {t, step_first, proc_param};
+            step_out = out;
+            step_n = n;
+            step_max = max;
+            step_first = 0;
+            r = s->fn(&c);
+            n = step_n;
+            if (r == STAY) return n;
+            step_first = 1;
+            if (r == DONE) { go_idle(); return n; }
+            pc += r;
             break;
         }
-        case OP_IDLE:
-            proc = IOPROC_IDLE;
-            script = NULL;
-            snprintf(yf_phase_text, sizeof yf_phase_text, "IDLE");
-            return n;
         }
     }
     return n;
@@ -244,10 +283,15 @@ static void *board_thread(void *arg) {
         pthread_cond_timedwait(&wake, &yf_lock, &until);
         if (quit) break;
         if (!running) continue;
-        pending p[16];
-        int n = script_pass(p, 16), force = force_adc;
+        pending p[32];
         long long t = now_ms();
-        force_adc = 0;
+        /* A procedure just asked for starts after GO_DELAY_MS, as the board takes a moment: its messages
+         * then reach the page once it is laid out, not while it still clears the old one (a page that
+         * asks for its procedure first would run again on each message it gets meanwhile). */
+        int held = t < go_until;
+        int n = held ? 0 : script_pass(p, 32), force = held ? 0 : force_adc;
+        if (!held) force_adc = 0;
+        int ticking = proc != IOPROC_IDLE; /* the 1 s clock belongs to a running procedure */
         pthread_mutex_unlock(&yf_lock);
         /* After a new procedure the readings go first: a page that has just opened drops its first few
          * messages (app_LanciaAutoma, gblnOnChangePag), and they must not be the procedure's. */
@@ -256,7 +300,7 @@ static void *board_thread(void *arg) {
             if (p[i].logic) yf_post_logic(p[i].msg, p[i].lp);
             else yf_post_value(p[i].msg, p[i].lp);
         }
-        if (t >= next_clock) { yf_post_value(IOMSG_ORARIO1SEC, 0); next_clock += CLOCK_MS; if (next_clock < t) next_clock = t + CLOCK_MS; }
+        if (t >= next_clock) { if (ticking) yf_post_value(IOMSG_ORARIO1SEC, 0); next_clock += CLOCK_MS; if (next_clock < t) next_clock = t + CLOCK_MS; }
         pthread_mutex_lock(&yf_lock);
     }
     pthread_mutex_unlock(&yf_lock);
@@ -306,10 +350,14 @@ int yf_engine_go(int p, int param) {
     warn_index = 0;
     count_left = -1;
     user_answer = -1;
+    asked = 0;
+    step_first = 1;
     memset(to_dll_new, 0, sizeof to_dll_new);
     /* Not on IDLE: a page that leaves goes IDLE, and a burst of readings then reaches the sequencer
      * (ww*_Automa) that picks the next page, which runs again on each message it gets. */
     force_adc = p != IOPROC_IDLE;
+    go_until = now_ms() + GO_DELAY_MS;
+    yf_service_go(p, param);
     snprintf(yf_phase_text, sizeof yf_phase_text, "procedure %d (%d)", p, param);
     pthread_cond_broadcast(&wake);
     pthread_mutex_unlock(&yf_lock);
@@ -317,14 +365,19 @@ int yf_engine_go(int p, int param) {
 }
 
 void yf_engine_user(int value) {
-    yf_engine_value(IOTODLL_AD_USER, (float)value);
+    pthread_mutex_lock(&yf_lock);
+    user_answer = value;
+    pthread_cond_broadcast(&wake);
+    pthread_mutex_unlock(&yf_lock);
 }
 
 /* A value the program hands to the board (eac_SetValue): AD_USER is the operator's answer. */
 void yf_engine_value(int quale, float value) {
+    if (quale == IOTODLL_AD_USER) { yf_engine_user((int)value); return; }
+    if (quale <= 0 || quale >= IOTODLL_last) return;
     pthread_mutex_lock(&yf_lock);
-    if (quale == IOTODLL_AD_USER) user_answer = (int)value;
-    else if (quale > 0 && quale < IOTODLL_last) { to_dll[quale] = value; to_dll_new[quale] = 1; }
+    to_dll[quale] = value;
+    to_dll_new[quale] = 1;
     pthread_cond_broadcast(&wake);
     pthread_mutex_unlock(&yf_lock);
 }

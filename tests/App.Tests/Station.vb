@@ -1,221 +1,236 @@
+Imports System.Reflection
 Imports System.Threading
 Imports System.Windows.Forms
 Imports R1234YFapp
-Imports R1234YFapp.modApp
-Imports R1234YFapp.modIo
 
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+' The station application brought up in the test host as modMain.main brings it up (I/O library and its
+' board thread, settings, language, controls, main form and its message window), on one thread of its own
+' that every test runs on: the board's messages reach the pages through that thread's message loop, which
+' Wait pumps. The main form is loaded but not painted, so standby is entered the way the pages return to it
+' (app_StartPag to PAG.STBY) rather than through the boot checks. One station per test run, in a unit
+' folder of its own with the files the unit ships (001_R1234YFapp/unit).
+Friend NotInheritable Class Station
 
-''' <summary>
-''' The station application (001) running in the test host as unit.sh runs it: the unit's files as shipped
-''' (001_R1234YFapp/unit) in the unit under bin/unit, where this build lies in \NANDFlash\ac, the unit status
-''' USER (the first run done), Sub main on a thread of its own with its message loop. The tests use it as a
-''' person does: keys of the keypad (as the form gets them), text typed into the field that has the focus,
-''' the sensor file of the I/O board; they read the page (gPag), the texts on the screen and the unit's files.
-''' One application per test host: the tests of the collection share it and each starts from standby.
-''' </summary>
-Public Class Station
-    Implements IDisposable
+    Private Shared ReadOnly queue As New System.Collections.Concurrent.BlockingCollection(Of Action)
+    Private Shared thread As Thread
+    Private Shared booted As Boolean
+    Private Shared bootError As Exception
+    ''' <summary>Exceptions the pages threw in the message loop (they would show a dialog).</summary>
+    Public Shared ReadOnly Thrown As New List(Of Exception)
+    Public Shared Root As String
 
-    Public ReadOnly Root As String
-
-    Public Sub New()
-        Dim appDir As String = IO.Path.GetDirectoryName(New Uri(GetType(modMain).Assembly.CodeBase).LocalPath)
-        Root = IO.Path.GetFullPath(IO.Path.Combine(appDir, "..", ".."))
-        Dim repo As String = IO.Path.GetFullPath(IO.Path.Combine(Root, "..", "..", "..", ".."))
-        Environment.SetEnvironmentVariable("UNIT_ROOT", Root)
-        Environment.CurrentDirectory = Root
-        For Each f In IO.Directory.GetFiles(Root)
-            IO.File.Delete(f)
-        Next
-        For Each d In {"SDMemory", "USBDisk", "Server", "Windows"}
-            If IO.Directory.Exists(Host(d)) Then IO.Directory.Delete(Host(d), True)
-            IO.Directory.CreateDirectory(Host(d))
-        Next
-        For Each pattern In {"*.ini", "*.fs", "*.iniupd", "*.csv"}
-            For Each f In IO.Directory.GetFiles(appDir, pattern)
-                IO.File.Delete(f)
-            Next
-        Next
-        CopyTree(IO.Path.Combine(repo, "001_R1234YFapp", "unit"), Root)
-        Dim ini As String = Host("NANDFlash/ac/R1234YFapp.ini")
-        IO.File.WriteAllText(ini, Text.RegularExpressions.Regex.Replace(IO.File.ReadAllText(ini), "Unitstatus = \d+", "Unitstatus = " & CInt(GUNITSTATUS.USER)))
-
-        If Environment.GetEnvironmentVariable("STATION_LOG") = "1" Then
-            Dim vals As String = Host("NANDFlash/ac/R1234YF_values.ini")
-            IO.File.WriteAllText(vals, IO.File.ReadAllText(vals).Replace("bSDMemoryLOGVB=0.00", "bSDMemoryLOGVB=1.00"))
-        End If
-        Dim ui As New Thread(Sub() modMain.main())
-        ui.IsBackground = True
-        ui.SetApartmentState(ApartmentState.STA)
-        ui.Start()
-        ' The trial reminder of a unit not yet activated: Esc (remind me later), then OK.
-        WaitUntil(Function() modMain.fMain IsNot Nothing AndAlso modMain.fMain.IsHandleCreated, 90)
-        ' Standby may show for a moment before the reminder; it counts once it stays.
-        Dim stays As Integer = 0
-        For i As Integer = 1 To 90
-            Thread.Sleep(1000)
-            If gPag = PAG.INITPAGE Then
-                stays = 0
-                If Screen().Contains("Exiting") Then Key(Keys.Enter) Else Key(Keys.Escape)
-            ElseIf gPag = PAG.STBY Then
-                stays += 1
-                If stays >= 4 Then Exit For
+    ''' <summary>Runs body on the station's thread (booting the station first) and rethrows its failure.</summary>
+    Public Shared Sub Run(ByVal body As Action)
+        SyncLock queue
+            If thread Is Nothing Then
+                thread = New Thread(AddressOf Loop_)
+                thread.IsBackground = True
+                thread.SetApartmentState(ApartmentState.STA)
+                thread.Start()
             End If
-        Next
-        WaitPag(PAG.STBY, 30)
+        End SyncLock
+        Dim failure As Exception = Nothing
+        Using finished As New ManualResetEventSlim(False)
+            queue.Add(Sub()
+                          Try
+                              If Not booted Then Boot()
+                              Environment.SetEnvironmentVariable("UNIT_ROOT", Root)
+                              Environment.CurrentDirectory = Root
+                              body()
+                          Catch ex As Exception
+                              failure = ex
+                          Finally
+                              finished.Set()
+                          End Try
+                      End Sub)
+            finished.Wait()
+        End Using
+        If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
     End Sub
 
-    Private Shared Sub CopyTree(ByVal src As String, ByVal dst As String)
-        IO.Directory.CreateDirectory(dst)
-        For Each f In IO.Directory.GetFiles(src)
-            IO.File.Copy(f, IO.Path.Combine(dst, IO.Path.GetFileName(f)), True)
-        Next
-        For Each d In IO.Directory.GetDirectories(src)
-            CopyTree(d, IO.Path.Combine(dst, IO.Path.GetFileName(d)))
+    Private Shared Sub Loop_()
+        Application.SetUnhandledExceptionMode(UnhandledExceptionMode.CatchException)
+        AddHandler Application.ThreadException, Sub(o, e) Thrown.Add(e.Exception)
+        For Each a In queue.GetConsumingEnumerable()
+            a()
         Next
     End Sub
 
-    ''' <summary>A file of the unit by its path relative to the unit's root.</summary>
-    Public Function Host(ByVal relative As String) As String
+    ''' <summary>A file of the unit by its path relative to the root.</summary>
+    Public Shared Function Host(ByVal relative As String) As String
         Return IO.Path.Combine(Root, relative)
     End Function
 
-    ''' <summary>Runs on the application's UI thread.</summary>
-    Public Sub Ui(ByVal a As Action)
-        modMain.fMain.Invoke(a)
-    End Sub
-
-    ''' <summary>A key of the unit's keypad, down and up, as the form receives it (KeyPreview).</summary>
-    Public Sub Key(ByVal k As Keys, Optional ByVal pauseMs As Integer = 700)
-        Ui(Sub()
-               Dim t As Type = GetType(Control)
-               Dim e As New KeyEventArgs(k)
-               t.GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(modMain.fMain, {e})
-               t.GetMethod("OnKeyUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(modMain.fMain, {e})
-           End Sub)
-        Thread.Sleep(pauseMs)
-    End Sub
-
-    Public Sub Keys_(ByVal ParamArray ks() As Keys)
-        For Each k In ks
-            Key(k)
-        Next
-    End Sub
-
-    ''' <summary>Types into the field that has the focus (its text becomes s).</summary>
-    Public Sub Type(ByVal s As String)
-        Ui(Sub()
-               Dim c As Control = Focused(modMain.fMain)
-               If c IsNot Nothing Then c.Text = s
-           End Sub)
-        Thread.Sleep(300)
-    End Sub
-
-    Private Shared Function Focused(ByVal parent As Control) As Control
-        For Each c As Control In parent.Controls
-            If c.Focused Then Return c
-            Dim f As Control = Focused(c)
-            If f IsNot Nothing Then Return f
-        Next
-        Return Nothing
-    End Function
-
-    ''' <summary>The texts shown on the screen: visible controls and the message box, one a line.</summary>
-    Public Function Screen() As String
-        Dim sb As New Text.StringBuilder()
-        Ui(Sub() Collect(modMain.fMain, sb))
-        Return sb.ToString()
-    End Function
-
-    Private Shared Sub Collect(ByVal parent As Control, ByVal sb As Text.StringBuilder)
-        For Each c As Control In parent.Controls
-            If Not c.Visible Then Continue For
-            If c.Text <> "" Then sb.AppendLine(c.Text)
-            If TypeOf c Is ListBox Then
-                For Each it In CType(c, ListBox).Items
-                    sb.AppendLine(it.ToString())
-                Next
-            End If
-            Collect(c, sb)
-        Next
-    End Sub
-
-    Public Sub WaitUntil(ByVal cond As Func(Of Boolean), Optional ByVal seconds As Integer = 20)
-        Dim sw As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
-        Do Until cond()
-            If sw.Elapsed.TotalSeconds > seconds Then Throw New TimeoutException("page " & gPag.ToString() & ": " & vbLf & Screen())
-            Thread.Sleep(100)
-        Loop
-    End Sub
-
-    Public Sub WaitPag(ByVal p As Integer, Optional ByVal seconds As Integer = 20)
-        WaitUntil(Function() gPag = p, seconds)
-        Thread.Sleep(500)
-    End Sub
-
-    Public Sub WaitText(ByVal s As String, Optional ByVal seconds As Integer = 20)
-        WaitUntil(Function() Screen().Contains(s), seconds)
-    End Sub
-
-    ''' <summary>Sets readings or procedure keys of the I/O board's sensor file (name=value).</summary>
-    Public Sub Sensor(ByVal name As String, ByVal value As String)
-        Dim p As String = Host("sensors.txt")
-        Dim lines As New List(Of String)(IO.File.ReadAllLines(p))
-        lines.RemoveAll(Function(l) l.Split("="c)(0).Trim().Equals(name, StringComparison.OrdinalIgnoreCase))
-        lines.Add(name & "=" & value)
-        IO.File.WriteAllLines(p, lines)
-        Thread.Sleep(1200)
-    End Sub
-
-    ''' <summary>Back to standby: Esc until the standby page shows.</summary>
-    Public Sub Home()
-        For i As Integer = 1 To 12
-            If gPag = PAG.STBY Then Exit For
-            Key(Keys.Escape, 1000)
-        Next
-        WaitPag(PAG.STBY, 20)
-    End Sub
-
-    ''' <summary>From standby: Menu, the entries by their place (Down presses), OK on each.</summary>
-    Public Sub Menu(ByVal ParamArray places() As Integer)
-        ' Standby takes the Menu key once its start-up checks are over.
-        For i As Integer = 1 To 10
-            Key(Keys.F7, 1000)
-            If gPag = PAG.MENUMAIN Then Exit For
-        Next
-        WaitPag(PAG.MENUMAIN)
-        For Each n In places
-            For i As Integer = 1 To n
-                Key(Keys.Down, 300)
+    Private Shared Sub Boot()
+        If bootError IsNot Nothing Then Throw bootError
+        Try
+            Root = IO.Path.Combine(IO.Path.GetTempPath(), "station-" & Guid.NewGuid().ToString("N"))
+            For Each d In {"NANDFlash/ac", "SDMemory", "USBDisk", "Server", "Windows"}
+                IO.Directory.CreateDirectory(IO.Path.Combine(Root, d))
             Next
-            Key(Keys.Enter)
+            Dim shipped As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "unit")
+            For Each f In IO.Directory.GetFiles(shipped, "*", IO.SearchOption.AllDirectories)
+                Dim dest = IO.Path.Combine(Root, f.Substring(shipped.Length + 1))
+                IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(dest))
+                IO.File.Copy(f, dest, True)
+            Next
+            ' The phases last no time here; one minute of vacuum or leak test lasts 0.02 s.
+            IO.File.WriteAllText(Host("sensors.txt"),
+                "tank_weight=10" & vbLf & "oil_in=250" & vbLf & "oil_in2=250" & vbLf & "dye=150" & vbLf & "oil_out=50" & vbLf &
+                "tank_pressure=6" & vbLf & "low_pressure=0" & vbLf & "high_pressure=0" & vbLf & "ambient_temperature=22" & vbLf &
+                "vehicle_refrigerant=0.6" & vbLf & "vehicle_oil=12" & vbLf & "leak_mbar=0" & vbLf &
+                "phase_seconds=0" & vbLf & "transfer_seconds=0" & vbLf & "minute_seconds=0.02" & vbLf & "airpurge_seconds=30" & vbLf)
+            Environment.SetEnvironmentVariable("UNIT_ROOT", Root)
+            Environment.CurrentDirectory = Root
+            AddHandler AppDomain.CurrentDomain.ProcessExit, Sub(o, e)
+                                                                Try
+                                                                    If Environment.GetEnvironmentVariable("STATION_KEEP") = "" Then IO.Directory.Delete(Root, True)
+                                                                Catch
+                                                                End Try
+                                                            End Sub
+
+            ' As modMain.main: I/O buffers, messages, settings, library, language, controls, main form.
+            ce_AppAttributi(GetType(frmMain).Assembly, Nothing)
+            Dim build As Integer = -1, version As String = ""
+            gstrRelApp = app_GetProductVersion(build, version)
+            If build > -1 And version <> "" Then gstrRelApp = gstrRelApp & " " & build & "." & version Else gstrRelApp = "Rel. " & modApp.App.strVersion
+            modApp.App.strPath = "\NANDFlash\ac\" ' where the program lies on the unit
+            io_Init()
+            guiIdMsg_Ac_Eu_Value = ce_RegisterWindowMessage("MSG_AC_EU_VALUE")
+            guiIdMsg_Ac_Eu_Keyb = ce_RegisterWindowMessage("MSG_AC_EU_KEYB")
+            guiIdMsg_Ac_Eu_Logic = ce_RegisterWindowMessage("MSG_AC_EU_LOGIC")
+            app_IniSetup()
+            gstrNfIni = modApp.App.strPath & "R1234YFapp.ini"
+            io_InitLibrary(0, gintVerMajor, gintVerMinor)
+            gblnIoOk = True
+            Dim sn(13) As Byte
+            If eepromGetSerialNumber(sn) Then gstrSerialNumber = Text.Encoding.ASCII.GetString(sn, 0, 13).Replace(Chr(0), "")
+            io_Readconfiguration(0)
+            For i = 0 To 12
+                io_SetMemoryAdcVal(gauAdc(i), i)
+            Next
+            For i = 0 To 10
+                io_SetMemoryDatVal(gauDat(i), i)
+            Next
+            For i = 0 To 5
+                io_SetMemoryRefrigerantValues(gauRefrigerantDataValues(i), i)
+            Next
+            prn_Init()
+            io_SetupMainThread(0)
+            app_ReadIniValues()
+            ReadFlags()
+            lng_Init()
+            app_InitCliente()
+            gPagp = PAG.init
+            SetPag(PAG.init)
+            app_CreateCtls()
+            fMain = New frmMain()
+            io_InitThreadIO(0)
+            ' The form's Load (graphics, message window, standby automaton) without showing it.
+            GetType(Form).GetMethod("OnLoad", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fMain, {EventArgs.Empty})
+            ' The pages take keys only for controls that are Visible, which needs a visible form: the form
+            ' counts as shown (Mono's Control.is_visible) without being painted, whose first paint would
+            ' start the boot checks.
+            GetType(Control).GetField("is_visible", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(fMain, True)
+            booted = True
+        Catch ex As Exception
+            bootError = ex
+            Throw
+        End Try
+    End Sub
+
+    ''' <summary>The unit's option flags, read from the library as modMain.main reads them.</summary>
+    Public Shared Sub ReadFlags()
+        Dim v As Single, r As Integer
+        io_GetData(TYPEDATA.SYSTEM, DATVAL.FLAGDYE, v, r) : gblnDyeEnabled = Not (v > 0.1)
+        io_GetData(TYPEDATA.SYSTEM, DATVAL.FLAGOILINJECTION, v, r) : gblnOilInEnable = Not (v > 0.1)
+        io_GetData(TYPEDATA.SYSTEM, DATVAL.FLAGOILOUT, v, r) : gblnOilOutEnable = Not (v > 0.1)
+        io_GetData(TYPEDATA.SYSTEM, DATVAL.FLAGOILIN2, v, r) : gblnOilIn2Enable = Not (v > 0.1)
+        io_GetData(TYPEDATA.SYSTEM, DATVAL.FLAGMANUAL_MODE, v, r) : gblnManualOilDye = v > 0.1
+        io_GetData(TYPEDATA.SYSTEM, DATVAL.FLAGREFRIGERANTTYPE, v, r) : gblnRefrigerantType = v > 0.1
+        io_GetData(TYPEDATA.SYSTEM, DATVAL.FLAGSAEENABLE, v, r) : gblnSAE = v > 0.1
+        io_GetData(TYPEDATA.SYSTEM, DATVAL.FLAGOIL_TYPE, v, r) : gblnOilType = v > 0.1
+        io_GetData(TYPEDATA.SYSTEM, DATVAL.FLAGVINMODULEENABLE, v, r) : gblnVinModuleEnable = v > 0.1
+    End Sub
+
+    ''' <summary>Pumps the station's message loop until done() holds; False after the timeout.</summary>
+    Public Shared Function Wait(ByVal done As Func(Of Boolean), Optional ByVal seconds As Double = 20) As Boolean
+        Dim until = DateTime.Now.AddSeconds(seconds)
+        Do
+            Application.DoEvents()
+            If done() Then Return True
+            Thread.Sleep(10)
+        Loop While DateTime.Now < until
+        Return False
+    End Function
+
+    ''' <summary>Waits for the page; fails the test with where the station stands instead.</summary>
+    Public Shared Sub WaitPage(ByVal p As PAG, Optional ByVal seconds As Double = 20)
+        If Not Wait(Function() gPag = p, seconds) Then
+            Throw New Exception("page " & p.ToString & " not reached; on " & gPag.ToString & " (from " & gPagp.ToString & ") showing " & Shown() &
+                                If(Thrown.Count > 0, vbLf & Thrown(Thrown.Count - 1).ToString, ""))
+        End If
+    End Sub
+
+    ''' <summary>A key of the unit's keypad, pressed and released on the main form.</summary>
+    Public Shared Sub Press(ByVal key As Keys)
+        Dim a As New KeyEventArgs(key)
+        GetType(Control).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fMain, {a})
+        GetType(Control).GetMethod("OnKeyUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fMain, {a})
+        Wait(Function() False, 0.3)
+    End Sub
+
+    ''' <summary>Back in standby, ready for the keys: as after a finished service.</summary>
+    Public Shared Sub Standby()
+        io_GoProcedure(IOPROC.IDLE, 0)
+        gblnAbortUser = False
+        gblnAbortProc = False
+        app_StartPag(gPag, -1, PAG.STBY)
+        WaitPage(PAG.STBY)
+        Wait(Function() False, 1.5)
+    End Sub
+
+    ''' <summary>A key of sensors.txt (the vehicle, the tank, the phases' times).</summary>
+    Public Shared Sub Sensor(ByVal key As String, ByVal value As String)
+        Dim p = Host("sensors.txt")
+        Dim lines As New List(Of String)(IO.File.ReadAllLines(p))
+        lines.RemoveAll(Function(l) l.StartsWith(key & "="))
+        lines.Add(key & "=" & value)
+        IO.File.WriteAllLines(p, lines)
+    End Sub
+
+    Public Shared Function SensorValue(ByVal key As String) As Double
+        For Each l In IO.File.ReadAllLines(Host("sensors.txt"))
+            If l.StartsWith(key & "=") Then Return Double.Parse(l.Substring(key.Length + 1).Split("#"c)(0).Trim(), Globalization.CultureInfo.InvariantCulture)
         Next
-    End Sub
+        Return Double.NaN
+    End Function
 
-    ''' <summary>Settings › Service with its password.</summary>
-    Public Sub ServiceMenu()
-        Home()
-        Menu(0, 0)
-        Type("SRV_PASS")
-        Key(Keys.Enter)
-        WaitPag(PAG.MENUSERVICE)
-    End Sub
+    ''' <summary>The text of the page's controls (gCtl), to find what the page shows.</summary>
+    Public Shared Function Shown() As String
+        Dim sb As New Text.StringBuilder
+        If gCtl.Ctl IsNot Nothing Then
+            For Each c In gCtl.Ctl
+                If c.ctl IsNot Nothing AndAlso c.ctl.Visible Then sb.Append(c.ctl.Text).Append("|")
+            Next
+        End If
+        Return sb.ToString
+    End Function
 
-    ''' <summary>Service › Production with its password.</summary>
-    Public Sub ProductionMenu()
-        ServiceMenu()
-        Key(Keys.Enter)
-        Type("PRD_PASS")
-        Key(Keys.Enter)
-        WaitPag(PAG.MENUPRODUCTION)
-    End Sub
+    Public Shared Function LastReportRow() As String
+        Dim p = Host("NANDFlash/ac/R1234YFreports.csv")
+        If Not IO.File.Exists(p) Then Return ""
+        Dim lines = IO.File.ReadAllLines(p)
+        Return If(lines.Length = 0, "", lines(lines.Length - 1))
+    End Function
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-    End Sub
-End Class
+    Public Shared Function ReportRows() As Integer
+        Dim p = Host("NANDFlash/ac/R1234YFreports.csv")
+        Return If(IO.File.Exists(p), IO.File.ReadAllLines(p).Length, 0)
+    End Function
 
-<CollectionDefinition("Station")>
-Public Class StationCollection
-    Implements ICollectionFixture(Of Station)
+    Public Shared Function Printed() As String
+        Dim p = Host("printer.txt")
+        Return If(IO.File.Exists(p), IO.File.ReadAllText(p), "")
+    End Function
 End Class
