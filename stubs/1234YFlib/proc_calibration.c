@@ -11,7 +11,7 @@
  *   OK starts again (PROCEDURESTART), Esc ends with PROCEDURECOMPLETE (PCID.ABORT).
  * - IOPROC.TARATURETEMPERATURA, param = ADCVAL T1_AMBIENT or T3_BOMBOLA: the probe's reading goes to
  *   gauDat(0) each second (DATVALUECHANGED) until the operator enters the reference temperature; more than
- *   10 degrees from the reading is refused (_ERROR, PROCEDURECOMPLETE PCID.ABORT); else FASE_START 6 asks
+ *   10 degrees from the reading is refused (_ERROR, then PROCEDURECOMPLETE PCID.ABORT); else FASE_START 6 asks
  *   to confirm: OK writes the offset (gain 0.01 a count) and completes (PCID.OK), Esc aborts.
  * - IOPROC.TARATUREVELOCI (autozero of the four small scales): the operator's OK zeroes oil in, oil in 2,
  *   drained oil and dye at their present counts (PCID.OK); Esc aborts (PCID.ABORT).
@@ -130,8 +130,7 @@ static int te_check(yf_step *c) {
     yf_reading r = reading(c->param);
     if (!r.valid || !adc_name(c->param) || fabsf(te.ref - r.value) > 10.0f) {
         yf_step_logic(IOMSG_ERROR, 0);
-        yf_step_logic(IOMSG_PROCEDURECOMPLETE, PCID_ABORT);
-        return DONE;
+        return 2; /* the page shows the refusal (2 s), then the end */
     }
     te.offset = te.ref - 0.01f * (float)r.raw;
     yf_step_logic(IOMSG_FASE_START, 6);
@@ -147,7 +146,7 @@ static int te_confirm(yf_step *c) {
 }
 
 const step yf_s_cal_temperature[] = {START, CALL(te_reference), {OP_WAIT_MS, REPLY_MS}, CALL(te_check),
-                                     CALL(te_confirm)};
+                                     CALL(te_confirm), {OP_WAIT_MS, 2500}, COMPLETE(PCID_ABORT), {OP_IDLE}};
 
 /* ---- autozero of the small scales ---- */
 static int az_user;
