@@ -93,14 +93,6 @@ Partial Public Class frmMain
 
             fmsgWin = New fmsgWindow(Me)
 
-            ' Mono: the message box panel gets its window during boot (CreateGraphics in app_MsgBox),
-            ' before this form has one, and Mono leaves such a window outside the form; taken off and put
-            ' back, it is placed on the form and shows.
-            If pnlMsgBox.IsHandleCreated Then
-                Me.Controls.Remove(pnlMsgBox)
-                Me.Controls.Add(pnlMsgBox)
-            End If
-
             wMain.wStby_Automa(1, -1, -1)
 		End If
 
@@ -199,16 +191,9 @@ Partial Public Class frmMain
         ' Mono leaves the keyboard on a control taken off the form (CE gives it back to the form).
         If e.Control.ContainsFocus Then Me.Focus()
     End Sub
-<<<<<<< HEAD
-    ' The arrow keys reach KeyDown (the focused control's and, by the key preview, this form's), as on
-    ' the unit; the desktop framework would spend them on moving the focus.
-    Protected Overrides Function ProcessDialogKey(ByVal keyData As Keys) As Boolean
-        If keyData = Keys.Left Or keyData = Keys.Right Or keyData = Keys.Up Or keyData = Keys.Down Then Return False
-=======
     Protected Overrides Function ProcessDialogKey(ByVal keyData As Keys) As Boolean
         ' The keypad's arrows reach the pages as keys (as on CE); Mono would move the focus with them instead.
         If (keyData And Keys.KeyCode) >= Keys.Left And (keyData And Keys.KeyCode) <= Keys.Down Then Return False
->>>>>>> procB
         Return MyBase.ProcessDialogKey(keyData)
     End Function
     Private Sub frmMain_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyUp
