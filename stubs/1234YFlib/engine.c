@@ -46,6 +46,8 @@ static const step *script_for(int proc, int param) {
     case IOPROC_TARATURE: return yf_s_cal_scale;
     case IOPROC_TARATURETEMPERATURA: return yf_s_cal_temperature;
     case IOPROC_TARATUREVELOCI: return yf_s_cal_autozero;
+    case IOPROC_CAL_UL: return yf_s_cal_ul;
+    case IOPROC_SETTANK_TARE: return yf_s_settank_tare;
     default: return s_generic;
     }
 }

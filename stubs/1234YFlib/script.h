@@ -57,7 +57,7 @@ float yf_step_key(const char *key, float def);
 /* A value the program handed over with eac_SetValue(quale) since it was last taken: 1 and the value. */
 int yf_step_take_value(int quale, float *v);
 extern const step yf_s_install[];
-extern const step yf_s_cal_scale[], yf_s_cal_temperature[], yf_s_cal_autozero[];
+extern const step yf_s_cal_scale[], yf_s_cal_temperature[], yf_s_cal_autozero[], yf_s_cal_ul[], yf_s_settank_tare[];
 extern const step yf_s_tankrefill[];
 extern const step yf_s_introcheck[];
 extern const step yf_s_hoseflush[];

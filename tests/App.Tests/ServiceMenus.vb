@@ -18,6 +18,13 @@ Friend Module ServiceMenus
     Public Sub Pick(ByVal ParamArray places() As Integer)
         For Each n In places
             Station.Wait(Function() False, 0.5)
+            ' A menu may open on the screen and entry it showed last: first screen, first entry.
+            For i As Integer = 1 To 4
+                Station.Press(Keys.Left)
+            Next
+            For i As Integer = 1 To 5
+                Station.Press(Keys.Up)
+            Next
             For i As Integer = 1 To n \ 6
                 Station.Press(Keys.Right)
             Next
