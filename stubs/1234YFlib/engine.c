@@ -43,6 +43,11 @@ static const step *script_for(int proc, int param) {
     case IOPROC_AUTOMATIC: return yf_s_automatic;
     case IOPROC_CHARGE: return yf_s_charge;
     case IOPROC_FLUSH: return yf_s_flush;
+    case IOPROC_TARATURE: return yf_s_cal_scale;
+    case IOPROC_TARATURETEMPERATURA: return yf_s_cal_temperature;
+    case IOPROC_TARATUREVELOCI: return yf_s_cal_autozero;
+    case IOPROC_CAL_UL: return yf_s_cal_ul;
+    case IOPROC_SETTANK_TARE: return yf_s_settank_tare;
     default: return s_generic;
     }
 }
@@ -64,6 +69,8 @@ static long long go_until;   /* the procedure asked for starts at this time (ms)
 static int user_answer = -1; /* AD_USER value not yet taken */
 static int force_adc;        /* post every channel at the next pass */
 static int asked;            /* an OP_ASK question is out */
+static float to_dll[IOTODLL_last]; /* other values the program handed over (eac_SetValue), not yet taken */
+static int to_dll_new[IOTODLL_last];
 static int step_first = 1;   /* the current step has not run yet (OP_CALL) */
 
 static long long now_ms(void) {
@@ -150,6 +157,15 @@ static int step_n, step_max;
 
 void yf_step_logic(int msg, intptr_t lp) { if (step_n < step_max) step_out[step_n++] = (pending){1, msg, lp}; }
 void yf_step_value(int msg, intptr_t lp) { if (step_n < step_max) step_out[step_n++] = (pending){0, msg, lp}; }
+
+/* A value the program handed over with eac_SetValue(quale) (AD_FLOATVALUE1 ...) since it was last taken: 1
+ * and the value. */
+int yf_step_take_value(int quale, float *v) {
+    if (quale <= 0 || quale >= IOTODLL_last || !to_dll_new[quale]) return 0;
+    to_dll_new[quale] = 0;
+    if (v) *v = to_dll[quale];
+    return 1;
+}
 
 /* The operator's answer (1 OK, 2 Esc, 3 the recovery page's vacuum button), taken; -1 while there is none. */
 int yf_step_answer(void) {
@@ -338,6 +354,7 @@ int yf_engine_go(int p, int param) {
     user_answer = -1;
     asked = 0;
     step_first = 1;
+    memset(to_dll_new, 0, sizeof to_dll_new);
     /* Not on IDLE: a page that leaves goes IDLE, and a burst of readings then reaches the sequencer
      * (ww*_Automa) that picks the next page, which runs again on each message it gets. */
     force_adc = p != IOPROC_IDLE;
@@ -352,6 +369,17 @@ int yf_engine_go(int p, int param) {
 void yf_engine_user(int value) {
     pthread_mutex_lock(&yf_lock);
     user_answer = value;
+    pthread_cond_broadcast(&wake);
+    pthread_mutex_unlock(&yf_lock);
+}
+
+/* A value the program hands to the board (eac_SetValue): AD_USER is the operator's answer. */
+void yf_engine_value(int quale, float value) {
+    if (quale == IOTODLL_AD_USER) { yf_engine_user((int)value); return; }
+    if (quale <= 0 || quale >= IOTODLL_last) return;
+    pthread_mutex_lock(&yf_lock);
+    to_dll[quale] = value;
+    to_dll_new[quale] = 1;
     pthread_cond_broadcast(&wake);
     pthread_mutex_unlock(&yf_lock);
 }
