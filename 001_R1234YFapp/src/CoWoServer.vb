@@ -993,7 +993,7 @@ Public Class CoWoServer
             fs.Read(data, 0, CInt(fs.Length))
             fs.Close()
             If extension.Equals(".xml") Then
-                json2send += System.Convert.ToString(data)
+                json2send += System.Text.Encoding.UTF8.GetString(data).TrimEnd(ChrW(0)).Replace("\", "\\").Replace("""", "\""").Replace(vbCr, "\r").Replace(vbLf, "\n")
             Else
                 json2send += System.Convert.ToBase64String(data)
             End If

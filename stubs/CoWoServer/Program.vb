@@ -21,8 +21,8 @@ Module Program
         Next
         Dim server As New WorkshopServer(port, data, store)
         AddHandler server.Logged, Sub(line) Console.WriteLine(line)
-        If unit IsNot Nothing Then server.TrustIn(IO.Path.Combine(unit, ".ce", "registry", "home", ".config"))
         server.Start()
+        If unit IsNot Nothing Then server.TrustIn(IO.Path.Combine(unit, ".ce", "registry", "home", ".config"))
         Console.WriteLine("CoWo workshop server on https://127.0.0.1:" & port & "/rest/ (data " & data & ", store " & IO.Path.GetFullPath(store) & ")")
         Dim done As New Threading.ManualResetEvent(False)
         AddHandler Console.CancelKeyPress, Sub(s, e)

@@ -15,7 +15,7 @@ Public Class WorkshopServer
     Private ReadOnly m_port As Integer
     Private ReadOnly m_store As String
     Private ReadOnly m_data As JObject
-    Private ReadOnly m_listener As New HttpListener()
+    Private m_listener As HttpListener
     Private m_thread As Thread
 
     ''' <summary>PEM file of the certificate made at start.</summary>
@@ -30,12 +30,28 @@ Public Class WorkshopServer
         Directory.CreateDirectory(m_store)
         m_data = JObject.Parse(File.ReadAllText(dataFile))
         CertificateFile = Path.Combine(m_store, "cowo-cert.pem")
-        MakeCertificate()
-        m_listener.Prefixes.Add("https://127.0.0.1:" & port & "/")
     End Sub
 
+    ''' <summary>
+    ''' Makes the certificate and listens. Mono's listener cannot use some keys (it then drops every
+    ''' TLS handshake), so a first handshake tries the key and a new one is made when it fails.
+    ''' </summary>
     Public Sub Start()
-        m_listener.Start()
+        For attempt As Integer = 1 To 5
+            MakeCertificate()
+            m_listener = New HttpListener()
+            m_listener.Prefixes.Add("https://127.0.0.1:" & m_port & "/")
+            m_listener.Start()
+            Try
+                Using c As New Sockets.TcpClient("127.0.0.1", m_port), ssl As New Security.SslStream(c.GetStream(), False, Function(s, cert, chain, errors) True)
+                    ssl.AuthenticateAsClient("127.0.0.1")
+                End Using
+                Exit For
+            Catch ex As IOException
+                m_listener.Close()
+                If attempt = 5 Then Throw
+            End Try
+        Next
         m_thread = New Thread(AddressOf Serve)
         m_thread.IsBackground = True
         m_thread.Start()
@@ -46,8 +62,8 @@ Public Class WorkshopServer
     End Sub
 
     ''' <summary>
-    ''' Makes the station trust this server's certificate: puts it in the trusted roots of the
-    ''' Mono configuration folder given (the station's $HOME/.config), named by its subject hash.
+    ''' Makes the station trust this server's certificate (made by Start): puts it in the trusted
+    ''' roots of the Mono configuration folder given (the station's $HOME/.config), by its subject hash.
     ''' </summary>
     Public Sub TrustIn(ByVal configHome As String)
         Dim dir As String = Path.Combine(configHome, ".mono", "new-certs", "Trust")

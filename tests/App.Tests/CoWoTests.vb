@@ -13,8 +13,8 @@ Public Class CoWoTests
         port = CType(l.LocalEndpoint, IPEndPoint).Port
         l.Stop()
         Dim s As New CoWoWorkshopServer.WorkshopServer(port, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "workshop.json"), u.Host("cowo"))
-        s.TrustIn(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData))
         s.Start()
+        s.TrustIn(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData))
         Return s
     End Function
 
@@ -28,6 +28,8 @@ Public Class CoWoTests
             Try
                 Dim cowo As New CoWoServer("https", "127.0.0.1", port, "cowo", "password")
                 Assert.True(cowo.RegisterTaskTypes(), cowo.GetErrorMessage())
+                ggarageData = cowo.GetWorkshopData()
+                Assert.Equal("Officina Rossi S.r.l.", ggarageData.company)
                 Dim tasks As List(Of CoWoTask) = cowo.GetAvailableAcTask()
                 Assert.Equal(1, tasks.Count)
                 Dim task As CoWoTask = tasks(0)
@@ -38,6 +40,7 @@ Public Class CoWoTests
                 Assert.Equal("ACTIVE", started.state)
 
                 ' The procedure's end writes the result file; the report is made with PDFsharp.
+                app_IniSetup()
                 gastrCliente(3) = task.vehicle.licensePlate
                 app_IXTEVIOObject_WriteResultDataFile(PAG.CARICA)
                 Dim report As New CoWoReport()
@@ -73,11 +76,13 @@ Public Class CoWoTests
             Dim port As Integer
             Dim server = StartServer(u, port)
             Try
+                ' The unit comes with COWO.cfg holding empty settings.
+                File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "COWO.cfg"), u.Host("NANDFlash/ac/COWO.cfg"))
                 app_SaveCoWoSettings(New String() {"127.0.0.1", port.ToString(), "cowo", "wrong", ""})
                 gstrCoWoConfig = New String(4) {}
                 app_LoadCoWoSettings()
                 Assert.Equal(port.ToString(), gstrCoWoConfig(1))
-                Assert.Contains("TCPPort=" & port, File.ReadAllText(u.Host("NANDFlash/ac/COWO.cfg")))
+                Assert.Contains("TCPPort = " & port, File.ReadAllText(u.Host("NANDFlash/ac/COWO.cfg")))
                 Dim cowo As New CoWoServer("https", gstrCoWoConfig(0), CInt(gstrCoWoConfig(1)), gstrCoWoConfig(2), gstrCoWoConfig(3))
                 Assert.False(cowo.RegisterTaskTypes())
                 Assert.Contains("401", cowo.GetErrorMessage())
