@@ -2,7 +2,7 @@
  * One native thread, started by eac_InitThreadIO and driven by eac_PilotaThread, does what the board does
  * for the app while it runs: every 500 ms it takes the sensor readings (sensors.c), writes the changed ones
  * into the app's ADC array (UDT_IOVAL a = counts, s = value) and posts MSG_AC_EU_VALUE
- * (IOMSG.ADCVALUECHANGED, channel); every second it posts MSG_AC_EU_VALUE (IOMSG.ORARIO1SEC). It also steps
+ * (IOMSG.ADCVALUECHANGED, channel); every second, while a procedure runs (not IDLE), it posts MSG_AC_EU_VALUE (IOMSG.ORARIO1SEC). It also steps
  * the procedure that eac_GoProcedure started: a procedure is a short script of steps (post a message,
  * wait, wait for the operator's answer through eac_SetValue(AD_USER), ...), see the scripts below.
  * The thread never calls into the program: it only posts messages (stub_PostSelf of the coredll stand-in)
@@ -14,6 +14,7 @@
 #define TICK_MS 100
 #define ADC_MS 500
 #define CLOCK_MS 1000
+#define GO_DELAY_MS 500
 
 
 #include "script.h"
@@ -48,6 +49,7 @@ static int pc;               /* current step */
 static long long step_until; /* ms deadline of a waiting step */
 static int warn_index;       /* next entry of the OP_WARNINGS list */
 static int count_left = -1;  /* seconds left of an OP_COUNTDOWN */
+static long long go_until;   /* the procedure asked for starts at this time (ms) */
 static int user_answer = -1; /* AD_USER value not yet taken */
 static int force_adc;        /* post every channel at the next pass */
 
@@ -208,9 +210,14 @@ static void *board_thread(void *arg) {
         if (quit) break;
         if (!running) continue;
         pending p[16];
-        int n = script_pass(p, 16), force = force_adc;
         long long t = now_ms();
-        force_adc = 0;
+        /* A procedure just asked for starts after GO_DELAY_MS, as the board takes a moment: its messages
+         * then reach the page once it is laid out, not while it still clears the old one (a page that
+         * asks for its procedure first would run again on each message it gets meanwhile). */
+        int held = t < go_until;
+        int n = held ? 0 : script_pass(p, 16), force = held ? 0 : force_adc;
+        if (!held) force_adc = 0;
+        int ticking = proc != IOPROC_IDLE; /* the 1 s clock belongs to a running procedure */
         pthread_mutex_unlock(&yf_lock);
         /* After a new procedure the readings go first: a page that has just opened drops its first few
          * messages (app_LanciaAutoma, gblnOnChangePag), and they must not be the procedure's. */
@@ -219,7 +226,7 @@ static void *board_thread(void *arg) {
             if (p[i].logic) yf_post_logic(p[i].msg, p[i].lp);
             else yf_post_value(p[i].msg, p[i].lp);
         }
-        if (t >= next_clock) { yf_post_value(IOMSG_ORARIO1SEC, 0); next_clock += CLOCK_MS; if (next_clock < t) next_clock = t + CLOCK_MS; }
+        if (t >= next_clock) { if (ticking) yf_post_value(IOMSG_ORARIO1SEC, 0); next_clock += CLOCK_MS; if (next_clock < t) next_clock = t + CLOCK_MS; }
         pthread_mutex_lock(&yf_lock);
     }
     pthread_mutex_unlock(&yf_lock);
@@ -272,6 +279,7 @@ int yf_engine_go(int p, int param) {
     /* Not on IDLE: a page that leaves goes IDLE, and a burst of readings then reaches the sequencer
      * (ww*_Automa) that picks the next page, which runs again on each message it gets. */
     force_adc = p != IOPROC_IDLE;
+    go_until = now_ms() + GO_DELAY_MS;
     snprintf(yf_phase_text, sizeof yf_phase_text, "procedure %d (%d)", p, param);
     pthread_cond_broadcast(&wake);
     pthread_mutex_unlock(&yf_lock);
