@@ -2,8 +2,7 @@
  * Preloaded (LD_PRELOAD) into the programs, it maps the unit's paths onto one folder, the unit's root
  * (environment UNIT_ROOT): "\NANDFlash\ac\x" and root-relative "NANDFlash\ac\x" become
  * <root>/NANDFlash/ac/x; names are matched without regard to case, as on CE. Paths without a
- * backslash outside the root are left alone, so the rest of the system is untouched, but for the unit's
- * top folders written with slashes ("/Server/x", as Mono's process start passes \Server\x on).
+ * backslash outside the root are left alone, so the rest of the system is untouched.
  * The unit's clock is this machine's clock plus an offset kept in <root>/.ce/clock (seconds), which the
  * coredll stand-in's SetLocalTime writes: the machine's own clock is never set.
  * Without UNIT_ROOT the library does nothing. */
@@ -91,17 +90,6 @@ static void fold_case(char *p) {
     }
 }
 
-/* "/Server/x": a unit path whose backslashes Mono's process start turned round (\Server\x; the last one
- * stays, as in "/Server\"). */
-static int unit_folder(const char *path) {
-    static const char *top[] = {"NANDFlash", "SDMemory", "USBDisk", "Server", "Windows"};
-    for (size_t i = 0; path[0] == '/' && i < sizeof top / sizeof top[0]; i++) {
-        size_t n = strlen(top[i]);
-        if (strncasecmp(path + 1, top[i], n) == 0 && (path[n + 1] == '/' || !path[n + 1])) return 1;
-    }
-    return 0;
-}
-
 /* Returns the mapped path in buf, or the path itself when it is not the unit's. */
 static const char *map(const char *path, char *buf) {
     unitfs_root();
@@ -120,14 +108,9 @@ static const char *map(const char *path, char *buf) {
         size_t n = rooted ? snprintf(buf, PATH_MAX, "%s/%s", root, start) : snprintf(buf, PATH_MAX, "%s", path);
         if (n >= PATH_MAX) return path;
         for (char *c = buf; *c; c++) if (*c == '\\') *c = '/';
-        if (!rooted && unit_folder(buf) && strlen(buf) + rootlen < PATH_MAX) {
-            memmove(buf + rootlen, buf, strlen(buf) + 1);
-            memcpy(buf, root, rootlen);
-        } else if (!rooted && strncmp(buf, root, rootlen) != 0) return buf;
+        if (!rooted && strncmp(buf, root, rootlen) != 0) return buf;
     } else if (strncmp(path, root, rootlen) == 0 && (path[rootlen] == '/' || !path[rootlen])) {
         snprintf(buf, PATH_MAX, "%s", path);
-    } else if (unit_folder(path)) {
-        snprintf(buf, PATH_MAX, "%s%s", root, path);
     } else {
         return path;
     }
