@@ -1088,8 +1088,10 @@ Module modIo
         FASE_STOP = 12
         EXITPAG_SCAN
         SCANCHANGED
-        MARPOSS_START
-        MARPOSS_STOP
+        ' Asanet messages sent by the server program (MSG_AC_EU_LOGIC): the client took the order
+        ' (SELECT_ITEM_OK), the order list is written (SERVICES).
+        MARPOSS_START = 92
+        MARPOSS_STOP = 93
         ' Job starts sent by the server program (MSG_AC_EU_LOGIC).
         DXPSERVICE = 95     ' automatic
         DXPRECOVERY = 96

@@ -52,7 +52,7 @@ Module modCe
 
     Private Declare Function LocalAlloc Lib "coredll.dll" Alias "LocalAlloc" (ByVal uFlags As Int32, ByVal uBytes As Int32) As IntPtr
     Private Declare Function LocalFree Lib "coredll.dll" Alias "LocalFree" (ByVal hMem As IntPtr) As IntPtr
-    Private Declare Function FindWindow Lib "coredll.dll" Alias "FindWindow" (ByVal className As String, ByVal windowName As String) As IntPtr
+    Private Declare Function FindWindow Lib "coredll.dll" Alias "FindWindow" (ByVal className As IntPtr, ByVal windowName As String) As IntPtr
     Private Declare Function SetForegroundWindow Lib "coredll.dll" Alias "SetForegroundWindow" (ByVal hWnd As IntPtr) As Boolean
     Private Declare Function SendMessage Lib "coredll.dll" Alias "SendMessage" (ByVal hWnd As IntPtr, ByVal Msg As Int32, ByVal wParam As IntPtr, ByRef lParam As COPYDATASTRUCT) As Boolean
     Private Const WM_COPYDATA = 74
