@@ -77,7 +77,7 @@ Public Class CoWoTests
             Dim server = StartServer(u, port)
             Try
                 ' The unit comes with COWO.cfg holding empty settings.
-                File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "COWO.cfg"), u.Host("NANDFlash/ac/COWO.cfg"))
+                File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "unit", "NANDFlash", "ac", "COWO.cfg"), u.Host("NANDFlash/ac/COWO.cfg"))
                 app_SaveCoWoSettings(New String() {"127.0.0.1", port.ToString(), "cowo", "wrong", ""})
                 gstrCoWoConfig = New String(4) {}
                 app_LoadCoWoSettings()
