@@ -250,7 +250,7 @@ Public Class WorkshopServer
         End Select
 
         If result Is Nothing And status <> 204 Then Return 404
-        If m <> "GET" Then Save()
+        If m <> "GET" Or req.QueryString("action") IsNot Nothing Then Save()
         If result IsNot Nothing Then body = result.ToString()
         Return status
     End Function

@@ -1,38 +1,60 @@
-' N03: an Asanet order run on the station. The order chosen on the Asanet page (uAsanet.AsanetRunningService,
-' filled from a row of AsanetServices.txt) gets its result file \NANDFlash\AC\<order>_<pos>_<Y/N>_AsanetResult.xml
-' when its procedure ends, and the order's STOP mark is removed, as the result page (wEsiti) does.
+' N03: an Asanet service order, from the main menu's Asanetwork entry. The page asks the server program for
+' the order list (ASANETLIST_REQUEST); the server writes the client's list to AsanetServices.txt and says so
+' (MSG_AC_EU_LOGIC 93); the operator starts the new order (<order>/<pos>;START), the client takes it (92)
+' and the recovery runs for its vehicle. Its end writes \NANDFlash\AC\<order>_<pos>_Y_AsanetResult.xml and
+' removes the order's STOP mark.
 Imports System.IO
+Imports System.Windows.Forms
 Imports R1234YFapp
 
 Public Class AsanetTests
 
+    Private Const ROWS As String =
+        "AB123CD;Fiat;Panda;312;0000;000;12000;ZFA31200000123456;4711;2;New;Herr;Max;Muster;Hauptstr. 1;Berlin;10115;030123;01.02.2024" & vbCrLf &
+        "XY987ZZ;VW;Golf;1K;0603;AAB;80000;WVWZZZ1KZAW000001;4712;1;Active;Frau;Eva;Schmidt;Ring 2;Koeln;50667;0221456;02.02.2024" & vbCrLf
+
     <Fact>
-    Public Sub OrderResultWrittenAndStopMarkRemoved()
-        Using u As New Unit()
-            app_IniSetup()
-            ' The row AB123CD;Fiat;Panda;312;0000;000;12000;ZFA31200000123456;4711;2;New;Herr;Max;Muster;
-            ' Hauptstr. 1;Berlin;10115;030123;01.02.2024 as the page keeps it.
-            With uAsanet.AsanetRunningService
-                .ordine = "4711/2"
-                .targa = "AB123CD"
-                .marca = "Fiat" & vbLf & "Panda"
-                .km = "12000"
-                .other_data = "Herr;Max;Muster;Hauptstr. 1;Berlin;10115;030123;ZFA31200000123456;312;0000;000"
-                .ora_inizio_test = "01.02.2024 10:00"
-                .ora_fine_test = "01.02.2024 10:30"
-            End With
-            gastrCliente(0) = "Max Muster" : gastrCliente(1) = "Fiat" : gastrCliente(2) = "Panda" : gastrCliente(3) = "AB123CD" : gastrCliente(4) = "12000"
-            File.WriteAllText(u.Host("NANDFlash/ac/4711_2.STOP"), "")
-
-            app_ASANETObject_WriteResultDataFile(PAG.RECUPERO)
-            app_removeSTOPFile()
-
-            Dim xml As String = File.ReadAllText(u.Host("NANDFlash/ac/4711_2_Y_AsanetResult.xml"))
-            Assert.Contains("AB123CD", xml)
-            Assert.Contains("ZFA31200000123456", xml)
-            Assert.Contains("RECOVERY", xml)
-            Assert.False(File.Exists(u.Host("NANDFlash/ac/4711_2.STOP")))
-        End Using
+    Public Sub OrderListShownAndOrderRunToItsResult()
+        Station.Run(Sub()
+                        Station.Standby()
+                        ServerSide.Start()
+                        ServerSide.Answer("ASANETLIST_REQUEST", Sub()
+                                                                    File.WriteAllText(Station.Host("NANDFlash/ac/AsanetServices.txt"), ROWS)
+                                                                    ServerSide.PostLogic(93)
+                                                                End Sub)
+                        ServerSide.Answer("4711/2;START", Sub()
+                                                              File.WriteAllText(Station.Host("NANDFlash/ac/4711_2.STOP"), "")
+                                                              ServerSide.PostLogic(92)
+                                                          End Sub)
+                        Station.Sensor("vehicle_refrigerant", "0.45")
+                        Station.Sensor("vehicle_oil", "15")
+                        Station.Sensor("airpurge_seconds", "4")
+                        gblnAsanetwork = True
+                        Station.Press(Keys.F7)
+                        Station.WaitPage(PAG.MENUMAIN)
+                        Station.Press(Keys.D5)
+                        Station.WaitPage(PAG.ASANET)
+                        Assert.True(Station.Wait(Function() gCtl.Ctl(2).ctl.Visible), "order list")
+                        Station.Press(Keys.Enter)
+                        Assert.True(ServerSide.Received("4711/2;START"))
+                        Station.Press(Keys.Enter)
+                        Station.WaitPage(PAG.MENURRR)
+                        Station.Press(Keys.D1)
+                        Station.WaitPage(PAG.IUP)
+                        Assert.Contains("AB123CD", Station.Shown())
+                        Station.Wait(Function() False, 3.5)
+                        Station.Press(Keys.Enter)
+                        Station.WaitPage(PAG.ESI, 30)
+                        Dim xml As String = File.ReadAllText(Station.Host("NANDFlash/ac/4711_2_Y_AsanetResult.xml"))
+                        Assert.Contains("ZFA31200000123456", xml)
+                        Assert.False(File.Exists(Station.Host("NANDFlash/ac/4711_2.STOP")))
+                        Station.Press(Keys.Enter)
+                        Station.WaitPage(PAG.ASANET, 20)
+                        Station.Wait(Function() gCtl.Ctl(1).ctl.Visible)
+                        Station.Press(Keys.Escape)
+                        Station.WaitPage(PAG.MENUMAIN)
+                        gblnAsanetwork = False
+                    End Sub)
     End Sub
 
 End Class

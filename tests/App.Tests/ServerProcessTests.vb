@@ -6,16 +6,16 @@ Public Class ServerProcessTests
 
     <Fact>
     Public Sub StatusRequestIsAnswered()
-        Using u As New Unit()
-            ServerSide.Start()
-            gblnAsanetProcedure = False
-            ServerSide.PostLogic(91)
-            Assert.True(ServerSide.Received("ASANET_NOT_RUNNING"))
-            gblnAsanetProcedure = True
-            ServerSide.PostLogic(91)
-            Assert.True(ServerSide.Received("ASANET_RUNNING"))
-            gblnAsanetProcedure = False
-        End Using
+        Station.Run(Sub()
+                        Station.Standby()
+                        ServerSide.Start()
+                        ServerSide.PostLogic(91)
+                        Assert.True(ServerSide.Received("ASANET_NOT_RUNNING"))
+                        gblnAsanetProcedure = True
+                        ServerSide.PostLogic(91)
+                        Assert.True(ServerSide.Received("ASANET_RUNNING"))
+                        gblnAsanetProcedure = False
+                    End Sub)
     End Sub
 
 End Class

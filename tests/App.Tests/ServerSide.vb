@@ -1,13 +1,12 @@
 Imports System.Runtime.InteropServices
-Imports System.Threading
 Imports R1234YFapp
 
 ''' <summary>
-''' The station application's message window (001 fmsgWindow, as frmMain holds it) on a UI thread of its own,
-''' beside the window of the server program (002) played by the test: it keeps the events 001 sends to it
-''' (ce_SendEventData: WM_COPYDATA to "SubClass Server 1234YF") and posts the server's MSG_AC_EU_LOGIC
-''' messages (HWND_BROADCAST, as 002's app_SendEventToApp). One pair for the test run, as the programs keep
-''' their windows while they run.
+''' The server program (002) as the station's pages meet it, played by the test beside the station (Station):
+''' its window "SubClass Server 1234YF" keeps the events the station sends (ce_SendEventData, WM_COPYDATA) and
+''' answers some of them as the server does for its clients (Answer), with the server's MSG_AC_EU_LOGIC
+''' messages (HWND_BROADCAST, as 002's app_SendEventToApp). Made on the station's thread, whose message loop
+''' serves it; Start only forgets the events and answers of an earlier test.
 ''' </summary>
 Friend Class ServerSide
     Inherits Microsoft.WindowsCE.Forms.MessageWindow
@@ -17,31 +16,21 @@ Friend Class ServerSide
 
     Private Const WM_COPYDATA As Integer = 74
     Private Shared ReadOnly events As New List(Of String)
-    Private Shared started As ServerSide
-    Private Shared station As fmsgWindow
+    Private Shared ReadOnly answers As New Dictionary(Of String, Action)
+    Private Shared window As ServerSide
 
-    ''' <summary>Starts the two windows once; later calls only forget the events seen so far.</summary>
     Public Shared Sub Start()
-        SyncLock events
-            events.Clear()
-        End SyncLock
-        If started IsNot Nothing Then Exit Sub
-        ' As modMain does at start.
-        guiIdMsg_Ac_Eu_Value = ce_RegisterWindowMessage("MSG_AC_EU_VALUE")
-        guiIdMsg_Ac_Eu_Keyb = ce_RegisterWindowMessage("MSG_AC_EU_KEYB")
-        guiIdMsg_Ac_Eu_Logic = ce_RegisterWindowMessage("MSG_AC_EU_LOGIC")
-        Dim ready As New ManualResetEvent(False)
-        Dim ui As New Thread(Sub()
-                                 started = New ServerSide()
-                                 started.Text = "SubClass Server 1234YF"
-                                 station = New fmsgWindow(Nothing)
-                                 ready.Set()
-                                 System.Windows.Forms.Application.Run()
-                             End Sub)
-        ui.IsBackground = True
-        ui.SetApartmentState(ApartmentState.STA)
-        ui.Start()
-        ready.WaitOne()
+        events.Clear()
+        answers.Clear()
+        If window Is Nothing Then
+            window = New ServerSide()
+            window.Text = "SubClass Server 1234YF"
+        End If
+    End Sub
+
+    ''' <summary>What the server does when the station sends this event.</summary>
+    Public Shared Sub Answer(ByVal ev As String, ByVal action As Action)
+        answers(ev) = action
     End Sub
 
     ''' <summary>The server program's MSG_AC_EU_LOGIC with this WParam, to every window.</summary>
@@ -49,25 +38,17 @@ Friend Class ServerSide
         PostMessage(New IntPtr(&HFFFF), guiIdMsg_Ac_Eu_Logic, New IntPtr(wparam), IntPtr.Zero)
     End Sub
 
-    ''' <summary>Waits up to 10 s for the station to send this event to the server.</summary>
+    ''' <summary>Whether the station sent this event to the server (waiting up to 10 s).</summary>
     Public Shared Function Received(ByVal ev As String) As Boolean
-        Dim sw As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
-        Do
-            SyncLock events
-                If events.Contains(ev) Then Return True
-            End SyncLock
-            Thread.Sleep(50)
-        Loop While sw.Elapsed.TotalSeconds < 10
-        Return False
+        Return Station.Wait(Function() events.Contains(ev), 10)
     End Function
 
     Protected Overrides Sub WndProc(ByRef m As Microsoft.WindowsCE.Forms.Message)
         If m.Msg = WM_COPYDATA Then
             ' COPYDATASTRUCT {dwData, cbData, lpData}: UTF-16 text with its NUL.
             Dim text As String = Marshal.PtrToStringUni(Marshal.ReadIntPtr(m.LParam, 8))
-            SyncLock events
-                events.Add(text)
-            End SyncLock
+            events.Add(text)
+            If answers.ContainsKey(text) Then answers(text)()
         End If
     End Sub
 End Class
