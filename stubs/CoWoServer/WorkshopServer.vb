@@ -240,12 +240,12 @@ Public Class WorkshopServer
                 If seg.Length = 2 Then
                     Dim o As JObject = Find(seg(0), "id", seg(1))
                     If o Is Nothing Then Return 404
-                    If m = "PATCH" Then
+                    If m = "PATCH" And seg(0) = "vehicles" Then
                         For Each pr As JProperty In input.Properties()
                             o(pr.Name) = pr.Value
                         Next
                     End If
-                    If m = "GET" Or m = "PATCH" Then result = o
+                    If m = "GET" Or (m = "PATCH" And seg(0) = "vehicles") Then result = o
                 End If
         End Select
 
