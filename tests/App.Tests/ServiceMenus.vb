@@ -63,6 +63,23 @@ Friend Module ServiceMenus
         Station.Press(Keys.Enter)
     End Sub
 
+    ''' <summary>A tap on a row of the page's list (the unit's touch screen).</summary>
+    Public Sub TapRow(ByVal row As Integer)
+        For Each c As Control In fMain.Controls
+            If TypeOf c Is clsLstMobile AndAlso c.Visible Then
+                Dim l As clsLstMobile = CType(c, clsLstMobile)
+                Dim y As Integer = row * l.HeightItem + l.HeightItem \ 2
+                GetType(Control).GetMethod("OnMouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(c, {New MouseEventArgs(MouseButtons.Left, 1, 10, y, 0)})
+                Exit For
+            End If
+        Next
+        Station.Wait(Function() False, 0.3)
+    End Sub
+
+    Public Function Values() As String
+        Return IO.File.ReadAllText(Station.Host("NANDFlash/ac/R1234YF_values.ini"))
+    End Function
+
     ''' <summary>What the page shows, with its message box when one is up.</summary>
     Public Function Screen() As String
         Dim s As String = Station.Shown()

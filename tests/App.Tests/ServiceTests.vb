@@ -94,4 +94,24 @@ Public Class ServiceTests
                         Station.WaitPage(PAG.MENUSERVICE)
                     End Sub)
     End Sub
+
+    ' V04 Service › Configurations: a row tapped, OK turns it on or off, in the setup values at once.
+    <Fact>
+    Public Sub V04_ConfigurationsToggleARow()
+        Station.Run(Sub()
+                        ServiceMenu()
+                        Pick(2)
+                        Station.WaitPage(PAG.I80)
+                        Station.Wait(Function() False, 1)
+                        TapRow(4)
+                        Station.Press(Keys.Enter)
+                        Assert.True(Station.Wait(Function() Values().Contains("bChargeMax15Bar=1.00"), 5))
+                        Assert.True(gblnChargeMax15Bar)
+                        Station.Press(Keys.Enter)
+                        Assert.True(Station.Wait(Function() Values().Contains("bChargeMax15Bar=0.00"), 5))
+                        Assert.False(gblnChargeMax15Bar)
+                        Station.Press(Keys.Escape)
+                        Station.WaitPage(PAG.MENUSERVICE)
+                    End Sub)
+    End Sub
 End Class
