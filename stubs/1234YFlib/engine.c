@@ -48,6 +48,8 @@ static const step *script_for(int proc, int param) {
     case IOPROC_TARATUREVELOCI: return yf_s_cal_autozero;
     case IOPROC_CAL_UL: return yf_s_cal_ul;
     case IOPROC_SETTANK_TARE: return yf_s_settank_tare;
+    case IOPROC_SERVICE_VACUUM: return yf_s_service_vacuum;
+    case IOPROC_SERVICE_LEAK_TEST: return yf_s_service_leak;
     default: return s_generic;
     }
 }

@@ -84,7 +84,8 @@ Friend Module ServiceMenus
     Public Function Screen() As String
         Dim s As String = Station.Shown()
         If gblnMsgBoxView Then s &= "|" & fMain.lblMsgBox.Text & "|" & fMain.lblMsgBox0.Text
-        Return s
+        ' The message box wraps its lines to the screen's width.
+        Return s.Replace(vbCr, "").Replace(vbLf, " ")
     End Function
 
     Public Sub WaitText(ByVal text As String, Optional ByVal seconds As Double = 20)

@@ -114,4 +114,46 @@ Public Class ServiceTests
                         Station.WaitPage(PAG.MENUSERVICE)
                     End Sub)
     End Sub
+
+    ' V05 Service vacuum: with the circuit under pressure the board asks to retry; once it is let down the
+    ' pump runs its time and the circuit ends under vacuum.
+    <Fact>
+    Public Sub V05_ServiceVacuum()
+        Station.Run(Sub()
+                        Station.Sensor("low_pressure", "2")
+                        ServiceMenu()
+                        Pick(3)
+                        Station.WaitPage(PAG.SV0)
+                        WaitText("Pressione troppo alta")
+                        Station.Sensor("low_pressure", "0")
+                        Station.Press(Keys.Enter)
+                        WaitText("Procedura completata", 30)
+                        Assert.True(Station.SensorValue("low_pressure") < -0.9)
+                        Station.Press(Keys.Enter)
+                        Station.WaitPage(PAG.MENUSERVICE)
+                        Station.Sensor("low_pressure", "0")
+                    End Sub)
+    End Sub
+
+    ' V05 Service leak test: too little refrigerant in the tank is refused (retry?); with enough, the test
+    ' runs its time (fTimeLeakTest) and completes.
+    <Fact>
+    Public Sub V05_ServiceLeakTest()
+        Station.Run(Sub()
+                        Station.Sensor("tank_weight", "0.5")
+                        ServiceMenu()
+                        Pick(4)
+                        Station.WaitPage(PAG.SL0)
+                        WaitText("Scollegare")
+                        Station.Press(Keys.Enter)
+                        WaitText("Refrigerante insuff")
+                        Station.Sensor("tank_weight", "10")
+                        Station.Press(Keys.Enter)
+                        WaitText("Premere OK per confermare", 30)
+                        Station.Press(Keys.Enter)
+                        WaitText("Procedura completata")
+                        Station.Press(Keys.Enter)
+                        Station.WaitPage(PAG.MENUSERVICE)
+                    End Sub)
+    End Sub
 End Class
