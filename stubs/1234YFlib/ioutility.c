@@ -116,7 +116,8 @@ int32_t eac_IoUtility(int32_t quale, uint8_t *p0, uint16_t *p1, uint16_t *p2, ui
     case IOUTILITY_IOSETDIGOUT:
         if (!p1 || !p2) return -1;
         set_output(*p1, *p2 != 0);
-        return 0;
+        /* IOSETDIGOUT answers TRUE once the relay is set (the output test reads it as success) */
+        return quale == IOUTILITY_IOSETDIGOUT ? 1 : 0;
     case IOUTILITY_VALVE_CLOSE: /* frmMain's key-beep timer: the key's beep is over (outputs stay as set) */
         st.buzzer = 0;
         return 0;

@@ -76,6 +76,21 @@ Friend Module ServiceMenus
         Station.Wait(Function() False, 0.3)
     End Sub
 
+    ''' <summary>A row of a page's list as the page holds it (its aulstMdata).</summary>
+    Public Function Row(ByVal page As Type, ByVal i As Integer) As UDT_LSTCOLITEM
+        Dim rows As Array = CType(page.GetField("aulstMdata", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Array)
+        Return CType(rows.GetValue(i), UDT_LSTCOLITEM)
+    End Function
+
+    ''' <summary>The texts of every visible control on the form (pages with controls of their own).</summary>
+    Public Function ControlTexts() As String
+        Dim sb As New Text.StringBuilder
+        For Each c As Control In fMain.Controls
+            If c.Visible AndAlso c.Text <> "" Then sb.Append(c.Text).Append("|")
+        Next
+        Return sb.ToString()
+    End Function
+
     Public Function Values() As String
         Return IO.File.ReadAllText(Station.Host("NANDFlash/ac/R1234YF_values.ini"))
     End Function

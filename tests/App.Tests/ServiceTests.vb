@@ -156,4 +156,37 @@ Public Class ServiceTests
                         Station.WaitPage(PAG.MENUSERVICE)
                     End Sub)
     End Sub
+
+    ' V06 Input, output and keypad tests: the input test shows the tank scale as the board reads it; the
+    ' output test switches a relay tapped on; the keypad test marks the key pressed, Esc twice leaves.
+    <Fact>
+    Public Sub V06_InputOutputAndKeypadTests()
+        Station.Run(Sub()
+                        ServiceMenu()
+                        Pick(5)
+                        Station.WaitPage(PAG.INTEST)
+                        Station.Sensor("tank_weight", "12.5")
+                        Assert.True(Station.Wait(Function() CStr(Row(GetType(wTestIn), 0).dat).Contains("12.5"), 5))
+                        Station.Press(Keys.Escape)
+                        Station.WaitPage(PAG.MENUSERVICE)
+                        Station.Sensor("tank_weight", "10")
+                        Pick(6)
+                        Station.WaitPage(PAG.OUTTEST)
+                        Station.Wait(Function() False, 1)
+                        TapRow(3)
+                        Station.Press(Keys.Enter)
+                        Assert.Equal(1, Row(GetType(wTestOut), 3).intdat)
+                        Assert.False(gblnMsgBoxView) ' no relay error
+                        Station.Press(Keys.Escape)
+                        Station.WaitPage(PAG.MENUSERVICE)
+                        Pick(7)
+                        Station.WaitPage(PAG.KEYPAD)
+                        Station.Press(Keys.D5)
+                        Dim lblKey As Control = CType(GetType(uKeypad).GetField("lblKey", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Control)
+                        Assert.Equal("5", lblKey.Text)
+                        Station.Press(Keys.Escape)
+                        Station.Press(Keys.Escape)
+                        Station.WaitPage(PAG.MENUSERVICE)
+                    End Sub)
+    End Sub
 End Class
