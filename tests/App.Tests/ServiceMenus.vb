@@ -63,11 +63,44 @@ Friend Module ServiceMenus
         Station.Press(Keys.Enter)
     End Sub
 
+    ''' <summary>A tap on a row of the page's list (the unit's touch screen).</summary>
+    Public Sub TapRow(ByVal row As Integer)
+        For Each c As Control In fMain.Controls
+            If TypeOf c Is clsLstMobile AndAlso c.Visible Then
+                Dim l As clsLstMobile = CType(c, clsLstMobile)
+                Dim y As Integer = row * l.HeightItem + l.HeightItem \ 2
+                GetType(Control).GetMethod("OnMouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(c, {New MouseEventArgs(MouseButtons.Left, 1, 10, y, 0)})
+                Exit For
+            End If
+        Next
+        Station.Wait(Function() False, 0.3)
+    End Sub
+
+    ''' <summary>A row of a page's list as the page holds it (its aulstMdata).</summary>
+    Public Function Row(ByVal page As Type, ByVal i As Integer) As UDT_LSTCOLITEM
+        Dim rows As Array = CType(page.GetField("aulstMdata", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Array)
+        Return CType(rows.GetValue(i), UDT_LSTCOLITEM)
+    End Function
+
+    ''' <summary>The texts of every visible control on the form (pages with controls of their own).</summary>
+    Public Function ControlTexts() As String
+        Dim sb As New Text.StringBuilder
+        For Each c As Control In fMain.Controls
+            If c.Visible AndAlso c.Text <> "" Then sb.Append(c.Text).Append("|")
+        Next
+        Return sb.ToString()
+    End Function
+
+    Public Function Values() As String
+        Return IO.File.ReadAllText(Station.Host("NANDFlash/ac/R1234YF_values.ini"))
+    End Function
+
     ''' <summary>What the page shows, with its message box when one is up.</summary>
     Public Function Screen() As String
         Dim s As String = Station.Shown()
         If gblnMsgBoxView Then s &= "|" & fMain.lblMsgBox.Text & "|" & fMain.lblMsgBox0.Text
-        Return s
+        ' The message box wraps its lines to the screen's width.
+        Return s.Replace(vbCr, "").Replace(vbLf, " ")
     End Function
 
     Public Sub WaitText(ByVal text As String, Optional ByVal seconds As Double = 20)

@@ -94,4 +94,99 @@ Public Class ServiceTests
                         Station.WaitPage(PAG.MENUSERVICE)
                     End Sub)
     End Sub
+
+    ' V04 Service › Configurations: a row tapped, OK turns it on or off, in the setup values at once.
+    <Fact>
+    Public Sub V04_ConfigurationsToggleARow()
+        Station.Run(Sub()
+                        ServiceMenu()
+                        Pick(2)
+                        Station.WaitPage(PAG.I80)
+                        Station.Wait(Function() False, 1)
+                        TapRow(4)
+                        Station.Press(Keys.Enter)
+                        Assert.True(Station.Wait(Function() Values().Contains("bChargeMax15Bar=1.00"), 5))
+                        Assert.True(gblnChargeMax15Bar)
+                        Station.Press(Keys.Enter)
+                        Assert.True(Station.Wait(Function() Values().Contains("bChargeMax15Bar=0.00"), 5))
+                        Assert.False(gblnChargeMax15Bar)
+                        Station.Press(Keys.Escape)
+                        Station.WaitPage(PAG.MENUSERVICE)
+                    End Sub)
+    End Sub
+
+    ' V05 Service vacuum: with the circuit under pressure the board asks to retry; once it is let down the
+    ' pump runs its time and the circuit ends under vacuum.
+    <Fact>
+    Public Sub V05_ServiceVacuum()
+        Station.Run(Sub()
+                        Station.Sensor("low_pressure", "2")
+                        ServiceMenu()
+                        Pick(3)
+                        Station.WaitPage(PAG.SV0)
+                        WaitText("Pressione troppo alta")
+                        Station.Sensor("low_pressure", "0")
+                        Station.Press(Keys.Enter)
+                        WaitText("Procedura completata", 30)
+                        Assert.True(Station.SensorValue("low_pressure") < -0.9)
+                        Station.Press(Keys.Enter)
+                        Station.WaitPage(PAG.MENUSERVICE)
+                        Station.Sensor("low_pressure", "0")
+                    End Sub)
+    End Sub
+
+    ' V05 Service leak test: too little refrigerant in the tank is refused (retry?); with enough, the test
+    ' runs its time (fTimeLeakTest) and completes.
+    <Fact>
+    Public Sub V05_ServiceLeakTest()
+        Station.Run(Sub()
+                        Station.Sensor("tank_weight", "0.5")
+                        ServiceMenu()
+                        Pick(4)
+                        Station.WaitPage(PAG.SL0)
+                        WaitText("Scollegare")
+                        Station.Press(Keys.Enter)
+                        WaitText("Refrigerante insuff")
+                        Station.Sensor("tank_weight", "10")
+                        Station.Press(Keys.Enter)
+                        WaitText("Premere OK per confermare", 30)
+                        Station.Press(Keys.Enter)
+                        WaitText("Procedura completata")
+                        Station.Press(Keys.Enter)
+                        Station.WaitPage(PAG.MENUSERVICE)
+                    End Sub)
+    End Sub
+
+    ' V06 Input, output and keypad tests: the input test shows the tank scale as the board reads it; the
+    ' output test switches a relay tapped on; the keypad test marks the key pressed, Esc twice leaves.
+    <Fact>
+    Public Sub V06_InputOutputAndKeypadTests()
+        Station.Run(Sub()
+                        ServiceMenu()
+                        Pick(5)
+                        Station.WaitPage(PAG.INTEST)
+                        Station.Sensor("tank_weight", "12.5")
+                        Assert.True(Station.Wait(Function() CStr(Row(GetType(wTestIn), 0).dat).Contains("12.5"), 5))
+                        Station.Press(Keys.Escape)
+                        Station.WaitPage(PAG.MENUSERVICE)
+                        Station.Sensor("tank_weight", "10")
+                        Pick(6)
+                        Station.WaitPage(PAG.OUTTEST)
+                        Station.Wait(Function() False, 1)
+                        TapRow(3)
+                        Station.Press(Keys.Enter)
+                        Assert.Equal(1, Row(GetType(wTestOut), 3).intdat)
+                        Assert.False(gblnMsgBoxView) ' no relay error
+                        Station.Press(Keys.Escape)
+                        Station.WaitPage(PAG.MENUSERVICE)
+                        Pick(7)
+                        Station.WaitPage(PAG.KEYPAD)
+                        Station.Press(Keys.D5)
+                        Dim lblKey As Control = CType(GetType(uKeypad).GetField("lblKey", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Control)
+                        Assert.Equal("5", lblKey.Text)
+                        Station.Press(Keys.Escape)
+                        Station.Press(Keys.Escape)
+                        Station.WaitPage(PAG.MENUSERVICE)
+                    End Sub)
+    End Sub
 End Class
