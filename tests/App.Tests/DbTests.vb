@@ -1,37 +1,53 @@
+Imports System.Windows.Forms
 Imports R1234YFapp
 
-' D01 Vehicle A/C database: the dbecold.db the build ships (DbGen from 001_R1234YFapp/dbgen/dbecold.txt)
-' read through modDb as the database page walks it: make, model, type, year, then the vehicle's data.
+' D01 Vehicle A/C database: the database the build ships (DbGen from 001_R1234YFapp/dbgen/dbecold.txt)
+' browsed on the database page as a user does: make, model (the type level "-" is passed), year, then
+' the vehicle's data, its printed sheet, and OK passes the charge to the procedure.
 Public Class DbTests
     <Fact>
-    Public Sub ShippedDatabaseLeadsByMakeModelAndYearToTheAmounts()
+    Public Sub BrowsingByMakeModelAndYearGivesTheAmountsAndTheSheet()
         Using u As New Unit()
-            IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "dbecold.db"), u.Host("NANDFlash/ac/dbecold.db"))
-            modLingue.gidLngg = modLingue.LNGG.EN
-            modDb.gstrNfDb = "\NANDFlash\ac\dbecold.db"
-            Dim d() As String = Nothing, v() As String = Nothing
+            Pages.Boot(u)
+            modDb.gidDbSel = 0
+            Pages.Open(modApp.PAG.MENUDBASE, modApp.PAG.D11)
+            Pages.Key(Keys.Enter) ' Alfa Romeo
+            Pages.Key(Keys.Enter) ' Giulia
+            Pages.Key(Keys.Enter) ' 2016-2023
+            Assert.Equal(520, modDb.uDati.intCarica)
+            Assert.Equal({"Refrigerant (g)", "Compressor oil (ml)", "Oil type"}, modDb.uDati.astrDes)
+            Assert.Equal({"520", "110", "PAG 46 YF"}, modDb.uDati.astrDat)
 
-            Assert.Equal(0, modDb.db_ReadHeader(modDb.gstrNfDb, modLingue.LNGG.EN))
-            Assert.True((modDb.uHead.TypeDB And &HFF) < 10) ' opens without a licence code
-            Assert.Equal(4, CInt(modDb.uHead.numLivelliSelAuto))
+            Pages.Key(Keys.F1)
+            Dim sheet As String = Pages.Printed(u)
+            Assert.Contains("Alfa Romeo", sheet)
+            Assert.Contains("Giulia", sheet)
+            Assert.Contains("Compressor oil (ml)" & vbLf & "110", sheet)
 
-            Assert.Equal(5, modDb.db_DbScroll(modDb.DBAUTO_NEXTLVL.FORWARD, 0, 0, d, v))
-            Assert.Equal(1, Array.IndexOf(d, "Fiat"))
-            Assert.Equal(3, modDb.db_DbScroll(modDb.DBAUTO_NEXTLVL.FORWARD, 1, 1, d, v))
-            Assert.Equal("500", d(0))
-            Assert.Equal(1, modDb.db_DbScroll(modDb.DBAUTO_NEXTLVL.FORWARD, 0, 2, d, v))
-            Assert.Equal("-", d(0)) ' a type level the page passes through
-            Assert.Equal(2, modDb.db_DbScroll(modDb.DBAUTO_NEXTLVL.FORWARD, 0, 3, d, v))
-            Assert.Equal({"2013-2015", "2016-2023"}, d)
+            Pages.Pump(2200) ' the page takes keys again two seconds after printing
+            Pages.Key(Keys.Enter)
+            Assert.Equal("520", modDb.gastrCliente(modDb.IDCLI.CARICA))
+            Assert.Equal("Alfa Romeo", modDb.gastrCliente(modDb.IDCLI.MARCA))
+            Assert.Equal("Giulia", modDb.gastrCliente(modDb.IDCLI.MODELLO))
+        End Using
+    End Sub
 
-            Assert.Equal(3, modDb.db_DbScroll(modDb.DBAUTO_NEXTLVL.DATA, 1, 4, d, v))
-            Assert.Equal({"Refrigerant (g)", "Compressor oil (ml)", "Oil type"}, d)
-            Assert.Equal({"400", "80", "PAG 46 YF"}, v)
-            Assert.Equal(400, modDb.uDati.intCarica) ' the charge the page passes to the procedure
-
-            ' Back from the years to the models of the make chosen (as Esc does).
-            Assert.Equal(3, modDb.db_DbScroll(modDb.DBAUTO_NEXTLVL.BACKWARD, 1, 1, d, v))
-            Assert.Equal({"500", "Panda", "Tipo"}, d)
+    ''' <summary>
+    ''' A database of type 10 or more needs the licence code: the page shows the unit's personal code
+    ''' and asks for the code before it reads any vehicle (the I/O board accepts none).
+    ''' </summary>
+    <Fact>
+    Public Sub ADatabaseThatNeedsACodeAsksForItFirst()
+        Using u As New Unit()
+            Pages.Boot(u)
+            Dim nf As String = u.Host("NANDFlash/ac/" & modDb.gauDbIds(0).strNf)
+            Dim db = IO.File.ReadAllBytes(nf)
+            db(1) = 12 ' TypeDB
+            IO.File.WriteAllBytes(nf, db)
+            modDb.gidDbSel = 0
+            Pages.Open(modApp.PAG.MENUDBASE, modApp.PAG.D11)
+            Assert.Contains(lng_Gets(modLingue.IDS.digitare_codice) & vbLf & lng_Gets(modLingue.IDS.Personal_Code), Pages.Message())
+            Assert.Null(modDb.uList(0).str) ' no make read
         End Using
     End Sub
 End Class
