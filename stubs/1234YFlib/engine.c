@@ -14,21 +14,10 @@
 #define TICK_MS 100
 #define ADC_MS 500
 #define CLOCK_MS 1000
+#define GO_DELAY_MS 500
 
 
-enum op {
-    OP_END,       /* the script is over: the board stays in the procedure, idle */
-    OP_LOGIC,     /* post MSG_AC_EU_LOGIC (a = IOMSG, b = parameter) */
-    OP_WAIT_MS,   /* wait a ms */
-    OP_WAIT_KEY,  /* wait sensors.txt key s seconds (a = default seconds) */
-    OP_WAIT_USER, /* wait for the operator's answer (eac_SetValue AD_USER) */
-    OP_WARNINGS,  /* for each code listed in sensors.txt key s: post _WARNING code, wait for the answer */
-    OP_IDLE,      /* the procedure is over: back to IDLE */
-};
-typedef struct { enum op op; int a, b; const char *s; } step;
-
-#define START {OP_LOGIC, IOMSG_PROCEDURESTART, 0, NULL}
-#define COMPLETE(r) {OP_LOGIC, IOMSG_PROCEDURECOMPLETE, r, NULL}
+#include "script.h"
 
 static const step s_standby[] = {START, {OP_END}};
 static const step s_airpurge[] = {START, {OP_WAIT_KEY, 10, 0, "airpurge_seconds"}, COMPLETE(PCID_OK), {OP_IDLE}};
@@ -42,7 +31,7 @@ static const step *script_for(int proc, int param) {
     case IOPROC_IDLE: return NULL;
     case IOPROC_STANDBY: return s_standby;
     case IOPROC_AIRPURGE: return s_airpurge;
-    case IOPROC_SERVICE: return param == StartupTest_startup_test ? s_startup : s_generic;
+    case IOPROC_SERVICE: return param == StartupTest_startup_test ? s_startup : param == IOPRM_SERVICE_INSTALL ? yf_s_install : s_generic;
     default: return s_generic;
     }
 }
@@ -59,6 +48,8 @@ static const step *script;
 static int pc;               /* current step */
 static long long step_until; /* ms deadline of a waiting step */
 static int warn_index;       /* next entry of the OP_WARNINGS list */
+static int count_left = -1;  /* seconds left of an OP_COUNTDOWN */
+static long long go_until;   /* the procedure asked for starts at this time (ms) */
 static int user_answer = -1; /* AD_USER value not yet taken */
 static int force_adc;        /* post every channel at the next pass */
 
@@ -163,6 +154,21 @@ static int script_pass(pending *out, int max) {
             step_until = 0;
             pc++;
             break;
+        case OP_COUNTDOWN:
+            if (count_left < 0) {
+                float sec = (float)s->b;
+                yf_sensor_extra(s->s, &sec);
+                count_left = (int)sec;
+                step_until = t;
+            }
+            if (t < step_until) return n;
+            if (s->a >= 0 && s->a < N_DAT && yf_dat[s->a]) { yf_dat[s->a]->a = count_left; yf_dat[s->a]->s = (float)count_left; }
+            out[n++] = (pending){0, IOMSG_DATVALUECHANGED, s->a};
+            if (count_left-- > 0) { step_until = t + 1000; return n; }
+            count_left = -1;
+            step_until = 0;
+            pc++;
+            break;
         case OP_WAIT_USER:
             if (user_answer < 0) return n;
             user_answer = -1;
@@ -204,9 +210,13 @@ static void *board_thread(void *arg) {
         if (quit) break;
         if (!running) continue;
         pending p[16];
-        int n = script_pass(p, 16), force = force_adc;
         long long t = now_ms();
-        force_adc = 0;
+        /* A procedure just asked for starts after GO_DELAY_MS, as the board takes a moment: its messages
+         * then reach the page once it is laid out, not while it still clears the old one (a page that
+         * asks for its procedure first would run again on each message it gets meanwhile). */
+        int held = t < go_until;
+        int n = held ? 0 : script_pass(p, 16), force = held ? 0 : force_adc;
+        if (!held) force_adc = 0;
         pthread_mutex_unlock(&yf_lock);
         /* After a new procedure the readings go first: a page that has just opened drops its first few
          * messages (app_LanciaAutoma, gblnOnChangePag), and they must not be the procedure's. */
@@ -263,8 +273,12 @@ int yf_engine_go(int p, int param) {
     pc = 0;
     step_until = 0;
     warn_index = 0;
+    count_left = -1;
     user_answer = -1;
-    force_adc = 1;
+    /* Not on IDLE: a page that leaves goes IDLE, and a burst of readings then reaches the sequencer
+     * (ww*_Automa) that picks the next page, which runs again on each message it gets. */
+    force_adc = p != IOPROC_IDLE;
+    go_until = now_ms() + GO_DELAY_MS;
     snprintf(yf_phase_text, sizeof yf_phase_text, "procedure %d (%d)", p, param);
     pthread_cond_broadcast(&wake);
     pthread_mutex_unlock(&yf_lock);
