@@ -45,6 +45,13 @@ Friend Module Pages
         Pump(50)
     End Sub
 
+    ''' <summary>A tap on a row of a page's list (a list the page keeps to itself).</summary>
+    Public Sub Tap(ByVal page As String, ByVal list As String, ByVal row As Integer)
+        Dim f = GetType(modApp).Assembly.GetType("R1234YFapp." & page).GetField(list, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        CType(f.GetValue(Nothing), OwnerDrawnListBox).SelectedIndex = row
+        Pump(50)
+    End Sub
+
     ''' <summary>Lets the page's timers and messages run for a while.</summary>
     Public Sub Pump(ByVal ms As Integer)
         Dim t As DateTime = DateTime.Now.AddMilliseconds(ms)
