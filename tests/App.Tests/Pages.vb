@@ -18,6 +18,7 @@ Friend Module Pages
         modApp.gstrRelApp = "Rel. 1.0.0.0"
         modApp.app_IniSetup()
         modApp.app_ReadIniValues()
+        modIo.io_Readconfiguration(0)
         modLingue.lng_Init()
         modLingue.gstrFontUsed = "Arial"
         modAppLayout.app_CreateCtls()
