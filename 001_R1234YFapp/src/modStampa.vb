@@ -26,7 +26,9 @@ Module modStampa
         PRN_LF = &H80
         PRN_RESET = &H8000
     End Enum
-    Declare Function eacPrnAddLine Lib "1234YFlib.dll" (ByVal FormatLine As UInt16, ByVal strLine As String) As Int32
+    ' The line's text only goes to the printer: passed as a plain string, since Mono cannot copy a text
+    ' with accented letters back into a VB ByVal String (the test pages and the tickets hold such texts).
+    Declare Function eacPrnAddLine Lib "1234YFlib.dll" (ByVal FormatLine As UInt16, <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPStr)> ByVal strLine As String) As Int32
     Declare Function eacPrnPrint Lib "1234YFlib.dll" () As Int32
     Declare Function eacPrnStatus Lib "1234YFlib.dll" () As Int32
     Declare Function eacPrnPrinterId Lib "1234YFlib.dll" () As Int32

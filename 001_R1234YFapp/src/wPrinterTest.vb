@@ -2,8 +2,8 @@ Imports System.IO
 Imports R1234YFapp.modLingue
 
 ''' <summary>
-''' Page state machine for the printer test. Each call runs states in a loop until one sets f_exit,
-''' so several states can run in one call while waiting states return to the caller.
+''' Page state machine for the printer test. A state that sets f_exit runs the next state in the
+''' same call, so several states can run in one call while waiting states return to the caller.
 ''' </summary>
 Module wPrinterTest
     Private Enum STS
@@ -206,7 +206,7 @@ Start_Automa:
         End If
 
         Select Case intSts
-            ' Removes the previous page's controls and returns. Layout runs on the next call.
+            ' Removes the previous page's controls, then the layout runs in the same call.
             Case STS.init
                 app_TogliControlli(fMain, False)
                 f_exit = True
@@ -404,7 +404,7 @@ Start_Automa:
                 app_StartPag(gPag, -1, pagNext)
         End Select
 
-        If f_exit Then
+        If Not f_exit Then
             Exit Sub
         Else
             IntDoItem = -1
