@@ -32,10 +32,16 @@ Friend Module Pages
         modStampa.prn_Init()
     End Sub
 
-    ''' <summary>Opens a page as its menu entry does, from the page given.</summary>
+    ''' <summary>
+    ''' Opens a page as its menu entry does, from the page given. The I/O board's clock messages of
+    ''' the next seconds follow (some pages lay out only on the next message).
+    ''' </summary>
     Public Sub Open(ByVal from As modApp.PAG, ByVal pag As modApp.PAG)
         modApp.SetPag(from)
         modApp.app_StartPag(modApp.gPag, -1, pag)
+        For i As Integer = 1 To 5
+            modApp.app_LanciaAutoma(modApp.AUTOMA.IOMESSAGE, modIo.IOMSG.ORARIO1SEC, -1)
+        Next
         Pump(50)
     End Sub
 
