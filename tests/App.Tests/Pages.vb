@@ -30,6 +30,7 @@ Friend Module Pages
         modAppLayout.gFntCN10 = New Font(modLingue.gstrFontUsed, 10.0!, FontStyle.Bold)
         modDb.gblnDbOnLine = modDb.db_GetDBList()
         modStampa.prn_Init()
+        modAppLayout.gblnOpenAllKeys = False ' as at start, whatever page an earlier test left open
     End Sub
 
     ''' <summary>
