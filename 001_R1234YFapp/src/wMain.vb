@@ -1358,9 +1358,6 @@ empty:
                                     End If
 
                                     intContAdcEvent = 0
-                                    Static dbgN As Integer = 0
-                                    dbgN += 1
-                                    If dbgN < 4 Then io_DebugString("DBGFOCUS act=" & If(Form.ActiveForm Is Nothing, "none", Form.ActiveForm.Name) & " cf=" & fMain.ContainsFocus & " f=" & fMain.Focused & " ac=" & If(fMain.ActiveControl Is Nothing, "none", fMain.ActiveControl.Name) & " spl=" & fSplash.Visible & fSplash.IsDisposed, False)
                                     app_CheckWireless()
 
                                     actualTime = Now
@@ -1593,6 +1590,8 @@ empty:
         If gShutDown <> SHUTDOWN.NORMAL Then
             fSplash.lblMsg.Text = gShutDown.ToString
             fSplash.lblMsg.Refresh()
+            ' Mono puts a refreshed label on the screen only at the next pass of the message loop.
+            Application.DoEvents()
             Threading.Thread.Sleep(5500)
 
         End If

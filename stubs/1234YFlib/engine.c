@@ -2,7 +2,7 @@
  * One native thread, started by eac_InitThreadIO and driven by eac_PilotaThread, does what the board does
  * for the app while it runs: every 500 ms it takes the sensor readings (sensors.c), writes the changed ones
  * into the app's ADC array (UDT_IOVAL a = counts, s = value) and posts MSG_AC_EU_VALUE
- * (IOMSG.ADCVALUECHANGED, channel); every second it posts MSG_AC_EU_VALUE (IOMSG.ORARIO1SEC). It also steps
+ * (IOMSG.ADCVALUECHANGED, channel); every second, while a procedure runs (not IDLE), it posts MSG_AC_EU_VALUE (IOMSG.ORARIO1SEC). It also steps
  * the procedure that eac_GoProcedure started: a procedure is a short script of steps (post a message,
  * wait, wait for the operator's answer through eac_SetValue(AD_USER), ...), see the scripts below.
  * The thread never calls into the program: it only posts messages (stub_PostSelf of the coredll stand-in)
@@ -31,7 +31,18 @@ static const step *script_for(int proc, int param) {
     case IOPROC_IDLE: return NULL;
     case IOPROC_STANDBY: return s_standby;
     case IOPROC_AIRPURGE: return s_airpurge;
-    case IOPROC_SERVICE: return param == StartupTest_startup_test ? s_startup : param == IOPRM_SERVICE_INSTALL ? yf_s_install : s_generic;
+    case IOPROC_SERVICE: return param == StartupTest_startup_test ? s_startup : param == IOPRM_SERVICE_INSTALL ? yf_s_install : param == IOPRM_SERVICE_AIRPURGE ? yf_s_manualairpurge : s_generic;
+    case IOPROC_TANKREFILL: return yf_s_tankrefill;
+    case IOPROC_INTROCHECK: return yf_s_introcheck;
+    case IOPROC_HOSEFLUSH: return yf_s_hoseflush;
+    case IOPROC_REPLACEFILTER: return yf_s_replacefilter;
+    case IOPROC_CHANGEVACUUMOIL: return yf_s_changevacuumoil;
+    case IOPROC_VACUUM: return yf_s_vacuum;
+    case IOPROC_RECUPERO: return yf_s_recovery;
+    case IOPROC_SCARICOOLIO: return yf_s_draining;
+    case IOPROC_AUTOMATIC: return yf_s_automatic;
+    case IOPROC_CHARGE: return yf_s_charge;
+    case IOPROC_FLUSH: return yf_s_flush;
     default: return s_generic;
     }
 }
@@ -52,6 +63,8 @@ static int count_left = -1;  /* seconds left of an OP_COUNTDOWN */
 static long long go_until;   /* the procedure asked for starts at this time (ms) */
 static int user_answer = -1; /* AD_USER value not yet taken */
 static int force_adc;        /* post every channel at the next pass */
+static int asked;            /* an OP_ASK question is out */
+static int step_first = 1;   /* the current step has not run yet (OP_CALL) */
 
 static long long now_ms(void) {
     struct timespec t;
@@ -132,8 +145,28 @@ static int list_item(const char *key, int index) {
  * the lock is released (pending list). */
 typedef struct { int logic, msg; intptr_t lp; } pending;
 
+static pending *step_out;
+static int step_n, step_max;
+
+void yf_step_logic(int msg, intptr_t lp) { if (step_n < step_max) step_out[step_n++] = (pending){1, msg, lp}; }
+void yf_step_value(int msg, intptr_t lp) { if (step_n < step_max) step_out[step_n++] = (pending){0, msg, lp}; }
+
+/* The operator's answer (1 OK, 2 Esc, 3 the recovery page's vacuum button), taken; -1 while there is none. */
+int yf_step_answer(void) {
+    int a = user_answer;
+    if (a != AD_USER_OK && a != AD_USER_ESC && a != 3) return -1;
+    user_answer = -1;
+    return a;
+}
+
+static void go_idle(void) {
+    proc = IOPROC_IDLE;
+    script = NULL;
+    snprintf(yf_phase_text, sizeof yf_phase_text, "IDLE");
+}
+
 static int script_pass(pending *out, int max) {
-    int n = 0;
+    int n = 0, r;
     long long t = now_ms();
     while (script && n < max) {
         const step *s = &script[pc];
@@ -189,10 +222,37 @@ static int script_pass(pending *out, int max) {
             break;
         }
         case OP_IDLE:
-            proc = IOPROC_IDLE;
-            script = NULL;
-            snprintf(yf_phase_text, sizeof yf_phase_text, "IDLE");
+            go_idle();
             return n;
+        case OP_ASK:
+            if (!asked) {
+                user_answer = -1;
+                out[n++] = (pending){1, s->a, s->b};
+                asked = 1;
+            }
+            if ((r = yf_step_answer()) < 0) return n;
+            asked = 0;
+            if (r == AD_USER_ESC) {
+                out[n++] = (pending){1, IOMSG_PROCEDURECOMPLETE, PCID_ABORT};
+                go_idle();
+                return n;
+            }
+            pc++;
+            break;
+        case OP_CALL: {
+            yf_step c = {t, step_first, proc_param};
+            step_out = out;
+            step_n = n;
+            step_max = max;
+            step_first = 0;
+            r = s->fn(&c);
+            n = step_n;
+            if (r == STAY) return n;
+            step_first = 1;
+            if (r == DONE) { go_idle(); return n; }
+            pc += r;
+            break;
+        }
         }
     }
     return n;
@@ -209,14 +269,15 @@ static void *board_thread(void *arg) {
         pthread_cond_timedwait(&wake, &yf_lock, &until);
         if (quit) break;
         if (!running) continue;
-        pending p[16];
+        pending p[32];
         long long t = now_ms();
         /* A procedure just asked for starts after GO_DELAY_MS, as the board takes a moment: its messages
          * then reach the page once it is laid out, not while it still clears the old one (a page that
          * asks for its procedure first would run again on each message it gets meanwhile). */
         int held = t < go_until;
-        int n = held ? 0 : script_pass(p, 16), force = held ? 0 : force_adc;
+        int n = held ? 0 : script_pass(p, 32), force = held ? 0 : force_adc;
         if (!held) force_adc = 0;
+        int ticking = proc != IOPROC_IDLE; /* the 1 s clock belongs to a running procedure */
         pthread_mutex_unlock(&yf_lock);
         /* After a new procedure the readings go first: a page that has just opened drops its first few
          * messages (app_LanciaAutoma, gblnOnChangePag), and they must not be the procedure's. */
@@ -225,7 +286,7 @@ static void *board_thread(void *arg) {
             if (p[i].logic) yf_post_logic(p[i].msg, p[i].lp);
             else yf_post_value(p[i].msg, p[i].lp);
         }
-        if (t >= next_clock) { yf_post_value(IOMSG_ORARIO1SEC, 0); next_clock += CLOCK_MS; if (next_clock < t) next_clock = t + CLOCK_MS; }
+        if (t >= next_clock) { if (ticking) yf_post_value(IOMSG_ORARIO1SEC, 0); next_clock += CLOCK_MS; if (next_clock < t) next_clock = t + CLOCK_MS; }
         pthread_mutex_lock(&yf_lock);
     }
     pthread_mutex_unlock(&yf_lock);
@@ -275,10 +336,13 @@ int yf_engine_go(int p, int param) {
     warn_index = 0;
     count_left = -1;
     user_answer = -1;
+    asked = 0;
+    step_first = 1;
     /* Not on IDLE: a page that leaves goes IDLE, and a burst of readings then reaches the sequencer
      * (ww*_Automa) that picks the next page, which runs again on each message it gets. */
     force_adc = p != IOPROC_IDLE;
     go_until = now_ms() + GO_DELAY_MS;
+    yf_service_go(p, param);
     snprintf(yf_phase_text, sizeof yf_phase_text, "procedure %d (%d)", p, param);
     pthread_cond_broadcast(&wake);
     pthread_mutex_unlock(&yf_lock);
