@@ -153,18 +153,6 @@ Public Class OwnerDrawnListBox
         MyBase.OnMouseDown(e)
     End Sub
 
-    ''' <summary>
-    ''' The arrow keys reach the list (and, through the form's key preview, the page), as on the
-    ''' unit; a desktop form would spend them on moving the focus.
-    ''' </summary>
-    Protected Overrides Function IsInputKey(ByVal keyData As Keys) As Boolean
-        Select Case keyData
-            Case Keys.Up, Keys.Down, Keys.Left, Keys.Right
-                Return True
-        End Select
-        Return MyBase.IsInputKey(keyData)
-    End Function
-
     Protected Overrides Sub OnKeyDown(ByVal e As KeyEventArgs)
         If blnKeysEvent Then
             Select Case e.KeyCode
