@@ -284,7 +284,6 @@ int SetRect(RECT *r, int l, int t, int rr, int b) { r->l = l; r->t = t; r->r = r
 int GetWindowRect(intptr_t h, RECT *r) { r->l = 0; r->t = 0; r->r = 800; r->b = 480; return 1; }
 int SystemParametersInfo(int a, int b, void *c, int d) { return 1; }
 int SetCursorPos(int x, int y) { return 1; }
-void keybd_event(unsigned char vk, unsigned char scan, int flags, intptr_t extra) { }
 short GetKeyState(int vk) { return 0; }
 short GetAsyncKeyState(int vk) { return 0; }
 unsigned int NotifyWinUserSystem(unsigned int v) { return 0; }
