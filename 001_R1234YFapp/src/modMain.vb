@@ -738,6 +738,9 @@ Module modMain
         fSplash.lblMsg.Text = gstrDbgLog
         fSplash.lblMsg.Refresh()
         fMain = New frmMain()
+        ' The form's window exists from here on, as on the unit: a message box shown before the form runs
+        ' (DataBaseAutoEnable) is then made on it.
+        Dim hMain As IntPtr = fMain.Handle
         Application.DoEvents()
         '
         gstrDbgLog = "fullscreen..."

@@ -9,6 +9,7 @@
  * and writes the values into the arrays the app handed over. */
 #include "yf.h"
 #include <errno.h>
+#include <sys/syscall.h>
 #include <time.h>
 
 #define TICK_MS 100
@@ -201,7 +202,8 @@ static void *board_thread(void *arg) {
     pthread_mutex_lock(&yf_lock);
     while (!quit) {
         struct timespec until;
-        clock_gettime(CLOCK_REALTIME, &until);
+        /* The wait ends by this machine's clock (the unit's clock, moved by the clock stand-in, is not it). */
+        syscall(SYS_clock_gettime, CLOCK_REALTIME, &until);
         until.tv_nsec += TICK_MS * 1000000L;
         if (until.tv_nsec >= 1000000000L) { until.tv_sec++; until.tv_nsec -= 1000000000L; }
         pthread_cond_timedwait(&wake, &yf_lock, &until);
