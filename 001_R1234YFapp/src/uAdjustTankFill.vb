@@ -215,6 +215,8 @@ Module uAdjustTankFill
                                     Dim val1 As Single = 13.45
                                     Dim val2 As Single = 3.97
                                     valT = CSng(Txt)
+                                    ' Shown in lb (CtlSetup): back to kg, as the lines below take it.
+                                    If gidMetrica = GMETRICA.EN And Not gblnSAE Then valT = app_ValConvert(valT, DIMENSION.PESOK, GMETRICA.EN, GMETRICA.EU)
 
                                     str = "[" & String.Format("{0:F1}", app_ValConvert(val2, DIMENSION.PESOK, GMETRICA.EN, GMETRICA.EU)) _
                                          & " - " & String.Format("{0:F1}", app_ValConvert(val1, DIMENSION.PESOK, GMETRICA.EN, GMETRICA.EU)) & "]"
