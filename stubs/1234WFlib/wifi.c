@@ -27,6 +27,11 @@ typedef void (*WF_READVALUES)(int32_t intVal, int32_t intParam, const char *str)
 
 typedef struct { char ssid[64], key[128]; int signal, auth, privacy, preferred, hidden; } network;
 
+/* The library's version resource (VS_FIXEDFILEINFO, 1.0.0.0): the app looks for 1234WFlib.dll in its folder and reads
+ * its version (ce_GetFileVersion) to know that the unit has Wi-Fi; this file copied there as 1234WFlib.dll is that. */
+__attribute__((used)) static const uint32_t version_info[13] = {0xFEEF04BD, 0x00010000, 0x00010000, 0, 0x00010000, 0,
+                                                                  0x3F, 0, 0x00050004, 2, 0, 0, 0};
+
 static WF_READVALUES callback;
 static char connected[64];
 
