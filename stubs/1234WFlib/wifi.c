@@ -3,7 +3,8 @@
  *     card=WLAN1                      the card's name (no card line, or no file: no card)
  *     mac=00:1A:2B:3C:4D:5E  ip=...  subnet=...  gateway=...  dhcp=1    what WF_GetInfoTcpIp reports
  *     network=<ssid>;<signal dBm>;<authentication 0-7>;<privacy 0-7>;<key>[;preferred][;hidden]
- * A connection is made only to a listed network with the right key, and lasts while the program runs.
+ * A connection is made only to a listed network with the right key; the card keeps it (connected=<ssid> in the
+ * file, as the card reconnects to it at the next start) until WF_Disconnect.
  * Results go back through the program's callback (WF_SetCallBack), always called on the calling thread
  * before the function returns; no thread of this library calls into the program. */
 #include "../common/unitfile.h"
@@ -36,6 +37,20 @@ static WF_READVALUES callback;
 static char connected[64];
 
 static void wifi_file(char *p, size_t n) { uf_path(WIFI_FILE, p, n); }
+
+/* The network the card is connected to, as the file keeps it. */
+static void load_connected(void) {
+    char f[PATH_MAX];
+    wifi_file(f, sizeof f);
+    if (!uf_get(f, "connected", connected, sizeof connected)) connected[0] = 0;
+}
+
+static void save_connected(const char *ssid) {
+    char f[PATH_MAX];
+    snprintf(connected, sizeof connected, "%s", ssid);
+    wifi_file(f, sizeof f);
+    uf_set(f, "connected", connected, NULL);
+}
 
 static int card_name(char *out, size_t n) {
     char f[PATH_MAX];
@@ -147,7 +162,7 @@ int32_t WF_ConnectSSID(const char *szSSID, const char *szKey, int32_t intAuthent
     for (i = 0; i < n; i++) {
         if (strcmp(nets[i].ssid, szSSID) != 0) continue;
         if (strcmp(nets[i].key, szKey ? szKey : "") != 0) return 0;
-        snprintf(connected, sizeof connected, "%s", nets[i].ssid);
+        save_connected(nets[i].ssid);
         return 1;
     }
     return 0;
@@ -157,13 +172,14 @@ int32_t WF_ConnectToSSID(const char *szSSID, const char *szKey, int32_t intAuthe
     return WF_ConnectSSID(szSSID, szKey, intAuthentication, intPrivacy);
 }
 
-void WF_Disconnect(void) { connected[0] = 0; }
+void WF_Disconnect(void) { save_connected(""); }
 
 /* -1: no card; 0: the card's name only; 1: connected, with the network's name. */
 int32_t WF_GetCardConnectedSSID(char *szWiFiCard, char *szSSID) {
     char card[128];
     if (!card_name(card, sizeof card)) return -1;
     uf_fill(szWiFiCard, card, CALLER_BUF);
+    load_connected();
     if (!connected[0]) { uf_fill(szSSID, "", CALLER_BUF); return 0; }
     uf_fill(szSSID, connected, CALLER_BUF);
     return 1;
@@ -192,6 +208,7 @@ int32_t WF_GetInfoTcpIp(void) {
     call(WF_TCPIPINFO_FOUNDITEM_AVAILABLE, 0, card);
     call(WF_TCPIPINFO_DESCRIPTION, 0, "Wireless network card (stand-in)");
     call(WF_TCPIPINFO_TYPE, 0, "Wireless");
+    load_connected();
     if (connected[0]) info("ip", "0.0.0.0", v, sizeof v); else snprintf(v, sizeof v, "0.0.0.0");
     call(WF_TCPIPINFO_IP, 0, v);
     info("subnet", "0.0.0.0", v, sizeof v);
