@@ -2,7 +2,7 @@
  * One native thread, started by eac_InitThreadIO and driven by eac_PilotaThread, does what the board does
  * for the app while it runs: every 500 ms it takes the sensor readings (sensors.c), writes the changed ones
  * into the app's ADC array (UDT_IOVAL a = counts, s = value) and posts MSG_AC_EU_VALUE
- * (IOMSG.ADCVALUECHANGED, channel); every second it posts MSG_AC_EU_VALUE (IOMSG.ORARIO1SEC; IOMSG.IDLE and IOMSG.none while idle). It also steps
+ * (IOMSG.ADCVALUECHANGED, channel); every second it posts MSG_AC_EU_VALUE (IOMSG.ORARIO1SEC; while idle also IOMSG.IDLE and IOMSG.none in turn). It also steps
  * the procedure that eac_GoProcedure started: a procedure is a short script of steps (post a message,
  * wait, wait for the operator's answer through eac_SetValue(AD_USER), ...), see the scripts below.
  * The thread never calls into the program: it only posts messages (stub_PostSelf of the coredll stand-in)
@@ -199,6 +199,8 @@ static int script_pass(pending *out, int max) {
 
 static void *board_thread(void *arg) {
     long long next_adc = 0, next_clock = now_ms() + CLOCK_MS;
+    long long next_idle = 0;
+    unsigned idle_ticks = 0;
     pthread_mutex_lock(&yf_lock);
     while (!quit) {
         struct timespec until;
@@ -211,8 +213,8 @@ static void *board_thread(void *arg) {
         if (!running) continue;
         pending p[16];
         int n = script_pass(p, 16), force = force_adc;
-        /* While the board is idle its tick is IOMSG.IDLE, then IOMSG.none (the board is free, as uWiFi waits for
-         * after a connection), every eac_GoProcedure(IDLE, ms) ms (1 s when 0). */
+        /* While the board is idle it also posts IOMSG.IDLE and IOMSG.none (the board is free, as uWiFi waits for
+         * after a connection) in turn, every eac_GoProcedure(IDLE, ms) ms (1 s when 0). */
         int idle = proc == IOPROC_IDLE, tick = idle && proc_param > 0 ? proc_param : CLOCK_MS;
         long long t = now_ms();
         force_adc = 0;
@@ -224,7 +226,9 @@ static void *board_thread(void *arg) {
             if (p[i].logic) yf_post_logic(p[i].msg, p[i].lp);
             else yf_post_value(p[i].msg, p[i].lp);
         }
-        if (t >= next_clock) { yf_post_value(idle ? IOMSG_IDLE : IOMSG_ORARIO1SEC, 0); if (idle) yf_post_value(IOMSG_none, 0); next_clock += tick; if (next_clock < t) next_clock = t + tick; }
+        if (t >= next_clock) { yf_post_value(IOMSG_ORARIO1SEC, 0); next_clock += CLOCK_MS; if (next_clock < t) next_clock = t + CLOCK_MS; }
+        if (!idle) next_idle = t + tick;
+        else if (t >= next_idle) { yf_post_value(idle_ticks++ % 2 ? IOMSG_none : IOMSG_IDLE, 0); next_idle = t + tick; }
         pthread_mutex_lock(&yf_lock);
     }
     pthread_mutex_unlock(&yf_lock);
