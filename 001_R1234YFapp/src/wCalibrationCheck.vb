@@ -281,8 +281,9 @@ Module wCalibrationCheck
                                 If gblnMsgBoxView Then app_MsgBox(False, MSGBOXTYP.INFO, "", , False)
                                 gCtl.Ctl(CTL.BTNOK).ctl.Visible = False
                                 gCtl.Ctl(CTL.BTNESC).ctl.Visible = False
-                                ' Any valid button other than OK is sent as stop.
-                                If btn = BTNHORMAP.OK Then
+                                ' Any valid button other than OK is sent as stop. btn is the button's own id
+                                ' (app_OnKey gives the control mapped to the key).
+                                If btn = CTL.BTNOK Then
                                     io_SetValue(IOTODLL.AD_USER, 1)
                                 Else
                                     io_SetValue(IOTODLL.AD_USER, 2)

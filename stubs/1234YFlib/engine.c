@@ -31,6 +31,7 @@ static const step *script_for(int proc, int param) {
     case IOPROC_IDLE: return NULL;
     case IOPROC_STANDBY: return s_standby;
     case IOPROC_AIRPURGE: return s_airpurge;
+    case IOPROC_CALIBRATION_CHECK: return yf_s_calibrationcheck();
     case IOPROC_SERVICE: return param == StartupTest_startup_test ? s_startup : param == IOPRM_SERVICE_INSTALL ? yf_s_install : s_generic;
     default: return s_generic;
     }
@@ -50,6 +51,7 @@ static long long step_until; /* ms deadline of a waiting step */
 static int warn_index;       /* next entry of the OP_WARNINGS list */
 static int count_left = -1;  /* seconds left of an OP_COUNTDOWN */
 static int user_answer = -1; /* AD_USER value not yet taken */
+static int asked;            /* an OP_ASK question is out */
 static int force_adc;        /* post every channel at the next pass */
 
 static long long now_ms(void) {
@@ -187,6 +189,25 @@ static int script_pass(pending *out, int max) {
             }
             break;
         }
+        case OP_ASK:
+            if (!asked) {
+                user_answer = -1;
+                out[n++] = (pending){1, s->a, s->b};
+                asked = 1;
+            }
+            if (user_answer != AD_USER_OK && user_answer != AD_USER_ESC) return n;
+            asked = 0;
+            if (user_answer == AD_USER_ESC) {
+                user_answer = -1;
+                out[n++] = (pending){1, IOMSG_PROCEDURECOMPLETE, PCID_ABORT};
+                proc = IOPROC_IDLE;
+                script = NULL;
+                snprintf(yf_phase_text, sizeof yf_phase_text, "IDLE");
+                return n;
+            }
+            user_answer = -1;
+            pc++;
+            break;
         case OP_IDLE:
             proc = IOPROC_IDLE;
             script = NULL;
@@ -278,6 +299,7 @@ int yf_engine_go(int p, int param) {
     warn_index = 0;
     count_left = -1;
     user_answer = -1;
+    asked = 0;
     /* Not on IDLE: a page that leaves goes IDLE, and a burst of readings then reaches the sequencer
      * (ww*_Automa) that picks the next page, which runs again on each message it gets. */
     force_adc = p != IOPROC_IDLE;

@@ -14,6 +14,9 @@ enum op {
     OP_IDLE,      /* the procedure is over: back to IDLE */
     OP_COUNTDOWN, /* count sensors.txt key s seconds (b = default) down to 0: each second the seconds left go
                      into the app's gauDat(a) and MSG_AC_EU_VALUE (IOMSG.DATVALUECHANGED, a) is posted */
+    OP_ASK,       /* post MSG_AC_EU_LOGIC (a = IOMSG, b = parameter) and wait for the operator's answer: OK (1)
+                     goes on, Esc (2) ends the procedure with PROCEDURECOMPLETE(PCID.ABORT); other values
+                     are not answers */
 };
 typedef struct { enum op op; int a, b; const char *s; } step;
 
@@ -22,5 +25,6 @@ typedef struct { enum op op; int a, b; const char *s; } step;
 
 #pragma GCC visibility push(hidden)
 extern const step yf_s_install[];
+const step *yf_s_calibrationcheck(void);
 #pragma GCC visibility pop
 #endif
