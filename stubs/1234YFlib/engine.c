@@ -2,13 +2,14 @@
  * One native thread, started by eac_InitThreadIO and driven by eac_PilotaThread, does what the board does
  * for the app while it runs: every 500 ms it takes the sensor readings (sensors.c), writes the changed ones
  * into the app's ADC array (UDT_IOVAL a = counts, s = value) and posts MSG_AC_EU_VALUE
- * (IOMSG.ADCVALUECHANGED, channel); every second, while a procedure runs (not IDLE), it posts MSG_AC_EU_VALUE (IOMSG.ORARIO1SEC). It also steps
+ * (IOMSG.ADCVALUECHANGED, channel); every second, while a procedure runs (not IDLE), it posts MSG_AC_EU_VALUE (IOMSG.ORARIO1SEC); while idle it posts IOMSG.IDLE and IOMSG.none in turn. It also steps
  * the procedure that eac_GoProcedure started: a procedure is a short script of steps (post a message,
  * wait, wait for the operator's answer through eac_SetValue(AD_USER), ...), see the scripts below.
  * The thread never calls into the program: it only posts messages (stub_PostSelf of the coredll stand-in)
  * and writes the values into the arrays the app handed over. */
 #include "yf.h"
 #include <errno.h>
+#include <sys/syscall.h>
 #include <time.h>
 
 #define TICK_MS 100
@@ -50,6 +51,7 @@ static const step *script_for(int proc, int param) {
     case IOPROC_SETTANK_TARE: return yf_s_settank_tare;
     case IOPROC_SERVICE_VACUUM: return yf_s_service_vacuum;
     case IOPROC_SERVICE_LEAK_TEST: return yf_s_service_leak;
+    case IOPROC_CALIBRATION_CHECK: return yf_s_calibrationcheck();
     default: return s_generic;
     }
 }
@@ -69,8 +71,8 @@ static int warn_index;       /* next entry of the OP_WARNINGS list */
 static int count_left = -1;  /* seconds left of an OP_COUNTDOWN */
 static long long go_until;   /* the procedure asked for starts at this time (ms) */
 static int user_answer = -1; /* AD_USER value not yet taken */
-static int force_adc;        /* post every channel at the next pass */
 static int asked;            /* an OP_ASK question is out */
+static int force_adc;        /* post every channel at the next pass */
 static float to_dll[IOTODLL_last]; /* other values the program handed over (eac_SetValue), not yet taken */
 static int to_dll_new[IOTODLL_last];
 static int step_first = 1;   /* the current step has not run yet (OP_CALL) */
@@ -278,16 +280,22 @@ static int script_pass(pending *out, int max) {
 
 static void *board_thread(void *arg) {
     long long next_adc = 0, next_clock = now_ms() + CLOCK_MS;
+    long long next_idle = 0;
+    unsigned idle_ticks = 0;
     pthread_mutex_lock(&yf_lock);
     while (!quit) {
         struct timespec until;
-        clock_gettime(CLOCK_REALTIME, &until);
+        /* The wait ends by this machine's clock (the unit's clock, moved by the clock stand-in, is not it). */
+        syscall(SYS_clock_gettime, CLOCK_REALTIME, &until);
         until.tv_nsec += TICK_MS * 1000000L;
         if (until.tv_nsec >= 1000000000L) { until.tv_sec++; until.tv_nsec -= 1000000000L; }
         pthread_cond_timedwait(&wake, &yf_lock, &until);
         if (quit) break;
         if (!running) continue;
         pending p[32];
+        /* While the board is idle it also posts IOMSG.IDLE and IOMSG.none (the board is free, as uWiFi waits for
+         * after a connection) in turn, every eac_GoProcedure(IDLE, ms) ms (1 s when 0). */
+        int idle = proc == IOPROC_IDLE, tick = idle && proc_param > 0 ? proc_param : CLOCK_MS;
         long long t = now_ms();
         /* A procedure just asked for starts after GO_DELAY_MS, as the board takes a moment: its messages
          * then reach the page once it is laid out, not while it still clears the old one (a page that
@@ -305,6 +313,8 @@ static void *board_thread(void *arg) {
             else yf_post_value(p[i].msg, p[i].lp);
         }
         if (t >= next_clock) { if (ticking) yf_post_value(IOMSG_ORARIO1SEC, 0); next_clock += CLOCK_MS; if (next_clock < t) next_clock = t + CLOCK_MS; }
+        if (!idle) next_idle = t + tick;
+        else if (t >= next_idle) { yf_post_value(idle_ticks++ % 2 ? IOMSG_none : IOMSG_IDLE, 0); next_idle = t + tick; }
         pthread_mutex_lock(&yf_lock);
     }
     pthread_mutex_unlock(&yf_lock);

@@ -68,5 +68,6 @@ extern const step yf_s_manualairpurge[];
 extern const step yf_s_vacuum[], yf_s_recovery[], yf_s_draining[], yf_s_automatic[], yf_s_charge[], yf_s_flush[];
 /* service.c: told of each procedure the app starts (library lock held). */
 void yf_service_go(int proc, int param);
+const step *yf_s_calibrationcheck(void);
 #pragma GCC visibility pop
 #endif
