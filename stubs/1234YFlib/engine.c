@@ -31,7 +31,7 @@ static const step *script_for(int proc, int param) {
     case IOPROC_IDLE: return NULL;
     case IOPROC_STANDBY: return s_standby;
     case IOPROC_AIRPURGE: return s_airpurge;
-    case IOPROC_SERVICE: return param == StartupTest_startup_test ? s_startup : param == IOPRM_SERVICE_INSTALL ? yf_s_install : param == IOPRM_SERVICE_AIRPURGE ? yf_s_manualairpurge : s_generic;
+    case IOPROC_SERVICE: return param == StartupTest_startup_test ? s_startup : param == IOPRM_SERVICE_INSTALL ? yf_s_install : param == IOPRM_SERVICE_AIRPURGE ? yf_s_manualairpurge : param == 0 ? yf_s_monitor : s_generic;
     case IOPROC_TANKREFILL: return yf_s_tankrefill;
     case IOPROC_INTROCHECK: return yf_s_introcheck;
     case IOPROC_HOSEFLUSH: return yf_s_hoseflush;

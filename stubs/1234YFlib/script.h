@@ -58,7 +58,7 @@ float yf_step_key(const char *key, float def);
 int yf_step_take_value(int quale, float *v);
 extern const step yf_s_install[];
 extern const step yf_s_cal_scale[], yf_s_cal_temperature[], yf_s_cal_autozero[], yf_s_cal_ul[], yf_s_settank_tare[];
-extern const step yf_s_service_vacuum[], yf_s_service_leak[];
+extern const step yf_s_service_vacuum[], yf_s_service_leak[], yf_s_monitor[];
 extern const step yf_s_tankrefill[];
 extern const step yf_s_introcheck[];
 extern const step yf_s_hoseflush[];

@@ -91,6 +91,16 @@ Friend Module ServiceMenus
         Return sb.ToString()
     End Function
 
+    ''' <summary>What a page's list shows for an ADC channel (the row whose intdat is the channel).</summary>
+    Public Function Shows(ByVal page As Type, ByVal channel As Integer) As String
+        Dim rows As Array = CType(page.GetField("aulstMdata", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Array)
+        If rows Is Nothing Then Return ""
+        For Each r As UDT_LSTCOLITEM In rows
+            If r.intdat = channel Then Return CStr(r.dat)
+        Next
+        Return ""
+    End Function
+
     Public Function Values() As String
         Return IO.File.ReadAllText(Station.Host("NANDFlash/ac/R1234YF_values.ini"))
     End Function

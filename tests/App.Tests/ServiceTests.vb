@@ -189,4 +189,30 @@ Public Class ServiceTests
                         Station.WaitPage(PAG.MENUSERVICE)
                     End Sub)
     End Sub
+
+    ' V07 Service › Display pressures and Functions › Snapshot (a channel switched on): the readings follow
+    ' the sensor file.
+    <Fact>
+    Public Sub V07_LiveDisplaysFollowTheSensors()
+        Station.Run(Sub()
+                        ServiceMenu()
+                        Pick(17)
+                        Station.WaitPage(PAG.SERVICEDISPLAY)
+                        Station.Sensor("high_pressure", "8.5")
+                        Assert.True(Station.Wait(Function() Shows(GetType(wServiceDisplay), ADCVAL.P4_HP).Contains("8.5"), 20), Shows(GetType(wServiceDisplay), ADCVAL.P4_HP))
+                        Station.Press(Keys.Escape)
+                        Station.WaitPage(PAG.MENUSERVICE)
+                        Station.Sensor("high_pressure", "0")
+                        Menu(1, 3)
+                        Station.WaitPage(PAG.SNAPSHOT)
+                        Station.Wait(Function() False, 1)
+                        TapRow(3) ' tank pressure, switched on
+                        Station.Press(Keys.Enter)
+                        Station.Sensor("tank_pressure", "7.5")
+                        Assert.True(Station.Wait(Function() Shows(GetType(wSnapshot), ADCVAL.P3_BOMBOLA).Contains("7.5"), 20), Shows(GetType(wSnapshot), ADCVAL.P3_BOMBOLA))
+                        Station.Press(Keys.Escape)
+                        Station.WaitPage(PAG.MENUFUNCTIONS)
+                        Station.Sensor("tank_pressure", "6")
+                    End Sub)
+    End Sub
 End Class
