@@ -7,8 +7,9 @@
  *  - digital-pot EEPROM cells (READ/WRITEEEPROM_DP: p1 = address, p2 = value): board.txt eeprom_dp_<n>;
  *  - GETVERSION: the board's firmware version byte (board.txt version);
  *  - power-board programming: nothing to program here, the loop reports "done" with the board's version;
- *  - digital outputs and ADC reads; the refrigerant identifier (RI_*) answers as a connected device whose
- *    analysis results come from sensors.txt (ri_<gas>=percent);
+ *  - digital outputs and ADC reads; the refrigerant identifier (RI_*) answers as a device on the unit's
+ *    port (sensors.txt ri_connected, ri_model, ri_status; see ri_command) whose analysis results come from
+ *    sensors.txt (ri_<gas>=percent);
  *  - the codes the VB side added (27 onwards, CODES.md) map onto the above: DIGITAL_POT and
  *    TARATURA_DIGITAL_POT are the digital-pot cell read and write, CHANGE_POWER_BOARD the programming start,
  *    SET/TOGGLE_CTL/doWriteDig/IOSETDIGOUT set one output (p1 = IODIG number, p2 = on/off), the others are
@@ -85,6 +86,62 @@ static void ri_results(void) {
     pthread_mutex_unlock(&yf_lock);
 }
 
+/* The identifier on the unit's port, as sensors.txt has it: ri_connected (1; 0: none), ri_model (REFIDTYPE,
+ * 1 neutral VDA), ri_status (1 ready, 4 warming up, 2 asks for a calibration), ri_r1234yf (purity %). */
+static float ri_key(const char *key, float def) {
+    float v = def;
+    yf_sensor_extra(key, &v);
+    return v;
+}
+
+static int ri_present(void) { return ri_key("ri_connected", 1) != 0; }
+
+/* A command of the identifier and its answer (RICommandsResponse code and reply text): system check,
+ * filter replaced, calibration, analysis (status 00000 pass at 98 % R1234yf or more, else 99999, and the
+ * test number; the results also go into the app's refrigerant array), the last five analyses, device name,
+ * software revision, serial number. */
+static int32_t ri_command(int cmd, char *buf, uint16_t *resp, uint16_t *len) {
+    static int tests, last[5] = {-1, -1, -1, -1, -1};
+    char out[101] = "";
+    int r = RICommandsResponse_1234YFRI_NOT_ACKNOWLEDGE_RESPONSE;
+    switch (cmd) {
+    case RICommands_1234YFRI_SYSTEM_CHECK_COMMAND:
+        switch ((int)ri_key("ri_status", 1)) {
+        case 4: r = RICommandsResponse_1234YFRI_UNKNOWN_RESPONSE; break; /* still warming up */
+        case 2: r = RICommandsResponse_1234YFRI_REQUEST_CALIBRATION_RESPONSE; break;
+        default: r = RICommandsResponse_1234YFRI_ACKNOWLEDGE_RESPONSE;
+        }
+        break;
+    case RICommands_1234YFRI_FILTER_WAS_REPLACED_COMMAND: r = RICommandsResponse_1234YFRI_RESET_THE_FILTER_RESPONSE; break;
+    case RICommands_1234YFRI_CALIBRATE_NOW_COMMAND: r = RICommandsResponse_1234YFRI_ACKNOWLEDGE_RESPONSE; break;
+    case RICommands_1234YFRI_ANALYZE_SAMPLE_COMMAND: {
+        int pass = ri_key("ri_r1234yf", 100) >= 98.0f;
+        ri_results();
+        tests++;
+        memmove(last + 1, last, 4 * sizeof last[0]);
+        last[0] = pass ? 0 : 99999;
+        snprintf(out, sizeof out, "%05d %05d", last[0], tests);
+        r = RICommandsResponse_1234YFRI_STATUS_AND_TEST_NUMBER_RESPONSE;
+        break;
+    }
+    case RICommands_1234YFRI_REQUEST_LAST_5_TESTS_COMMAND:
+        for (int i = 0; i < 5; i++) {
+            char rec[16];
+            snprintf(rec, sizeof rec, "%05d %05d;", last[i] < 0 ? 1 : last[i], last[i] < 0 ? 0 : tests - i);
+            strcat(out, rec);
+        }
+        r = RICommandsResponse_1234YFRI_LAST_5_TESTS_RESPONSE;
+        break;
+    case RICommands_1234YFRI_GET_DEVICE_NAME_COMMAND: snprintf(out, sizeof out, "RI12"); r = RICommandsResponse_1234YFRI_DEVICE_NAME_RESPONSE; break;
+    case RICommands_1234YFRI_GET_SW_REVISION_COMMAND: snprintf(out, sizeof out, "0102"); r = RICommandsResponse_1234YFRI_SOFTWARE_VERSION_RESPONSE; break;
+    case RICommands_1234YFRI_GET_SERIAL_NUMBER_COMMAND: snprintf(out, sizeof out, "RI00001"); r = RICommandsResponse_1234YFRI_SERIAL_NUMBER_RESPONSE; break;
+    }
+    if (buf) memcpy(buf, out, strlen(out));
+    if (resp) *resp = (uint16_t)r;
+    if (len) *len = (uint16_t)strlen(out);
+    return 0;
+}
+
 int32_t eac_IoUtility(int32_t quale, uint8_t *p0, uint16_t *p1, uint16_t *p2, uint16_t *p3) {
     struct tm tm;
     char k[64];
@@ -135,11 +192,16 @@ int32_t eac_IoUtility(int32_t quale, uint8_t *p0, uint16_t *p1, uint16_t *p2, ui
     case IOUTILITY_shutdown:
     case IOUTILITY_DISABLE_FILTER:
         return 0;
-    case IOUTILITY_RI_DPN:
+    case IOUTILITY_RI_QUANTITY: /* p1: identifiers on the port */
+        if (p1) *p1 = (uint16_t)ri_present();
+        return 0;
+    case IOUTILITY_RI_DPN: /* p1: the identifier's model (REFIDTYPE), p2: the model the unit is set for */
+        if (p1) *p1 = (uint16_t)(ri_present() ? ri_key("ri_model", 1) : 0);
+        return 0;
+    case IOUTILITY_RI_SYSTEM: /* p1: the identifier's state (1 ready, 4 warming up) */
+        if (p1) *p1 = (uint16_t)ri_key("ri_status", 1);
+        return 0;
     case IOUTILITY_RI_MISC:
-    case IOUTILITY_RI_QUANTITY:
-    case IOUTILITY_RI_SYSTEM:
-        if (p1) *p1 = (uint16_t)(st.ri_connected ? 0 : 5);
         return 0;
     case IOUTILITY_ADC_READ: {
         int n = 0;
@@ -230,11 +292,14 @@ int32_t eac_IoUtility(int32_t quale, uint8_t *p0, uint16_t *p1, uint16_t *p2, ui
         if (p1) st.ri_type = *p1;
         return 0;
     case IOUTILITY_RI_COMMAND:
-        /* p0 = the app's 101-byte reply buffer, p1 = command, p3 = reply length (out) */
-        if (!st.ri_connected) { st.ri_error = 5; if (p3) *p3 = 0; return 5; } /* RILIB_CONNECTION_FAILURE */
-        if (p1 && *p1 == RICommands_1234YFRI_ANALYZE_SAMPLE_COMMAND) ri_results();
-        if (p3) *p3 = 0;
-        return 0;
+        /* p0 = the app's 101-byte reply buffer, p1 = command, p2 = response (out), p3 = reply length (out) */
+        if (!st.ri_connected && !ri_present()) {
+            st.ri_error = 5;
+            if (p2) *p2 = RICommandsResponse_1234YFRI_NOT_ACKNOWLEDGE_RESPONSE;
+            if (p3) *p3 = 0;
+            return 5; /* RILIB_CONNECTION_FAILURE */
+        }
+        return ri_command(p1 ? *p1 : -1, (char *)p0, p2, p3);
     }
     return 0;
 }

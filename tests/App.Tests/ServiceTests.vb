@@ -215,4 +215,46 @@ Public Class ServiceTests
                         Station.Sensor("tank_pressure", "6")
                     End Sub)
     End Sub
+
+    ' V08 Gas analyser (once the internal identifier is on in Configurations): the identifier's model,
+    ' its system check; with no identifier on the port the page says so.
+    <Fact>
+    Public Sub V08_GasAnalyser()
+        Station.Run(Sub()
+                        ServiceMenu()
+                        Pick(2)
+                        Station.WaitPage(PAG.I80)
+                        Station.Wait(Function() False, 1)
+                        TapRow(0)
+                        Station.Press(Keys.Enter)
+                        Assert.True(gblnGasAnalyser)
+                        Station.Press(Keys.Escape)
+                        Station.WaitPage(PAG.MENUSERVICE)
+                        Try
+                            Pick(8)
+                            Station.WaitPage(PAG.GASANALYSER)
+                            Assert.True(Station.Wait(Function() CStr(Row(GetType(wGasAnalyser), 0).dat) = "VDA EU", 5))
+                            TapRow(1)
+                            Station.Press(Keys.Enter)
+                            Assert.True(Station.Wait(Function() CStr(Row(GetType(wGasAnalyser), 1).app) = "ACK", 5))
+                            Station.Press(Keys.Escape)
+                            Station.WaitPage(PAG.MENUSERVICE)
+                            Station.Sensor("ri_connected", "0")
+                            Pick(8)
+                            Station.WaitPage(PAG.GASANALYSER)
+                            WaitText("Errore")
+                            Station.Press(Keys.Escape)
+                            Station.WaitPage(PAG.MENUSERVICE)
+                        Finally
+                            Station.Sensor("ri_connected", "1")
+                            Pick(2)
+                            Station.WaitPage(PAG.I80)
+                            Station.Wait(Function() False, 1)
+                            TapRow(0)
+                            Station.Press(Keys.Enter)
+                            Station.Press(Keys.Escape)
+                            Station.WaitPage(PAG.MENUSERVICE)
+                        End Try
+                    End Sub)
+    End Sub
 End Class
