@@ -257,4 +257,40 @@ Public Class ServiceTests
                         End Try
                     End Sub)
     End Sub
+
+    ' V09 Service › Install routine: EULA, units, date and time, the install validation, the tank fill
+    ' level, then the tank refill from a source bottle (2 kg) and back to the Service menu.
+    <Fact>
+    Public Sub V09_InstallRoutine()
+        Station.Run(Sub()
+                        Station.Sensor("install_seconds", "1")
+                        Station.Sensor("refill_rate", "2")
+                        Station.Sensor("tank_weight", "10")
+                        ServiceMenu()
+                        Pick(9)
+                        Station.WaitPage(PAG.INITPAGE)
+                        Station.Wait(Function() False, 1)
+                        Station.Press(Keys.Enter)
+                        Station.WaitPage(PAG.I30)
+                        Station.Press(Keys.Enter)
+                        Station.WaitPage(PAG.I20)
+                        Station.Press(Keys.Enter)
+                        Station.WaitPage(PAG.INSTALLVALIDATION)
+                        WaitText("Connect both service hoses")
+                        Station.Press(Keys.Enter)
+                        Station.WaitPage(PAG.ADJUST_TANKFILL, 30)
+                        Station.Press(Keys.Enter)
+                        Station.WaitPage(PAG.U30)
+                        WaitText("Connect source tank")
+                        Station.Press(Keys.Enter)
+                        Typed("02.000")
+                        WaitText("Close LS coupler valve", 30)
+                        Station.Press(Keys.Enter)
+                        WaitText("Riempimento bombola completato", 30)
+                        Station.Press(Keys.Enter)
+                        Station.WaitPage(PAG.MENUSERVICE)
+                        Assert.Equal(12, Station.SensorValue("tank_weight"), 2)
+                        Station.Sensor("tank_weight", "10")
+                    End Sub)
+    End Sub
 End Class
