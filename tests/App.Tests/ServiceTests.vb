@@ -293,4 +293,43 @@ Public Class ServiceTests
                         Station.Sensor("tank_weight", "10")
                     End Sub)
     End Sub
+
+    ' V10 Maintenance counters: from Production, F7 sets a counter (compressor run time) and OK resets it;
+    ' from Service the list is read-only and OK changes nothing.
+    <Fact>
+    Public Sub V10_MaintenanceCounters()
+        Station.Run(Sub()
+                        ProductionMenu()
+                        Pick(20)
+                        Station.WaitPage(PAG.COUNTERS)
+                        Station.Wait(Function() False, 1)
+                        Station.Press(Keys.F7)
+                        Typed("123")
+                        Assert.True(Station.Wait(Function() Values().Contains("fCompressorRunTime=123.00"), 5))
+                        Station.Wait(Function() Not gblnMsgBoxView, 5)
+                        Station.Press(Keys.Escape)
+                        Station.WaitPage(PAG.MENUPRODUCTION)
+                        Station.Press(Keys.Escape)
+                        Station.WaitPage(PAG.MENUSERVICE)
+                        Pick(11)
+                        Station.WaitPage(PAG.COUNTERS)
+                        Station.Wait(Function() False, 1)
+                        Station.Press(Keys.Enter)
+                        Station.Wait(Function() False, 1)
+                        Assert.Contains("fCompressorRunTime=123.00", Values())
+                        Station.Press(Keys.Escape)
+                        Station.WaitPage(PAG.MENUSERVICE)
+                        Pick(0)
+                        Typed("PRD_PASS")
+                        Station.WaitPage(PAG.MENUPRODUCTION)
+                        Pick(20)
+                        Station.WaitPage(PAG.COUNTERS)
+                        Station.Wait(Function() False, 1)
+                        Station.Press(Keys.Enter)
+                        Assert.True(Station.Wait(Function() Values().Contains("fCompressorRunTime=0.00"), 5))
+                        Station.Wait(Function() Not gblnMsgBoxView, 5)
+                        Station.Press(Keys.Escape)
+                        Station.WaitPage(PAG.MENUPRODUCTION)
+                    End Sub)
+    End Sub
 End Class
