@@ -332,4 +332,37 @@ Public Class ServiceTests
                         Station.WaitPage(PAG.MENUPRODUCTION)
                     End Sub)
     End Sub
+
+    ' V11 Prepare to ship: Esc at the question leaves the unit as it is; OK resets the counters, keeps the
+    ' settings as shipped (.fs), sets the unit status to EULA (registration is asked again at the next
+    ' start) and locks standby in ship mode.
+    <Fact>
+    Public Sub V11_PrepareToShip()
+        Station.Run(Sub()
+                        ServiceMenu()
+                        Pick(16)
+                        WaitText("Ship Mode")
+                        Station.Press(Keys.Escape)
+                        Station.Wait(Function() False, 1)
+                        Assert.Equal(PAG.MENUSERVICE, gPag)
+                        Assert.False(gblnShipMode)
+                        Try
+                            Pick(16)
+                            WaitText("Ship Mode")
+                            Station.Press(Keys.Enter)
+                            Station.WaitPage(PAG.STBY)
+                            Assert.True(gblnShipMode)
+                            Assert.Contains("Unitstatus = " & CInt(GUNITSTATUS.EULA), IO.File.ReadAllText(Station.Host("NANDFlash/ac/R1234YFapp.ini")))
+                            Assert.True(IO.File.Exists(Station.Host("NANDFlash/ac/R1234YF_values.fs")))
+                            Assert.True(IO.File.Exists(Station.Host("NANDFlash/ac/R1234YF_gz.fs")))
+                            Assert.Contains("fCompressorRunTime=0.00", Values())
+                        Finally
+                            ' As after the restart the unit needs: the shared station goes on as a user's unit.
+                            gblnShipMode = False
+                            gUS = GUNITSTATUS.USER
+                            gauIni(GINIKEY.UNITSTATUS).Val = CStr(gUS)
+                            app_IniWriteVal(GINIKEY.UNITSTATUS)
+                        End Try
+                    End Sub)
+    End Sub
 End Class
