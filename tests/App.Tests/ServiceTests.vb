@@ -365,4 +365,40 @@ Public Class ServiceTests
                         End Try
                     End Sub)
     End Sub
+
+    ' V12 Factory setting: without the factory files the page says so and offers only Esc; with them
+    ' (as prepare-to-ship leaves them) OK puts the setup values and calibrations back, keeps the checksum
+    ' of the calibrations and asks for a restart (standby locked).
+    <Fact>
+    Public Sub V12_FactorySetting()
+        Station.Run(Sub()
+                        Dim fs As String = Station.Host("NANDFlash/ac/R1234YF_values.fs"), gzfs As String = Station.Host("NANDFlash/ac/R1234YF_gz.fs")
+                        Dim gz As String = Station.Host("NANDFlash/ac/R1234YF_gz.ini")
+                        IO.File.Delete(fs)
+                        IO.File.Delete(gzfs)
+                        ServiceMenu()
+                        Pick(21)
+                        WaitText("No Factory")
+                        Station.Press(Keys.Enter)
+                        Station.Wait(Function() False, 1)
+                        Assert.True(gblnMsgBoxView) ' OK is not offered
+                        Station.Press(Keys.Escape)
+                        Station.Wait(Function() False, 1)
+                        Assert.Equal(PAG.MENUSERVICE, gPag)
+                        IO.File.Copy(Station.Host("NANDFlash/ac/R1234YF_values.ini"), fs)
+                        IO.File.Copy(gz, gzfs)
+                        IO.File.AppendAllText(gz, "B2_OLIOIN=-3;0.02" & vbCrLf)
+                        Try
+                            Pick(21)
+                            WaitText("Reset INI Files")
+                            Station.Press(Keys.Enter)
+                            Station.WaitPage(PAG.STBY)
+                            Assert.Equal(IO.File.ReadAllText(gzfs), IO.File.ReadAllText(gz))
+                            Assert.Equal(app_FileChksum("\NANDFlash\ac\R1234YF_gz.ini").ToString(), gauIni(INISETTINGS.CHECKSUM).Val)
+                            Assert.True(gblnTUVShutdown)
+                        Finally
+                            gblnTUVShutdown = False ' as after the restart the unit asks for
+                        End Try
+                    End Sub)
+    End Sub
 End Class
