@@ -50,6 +50,12 @@ static const step *script_for(int proc, int param) {
     case IOPROC_SETTANK_TARE: return yf_s_settank_tare;
     case IOPROC_SERVICE_VACUUM: return yf_s_service_vacuum;
     case IOPROC_SERVICE_LEAK_TEST: return yf_s_service_leak;
+    case IOPROC_TESTELIOUSA: return yf_s_helium;
+    case IOPROC_HP_PRESSURE_TEST: return yf_s_hp_test;
+    case IOPROC_VENT_UNIT: return yf_s_vent_unit;
+    case IOPROC_VDAPRESSURETEST: return yf_s_vda_pressure;
+    case IOPROC_OILINJECTTEST: return yf_s_oil_inject;
+    case IOPROC_COLLAUDO: return yf_collaudo(param);
     default: return s_generic;
     }
 }
