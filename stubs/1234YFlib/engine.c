@@ -32,7 +32,7 @@ static const step *script_for(int proc, int param) {
     case IOPROC_IDLE: return NULL;
     case IOPROC_STANDBY: return s_standby;
     case IOPROC_AIRPURGE: return s_airpurge;
-    case IOPROC_SERVICE: return param == StartupTest_startup_test ? s_startup : param == IOPRM_SERVICE_INSTALL ? yf_s_install : param == IOPRM_SERVICE_AIRPURGE ? yf_s_manualairpurge : s_generic;
+    case IOPROC_SERVICE: return param == StartupTest_startup_test ? s_startup : param == IOPRM_SERVICE_INSTALL ? yf_s_install : param == IOPRM_SERVICE_AIRPURGE ? yf_s_manualairpurge : param == 0 ? yf_s_monitor : s_generic;
     case IOPROC_TANKREFILL: return yf_s_tankrefill;
     case IOPROC_INTROCHECK: return yf_s_introcheck;
     case IOPROC_HOSEFLUSH: return yf_s_hoseflush;
@@ -52,6 +52,12 @@ static const step *script_for(int proc, int param) {
     case IOPROC_SERVICE_VACUUM: return yf_s_service_vacuum;
     case IOPROC_SERVICE_LEAK_TEST: return yf_s_service_leak;
     case IOPROC_CALIBRATION_CHECK: return yf_s_calibrationcheck();
+    case IOPROC_TESTELIOUSA: return yf_s_helium;
+    case IOPROC_HP_PRESSURE_TEST: return yf_s_hp_test;
+    case IOPROC_VENT_UNIT: return yf_s_vent_unit;
+    case IOPROC_VDAPRESSURETEST: return yf_s_vda_pressure;
+    case IOPROC_OILINJECTTEST: return yf_s_oil_inject;
+    case IOPROC_COLLAUDO: return yf_collaudo(param);
     default: return s_generic;
     }
 }
