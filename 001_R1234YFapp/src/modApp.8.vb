@@ -629,6 +629,8 @@ Partial Module modApp
         TALVEDEX = 900
     End Enum
 
+    ' Sequential, as the Compact Framework lays out a class: Marshal.SizeOf needs it.
+    <System.Runtime.InteropServices.StructLayout(System.Runtime.InteropServices.LayoutKind.Sequential)>
     Public Class SIPINFO
         ''' <summary>
         ''' Field order and types follow the native SIPINFO layout. Reordering or retyping them

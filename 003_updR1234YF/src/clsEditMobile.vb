@@ -151,6 +151,8 @@ Public Class clsEditMobile
 
     End Sub
 
+    ' Sequential, as the Compact Framework lays out a class: Marshal.SizeOf needs it.
+    <System.Runtime.InteropServices.StructLayout(System.Runtime.InteropServices.LayoutKind.Sequential)>
     Private Class SIPINFO
         Public cbSize As Integer
         Public fdwFlags As Integer

@@ -15,6 +15,7 @@
 #define TICK_MS 100
 #define ADC_MS 500
 #define CLOCK_MS 1000
+#define IDLE_MS 5000
 
 
 #include "script.h"
@@ -235,8 +236,9 @@ static void *board_thread(void *arg) {
         pending p[16];
         int n = script_pass(p, 16), force = force_adc;
         /* While the board is idle it also posts IOMSG.IDLE and IOMSG.none (the board is free, as uWiFi waits for
-         * after a connection) in turn, every eac_GoProcedure(IDLE, ms) ms (1 s when 0). */
-        int idle = proc == IOPROC_IDLE, tick = idle && proc_param > 0 ? proc_param : CLOCK_MS;
+         * after a connection) in turn, every eac_GoProcedure(IDLE, ms) ms (5 s when 0: few messages, as the pages
+         * that change page on a message (app_LanciaAutoma) take them). */
+        int idle = proc == IOPROC_IDLE, tick = idle && proc_param > 0 ? proc_param : IDLE_MS;
         long long t = now_ms();
         force_adc = 0;
         pthread_mutex_unlock(&yf_lock);
