@@ -341,6 +341,11 @@ Public Class SettingsTests
 
         Entry(IDS.NET_Test_Network_Connection)
         S.WaitPag(PAG.MENUNETWORKINFO)
+        Entry(IDS.NET_Ethernet_Status)
+        S.WaitPag(PAG.LAN_INFO)
+        S.WaitText("10.0.0.50")
+        S.Key(Keys.Escape)
+        S.WaitPag(PAG.MENUNETWORKINFO)
         Entry(IDS.NET_Ping)
         S.Type("127.000.000.001")
         S.Key(Keys.Enter, 12000)
