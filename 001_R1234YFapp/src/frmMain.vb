@@ -184,11 +184,16 @@ Partial Public Class frmMain
     Private Sub picLogo_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picLogo.MouseDown
         Dim bmpLogo As Bitmap = DirectCast(Me.picLogo.Image, Bitmap)
         Dim pixel As Color = bmpLogo.GetPixel(e.X, e.Y)
+        ' The tap on the logo is the hidden debug "Esci" button (both carry CTLBASE.PICLOGO).
+        BtnDbg_Click(btnEsc, e)
     End Sub
-    ' The arrow keys reach KeyDown (the focused control's and, by the key preview, this form's), as on
-    ' the unit; the desktop framework would spend them on moving the focus.
+    Private Sub frmMain_ControlRemoved(ByVal sender As Object, ByVal e As ControlEventArgs) Handles MyBase.ControlRemoved
+        ' Mono leaves the keyboard on a control taken off the form (CE gives it back to the form).
+        If e.Control.ContainsFocus Then Me.Focus()
+    End Sub
     Protected Overrides Function ProcessDialogKey(ByVal keyData As Keys) As Boolean
-        If keyData = Keys.Left Or keyData = Keys.Right Or keyData = Keys.Up Or keyData = Keys.Down Then Return False
+        ' The keypad's arrows reach the pages as keys (as on CE); Mono would move the focus with them instead.
+        If (keyData And Keys.KeyCode) >= Keys.Left And (keyData And Keys.KeyCode) <= Keys.Down Then Return False
         Return MyBase.ProcessDialogKey(keyData)
     End Function
     Private Sub frmMain_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyUp
@@ -239,7 +244,8 @@ Partial Public Class frmMain
             gblnInternalButton = False
             Exit Sub
         End If
-        Select Case e.KeyValue
+        ' KeyCode: Mono's KeyValue keeps the modifier bits (Ctrl+F1 = &H20070), .NET's is the key alone.
+        Select Case CInt(e.KeyCode)
             Case 112    ' F1 HELP
                 If e.Modifiers = Keys.Control Then
                     Dim strPath As String = Nothing

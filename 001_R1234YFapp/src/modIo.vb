@@ -307,8 +307,9 @@ Module modIo
         AD_FLOATVALUE3
         AD_FLOATVALUE4
         last
-        AD_LP
-        ADJ_FILTER
+        ' read with io_GetData(TYPEDATA.VALUE): the vacuum sensor setting, as wVacuum reads it (DAT.Pressure_UDM)
+        AD_LP = IOSETUPVAL.bVacuumSensorPresent
+        ADJ_FILTER = 7
         LIFE_STOREPURGE
     End Enum
     Enum IOUTILITY
@@ -383,7 +384,8 @@ Module modIo
         SYSTEM
         USERDEFINITED
         UNIT
-        P00
+        ' wReplaceFilter reads the filter's life (IOSETUPVAL.fFilterWeight) under this name.
+        P00 = VALUE
     End Enum
 
     Enum NMWRITEFILE

@@ -44,6 +44,7 @@ typedef struct { float value; int32_t raw; int valid; } yf_reading;
 void yf_sensors_read(yf_reading out[N_ADC]);
 int yf_sensor_extra(const char *key, float *v);
 int yf_sensor_text(const char *key, char *out, size_t n);
+int yf_sensor_set(const char *key, float v);
 
 /* engine.c */
 void yf_post_value(int msg, intptr_t lparam);
@@ -54,6 +55,7 @@ void yf_engine_stop(void);
 void yf_engine_run(int run);
 int yf_engine_go(int proc, int param);
 void yf_engine_user(int value);
+void yf_engine_value(int quale, float value);
 void yf_engine_abort(void);
 void yf_adc_write(int ch, int32_t a, float v); /* under yf_lock */
 void yf_adc_forget(int ch);                    /* under yf_lock: a new element was handed over */
@@ -63,6 +65,13 @@ void yf_board_file(char *p, size_t n);
 long yf_board_get(const char *key, long def);
 int yf_board_set(const char *key, long v);
 int yf_board_text(const char *key, char *out, size_t n);
+
+/* config.c: the configuration files the library writes when they are missing */
+void yf_config_files(void);
+
+/* power.c: programming of the power board's firmware */
+int yf_power_change(uint16_t *p1, uint16_t *p2, uint16_t *p3);
+int yf_power_loop(uint8_t *p0, uint16_t *p1, uint16_t *p2, uint16_t *p3);
 
 /* data.c */
 int yf_config_load(void);

@@ -277,7 +277,6 @@ intptr_t CloseHandle(intptr_t h) { return 1; }
 
 /* ---- shell, display, input, power: plain ---- */
 int EnableWindow(intptr_t h, int e) { return 1; }
-int ShowWindow(intptr_t h, int c) { return 1; }
 int SetForegroundWindow(intptr_t h) { return 1; }
 int MoveWindow(intptr_t h, int x, int y, int w, int hh, int r) { return 1; }
 typedef struct { int32_t l, t, r, b; } RECT;
@@ -296,9 +295,6 @@ int SipShowIM(int f) { return 1; }
 int AddFontResource(const char *f) { return 1; }
 int RemoveFontResource(const char *f) { return 1; }
 int SetSystemPowerState(const char *s, int f, int o) { return 0; }
-intptr_t GetDC(intptr_t h) { return 0; }
-int ReleaseDC(intptr_t h, intptr_t dc) { return 1; }
-int BitBlt(intptr_t d, int x, int y, int w, int h, intptr_t s, int sx, int sy, int rop) { return 0; }
 int AlphaBlend(intptr_t d, int x, int y, int w, int h, intptr_t s, int sx, int sy, int sw, int sh, int32_t bf) { return 0; }
 
 /* ---- memory ---- */
