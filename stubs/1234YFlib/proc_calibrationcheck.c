@@ -4,7 +4,7 @@
  * weighs it (CALIBRATION_CHECK_STARTED) and compares what the scale reads with the reference weight: within
  * 1 % it reports CALIBRATION_CHECK_COMPLETE, else the alarm CALIBRATION_CHECK_ERROR; each waits for OK.
  * sensors.txt: calibration_check_reference (kg, 5) is the reference weight, calibration_check_reading (kg, the
- * reference weight) what the scale reads with it on; the check takes them as the procedure starts. */
+ * reference weight) what the scale reads with it on. */
 #include "script.h"
 
 #define FSID_CALIBRATION_CHECK_START 105
@@ -12,32 +12,29 @@ enum { CC_ERROR = 0, CC_PAN_ON_SCALE = 0, CC_STARTED = 1, CC_COMPLETE = 2 };
 #define OK_ESC 0x30000
 #define OK_ONLY 0x10000
 
-static const step s_pass[] = {START,
-                              {OP_WAIT_MS, 500},
-                              {OP_LOGIC, IOMSG_FASE_START, FSID_CALIBRATION_CHECK_START, NULL},
-                              {OP_ASK, IOMSG_WARNING, OK_ESC | CC_PAN_ON_SCALE, NULL},
-                              {OP_LOGIC, IOMSG_WARNING, CC_STARTED, NULL},
-                              {OP_WAIT_MS, 2000},
-                              {OP_LOGIC, IOMSG_WARNING, OK_ONLY | CC_COMPLETE, NULL},
-                              {OP_WAIT_USER},
-                              COMPLETE(PCID_OK),
-                              {OP_IDLE}};
-static const step s_fail[] = {START,
-                              {OP_WAIT_MS, 500},
-                              {OP_LOGIC, IOMSG_FASE_START, FSID_CALIBRATION_CHECK_START, NULL},
-                              {OP_ASK, IOMSG_WARNING, OK_ESC | CC_PAN_ON_SCALE, NULL},
-                              {OP_LOGIC, IOMSG_WARNING, CC_STARTED, NULL},
-                              {OP_WAIT_MS, 2000},
-                              {OP_LOGIC, IOMSG_ERROR, OK_ONLY | CC_ERROR, NULL},
-                              {OP_WAIT_USER},
-                              COMPLETE(PCID_ABORT),
-                              {OP_IDLE}};
-
-const step *yf_s_calibrationcheck(void) {
-    float ref = 5, reading, d;
-    yf_sensor_extra("calibration_check_reference", &ref);
-    reading = ref;
-    yf_sensor_extra("calibration_check_reading", &reading);
-    d = reading > ref ? reading - ref : ref - reading;
-    return d <= ref / 100 ? s_pass : s_fail;
+/* Within 1 %: COMPLETE and the next step; else the alarm and the steps after the passing ones. */
+static int weigh(yf_step *c) {
+    float ref = yf_step_key("calibration_check_reference", 5);
+    float reading = yf_step_key("calibration_check_reading", ref);
+    float d = reading > ref ? reading - ref : ref - reading;
+    if (d <= ref / 100) {
+        yf_step_logic(IOMSG_WARNING, OK_ONLY | CC_COMPLETE);
+        return NEXT;
+    }
+    yf_step_logic(IOMSG_ERROR, OK_ONLY | CC_ERROR);
+    return 4;
 }
+
+const step yf_s_calibrationcheck[] = {START,
+                                      SETTLE,
+                                      {OP_LOGIC, IOMSG_FASE_START, FSID_CALIBRATION_CHECK_START, NULL},
+                                      ASK(IOMSG_WARNING, OK_ESC | CC_PAN_ON_SCALE),
+                                      {OP_LOGIC, IOMSG_WARNING, CC_STARTED, NULL},
+                                      {OP_WAIT_MS, 2000},
+                                      CALL(weigh),
+                                      {OP_WAIT_USER}, /* passed */
+                                      COMPLETE(PCID_OK),
+                                      {OP_IDLE},
+                                      {OP_WAIT_USER}, /* calibration error */
+                                      COMPLETE(PCID_ABORT),
+                                      {OP_IDLE}};

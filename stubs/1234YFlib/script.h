@@ -57,6 +57,7 @@ float yf_step_key(const char *key, float def);
 /* A value the program handed over with eac_SetValue(quale) since it was last taken: 1 and the value. */
 int yf_step_take_value(int quale, float *v);
 extern const step yf_s_install[];
+extern const step yf_s_calibrationcheck[];
 extern const step yf_s_cal_scale[], yf_s_cal_temperature[], yf_s_cal_autozero[], yf_s_cal_ul[], yf_s_settank_tare[];
 extern const step yf_s_service_vacuum[], yf_s_service_leak[], yf_s_monitor[];
 extern const step yf_s_helium[], yf_s_hp_test[], yf_s_vent_unit[], yf_s_vda_pressure[], yf_s_oil_inject[];
@@ -70,6 +71,5 @@ extern const step yf_s_manualairpurge[];
 extern const step yf_s_vacuum[], yf_s_recovery[], yf_s_draining[], yf_s_automatic[], yf_s_charge[], yf_s_flush[];
 /* service.c: told of each procedure the app starts (library lock held). */
 void yf_service_go(int proc, int param);
-const step *yf_s_calibrationcheck(void);
 #pragma GCC visibility pop
 #endif
