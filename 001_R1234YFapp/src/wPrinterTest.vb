@@ -166,8 +166,9 @@ Module wPrinterTest
         ' idLnggOld keeps the system language across the whole test.
         Static intStsOld As Integer = -2
         Static idLnggOld As LNGG = -1
-
-        Dim pagNext As PAG = PAG.init
+        ' Kept between calls: a board message that arrives while a state waits in DoEvents runs the
+        ' page's done state in a nested call, which must still go to the page chosen.
+        Static pagNext As PAG = PAG.init
         Dim IntDoItem As Integer = -1
         Dim msg As IOMSG = -1
         Dim msgd As Integer = -1
