@@ -5,33 +5,36 @@ Imports R1234YFapp
 ' page refuses an empty name and appends the operator; the one chosen goes on the procedure's ticket.
 Public Class OperatorTests
     <Fact>
-    Public Sub OperatorsAreAddedAndOneIsChosen()
-        Using u As New Unit()
-            Pages.Boot(u)
-            Dim csv As String = u.Host("NANDFlash/ac/Operator.csv")
-            modApp.gPagReturn = modApp.PAG.MENUMAIN ' the procedure that asked
-            Pages.Open(modApp.PAG.IUP, modApp.PAG.SELOPERATOR)
-            Pages.Key(Keys.Enter) ' "+ new operator"
-            Assert.Equal(modApp.PAG.NEWOPERATOR, modApp.gPag)
-            Pages.Key(Keys.Enter)
-            Assert.False(IO.File.Exists(csv)) ' no name: "value not valid"
-            Add("Mario", "Rossi", "1")
-            Pages.Key(Keys.Enter)
-            Add("Anna", "Verdi", "2")
-            Assert.Equal({"Mario;Rossi;1;", "Anna;Verdi;2;"}, IO.File.ReadAllLines(csv))
+    Public Sub D03_Operators_are_added_and_one_is_chosen()
+        Station.Run(Sub()
+                        Dim csv As String = Station.Host("NANDFlash/ac/Operator.csv")
+                        IO.File.Delete(csv)
+                        modApp.gPagReturn = modApp.PAG.MENUMAIN ' the procedure that asked
+                        Pages.Open(modApp.PAG.IUP, modApp.PAG.SELOPERATOR)
+                        Station.Press(Keys.Enter) ' "+ new operator"
+                        Station.WaitPage(modApp.PAG.NEWOPERATOR)
+                        Station.Press(Keys.Enter)
+                        Assert.False(IO.File.Exists(csv)) ' no name: "value not valid"
+                        Add("Mario", "Rossi", "M7")
+                        Station.WaitPage(modApp.PAG.SELOPERATOR)
+                        Station.Press(Keys.Enter)
+                        Station.WaitPage(modApp.PAG.NEWOPERATOR)
+                        Add("Anna", "Verdi", "A9")
+                        Assert.Equal({"Mario;Rossi;M7;", "Anna;Verdi;A9;"}, IO.File.ReadAllLines(csv))
 
-            Assert.Equal(modApp.PAG.SELOPERATOR, modApp.gPag)
-            Pages.Tap("uSelOperator", "lstM", 1) ' the newest is listed first
-            Pages.Key(Keys.Enter)
-            Assert.Equal("Anna Verdi (2)", modApp.gstrOperatore)
-            Assert.Equal(modApp.PAG.MENUMAIN, modApp.gPag)
-        End Using
+                        Station.WaitPage(modApp.PAG.SELOPERATOR)
+                        Station.Wait(Function() False, 0.5)
+                        Pages.Tap("uSelOperator", "lstM", 1) ' the newest is listed first
+                        Station.Press(Keys.Enter)
+                        Assert.Equal("Anna Verdi (A9)", modApp.gstrOperatore)
+                        Station.WaitPage(modApp.PAG.MENUMAIN)
+                    End Sub)
     End Sub
 
-    Private Sub Add(ByVal name As String, ByVal surname As String, ByVal id As String)
+    Private Shared Sub Add(ByVal name As String, ByVal surname As String, ByVal id As String)
         modAppLayout.gCtl.Ctl(1).ctl.Text = name
         modAppLayout.gCtl.Ctl(3).ctl.Text = surname
         modAppLayout.gCtl.Ctl(5).ctl.Text = id
-        Pages.Key(Keys.Enter)
+        Station.Press(Keys.Enter)
     End Sub
 End Class

@@ -5,35 +5,35 @@ Imports R1234YFapp
 ' refused), one selected for the procedure, one deleted.
 Public Class PersonalDbTests
     <Fact>
-    Public Sub ModelsAreInsertedSelectedAndDeleted()
-        Using u As New Unit()
-            Pages.Boot(u)
-            Dim csv As String = u.Host("NANDFlash/ac/R1234YFdbp.csv")
-            Pages.Open(modApp.PAG.MENUDBPERSONALE, modApp.PAG.D22)
-            Pages.Key(Keys.Enter)
-            Assert.False(IO.File.Exists(csv)) ' no make: "data not valid"
-            Insert({"Tesla", "Model 3", "120", "750", "heat pump"})
-            Pages.Open(modApp.PAG.MENUDBPERSONALE, modApp.PAG.D22)
-            Insert({"Renault", "Zoe", "90", "600", "EV"})
-            Assert.Equal({"0;Tesla;Model 3;750;120;heat pump", "1;Renault;Zoe;600;90;EV"}, IO.File.ReadAllLines(csv).Skip(1))
+    Public Sub D02_Models_are_inserted_selected_and_deleted()
+        Station.Run(Sub()
+                        Dim csv As String = Station.Host("NANDFlash/ac/R1234YFdbp.csv")
+                        IO.File.Delete(csv)
+                        Pages.Open(modApp.PAG.MENUDBPERSONALE, modApp.PAG.D22)
+                        Station.Press(Keys.Enter)
+                        Assert.False(IO.File.Exists(csv)) ' no make: "data not valid"
+                        Insert({"Tesla", "Model 3", "120", "750", "heat pump"})
+                        Pages.Open(modApp.PAG.MENUDBPERSONALE, modApp.PAG.D22)
+                        Insert({"Renault", "Zoe", "90", "600", "EV"})
+                        Assert.Equal({"0;Tesla;Model 3;750;120;heat pump", "1;Renault;Zoe;600;90;EV"}, IO.File.ReadAllLines(csv).Skip(1))
 
-            Pages.Open(modApp.PAG.MENUDBPERSONALE, modApp.PAG.D21)
-            uDbaseP.lstLoghi.SelectedIndex = 1 ' arrow down
-            Pages.Key(Keys.Enter)
-            Assert.True(modDb.gblnDbPersonalSelected)
-            Assert.Equal({"Renault", "Zoe", "600"}, {modDb.gastrCliente(1), modDb.gastrCliente(2), modDb.gastrCliente(6)})
+                        Pages.Open(modApp.PAG.MENUDBPERSONALE, modApp.PAG.D21)
+                        uDbaseP.lstLoghi.SelectedIndex = 1 ' arrow down
+                        Station.Press(Keys.Enter)
+                        Assert.True(modDb.gblnDbPersonalSelected)
+                        Assert.Equal({"Renault", "Zoe", "600"}, {modDb.gastrCliente(1), modDb.gastrCliente(2), modDb.gastrCliente(6)})
 
-            Pages.Open(modApp.PAG.MENUDBPERSONALE, modApp.PAG.D23)
-            Pages.Key(Keys.Enter) ' the first one
-            Assert.Equal({"1;Renault;Zoe;600;90;EV"}, IO.File.ReadAllLines(csv).Skip(1))
-        End Using
+                        Pages.Open(modApp.PAG.MENUDBPERSONALE, modApp.PAG.D23)
+                        Station.Press(Keys.Enter) ' the first one
+                        Assert.Equal({"1;Renault;Zoe;600;90;EV"}, IO.File.ReadAllLines(csv).Skip(1))
+                    End Sub)
     End Sub
 
     ''' <summary>Make, model, oil, charge and note typed into the page's fields, then OK.</summary>
-    Private Sub Insert(ByVal fields() As String)
+    Private Shared Sub Insert(ByVal fields() As String)
         For i As Integer = 0 To 4
             modAppLayout.gCtl.Ctl(2 * i + 1).ctl.Text = fields(i)
         Next
-        Pages.Key(Keys.Enter)
+        Station.Press(Keys.Enter)
     End Sub
 End Class

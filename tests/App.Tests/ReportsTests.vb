@@ -6,46 +6,49 @@ Imports R1234YFapp
 ' stays on the menu, and with no \u\ folder exporting does nothing.
 Public Class ReportsTests
     <Fact>
-    Public Sub ReportsAreViewedPrintedExportedAndDeleted()
-        Using u As New Unit()
-            Pages.Boot(u)
-            Dim csv As String = u.Host("NANDFlash/ac/R1234YFreports.csv")
-            Pages.Open(modApp.PAG.MENUFUNCTIONS, modApp.PAG.MENUREPORTS)
-            Pages.Key(Keys.D4) ' view
-            Assert.Equal(modApp.PAG.MENUREPORTS, modApp.gPag) ' "no report available"
+    Public Sub R03_Reports_are_viewed_printed_exported_and_deleted()
+        Station.Run(Sub()
+                        Dim csv As String = Station.Host("NANDFlash/ac/R1234YFreports.csv")
+                        Dim export As String = Station.Host("SDMemory/u")
+                        IO.File.Delete(csv)
+                        If IO.Directory.Exists(export) Then IO.Directory.Delete(export, True)
+                        Pages.Open(modApp.PAG.MENUFUNCTIONS, modApp.PAG.MENUREPORTS)
+                        Station.Press(Keys.D4) ' view
+                        Assert.Equal(modApp.PAG.MENUREPORTS, modApp.gPag) ' "no report available"
 
-            Report(modApp.PAG.RECUPERO, "Fiat", "500", 0.45!)
-            Report(modApp.PAG.CARICA, "Fiat", "500", 0.4!)
-            Report(modApp.PAG.RECUPERO, "Ford", "Focus", 0.52!)
-            Assert.Equal(3, IO.File.ReadAllLines(csv).Length)
+                        Report(modApp.PAG.RECUPERO, "Fiat", "500", 0.45!)
+                        Report(modApp.PAG.CARICA, "Fiat", "500", 0.4!)
+                        Report(modApp.PAG.RECUPERO, "Ford", "Focus", 0.52!)
+                        Assert.Equal(3, Station.ReportRows())
 
-            Pages.Key(Keys.D4)
-            Assert.Equal(modApp.PAG.U64, modApp.gPag)
-            Assert.Contains(uReports.lstReports.Items.Cast(Of Object), Function(i) i.ToString().Contains("0.520 kg"))
-            Pages.Key(Keys.Escape)
-            Assert.Equal(modApp.PAG.MENUREPORTS, modApp.gPag)
+                        Station.Press(Keys.D4)
+                        Station.WaitPage(modApp.PAG.U64)
+                        Assert.Contains(uReports.lstReports.Items.Cast(Of Object), Function(i) i.ToString().Contains("0.520 kg"))
+                        Station.Press(Keys.Escape)
+                        Station.WaitPage(modApp.PAG.MENUREPORTS)
 
-            Pages.Key(Keys.D3) ' print
-            Pages.Key(Keys.Enter)
-            Dim printed As String = Pages.Printed(u)
-            Assert.Contains("0.970 kg", printed) ' recovered in all
-            Assert.Contains("0.400 kg", printed) ' charged in all
+                        Dim mark As Integer = Station.Printed().Length
+                        Station.Press(Keys.D3) ' print
+                        Station.Press(Keys.Enter)
+                        Dim printed As String = Pages.PrintedSince(mark)
+                        Assert.Contains("0.970 kg", printed) ' recovered in all
+                        Assert.Contains("0.400 kg", printed) ' charged in all
 
-            Pages.Key(Keys.D1) ' export: no \u\ on the card
-            Assert.False(IO.File.Exists(u.Host("SDMemory/u/R1234YFreports.csv")))
-            IO.Directory.CreateDirectory(u.Host("SDMemory/u"))
-            Pages.Key(Keys.D1)
-            Pages.Key(Keys.Enter)
-            Assert.Equal(IO.File.ReadAllText(csv), IO.File.ReadAllText(u.Host("SDMemory/u/R1234YFreports.csv")))
+                        Station.Press(Keys.D1) ' export: no \u\ on the card
+                        Assert.False(IO.Directory.Exists(export))
+                        IO.Directory.CreateDirectory(export)
+                        Station.Press(Keys.D1)
+                        Station.Press(Keys.Enter)
+                        Assert.Equal(IO.File.ReadAllText(csv), IO.File.ReadAllText(IO.Path.Combine(export, "R1234YFreports.csv")))
 
-            Pages.Key(Keys.D2) ' delete
-            Pages.Key(Keys.Enter)
-            Assert.False(IO.File.Exists(csv))
-        End Using
+                        Station.Press(Keys.D2) ' delete
+                        Station.Press(Keys.Enter)
+                        Assert.False(IO.File.Exists(csv))
+                    End Sub)
     End Sub
 
     ''' <summary>The row a finished procedure adds for the vehicle.</summary>
-    Private Sub Report(ByVal proc As modApp.PAG, ByVal make As String, ByVal model As String, ByVal kg As Single)
+    Private Shared Sub Report(ByVal proc As modApp.PAG, ByVal make As String, ByVal model As String, ByVal kg As Single)
         modDb.gastrCliente(1) = make
         modDb.gastrCliente(2) = model
         wRecupero.gsngRefrigeranteRecuperato = If(proc = modApp.PAG.RECUPERO, kg, 0)
