@@ -38,6 +38,8 @@ Public Class DbTests
                         Assert.Equal("520", modDb.gastrCliente(modDb.IDCLI.CARICA))
                         Assert.Equal("Alfa Romeo", modDb.gastrCliente(modDb.IDCLI.MARCA))
                         Assert.Equal("Giulia", modDb.gastrCliente(modDb.IDCLI.MODELLO))
+                        modDb.gblnDbAutoSelected = False ' vehicle data cleared, as after the service
+                        modDb.app_InitCliente()
                     End Sub)
     End Sub
 

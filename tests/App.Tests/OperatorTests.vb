@@ -28,6 +28,7 @@ Public Class OperatorTests
                         Station.Press(Keys.Enter)
                         Assert.Equal("Anna Verdi (A9)", modApp.gstrOperatore)
                         Station.WaitPage(modApp.PAG.MENUMAIN)
+                        modApp.gstrOperatore = ""
                     End Sub)
     End Sub
 

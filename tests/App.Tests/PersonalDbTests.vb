@@ -22,6 +22,8 @@ Public Class PersonalDbTests
                         Station.Press(Keys.Enter)
                         Assert.True(modDb.gblnDbPersonalSelected)
                         Assert.Equal({"Renault", "Zoe", "600"}, {modDb.gastrCliente(1), modDb.gastrCliente(2), modDb.gastrCliente(6)})
+                        modDb.gblnDbPersonalSelected = False ' vehicle data cleared, as after the service
+                        modDb.app_InitCliente()
 
                         Pages.Open(modApp.PAG.MENUDBPERSONALE, modApp.PAG.D23)
                         Station.Press(Keys.Enter) ' the first one
