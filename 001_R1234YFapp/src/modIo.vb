@@ -307,8 +307,9 @@ Module modIo
         AD_FLOATVALUE3
         AD_FLOATVALUE4
         last
-        AD_LP
-        ADJ_FILTER
+        ' read with io_GetData(TYPEDATA.VALUE): the vacuum sensor setting, as wVacuum reads it (DAT.Pressure_UDM)
+        AD_LP = IOSETUPVAL.bVacuumSensorPresent
+        ADJ_FILTER = 7
         LIFE_STOREPURGE
     End Enum
     Enum IOUTILITY
@@ -383,7 +384,8 @@ Module modIo
         SYSTEM
         USERDEFINITED
         UNIT
-        P00
+        ' wReplaceFilter reads the filter's life (IOSETUPVAL.fFilterWeight) under this name.
+        P00 = VALUE
     End Enum
 
     Enum NMWRITEFILE
@@ -1088,8 +1090,10 @@ Module modIo
         FASE_STOP = 12
         EXITPAG_SCAN
         SCANCHANGED
-        MARPOSS_START
-        MARPOSS_STOP
+        ' Asanet messages sent by the server program (MSG_AC_EU_LOGIC): the client took the order
+        ' (SELECT_ITEM_OK), the order list is written (SERVICES).
+        MARPOSS_START = 92
+        MARPOSS_STOP = 93
         ' Job starts sent by the server program (MSG_AC_EU_LOGIC).
         DXPSERVICE = 95     ' automatic
         DXPRECOVERY = 96

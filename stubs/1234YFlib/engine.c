@@ -2,13 +2,14 @@
  * One native thread, started by eac_InitThreadIO and driven by eac_PilotaThread, does what the board does
  * for the app while it runs: every 500 ms it takes the sensor readings (sensors.c), writes the changed ones
  * into the app's ADC array (UDT_IOVAL a = counts, s = value) and posts MSG_AC_EU_VALUE
- * (IOMSG.ADCVALUECHANGED, channel); every second, while a procedure runs (not IDLE), it posts MSG_AC_EU_VALUE (IOMSG.ORARIO1SEC). It also steps
+ * (IOMSG.ADCVALUECHANGED, channel); every second, while a procedure runs (not IDLE), it posts MSG_AC_EU_VALUE (IOMSG.ORARIO1SEC); while idle it posts IOMSG.IDLE and IOMSG.none in turn. It also steps
  * the procedure that eac_GoProcedure started: a procedure is a short script of steps (post a message,
  * wait, wait for the operator's answer through eac_SetValue(AD_USER), ...), see the scripts below.
  * The thread never calls into the program: it only posts messages (stub_PostSelf of the coredll stand-in)
  * and writes the values into the arrays the app handed over. */
 #include "yf.h"
 #include <errno.h>
+#include <sys/syscall.h>
 #include <time.h>
 
 #define TICK_MS 100
@@ -31,7 +32,32 @@ static const step *script_for(int proc, int param) {
     case IOPROC_IDLE: return NULL;
     case IOPROC_STANDBY: return s_standby;
     case IOPROC_AIRPURGE: return s_airpurge;
-    case IOPROC_SERVICE: return param == StartupTest_startup_test ? s_startup : param == IOPRM_SERVICE_INSTALL ? yf_s_install : s_generic;
+    case IOPROC_SERVICE: return param == StartupTest_startup_test ? s_startup : param == IOPRM_SERVICE_INSTALL ? yf_s_install : param == IOPRM_SERVICE_AIRPURGE ? yf_s_manualairpurge : param == 0 ? yf_s_monitor : s_generic;
+    case IOPROC_TANKREFILL: return yf_s_tankrefill;
+    case IOPROC_INTROCHECK: return yf_s_introcheck;
+    case IOPROC_HOSEFLUSH: return yf_s_hoseflush;
+    case IOPROC_REPLACEFILTER: return yf_s_replacefilter;
+    case IOPROC_CHANGEVACUUMOIL: return yf_s_changevacuumoil;
+    case IOPROC_VACUUM: return yf_s_vacuum;
+    case IOPROC_RECUPERO: return yf_s_recovery;
+    case IOPROC_SCARICOOLIO: return yf_s_draining;
+    case IOPROC_AUTOMATIC: return yf_s_automatic;
+    case IOPROC_CHARGE: return yf_s_charge;
+    case IOPROC_FLUSH: return yf_s_flush;
+    case IOPROC_TARATURE: return yf_s_cal_scale;
+    case IOPROC_TARATURETEMPERATURA: return yf_s_cal_temperature;
+    case IOPROC_TARATUREVELOCI: return yf_s_cal_autozero;
+    case IOPROC_CAL_UL: return yf_s_cal_ul;
+    case IOPROC_SETTANK_TARE: return yf_s_settank_tare;
+    case IOPROC_SERVICE_VACUUM: return yf_s_service_vacuum;
+    case IOPROC_SERVICE_LEAK_TEST: return yf_s_service_leak;
+    case IOPROC_CALIBRATION_CHECK: return yf_s_calibrationcheck;
+    case IOPROC_TESTELIOUSA: return yf_s_helium;
+    case IOPROC_HP_PRESSURE_TEST: return yf_s_hp_test;
+    case IOPROC_VENT_UNIT: return yf_s_vent_unit;
+    case IOPROC_VDAPRESSURETEST: return yf_s_vda_pressure;
+    case IOPROC_OILINJECTTEST: return yf_s_oil_inject;
+    case IOPROC_COLLAUDO: return yf_collaudo(param);
     default: return s_generic;
     }
 }
@@ -51,7 +77,11 @@ static int warn_index;       /* next entry of the OP_WARNINGS list */
 static int count_left = -1;  /* seconds left of an OP_COUNTDOWN */
 static long long go_until;   /* the procedure asked for starts at this time (ms) */
 static int user_answer = -1; /* AD_USER value not yet taken */
+static int asked;            /* an OP_ASK question is out */
 static int force_adc;        /* post every channel at the next pass */
+static float to_dll[IOTODLL_last]; /* other values the program handed over (eac_SetValue), not yet taken */
+static int to_dll_new[IOTODLL_last];
+static int step_first = 1;   /* the current step has not run yet (OP_CALL) */
 
 static long long now_ms(void) {
     struct timespec t;
@@ -132,8 +162,37 @@ static int list_item(const char *key, int index) {
  * the lock is released (pending list). */
 typedef struct { int logic, msg; intptr_t lp; } pending;
 
+static pending *step_out;
+static int step_n, step_max;
+
+void yf_step_logic(int msg, intptr_t lp) { if (step_n < step_max) step_out[step_n++] = (pending){1, msg, lp}; }
+void yf_step_value(int msg, intptr_t lp) { if (step_n < step_max) step_out[step_n++] = (pending){0, msg, lp}; }
+
+/* A value the program handed over with eac_SetValue(quale) (AD_FLOATVALUE1 ...) since it was last taken: 1
+ * and the value. */
+int yf_step_take_value(int quale, float *v) {
+    if (quale <= 0 || quale >= IOTODLL_last || !to_dll_new[quale]) return 0;
+    to_dll_new[quale] = 0;
+    if (v) *v = to_dll[quale];
+    return 1;
+}
+
+/* The operator's answer (1 OK, 2 Esc, 3 the recovery page's vacuum button), taken; -1 while there is none. */
+int yf_step_answer(void) {
+    int a = user_answer;
+    if (a != AD_USER_OK && a != AD_USER_ESC && a != 3) return -1;
+    user_answer = -1;
+    return a;
+}
+
+static void go_idle(void) {
+    proc = IOPROC_IDLE;
+    script = NULL;
+    snprintf(yf_phase_text, sizeof yf_phase_text, "IDLE");
+}
+
 static int script_pass(pending *out, int max) {
-    int n = 0;
+    int n = 0, r;
     long long t = now_ms();
     while (script && n < max) {
         const step *s = &script[pc];
@@ -191,10 +250,37 @@ static int script_pass(pending *out, int max) {
             break;
         }
         case OP_IDLE:
-            proc = IOPROC_IDLE;
-            script = NULL;
-            snprintf(yf_phase_text, sizeof yf_phase_text, "IDLE");
+            go_idle();
             return n;
+        case OP_ASK:
+            if (!asked) {
+                user_answer = -1;
+                out[n++] = (pending){1, s->a, s->b};
+                asked = 1;
+            }
+            if ((r = yf_step_answer()) < 0) return n;
+            asked = 0;
+            if (r == AD_USER_ESC) {
+                out[n++] = (pending){1, IOMSG_PROCEDURECOMPLETE, PCID_ABORT};
+                go_idle();
+                return n;
+            }
+            pc++;
+            break;
+        case OP_CALL: {
+            yf_step c = {t, step_first, proc_param};
+            step_out = out;
+            step_n = n;
+            step_max = max;
+            step_first = 0;
+            r = s->fn(&c);
+            n = step_n;
+            if (r == STAY) return n;
+            step_first = 1;
+            if (r == DONE) { go_idle(); return n; }
+            pc += r;
+            break;
+        }
         }
     }
     return n;
@@ -202,22 +288,28 @@ static int script_pass(pending *out, int max) {
 
 static void *board_thread(void *arg) {
     long long next_adc = 0, next_clock = now_ms() + CLOCK_MS;
+    long long next_idle = 0;
+    unsigned idle_ticks = 0;
     pthread_mutex_lock(&yf_lock);
     while (!quit) {
         struct timespec until;
-        clock_gettime(CLOCK_REALTIME, &until);
+        /* The wait ends by this machine's clock (the unit's clock, moved by the clock stand-in, is not it). */
+        syscall(SYS_clock_gettime, CLOCK_REALTIME, &until);
         until.tv_nsec += TICK_MS * 1000000L;
         if (until.tv_nsec >= 1000000000L) { until.tv_sec++; until.tv_nsec -= 1000000000L; }
         pthread_cond_timedwait(&wake, &yf_lock, &until);
         if (quit) break;
         if (!running) continue;
-        pending p[16];
+        pending p[32];
+        /* While the board is idle it also posts IOMSG.IDLE and IOMSG.none (the board is free, as uWiFi waits for
+         * after a connection) in turn, every eac_GoProcedure(IDLE, ms) ms (1 s when 0). */
+        int idle = proc == IOPROC_IDLE, tick = idle && proc_param > 0 ? proc_param : CLOCK_MS;
         long long t = now_ms();
         /* A procedure just asked for starts after GO_DELAY_MS, as the board takes a moment: its messages
          * then reach the page once it is laid out, not while it still clears the old one (a page that
          * asks for its procedure first would run again on each message it gets meanwhile). */
         int held = t < go_until;
-        int n = held ? 0 : script_pass(p, 16), force = held ? 0 : force_adc;
+        int n = held ? 0 : script_pass(p, 32), force = held ? 0 : force_adc;
         if (!held) force_adc = 0;
         int ticking = proc != IOPROC_IDLE; /* the 1 s clock belongs to a running procedure */
         pthread_mutex_unlock(&yf_lock);
@@ -229,6 +321,8 @@ static void *board_thread(void *arg) {
             else yf_post_value(p[i].msg, p[i].lp);
         }
         if (t >= next_clock) { if (ticking) yf_post_value(IOMSG_ORARIO1SEC, 0); next_clock += CLOCK_MS; if (next_clock < t) next_clock = t + CLOCK_MS; }
+        if (!idle) next_idle = t + tick;
+        else if (t >= next_idle) { yf_post_value(idle_ticks++ % 2 ? IOMSG_none : IOMSG_IDLE, 0); next_idle = t + tick; }
         pthread_mutex_lock(&yf_lock);
     }
     pthread_mutex_unlock(&yf_lock);
@@ -278,10 +372,14 @@ int yf_engine_go(int p, int param) {
     warn_index = 0;
     count_left = -1;
     user_answer = -1;
+    asked = 0;
+    step_first = 1;
+    memset(to_dll_new, 0, sizeof to_dll_new);
     /* Not on IDLE: a page that leaves goes IDLE, and a burst of readings then reaches the sequencer
      * (ww*_Automa) that picks the next page, which runs again on each message it gets. */
     force_adc = p != IOPROC_IDLE;
     go_until = now_ms() + GO_DELAY_MS;
+    yf_service_go(p, param);
     snprintf(yf_phase_text, sizeof yf_phase_text, "procedure %d (%d)", p, param);
     pthread_cond_broadcast(&wake);
     pthread_mutex_unlock(&yf_lock);
@@ -291,6 +389,17 @@ int yf_engine_go(int p, int param) {
 void yf_engine_user(int value) {
     pthread_mutex_lock(&yf_lock);
     user_answer = value;
+    pthread_cond_broadcast(&wake);
+    pthread_mutex_unlock(&yf_lock);
+}
+
+/* A value the program hands to the board (eac_SetValue): AD_USER is the operator's answer. */
+void yf_engine_value(int quale, float value) {
+    if (quale == IOTODLL_AD_USER) { yf_engine_user((int)value); return; }
+    if (quale <= 0 || quale >= IOTODLL_last) return;
+    pthread_mutex_lock(&yf_lock);
+    to_dll[quale] = value;
+    to_dll_new[quale] = 1;
     pthread_cond_broadcast(&wake);
     pthread_mutex_unlock(&yf_lock);
 }

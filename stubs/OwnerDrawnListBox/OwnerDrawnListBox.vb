@@ -37,14 +37,15 @@ Public Class OwnerDrawnListBox
     End Property
 
     ''' <summary>
-    ''' Selecting a row scrolls it into view and repaints the list; -1 selects nothing.
+    ''' Selecting a row scrolls it into view and repaints the list; -1 selects nothing. An index
+    ''' past the rows is kept as it is (the pages set it before they fill the list or while the list
+    ''' still holds another level, as uDbase does); no row is then shown selected.
     ''' </summary>
     Public Property SelectedIndex() As Integer
         Get
             Return m_selectedIndex
         End Get
         Set(ByVal value As Integer)
-            If value < -1 OrElse value >= m_items.Count Then value = -1
             m_selectedIndex = value
             If value < 0 OrElse Not EnsureVisible(value) Then Refresh()
         End Set
