@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Reflection
 Imports System.Threading
 Imports System.Windows.Forms
 Imports R1234YFapp
@@ -9,8 +10,8 @@ Imports R1234YFapp
 ''' The station application started on a unit as unit.sh starts it: the unit's files as 001 ships them
 ''' (001_R1234YFapp/unit), changed by the test, and the program's own Sub main on a thread of its own (its UI
 ''' thread). The program lies where the unit has it: this project's output folder is the unit's
-''' NANDFlash\ac (App.Tests.vbproj), so the unit's root is two folders up. Keys go in as the keypad sends
-''' them (io_Notify KEYB); the test reads the program's state.
+''' NANDFlash\ac (AppBoot.Tests.vbproj), so the unit's root is two folders up. Keys go to the main form as
+''' the keypad sends them; the test reads the program's state.
 ''' </summary>
 Friend Class BootUnit
     Implements IDisposable
@@ -43,9 +44,15 @@ Friend Class BootUnit
             Directory.CreateDirectory(Path.GetDirectoryName(target))
             File.Copy(f, target, True)
         Next
+        ' The board's readings; its start-up test and install check last a second here.
+        File.WriteAllText(Host("sensors.txt"), "tank_weight=10" & vbLf & "oil_in=250" & vbLf & "dye=150" & vbLf & "oil_out=50" & vbLf &
+                          "tank_pressure=6" & vbLf & "ambient_temperature=22" & vbLf & "tank_temperature=22" & vbLf &
+                          "startup_test_seconds=1" & vbLf & "install_seconds=1" & vbLf)
         Environment.SetEnvironmentVariable("UNIT_ROOT", Root)
         Environment.CurrentDirectory = Root
         If prepare IsNot Nothing Then prepare(Me)
+        ' A fresh process has no main form yet: what the waits read is this program's once its form is made.
+        fMain = Nothing
         Dim t As New Thread(Sub()
                                 Try
                                     modMain.main()
@@ -71,11 +78,11 @@ Friend Class BootUnit
         File.WriteAllLines(Host(relative), lines)
     End Sub
 
-    ''' <summary>Waits up to the given seconds for the program to reach a state.</summary>
+    ''' <summary>Waits up to the given seconds for the program (once its main form is made) to reach a state.</summary>
     Public Function WaitFor(ByVal reached As Func(Of Boolean), Optional ByVal seconds As Integer = 60) As Boolean
         Dim sw As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
-        Do Until reached()
-            If sw.Elapsed.TotalSeconds > seconds OrElse mainDone.WaitOne(0) Then Return reached()
+        Do Until fMain IsNot Nothing AndAlso reached()
+            If sw.Elapsed.TotalSeconds > seconds OrElse mainDone.WaitOne(0) Then Return fMain IsNot Nothing AndAlso reached()
             Thread.Sleep(100)
         Loop
         Return True
@@ -86,13 +93,15 @@ Friend Class BootUnit
         Return WaitFor(Function() gPag = PAG.STBY AndAlso wMain.intStsMain = wMain.STSMAIN.INPUT AndAlso Not gblnOkSplash)
     End Function
 
-    ''' <summary>A key of the keypad, as frmMain_KeyDown hands it on.</summary>
+    ''' <summary>A key of the keypad, pressed and released on the main form.</summary>
     Public Sub Press(ByVal key As Keys)
         ' As a person does: once the page has settled (a page takes no keys while it lays itself out).
-        Thread.Sleep(1500)
-        gLastKeyDown = key
-        io_Notify(IONOTIFY.KEYB, key, 0, 0)
-        Thread.Sleep(1500)
+        Thread.Sleep(1000)
+        fMain.BeginInvoke(New MethodInvoker(Sub()
+                                                Dim a As New KeyEventArgs(key)
+                                                GetType(Control).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fMain, {a})
+                                                GetType(Control).GetMethod("OnKeyUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fMain, {a})
+                                            End Sub))
     End Sub
 
     ''' <summary>Runs code on the program's UI thread.</summary>
@@ -105,26 +114,54 @@ Friend Class BootUnit
         Return fMain.lblMsgBox.Text & vbLf & fMain.lblMsgBox0.Text
     End Function
 
+    ''' <summary>Answers the dialog the program shows (MessageBox.Show) with one of its buttons, as a person does.</summary>
+    Public Function Answer(ByVal result As DialogResult) As Boolean
+        Dim box As Form = Nothing
+        If Not WaitFor(Function()
+                           box = UI(Function() Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Modal))
+                           Return box IsNot Nothing
+                       End Function, 20) Then Return False
+        Thread.Sleep(300)
+        fMain.BeginInvoke(New MethodInvoker(Sub()
+                                                For Each c As Control In box.Controls
+                                                    If TypeOf c Is Button AndAlso (CType(c, Button).DialogResult = result OrElse c.Text = result.ToString) Then
+                                                        CType(c, Button).PerformClick()
+                                                        Return
+                                                    End If
+                                                Next
+                                            End Sub))
+        Return WaitFor(Function() box.IsDisposed OrElse Not box.Visible, 20)
+    End Function
+
+    ''' <summary>A tap on the logo (the debug exit: "Uscita", OK closes the program).</summary>
+    Public Sub TapLogo()
+        fMain.BeginInvoke(New MethodInvoker(Sub() GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fMain.picLogo, {New MouseEventArgs(MouseButtons.Left, 1, 10, 10, 0)})))
+    End Sub
+
     Public Function Ended(Optional ByVal seconds As Integer = 30) As Boolean
         Return mainDone.WaitOne(seconds * 1000)
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        ' As the debug exit closes it once confirmed.
-        If Not mainDone.WaitOne(0) AndAlso fMain IsNot Nothing AndAlso fMain.IsHandleCreated AndAlso Not fMain.IsDisposed Then
-            fMain.BeginInvoke(New MethodInvoker(Sub()
-                                                    fMain.Done()
-                                                    fMain.Close()
-                                                End Sub))
+        Dim answered As Boolean
+        ' As a person ends it: the debug exit, confirmed.
+        If Not mainDone.WaitOne(0) AndAlso fMain IsNot Nothing AndAlso Not fMain.IsDisposed Then
+            TapLogo()
+            answered = Answer(DialogResult.OK)
         End If
         Dim ended As Boolean = mainDone.WaitOne(20000)
+        Dim stood As String = gPag.ToString & " " & wMain.intStsMain.ToString & " answered " & answered
+        ' One that would not end is closed all the same, so the next test's program runs alone.
+        If Not ended AndAlso fMain IsNot Nothing AndAlso Not fMain.IsDisposed Then fMain.BeginInvoke(New MethodInvoker(AddressOf fMain.Close)) : mainDone.WaitOne(10000)
         Environment.CurrentDirectory = Path.GetTempPath()
         ' The test process goes on after the program (on the unit the process ends with it): its message
         ' window goes, and the next program's message windows get their own thread (the stand-in hands
         ' messages to the thread of the first message window of the process).
-        Dim msgWin As Object = GetType(frmMain).GetField("fmsgWin", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fMain)
-        If msgWin IsNot Nothing Then CType(msgWin, IDisposable).Dispose()
-        GetType(Microsoft.WindowsCE.Forms.MessageWindow).GetField("invoker", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
-        Assert.True(ended, "the program ends (" & gstrDbgLog & ")")
+        If fMain IsNot Nothing Then
+            Dim msgWin As Object = GetType(frmMain).GetField("fmsgWin", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(fMain)
+            If msgWin IsNot Nothing Then CType(msgWin, IDisposable).Dispose()
+        End If
+        GetType(Microsoft.WindowsCE.Forms.MessageWindow).GetField("invoker", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
+        Assert.True(ended, "the program ends (" & gstrDbgLog & ", " & stood & ")")
     End Sub
 End Class

@@ -17,11 +17,31 @@ Public Class StartupTests
         File.WriteAllText(u.Host("NANDFlash/ac/R1234YF_prod.ini"), "")
     End Sub
 
+    ''' <summary>A user's unit (after EULA and install) that left the factory the given days ago, not activated.</summary>
+    Private Shared Function UserUnit(ByVal daysAgo As Integer) As Action(Of BootUnit)
+        Return Sub(u)
+                   u.SetKey(APPINI, "Unitstatus", CStr(GUNITSTATUS.USER))
+                   Dim f As Date = Now.AddDays(-daysAgo)
+                   u.SetKey("eeprom.txt", "factory_time", String.Format("{0} {1} 0 {2} {3} {4} 0 0", f.Year, f.Month, f.Day, f.Hour, f.Minute))
+               End Sub
+    End Function
+
     Private Shared Function EepromKey(ByVal u As BootUnit, ByVal key As String) As String
         For Each l In File.ReadAllLines(u.Host("eeprom.txt"))
             If l.StartsWith(key & "=") Then Return l.Substring(key.Length + 1)
         Next
         Return ""
+    End Function
+
+    Private Shared Function ActivationPage() As Boolean
+        Return gPag = PAG.INITPAGE AndAlso uInitPage.gInitPageMode = uInitPage.INITPAGEMODE.ACTIVATION
+    End Function
+
+    Private Shared Function ShowsText(ByVal c As Control, ByVal text As String) As Boolean
+        For Each x As Control In c.Controls
+            If x.Visible AndAlso (x.Text = text OrElse ShowsText(x, text)) Then Return True
+        Next
+        Return False
     End Function
 
     <Fact>
@@ -43,27 +63,22 @@ Public Class StartupTests
             b.Press(Keys.Escape)
             Assert.True(b.WaitFor(Function() gPag = PAG.MENUTARATURE), "calibrations, no password")
             b.Press(Keys.Escape)
+            Assert.True(b.WaitFor(Function() fSplash IsNot Nothing AndAlso fSplash.lblMsg.Text = "ERROR_CHKSUM", 20), "reason on the splash")
             Assert.True(b.Ended(40))
-            Assert.Equal(SHUTDOWN.ERROR_CHKSUM, gShutDown)
         End Using
     End Sub
 
     <Fact>
     Public Sub S03_EulaAndInstallMakeAUserUnit()
         Using b As New BootUnit()
-            For Each p In {PAG.I10, PAG.INITPAGE, PAG.I30, PAG.I20, PAG.INSTALLVALIDATION}
+            For Each p In {PAG.I10, PAG.INITPAGE, PAG.I30, PAG.I20, PAG.INSTALLVALIDATION, PAG.ADJUST_TANKFILL}
                 Assert.True(b.WaitFor(Function() gPag = p), p.ToString)
-                Threading.Thread.Sleep(1500)
                 b.Press(Keys.Enter)
             Next
-            Assert.True(b.WaitFor(Function() gPag = PAG.ADJUST_TANKFILL))
-            Threading.Thread.Sleep(1500)
-            b.Press(Keys.Enter)
             Assert.True(b.WaitFor(Function() gPag = PAG.U30))
-            Threading.Thread.Sleep(1500)
             b.Press(Keys.F8)
             b.Press(Keys.Escape)
-            Assert.True(b.WaitFor(Function() gPag = PAG.INITPAGE AndAlso uInitPage.gInitPageMode = uInitPage.INITPAGEMODE.ACTIVATION))
+            Assert.True(b.WaitFor(AddressOf ActivationPage))
             Assert.Equal(CStr(GUNITSTATUS.USER), app_ReadIni(b.Host(APPINI), "SERVICE", "Unitstatus"))
             Assert.StartsWith(Now.Year & " ", EepromKey(b, "factory_time"))
             Assert.Equal("0", EepromKey(b, "product_registered"))
@@ -76,12 +91,8 @@ Public Class StartupTests
 
     <Fact>
     Public Sub S04_TrialDaysShownAndActivationCodeRefused()
-        Using b As New BootUnit(Sub(u)
-                                    u.SetKey(APPINI, "Unitstatus", CStr(GUNITSTATUS.USER))
-                                    Dim f As Date = Now.AddDays(-10)
-                                    u.SetKey("eeprom.txt", "factory_time", String.Format("{0} {1} 0 {2} {3} {4} 0 0", f.Year, f.Month, f.Day, f.Hour, f.Minute))
-                                End Sub)
-            Assert.True(b.WaitFor(Function() gPag = PAG.INITPAGE AndAlso uInitPage.gInitPageMode = uInitPage.INITPAGEMODE.ACTIVATION))
+        Using b As New BootUnit(UserUnit(10))
+            Assert.True(b.WaitFor(AddressOf ActivationPage))
             Assert.True(b.WaitFor(Function() b.MsgBoxText().Contains("20 " & lng_Gets(IDS.days_remaining))), b.MsgBoxText())
             b.Press(Keys.Enter)
             Assert.True(b.WaitFor(Function() b.MsgBoxText().Contains(lng_Gets(IDS.Activation_Process))))
@@ -93,6 +104,7 @@ Public Class StartupTests
                  End Function)
             b.Press(Keys.Enter)
             Assert.True(b.WaitFor(Function() b.MsgBoxText().Contains(lng_Gets(IDS.Registration_Code_Invalid))), b.MsgBoxText())
+            Assert.True(b.WaitFor(Function() Not fMain.pnlMsgBox.Visible), "the message goes after 2 s")
             Dim registered As Boolean
             eepromIsProductRegistered(registered)
             Assert.False(registered)
@@ -100,7 +112,20 @@ Public Class StartupTests
             ' Remind me later: the trial goes on to standby.
             b.Press(Keys.Escape)
             b.Press(Keys.Enter)
-            Assert.True(b.InStandby())
+            Assert.True(b.InStandby(), "standby after the reminder: " & gPag.ToString & " " & b.MsgBoxText())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub S04_ExpiredTrialKeepsTheActivationPage()
+        Using b As New BootUnit(UserUnit(40))
+            Assert.True(b.WaitFor(AddressOf ActivationPage))
+            b.Press(Keys.Escape)
+            b.Press(Keys.Enter)
+            Threading.Thread.Sleep(3000)
+            Assert.True(ActivationPage(), gPag.ToString)
+            Assert.Contains(lng_Gets(IDS.days_remaining), b.MsgBoxText())
+            Assert.False(gblnUnitACActivated)
         End Using
     End Sub
 
@@ -109,9 +134,9 @@ Public Class StartupTests
         Using b As New BootUnit(Sub(u)
                                     AtFactory(u)
                                     ' 7: wMain's Errori.err_startup_cylinderfull
-                                    File.WriteAllText(u.Host("sensors.txt"), "startup_warnings=7" & vbLf)
+                                    File.AppendAllText(u.Host("sensors.txt"), "startup_warnings=7" & vbLf)
                                 End Sub)
-            Assert.True(b.WaitFor(Function() gPag = PAG.STARTUPHOSECLEARING))
+            Assert.True(b.WaitFor(Function() gPag = PAG.STARTUPHOSECLEARING), gPag.ToString & " " & wMain.intStsMain.ToString)
             Assert.True(gblnStartupHoseClearing)
         End Using
     End Sub
@@ -130,33 +155,24 @@ Public Class StartupTests
         End Using
     End Sub
 
-    Private Shared Function ShowsText(ByVal c As Control, ByVal text As String) As Boolean
-        For Each x As Control In c.Controls
-            If x.Visible AndAlso (x.Text = text OrElse ShowsText(x, text)) Then Return True
-        Next
-        Return False
-    End Function
-
     <Fact>
-    Public Sub S07_ShutdownShowsItsReasonAndCloses()
+    Public Sub S07_DebugExitClosesTheProgram()
         Using b As New BootUnit(AddressOf AtFactory)
             Assert.True(b.InStandby())
-            gShutDown = SHUTDOWN.ERROR_SN
-            Assert.True(b.WaitFor(Function() fSplash IsNot Nothing AndAlso fSplash.lblMsg.Text = "ERROR_SN", 20), "reason on the splash")
-            Assert.True(b.Ended(40))
-            Assert.True(fMain.IsDisposed)
+            b.TapLogo()
+            Assert.True(b.Answer(DialogResult.OK), "Uscita")
+            Assert.True(b.Ended(20))
+            Assert.Equal(SHUTDOWN.NORMAL, gShutDown)
         End Using
     End Sub
 
     <Fact>
-    Public Sub S08_SnapshotOfStandbyOnTheSdCard()
+    Public Sub S08_CtrlF1SavesTheStandbyOnTheSdCard()
         Using b As New BootUnit(AddressOf AtFactory)
             Assert.True(b.InStandby())
             Assert.True(b.WaitFor(Function() ShowsText(fMain, "10.000")))
-            b.UI(Function()
-                     app_CatturaForm(fMain, "\SDMemory\" & gPag.ToString)
-                     Return 0
-                 End Function)
+            b.Press(Keys.Control Or Keys.F1)
+            Assert.True(b.Answer(DialogResult.OK), "saved image")
             Using jpg As New Bitmap(b.Host("SDMemory/STBY.jpg"))
                 Dim bright As Integer = 0
                 For x = 0 To jpg.Width - 1 Step 2
