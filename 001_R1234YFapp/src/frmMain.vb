@@ -213,8 +213,8 @@ Partial Public Class frmMain
         Next
 
         ' Auto-repeat is dropped until KeyUp clears blnEnableKey, except while a clsEditMobile has
-        ' focus.
-        If Not NoTextBox Then
+        ' focus. Ctrl held for Ctrl+F1 is no key held down.
+        If Not NoTextBox And e.KeyCode <> Keys.ControlKey Then
             If blnEnableKey Then Exit Sub
             blnEnableKey = True
         End If

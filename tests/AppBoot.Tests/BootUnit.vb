@@ -97,10 +97,14 @@ Friend Class BootUnit
     Public Sub Press(ByVal key As Keys)
         ' As a person does: once the page has settled (a page takes no keys while it lays itself out).
         Thread.Sleep(1000)
+        ' Ctrl+key as a keyboard sends it: Ctrl goes down first and stays down over the key.
+        Dim ctrl As Boolean = (key And Keys.Control) = Keys.Control
         fMain.BeginInvoke(New MethodInvoker(Sub()
-                                                Dim a As New KeyEventArgs(key)
-                                                GetType(Control).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fMain, {a})
-                                                GetType(Control).GetMethod("OnKeyUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fMain, {a})
+                                                Dim onKey = Sub(name As String, k As Keys) GetType(Control).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fMain, {New KeyEventArgs(k)})
+                                                If ctrl Then onKey("OnKeyDown", Keys.ControlKey Or Keys.Control)
+                                                onKey("OnKeyDown", key)
+                                                onKey("OnKeyUp", key)
+                                                If ctrl Then onKey("OnKeyUp", Keys.ControlKey)
                                             End Sub))
     End Sub
 
