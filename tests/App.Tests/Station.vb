@@ -155,12 +155,13 @@ Friend NotInheritable Class Station
 
     ''' <summary>Pumps the station's message loop until done() holds; False after the timeout.</summary>
     Public Shared Function Wait(ByVal done As Func(Of Boolean), Optional ByVal seconds As Double = 20) As Boolean
-        Dim until = DateTime.Now.AddSeconds(seconds)
+        ' By the elapsed time, not the clock: the unit's clock may move (date and time page).
+        Dim watch = Diagnostics.Stopwatch.StartNew()
         Do
             Application.DoEvents()
             If done() Then Return True
             Thread.Sleep(10)
-        Loop While DateTime.Now < until
+        Loop While watch.Elapsed.TotalSeconds < seconds
         Return False
     End Function
 
