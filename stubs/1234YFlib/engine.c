@@ -165,7 +165,11 @@ typedef struct { int logic, msg; intptr_t lp; } pending;
 static pending *step_out;
 static int step_n, step_max;
 
-void yf_step_logic(int msg, intptr_t lp) { if (step_n < step_max) step_out[step_n++] = (pending){1, msg, lp}; }
+/* A warning or error asks the operator anew: an answer given before it is not its answer. */
+void yf_step_logic(int msg, intptr_t lp) {
+    if (msg == IOMSG_WARNING || msg == IOMSG_ERROR) user_answer = -1;
+    if (step_n < step_max) step_out[step_n++] = (pending){1, msg, lp};
+}
 void yf_step_value(int msg, intptr_t lp) { if (step_n < step_max) step_out[step_n++] = (pending){0, msg, lp}; }
 
 /* A value the program handed over with eac_SetValue(quale) (AD_FLOATVALUE1 ...) since it was last taken: 1

@@ -34,7 +34,13 @@ Public Class SettingsTests
         For p As Integer = 0 To 6
             Dim place As Integer = Array.IndexOf(Places(), text)
             If place >= 0 Then
-                Station.Press(Keys.D1 + place)
+                ' A key pressed while the menu still settles after a page change is dropped, as on the unit:
+                ' pressed again, as a user would.
+                Dim menu As PAG = gPag
+                For i As Integer = 1 To 3
+                    Station.Press(Keys.D1 + place)
+                    If Station.Wait(Function() gPag <> menu, 3) Then Exit For
+                Next
                 Return
             End If
             Station.Press(Keys.Right)
