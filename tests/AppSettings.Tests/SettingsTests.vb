@@ -34,13 +34,7 @@ Public Class SettingsTests
         For p As Integer = 0 To 6
             Dim place As Integer = Array.IndexOf(Places(), text)
             If place >= 0 Then
-                ' A key pressed while the menu still settles after a page change is dropped, as on the unit:
-                ' pressed again, as a user would.
-                Dim menu As PAG = gPag
-                For i As Integer = 1 To 3
-                    Station.Press(Keys.D1 + place)
-                    If Station.Wait(Function() gPag <> menu, 3) Then Exit For
-                Next
+                Station.Press(Keys.D1 + place)
                 Return
             End If
             Station.Press(Keys.Right)
@@ -381,6 +375,9 @@ Public Class SettingsTests
                             Settings(IDS.WIFI_wifi_configurations)
                             Station.WaitPage(PAG.MENUWIFI)
                             Entry(IDS.WIFI_search_networks)
+                            ' A key pressed while the menu still settles after a page change is dropped, as on
+                            ' the unit: pressed again, as a user would.
+                            If Not Station.Wait(Function() gPag = PAG.WIFI, 5) Then Entry(IDS.WIFI_search_networks)
                             Station.WaitPage(PAG.WIFI)
                             Station.Wait(Function() fMain.lblMsgBottom.Visible, 30)
                             Station.Press(Keys.Enter)
