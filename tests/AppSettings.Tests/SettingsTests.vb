@@ -375,6 +375,9 @@ Public Class SettingsTests
                             Settings(IDS.WIFI_wifi_configurations)
                             Station.WaitPage(PAG.MENUWIFI)
                             Entry(IDS.WIFI_search_networks)
+                            ' A key pressed while the menu still settles after a page change is dropped, as on
+                            ' the unit: pressed again, as a user would.
+                            If Not Station.Wait(Function() gPag = PAG.WIFI, 5) Then Entry(IDS.WIFI_search_networks)
                             Station.WaitPage(PAG.WIFI)
                             Station.Wait(Function() fMain.lblMsgBottom.Visible, 30)
                             Station.Press(Keys.Enter)
