@@ -136,8 +136,11 @@ Public Class StartupTests
                                     ' 7: wMain's Errori.err_startup_cylinderfull
                                     File.AppendAllText(u.Host("sensors.txt"), "startup_warnings=7" & vbLf)
                                 End Sub)
-            Assert.True(b.WaitFor(Function() gPag = PAG.STARTUPHOSECLEARING), gPag.ToString & " " & wMain.intStsMain.ToString)
-            Assert.True(gblnStartupHoseClearing)
+            Assert.True(b.WaitFor(Function() gblnStartupHoseClearing), "the full cylinder reported")
+            ' The page or, once it is done, the page it came from.
+            Assert.True(b.WaitFor(Function() gPag = PAG.STARTUPHOSECLEARING OrElse gPagp = PAG.STARTUPHOSECLEARING), gPag.ToString & " " & gPagp.ToString & " " & wMain.intStsMain.ToString)
+            ' The page settled (its procedure started) before the debug exit ends the program.
+            Threading.Thread.Sleep(2000)
         End Using
     End Sub
 
