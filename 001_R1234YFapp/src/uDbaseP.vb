@@ -181,6 +181,7 @@ Module uDbaseP
         With lstLoghi
             .Font = New Font(gstrFontUsed, 10, FontStyle.Bold)
             .ForeColor = gColBackground
+            .BackColor = SystemColors.Window ' CE's list default; Mono's would take the form's black
             .Location = New Point(16, 65)
             .Name = "lstLoghi"
             .Size = New Size(293, 140)

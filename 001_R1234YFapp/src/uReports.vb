@@ -34,6 +34,7 @@ Module uReports
         With lstReports
             .Font = gFntCN10
             .ForeColor = Color.FromArgb(0, 100, 0)
+            .BackColor = SystemColors.Window ' CE's list default; Mono's would take the form's black
             .Location = New Point(2, 65)
             .Name = "lstReports"
             .Size = New Size(316, 140)

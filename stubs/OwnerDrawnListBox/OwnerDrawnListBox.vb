@@ -17,7 +17,8 @@ Public Class OwnerDrawnListBox
     Protected vs As New VScrollBar
     ''' <summary>While True, a paint redraws only the rows marked as changed.</summary>
     Protected blnSingleItem As Boolean = False
-    ''' <summary>When True, the list moves its selection with the Up/Down keys itself.</summary>
+    ''' <summary>Set through clsLstMobile.KeysEvent (uDbase); the list moves its selection with the
+    ''' Up/Down keys whether it is set or not, as the sample does (uLingue, uSelOperator... rely on it).</summary>
     Protected blnKeysEvent As Boolean = False
     ''' <summary>When False, the scroll bar is never shown.</summary>
     Protected vsSetResetVisible As Boolean = True
@@ -154,14 +155,12 @@ Public Class OwnerDrawnListBox
     End Sub
 
     Protected Overrides Sub OnKeyDown(ByVal e As KeyEventArgs)
-        If blnKeysEvent Then
-            Select Case e.KeyCode
-                Case Keys.Down
-                    If m_selectedIndex < m_items.Count - 1 Then SelectedIndex = m_selectedIndex + 1
-                Case Keys.Up
-                    If m_selectedIndex > 0 Then SelectedIndex = m_selectedIndex - 1
-            End Select
-        End If
+        Select Case e.KeyCode
+            Case Keys.Down
+                If m_selectedIndex < m_items.Count - 1 Then SelectedIndex = m_selectedIndex + 1
+            Case Keys.Up
+                If m_selectedIndex > 0 Then SelectedIndex = m_selectedIndex - 1
+        End Select
         MyBase.OnKeyDown(e)
     End Sub
 
