@@ -57,6 +57,7 @@ static const step *script_for(int proc, int param) {
     case IOPROC_VENT_UNIT: return yf_s_vent_unit;
     case IOPROC_VDAPRESSURETEST: return yf_s_vda_pressure;
     case IOPROC_OILINJECTTEST: return yf_s_oil_inject;
+    case IOPROC_TARATURARPM: return yf_s_airflow;
     case IOPROC_COLLAUDO: return yf_collaudo(param);
     default: return s_generic;
     }

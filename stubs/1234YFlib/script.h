@@ -61,6 +61,7 @@ extern const step yf_s_calibrationcheck[];
 extern const step yf_s_cal_scale[], yf_s_cal_temperature[], yf_s_cal_autozero[], yf_s_cal_ul[], yf_s_settank_tare[];
 extern const step yf_s_service_vacuum[], yf_s_service_leak[], yf_s_monitor[];
 extern const step yf_s_helium[], yf_s_hp_test[], yf_s_vent_unit[], yf_s_vda_pressure[], yf_s_oil_inject[];
+extern const step yf_s_airflow[];
 const step *yf_collaudo(int trial);
 extern const step yf_s_tankrefill[];
 extern const step yf_s_introcheck[];

@@ -1,0 +1,109 @@
+Imports System.Windows.Forms
+Imports R1234YFapp
+
+' V13 The production test sequence: Production › Start, each of its 26 steps answered at its page as the
+' production staff would (the board answering with the sensor file's values), to the printed report.
+Public Class ProductionSequenceTests
+
+    Private Shared ReadOnly Nonpublic As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
+
+    ' The scale a calibration page calibrates (its sensors.txt key).
+    Private Shared Function Scale(ByVal p As PAG) As String
+        Select Case p
+            Case PAG.T10 : Return "tank_weight"
+            Case PAG.T20 : Return "oil_in"
+            Case PAG.T70 : Return "oil_in2"
+            Case PAG.T40 : Return "dye"
+            Case Else : Return "oil_out"
+        End Select
+    End Function
+
+    ' The key the keypad test asks for next.
+    Private Shared Function KeypadKey() As Keys
+        Dim t = GetType(uKeypad)
+        Dim keys_ As Array = CType(t.GetField("uKey", Nonpublic).GetValue(Nothing), Array)
+        Dim order As Integer() = CType(t.GetField("aProdTestKeyPad", Nonpublic).GetValue(Nothing), Integer())
+        Dim k = keys_.GetValue(order(CInt(t.GetField("intKeyProdTest", Nonpublic).GetValue(Nothing))))
+        Return CType(CInt(k.GetType().GetField("key").GetValue(k)), Keys)
+    End Function
+
+    ' One answer at the page of the step under way.
+    Private Shared Sub Answer(ByVal weights As Dictionary(Of PAG, Integer))
+        Dim s As String = Screen()
+        Select Case gPag
+            Case PAG.I70
+                If s.Contains("Barcode") Then
+                    Station.Press(Keys.Escape) ' typed on the keypad, not read from a bar code
+                Else
+                    Entered(2, "A15001001EU")
+                End If
+            Case PAG.I20
+                Entered(3, Now.AddMinutes(1).ToString("dd/MM/yyyy-HH:mm", Globalization.CultureInfo.InvariantCulture))
+            Case PAG.KEYPAD
+                Station.Press(KeypadKey())
+            Case PAG.T10, PAG.T20, PAG.T70, PAG.T40, PAG.T30
+                If gblnMsgBoxView Or Not gCtl.Ctl(2).ctl.Visible Then
+                    Station.Press(Keys.Enter)
+                Else
+                    ' 0, the full weight, then half of it as the check: on the scale and typed in.
+                    Dim n As Integer = If(weights.ContainsKey(gPag), weights(gPag), 0)
+                    Dim kg As Double = {0, 20, 10}(n Mod 3) * If(gPag = PAG.T10, 1, 10)
+                    Station.Sensor(Scale(gPag), kg.ToString(Globalization.CultureInfo.InvariantCulture))
+                    Station.Wait(Function() False, 0.6)
+                    Entered(2, kg.ToString(If(gPag = PAG.T10, "00.000", "0"), Globalization.CultureInfo.InvariantCulture))
+                    weights(gPag) = n + 1
+                End If
+            Case PAG.SERVICEDISPLAY
+                ' The readings looked at, Esc ends the display; OK: they were right.
+                Station.Press(If(s.Contains("Press OK if passed"), Keys.Enter, Keys.Escape))
+            Case PAG.UL0
+                If s.Contains("UL sample weight") AndAlso Not s.Contains("Salvare") Then Station.Sensor("tank_weight", "20")
+                Station.Press(Keys.Enter)
+            Case PAG.TT0
+                If s.Contains("Modalita automatica?") Then
+                    Station.Press(Keys.Escape)
+                ElseIf gCtl.Ctl(1).ctl.Visible AndAlso Not gblnMsgBoxView Then
+                    Entered(1, "12.500")
+                Else
+                    Station.Press(Keys.Enter)
+                End If
+            Case Else
+                Station.Press(Keys.Enter)
+        End Select
+    End Sub
+
+    <Fact>
+    Public Sub V13_ProductionSequenceToItsReport()
+        Station.Run(Sub()
+                        Dim log As New Text.StringBuilder
+                        Station.Sensor("phase_seconds", "0.5")
+                        Station.Sensor("transfer_seconds", "1")
+                        Station.Sensor("tank_weight", "10")
+                        ProductionMenu()
+                        Dim from As String = Environment.GetEnvironmentVariable("V13_FROM")
+                        If from = "" Or from Is Nothing Then
+                            Pick(0)
+                            WaitText("Production session Will be restarted")
+                            Station.Press(Keys.Enter)
+                        Else
+                            Pick(1)
+                            Station.WaitPage(PAG.PRODUCTIONTESTLIST)
+                            Dim l = GetType(wProductionTestList).GetField("lstM", Nonpublic).GetValue(Nothing)
+                            l.GetType().GetProperty("SelectedIndex").SetValue(l, CInt(from))
+                            Station.Press(Keys.Enter)
+                        End If
+                        Dim weights As New Dictionary(Of PAG, Integer)
+                        Dim until = DateTime.Now.AddSeconds(400)
+                        Do While DateTime.Now < until AndAlso (gintProductionTest >= 0 OrElse gPag = PAG.PRODUCTIONTEST)
+                            Station.Wait(Function() False, If(gPag = PAG.KEYPAD, 0.1, 0.8))
+                            log.AppendLine(gPag.ToString & " #" & gintProductionTest & " " & Screen())
+                            IO.File.WriteAllText("/tmp/svc/v13.txt", log.ToString)
+                            Answer(weights)
+                        Loop
+                        log.AppendLine("END " & gPag.ToString & " " & Screen())
+                        log.AppendLine(Station.Printed())
+                        IO.File.WriteAllText("/tmp/svc/v13.txt", log.ToString)
+                        Assert.Contains("PASSED", Station.Printed())
+                    End Sub)
+    End Sub
+End Class
