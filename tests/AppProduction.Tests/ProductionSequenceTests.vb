@@ -56,6 +56,16 @@ Public Class ProductionSequenceTests
             Case PAG.SERVICEDISPLAY
                 ' The readings looked at, Esc ends the display; OK: they were right.
                 Station.Press(If(s.Contains("Press OK if passed"), Keys.Enter, Keys.Escape))
+            Case PAG.MANUALAIRPURGE
+                ' OK opens the air valve, OK again closes it once the air is out; then Esc ends the purge.
+                If s.Contains("Ok OFF") Or Not weights.ContainsKey(gPag) Then
+                    weights(gPag) = 1
+                    Station.Press(Keys.Enter)
+                ElseIf s.Contains("Ok ON") Then
+                    Station.Press(Keys.Escape)
+                Else
+                    Station.Press(Keys.Enter)
+                End If
             Case PAG.UL0
                 If s.Contains("UL sample weight") AndAlso Not s.Contains("Salvare") Then Station.Sensor("tank_weight", "20")
                 Station.Press(Keys.Enter)
@@ -98,12 +108,33 @@ Public Class ProductionSequenceTests
                             Station.Wait(Function() False, If(gPag = PAG.KEYPAD, 0.1, 0.8))
                             log.AppendLine(gPag.ToString & " #" & gintProductionTest & " " & Screen())
                             IO.File.WriteAllText("/tmp/svc/v13.txt", log.ToString)
+                            If gblnTUVShutdown Then
+                                ' The high-voltage test: the unit turned off for the tester and on again. At boot the
+                                ' program reads its settings and resumes the sequence at the step it stored.
+                                Station.Standby()
+                                gblnTUVShutdown = False
+                                app_ReadIniValues()
+                                Assert.True(gblnProductionTestOnBoot)
+                                app_StartPag(gPag, -1, PAG.PRODUCTIONTEST)
+                                Continue Do
+                            End If
                             Answer(weights)
                         Loop
                         log.AppendLine("END " & gPag.ToString & " " & Screen())
-                        log.AppendLine(Station.Printed())
-                        IO.File.WriteAllText("/tmp/svc/v13.txt", log.ToString)
-                        Assert.Contains("PASSED", Station.Printed())
+                        IO.File.WriteAllText("/tmp/svc/v13.txt", log.ToString & Station.Printed())
+                        ' Every step passed: the report printed, its validity confirmed with OK.
+                        Station.WaitPage(PAG.CF0)
+                        WaitText("Press ESC to reprint")
+                        Dim report As String = Station.Printed()
+                        For Each t In aProdTestNames4Printer
+                            Assert.Contains(lng_Gets(t), report)
+                        Next
+                        Assert.Contains(lng_Gets(aProdTestStatus4Printer(TEST_STATUS.PASSED)), report)
+                        Assert.DoesNotContain(lng_Gets(aProdTestStatus4Printer(TEST_STATUS.FAILED)), report)
+                        Assert.DoesNotContain(lng_Gets(aProdTestStatus4Printer(TEST_STATUS.SKIPPED)), report)
+                        Station.Press(Keys.Enter)
+                        Station.WaitPage(PAG.MENUPRODUCTION)
+                        Assert.Equal(-1, gintProductionTest)
                     End Sub)
     End Sub
 End Class
