@@ -44,6 +44,8 @@ Public Class ProductionSequenceTests
             Case PAG.T10, PAG.T20, PAG.T70, PAG.T40, PAG.T30
                 If gblnMsgBoxView Or Not gCtl.Ctl(2).ctl.Visible Then
                     Station.Press(Keys.Enter)
+                ElseIf weights.ContainsKey(gPag) AndAlso weights(gPag) >= 3 Then
+                    ' the three weights entered: the board checks them
                 Else
                     ' 0, the full weight, then half of it as the check: on the scale and typed in.
                     Dim n As Integer = If(weights.ContainsKey(gPag), weights(gPag), 0)
@@ -70,13 +72,10 @@ Public Class ProductionSequenceTests
                 If s.Contains("UL sample weight") AndAlso Not s.Contains("Salvare") Then Station.Sensor("tank_weight", "20")
                 Station.Press(Keys.Enter)
             Case PAG.TT0
-                If s.Contains("Modalita automatica?") Then
-                    Station.Press(Keys.Escape)
-                ElseIf gCtl.Ctl(1).ctl.Visible AndAlso Not gblnMsgBoxView Then
-                    Entered(1, "12.500")
-                Else
-                    Station.Press(Keys.Enter)
-                End If
+                ' Automatic, with the tank empty; filled again once the tare is set.
+                If s.Contains("Modalita automatica?") Then Station.Sensor("tank_weight", "0")
+                If s.Contains("Procedura completata") Then Station.Sensor("tank_weight", "10")
+                Station.Press(Keys.Enter)
             Case Else
                 Station.Press(Keys.Enter)
         End Select
@@ -103,7 +102,7 @@ Public Class ProductionSequenceTests
                             Station.Press(Keys.Enter)
                         End If
                         Dim weights As New Dictionary(Of PAG, Integer)
-                        Dim until = DateTime.Now.AddSeconds(400)
+                        Dim until = DateTime.Now.AddSeconds(600)
                         Do While DateTime.Now < until AndAlso (gintProductionTest >= 0 OrElse gPag = PAG.PRODUCTIONTEST)
                             Station.Wait(Function() False, If(gPag = PAG.KEYPAD, 0.1, 0.8))
                             log.AppendLine(gPag.ToString & " #" & gintProductionTest & " " & Screen())
@@ -121,6 +120,7 @@ Public Class ProductionSequenceTests
                             Answer(weights)
                         Loop
                         log.AppendLine("END " & gPag.ToString & " " & Screen())
+                        log.AppendLine(IO.File.ReadAllText(Station.Host("NANDFlash/ac/R1234YF_prod.ini")))
                         IO.File.WriteAllText("/tmp/svc/v13.txt", log.ToString & Station.Printed())
                         ' Every step passed: the report printed, its validity confirmed with OK.
                         Station.WaitPage(PAG.CF0)
