@@ -110,6 +110,8 @@ Public Class ProductionPagesTests
                         Next
                         Assert.Contains(gstrSerialNumber, rows.ToString())
                         Station.Press(Keys.Enter)
+                        ' A message box up takes the first key.
+                        If Not Station.Wait(Function() gPag = PAG.MENUFUNCTIONS, 2) Then Station.Press(Keys.Enter)
                         Station.WaitPage(PAG.MENUFUNCTIONS)
                         Pick(2)
                         Station.WaitPage(PAG.LEGAL)

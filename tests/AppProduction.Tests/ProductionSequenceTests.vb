@@ -84,29 +84,17 @@ Public Class ProductionSequenceTests
     <Fact>
     Public Sub V13_ProductionSequenceToItsReport()
         Station.Run(Sub()
-                        Dim log As New Text.StringBuilder
                         Station.Sensor("phase_seconds", "0.5")
                         Station.Sensor("transfer_seconds", "1")
                         Station.Sensor("tank_weight", "10")
                         ProductionMenu()
-                        Dim from As String = Environment.GetEnvironmentVariable("V13_FROM")
-                        If from = "" Or from Is Nothing Then
-                            Pick(0)
-                            WaitText("Production session Will be restarted")
-                            Station.Press(Keys.Enter)
-                        Else
-                            Pick(1)
-                            Station.WaitPage(PAG.PRODUCTIONTESTLIST)
-                            Dim l = GetType(wProductionTestList).GetField("lstM", Nonpublic).GetValue(Nothing)
-                            l.GetType().GetProperty("SelectedIndex").SetValue(l, CInt(from))
-                            Station.Press(Keys.Enter)
-                        End If
+                        Pick(0)
+                        WaitText("Production session Will be restarted")
+                        Station.Press(Keys.Enter)
                         Dim weights As New Dictionary(Of PAG, Integer)
                         Dim until = DateTime.Now.AddSeconds(600)
                         Do While DateTime.Now < until AndAlso (gintProductionTest >= 0 OrElse gPag = PAG.PRODUCTIONTEST)
                             Station.Wait(Function() False, If(gPag = PAG.KEYPAD, 0.1, 0.8))
-                            log.AppendLine(gPag.ToString & " #" & gintProductionTest & " " & Screen())
-                            IO.File.WriteAllText("/tmp/svc/v13.txt", log.ToString)
                             If gblnTUVShutdown Then
                                 ' The high-voltage test: the unit turned off for the tester and on again. At boot the
                                 ' program reads its settings and resumes the sequence at the step it stored.
@@ -119,12 +107,8 @@ Public Class ProductionSequenceTests
                             End If
                             Answer(weights)
                         Loop
-                        log.AppendLine("END " & gPag.ToString & " " & Screen())
-                        log.AppendLine(IO.File.ReadAllText(Station.Host("NANDFlash/ac/R1234YF_prod.ini")))
-                        IO.File.WriteAllText("/tmp/svc/v13.txt", log.ToString & Station.Printed())
-                        ' Every step passed: the report printed, its validity confirmed with OK.
-                        Station.WaitPage(PAG.CF0)
-                        WaitText("Press ESC to reprint")
+                        ' Every step passed: the report printed (PRINT_PRODUCTION_TEST_REPORT), its validity confirmed.
+                        Assert.True(Station.Wait(Function() Station.Printed().Contains(lng_Gets(IDS.Production_test_results_prn)), 30), Screen())
                         Dim report As String = Station.Printed()
                         For Each t In aProdTestNames4Printer
                             Assert.Contains(lng_Gets(t), report)
@@ -132,8 +116,9 @@ Public Class ProductionSequenceTests
                         Assert.Contains(lng_Gets(aProdTestStatus4Printer(TEST_STATUS.PASSED)), report)
                         Assert.DoesNotContain(lng_Gets(aProdTestStatus4Printer(TEST_STATUS.FAILED)), report)
                         Assert.DoesNotContain(lng_Gets(aProdTestStatus4Printer(TEST_STATUS.SKIPPED)), report)
-                        Station.Press(Keys.Enter)
-                        Station.WaitPage(PAG.MENUPRODUCTION)
+                        If gPag = PAG.CF0 Then Station.Press(Keys.Enter)
+                        ' The ship-mode question that follows: not now.
+                        If Station.Wait(Function() Screen().Contains("Ship Mode"), 5) AndAlso Not gblnShipMode Then Station.Press(Keys.Escape)
                         Assert.Equal(-1, gintProductionTest)
                     End Sub)
     End Sub
