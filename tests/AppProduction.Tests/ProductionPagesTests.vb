@@ -109,11 +109,7 @@ Public Class ProductionPagesTests
                             rows.Append(Row(GetType(uVersioni), i).des).Append("=").Append(Row(GetType(uVersioni), i).dat).Append("|")
                         Next
                         Assert.Contains(gstrSerialNumber, rows.ToString())
-                        Station.Press(Keys.Enter)
-                        ' A message box up takes the first key.
-                        If Not Station.Wait(Function() gPag = PAG.MENUFUNCTIONS, 2) Then Station.Press(Keys.Enter)
-                        Station.WaitPage(PAG.MENUFUNCTIONS)
-                        Pick(2)
+                        Menu(1, 2)
                         Station.WaitPage(PAG.LEGAL)
                         Station.Wait(Function() False, 1)
                         Dim legal As String = IO.File.ReadAllText(Station.Host("NANDFlash/ac/legal.txt"))

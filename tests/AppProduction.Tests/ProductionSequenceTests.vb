@@ -78,6 +78,14 @@ Public Class ProductionSequenceTests
                 Station.Press(Keys.Enter)
             Case Else
                 Station.Press(Keys.Enter)
+                If gblnTUVShutdown Then
+                    ' The high-voltage test: the unit turned off for the tester and on again. At boot the program
+                    ' reads its settings and resumes the sequence at the step it stored.
+                    gblnTUVShutdown = False
+                    app_ReadIniValues()
+                    Assert.True(gblnProductionTestOnBoot)
+                    app_StartPag(gPag, -1, PAG.PRODUCTIONTEST)
+                End If
         End Select
     End Sub
 
@@ -95,16 +103,6 @@ Public Class ProductionSequenceTests
                         Dim until = DateTime.Now.AddSeconds(600)
                         Do While DateTime.Now < until AndAlso (gintProductionTest >= 0 OrElse gPag = PAG.PRODUCTIONTEST)
                             Station.Wait(Function() False, If(gPag = PAG.KEYPAD, 0.1, 0.8))
-                            If gblnTUVShutdown Then
-                                ' The high-voltage test: the unit turned off for the tester and on again. At boot the
-                                ' program reads its settings and resumes the sequence at the step it stored.
-                                Station.Standby()
-                                gblnTUVShutdown = False
-                                app_ReadIniValues()
-                                Assert.True(gblnProductionTestOnBoot)
-                                app_StartPag(gPag, -1, PAG.PRODUCTIONTEST)
-                                Continue Do
-                            End If
                             Answer(weights)
                         Loop
                         ' Every step passed: the report printed (PRINT_PRODUCTION_TEST_REPORT), its validity confirmed.
