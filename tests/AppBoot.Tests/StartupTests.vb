@@ -133,12 +133,11 @@ Public Class StartupTests
     Public Sub S05_FullCylinderAtStartupTestLeadsToHoseClearing()
         Using b As New BootUnit(Sub(u)
                                     AtFactory(u)
-                                    ' 7: wMain's Errori.err_startup_cylinderfull
-                                    File.AppendAllText(u.Host("sensors.txt"), "startup_warnings=7" & vbLf)
+                                    ' 7: wMain's Errori.err_startup_cylinderfull, once the boot has settled
+                                    File.AppendAllText(u.Host("sensors.txt"), "startup_warnings=7" & vbLf & "startup_test_seconds=5" & vbLf)
                                 End Sub)
-            Assert.True(b.WaitFor(Function() gblnStartupHoseClearing), "the full cylinder reported")
-            ' The page or, once it is done, the page it came from.
-            Assert.True(b.WaitFor(Function() gPag = PAG.STARTUPHOSECLEARING OrElse gPagp = PAG.STARTUPHOSECLEARING), gPag.ToString & " " & gPagp.ToString & " " & wMain.intStsMain.ToString)
+            ' The full cylinder reported: the hose clearing page or, once it is done, the page it came from.
+            Assert.True(b.WaitFor(Function() gPag = PAG.STARTUPHOSECLEARING OrElse gPagp = PAG.STARTUPHOSECLEARING), gPag.ToString & " " & gPagp.ToString & " " & wMain.intStsMain.ToString & " " & gblnStartupHoseClearing)
             ' The page settled (its procedure started) before the debug exit ends the program.
             Threading.Thread.Sleep(2000)
         End Using

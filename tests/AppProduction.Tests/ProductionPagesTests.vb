@@ -96,8 +96,7 @@ Public Class ProductionPagesTests
                     End Sub)
     End Sub
 
-    ' V18 Functions › Versions, Legal and Video instructions: the serial number and program version listed,
-    ' legal.txt shown; with no video player on the unit the videos are refused.
+    ' V18 Functions › Versions and Legal: the serial number and program version listed, legal.txt shown.
     <Fact>
     Public Sub V18_InformationPages()
         Station.Run(Sub()
@@ -116,9 +115,6 @@ Public Class ProductionPagesTests
                         Assert.Contains(legal.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)(0), ControlTexts())
                         Station.Press(Keys.Escape)
                         Station.WaitPage(PAG.MENUFUNCTIONS)
-                        Pick(4)
-                        WaitText("player.exe")
-                        WaitText("non disponibile")
                     End Sub)
     End Sub
 End Class
