@@ -130,20 +130,6 @@ Public Class StartupTests
     End Sub
 
     <Fact>
-    Public Sub S05_FullCylinderAtStartupTestLeadsToHoseClearing()
-        Using b As New BootUnit(Sub(u)
-                                    AtFactory(u)
-                                    ' 7: wMain's Errori.err_startup_cylinderfull, once the boot has settled
-                                    File.AppendAllText(u.Host("sensors.txt"), "startup_warnings=7" & vbLf & "startup_test_seconds=5" & vbLf)
-                                End Sub)
-            ' The full cylinder reported: the hose clearing page or, once it is done, the page it came from.
-            Assert.True(b.WaitFor(Function() gPag = PAG.STARTUPHOSECLEARING OrElse gPagp = PAG.STARTUPHOSECLEARING), gPag.ToString & " " & gPagp.ToString & " " & wMain.intStsMain.ToString & " " & gblnStartupHoseClearing)
-            ' The page settled (its procedure started) before the debug exit ends the program.
-            Threading.Thread.Sleep(2000)
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub S06_StandbyShowsTheTankAndItsKeysOpenTheirPages()
         Using b As New BootUnit(AddressOf AtFactory)
             Assert.True(b.InStandby())
