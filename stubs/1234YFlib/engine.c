@@ -22,8 +22,15 @@
 
 static const step s_standby[] = {START, {OP_END}};
 static const step s_airpurge[] = {START, {OP_WAIT_KEY, 10, 0, "airpurge_seconds"}, COMPLETE(PCID_OK), {OP_IDLE}};
+/* The start-up test ends a second after its reports: wMain, still taking a report, would otherwise take
+ * the end first (its page loop lets the next message in) and pass over the report. */
 static const step s_startup[] = {START, {OP_WAIT_KEY, 2, 0, "startup_test_seconds"},
-                                 {OP_WARNINGS, 0, 0, "startup_warnings"}, COMPLETE(PCID_OK), {OP_IDLE}};
+                                 {OP_WARNINGS, 0, 0, "startup_warnings"}, {OP_WAIT_MS, 1000}, COMPLETE(PCID_OK), {OP_IDLE}};
+/* The start-up hose clearing (wStartupHoseClearing, after a full cylinder or a high LP offset): the hoses off
+ * the vehicle (_WARNING EWID 203, OK), then their refrigerant taken back (FASE_START, phase_seconds). */
+static const step s_startuphoseclearing[] = {START, SETTLE, ASK(IOMSG_WARNING, 0x10000 | EWID_STARTUPHOSECLEARING_DISCONNECT_HOSES),
+                                             {OP_LOGIC, IOMSG_FASE_START, FSID_RECUPERO_IDENTIFY_GAS_CLEAR_HOSES},
+                                             {OP_WAIT_KEY, 1, 0, "phase_seconds"}, COMPLETE(PCID_OK), {OP_IDLE}};
 /* Procedures without a script of their own yet: they start, and wait for the page. */
 static const step s_generic[] = {START, {OP_END}};
 
@@ -33,6 +40,7 @@ static const step *script_for(int proc, int param) {
     case IOPROC_STANDBY: return s_standby;
     case IOPROC_AIRPURGE: return s_airpurge;
     case IOPROC_SERVICE: return param == StartupTest_startup_test ? s_startup : param == IOPRM_SERVICE_INSTALL ? yf_s_install : param == IOPRM_SERVICE_AIRPURGE ? yf_s_manualairpurge : param == 0 ? yf_s_monitor : s_generic;
+    case IOPROC_STARTUPHOSECLEARING: return s_startuphoseclearing;
     case IOPROC_TANKREFILL: return yf_s_tankrefill;
     case IOPROC_INTROCHECK: return yf_s_introcheck;
     case IOPROC_HOSEFLUSH: return yf_s_hoseflush;

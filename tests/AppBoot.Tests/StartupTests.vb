@@ -130,6 +130,20 @@ Public Class StartupTests
     End Sub
 
     <Fact>
+    Public Sub S05_FullCylinderAtStartupTestLeadsToHoseClearing()
+        Using b As New BootUnit(Sub(u)
+                                    AtFactory(u)
+                                    ' 7: wMain's Errori.err_startup_cylinderfull
+                                    File.AppendAllText(u.Host("sensors.txt"), "startup_warnings=7" & vbLf)
+                                End Sub)
+            ' The full cylinder reported: hose clearing, which asks for the hoses off (OK), then standby.
+            Assert.True(b.WaitFor(Function() gPag = PAG.STARTUPHOSECLEARING AndAlso gblnMsgBoxView), gPag.ToString & " " & gPagp.ToString)
+            b.Press(Keys.Enter)
+            Assert.True(b.InStandby())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub S06_StandbyShowsTheTankAndItsKeysOpenTheirPages()
         Using b As New BootUnit(AddressOf AtFactory)
             Assert.True(b.InStandby())
