@@ -1298,8 +1298,9 @@ Module wCollaudi
         prn_AddLine(128, "1")
 
         ' Prints one name line and one status line per production test, with the status text
-        ' chosen by that test's stored status.
-        For i As Integer = 0 To PRODUCTION_TESTS.LAST - 1
+        ' chosen by that test's stored status. The high-voltage response has no line of its own: its
+        ' status is the high-voltage test's (wwProductionTest).
+        For i As Integer = 0 To aProdTestNames4Printer.Length - 1
             prn_AddLine(8, lng_Gets(aProdTestNames4Printer(i)))
             prn_AddLine(8, lng_Gets(aProdTestStatus4Printer(aProdTests(i))))
         Next

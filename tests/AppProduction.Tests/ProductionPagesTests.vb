@@ -96,7 +96,8 @@ Public Class ProductionPagesTests
                     End Sub)
     End Sub
 
-    ' V18 Functions › Versions and Legal: the serial number and program version listed, legal.txt shown.
+    ' V18 Functions › Versions, Legal and Video instructions: the serial number and program version listed,
+    ' legal.txt shown; the videos refused while the card holds no video player, listed once it does.
     <Fact>
     Public Sub V18_InformationPages()
         Station.Run(Sub()
@@ -115,6 +116,22 @@ Public Class ProductionPagesTests
                         Assert.Contains(legal.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)(0), ControlTexts())
                         Station.Press(Keys.Escape)
                         Station.WaitPage(PAG.MENUFUNCTIONS)
+                        Pick(4)
+                        ' The refusal shows for 2 s while the key is taken (app_MsgBox): its text stays in the box.
+                        Assert.Contains("player.exe", fMain.lblMsgBox.Text)
+                        Try
+                            IO.File.WriteAllText(Station.Host("SDMemory/player.exe"), "")
+                            IO.Directory.CreateDirectory(Station.Host("SDMemory/multimedia"))
+                            IO.File.WriteAllText(Station.Host("SDMemory/multimedia/V_0001_EN_Recovery.wmv"), "")
+                            Pick(4)
+                            Assert.True(Station.Wait(Function() fMain.Controls.OfType(Of clsLstMobile)().Any(Function(l) l.Visible)), Screen())
+                            Dim videos = CType(GetType(uMenu).GetField("aulstVdata", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), UDT_LSTCOLITEM())
+                            Assert.Equal("Recovery", videos(0).des)
+                            Station.Press(Keys.Escape)
+                        Finally
+                            IO.File.Delete(Station.Host("SDMemory/player.exe"))
+                            IO.Directory.Delete(Station.Host("SDMemory/multimedia"), True)
+                        End Try
                     End Sub)
     End Sub
 End Class
