@@ -67,6 +67,8 @@ static const step *script_for(int proc, int param) {
     case IOPROC_OILINJECTTEST: return yf_s_oil_inject;
     case IOPROC_TARATURARPM: return yf_s_airflow;
     case IOPROC_COLLAUDO: return yf_collaudo(param);
+    case IOPROC_TUVFILTERLEAKCHECK: return yf_s_tuvfilterleakcheck;
+    case IOPROC_TUVPRESSUREDECAYLEAKCHECK: return yf_s_tuvpressuredecay;
     default: return s_generic;
     }
 }

@@ -69,6 +69,7 @@ extern const step yf_s_hoseflush[];
 extern const step yf_s_replacefilter[];
 extern const step yf_s_changevacuumoil[];
 extern const step yf_s_manualairpurge[];
+extern const step yf_s_tuvfilterleakcheck[], yf_s_tuvpressuredecay[];
 extern const step yf_s_vacuum[], yf_s_recovery[], yf_s_draining[], yf_s_automatic[], yf_s_charge[], yf_s_flush[];
 /* service.c: told of each procedure the app starts (library lock held). */
 void yf_service_go(int proc, int param);

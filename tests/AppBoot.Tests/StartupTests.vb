@@ -144,6 +144,25 @@ Public Class StartupTests
     End Sub
 
     <Fact>
+    Public Sub S05_TuvModeRunsTheFilterLeakCheckAtStart()
+        Const VALUES As String = "NANDFlash/ac/R1234YF_values.ini"
+        Using b As New BootUnit(Sub(u)
+                                    UserUnit(10)(u)
+                                    u.SetKey(VALUES, "bTUVmode", "1.00")
+                                    u.SetKey(VALUES, "fTUVflag", "1.00")
+                                End Sub)
+            ' Remind me later: within its trial the unit goes on with its start-up checks.
+            Assert.True(b.WaitFor(AddressOf ActivationPage))
+            b.Press(Keys.Escape)
+            b.Press(Keys.Enter)
+            ' The filter holds its pressure: the check asks nothing, clears the flag and ends in standby.
+            Assert.True(b.WaitFor(Function() gPag = PAG.TUVFILTERLEAKCHECK), gPag.ToString)
+            Assert.True(b.InStandby(), gPag.ToString & " " & b.MsgBoxText())
+            Assert.Contains("fTUVflag=0.00", File.ReadAllLines(b.Host(VALUES)))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub S06_StandbyShowsTheTankAndItsKeysOpenTheirPages()
         Using b As New BootUnit(AddressOf AtFactory)
             Assert.True(b.InStandby())
