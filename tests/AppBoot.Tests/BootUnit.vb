@@ -18,6 +18,9 @@ Friend Class BootUnit
 
     Public ReadOnly Root As String
     Private ReadOnly mainDone As New ManualResetEvent(False)
+    ' Mono's own (internal) PostMessage: a message into the queue of the thread that made the window.
+    Private Shared ReadOnly MsgType As Type = GetType(Control).Assembly.GetType("System.Windows.Forms.Msg")
+    Private Shared ReadOnly PostMessage As MethodInfo = GetType(Control).Assembly.GetType("System.Windows.Forms.XplatUI").GetMethod("PostMessage", BindingFlags.NonPublic Or BindingFlags.Static, Nothing, {GetType(IntPtr), MsgType, GetType(IntPtr), GetType(IntPtr)}, Nothing)
 
     Public Sub New(Optional ByVal prepare As Action(Of BootUnit) = Nothing)
         ' The program's folder as the program reads it (modCe ce_AppAttributi: its CodeBase).
@@ -54,9 +57,20 @@ Friend Class BootUnit
         ' A fresh process has no main form yet: what the waits read is this program's once its form is made.
         fMain = Nothing
         Dim t As New Thread(Sub()
+                                ' Application.Run(fMain) ends once fMain is closed, as on the unit, also when the program closes it
+                                ' inside Application.DoEvents (a key or a tap taken while wStby_Automa pumps). Mono's DoEvents takes
+                                ' the WM_QUIT (&H12) that Close posts and drops it, and Application.ExitThread's cannot come through
+                                ' the closed form: it goes to a window of this thread once the loop idles with fMain gone.
+                                Dim loopWindow As New Control()
+                                loopWindow.CreateControl()
+                                Dim quitOnceClosed As EventHandler = Sub(sender, e)
+                                                                         If fMain IsNot Nothing AndAlso fMain.IsDisposed Then PostMessage.Invoke(Nothing, {loopWindow.Handle, [Enum].ToObject(MsgType, &H12), IntPtr.Zero, IntPtr.Zero})
+                                                                     End Sub
+                                AddHandler Application.Idle, quitOnceClosed
                                 Try
                                     modMain.main()
                                 Finally
+                                    RemoveHandler Application.Idle, quitOnceClosed
                                     mainDone.Set()
                                 End Try
                             End Sub)
