@@ -37,19 +37,9 @@ static int sv_pressure(yf_step *c) {
     return guard(yf_get("low_pressure", 0) <= 0.5f, EWID_SERVICE_VACUUM_PRESSURE_HI);
 }
 
-/* A timed run: minutes of the test, the seconds so far shown in gauDat(0). */
-static int timed(yf_step *c, float minutes) {
-    int show;
-    float f;
-    if (c->first) yf_timer_start(&tm);
-    f = yf_timer_progress(&tm, yf_minutes_ms(minutes), &show);
-    if (show) yf_show(0, f * minutes * 60.0f);
-    return f >= 1.0f ? NEXT : STAY;
-}
-
 static int sv_run(yf_step *c) {
     if (c->first) yf_phase(FSID_SERVICE_VACUUM_PROCEDURE);
-    if (timed(c, yf_step_key("service_vacuum_minutes", 2.0f)) == STAY) return STAY;
+    if (!yf_timed_minutes(c, &tm, yf_step_key("service_vacuum_minutes", 2.0f))) return STAY;
     yf_system_pressure(yf_vacuum_bar());
     return NEXT;
 }
@@ -64,7 +54,7 @@ static int sl_tank(yf_step *c) {
 
 static int sl_run(yf_step *c) {
     if (c->first) yf_phase(FSID_SERVICE_LEAK_TEST_PROCEDURE);
-    if (timed(c, yf_setup("fTimeLeakTest", 5.0f)) == STAY) return STAY;
+    if (!yf_timed_minutes(c, &tm, yf_setup("fTimeLeakTest", 5.0f))) return STAY;
     if (yf_step_key("service_leak_mbar", 0) > LEAK_LIMIT_MBAR) {
         yf_complete(PCID_ABORT);
         return DONE;

@@ -29,21 +29,11 @@ static yf_timer tm;
 /* The last decay check left the test's refrigerant in the circuit (the recovery page follows). */
 static int purge_pending;
 
-/* A hold of the given minutes, the seconds so far in gauDat(0): 1 when over. */
-static int hold(yf_step *c, float minutes) {
-    int show;
-    float f;
-    if (c->first) yf_timer_start(&tm);
-    f = yf_timer_progress(&tm, yf_minutes_ms(minutes), &show);
-    if (show) yf_show(0, f * minutes * 60.0f);
-    return f >= 1.0f;
-}
-
 /* The filter check's failures show no button: the unit must be turned off, the board stays. */
 static int fl_filter(yf_step *c) {
     static int failed;
     if (c->first) { failed = 0; yf_phase(FSID_TUVFILTERLEAKCHECK_TIMER); }
-    if (failed || !hold(c, FILTER_HOLD_MINUTES)) return STAY;
+    if (failed || !yf_timed_minutes(c, &tm, FILTER_HOLD_MINUTES)) return STAY;
     if (yf_get("tuv_filter_leak_bar", 0) > FILTER_LIMIT_BAR) {
         yf_warning(FL_FILTER_ERROR, 0);
         failed = 1;
@@ -108,7 +98,7 @@ static int dp_hold(yf_step *c) {
         }
         return STAY;
     }
-    if (!hold(c, DECAY_HOLD_MINUTES)) return STAY;
+    if (!yf_timed_minutes(c, &tm, DECAY_HOLD_MINUTES)) return STAY;
     if (yf_get("tuv_unit_leak_bar", 0) > yf_setup("fTUVDecayFailPressure", 0.1f)) {
         yf_warning(DP_FAILED, BTN_OK | BTN_ESC);
         asked = 1;

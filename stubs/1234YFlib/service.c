@@ -126,6 +126,15 @@ float yf_timer_progress(yf_timer *t, long long total, int *show) {
     return f;
 }
 
+int yf_timed_minutes(yf_step *c, yf_timer *t, float minutes) {
+    int show;
+    float f;
+    if (c->first) yf_timer_start(t);
+    f = yf_timer_progress(t, yf_minutes_ms(minutes), &show);
+    if (show) yf_show(0, f * minutes * 60.0f);
+    return f >= 1.0f;
+}
+
 /* Called by the engine when a procedure starts: back in standby, a service is over. */
 void yf_service_go(int proc, int param) {
     wait_from = 0;

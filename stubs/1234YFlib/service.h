@@ -61,6 +61,9 @@ typedef struct { long long t0, last; } yf_timer;
 long long yf_ms(void);
 void yf_timer_start(yf_timer *t);
 float yf_timer_progress(yf_timer *t, long long total, int *show);
+/* A step fn's run of the given minutes (started at the step's first pass), the seconds so far shown in
+ * gauDat(0): 1 when over. */
+int yf_timed_minutes(yf_step *c, yf_timer *t, float minutes);
 
 /* Amounts of one service kept between its pages: the automatic service's (A00), and a charge that went
  * to the hose flush first. Cleared when the unit is back in standby. */
