@@ -20,8 +20,8 @@ for f in "$(bin 001_R1234YFapp)" "$(bin 002_SERVER1234YF)" "$(bin 003_updR1234YF
 done
 # The shell's launcher, which the application starts when it ends for an update.
 cp "$(ls -d "$here"/stubs/launch/bin/*/net48 2>/dev/null | head -1)/launch.exe" "$root/Windows/" 2>/dev/null || true
-# The operating system image's version file (its name and date), which the programs read.
-[ -f "$root/Windows/osversion" ] || printf 'winceR6_r1234YF\r\n29/09/2015\r\n' > "$root/Windows/osversion"
+# The operating system image's version file (its name, date and time), which the programs read.
+[ -f "$root/Windows/osversion" ] || printf 'winceR6_r1234YF\r\n01/02/2016\r\n10.30\r\n' > "$root/Windows/osversion"
 case $prog in
   001) cp -r "$(bin 001_R1234YFapp)"/. "$root/NANDFlash/ac/"
        [ -d "$here/001_R1234YFapp/unit" ] && cp -rn "$here/001_R1234YFapp/unit"/. "$root/"
@@ -32,6 +32,8 @@ case $prog in
   003) cp -r "$(bin 003_updR1234YF)"/. "$root/SDMemory/"
        # The updater's card: install (i), upgrade (u), backups (r), packages (sw_updates, their OS images in os).
        mkdir -p "$root/SDMemory/i" "$root/SDMemory/u" "$root/SDMemory/r" "$root/SDMemory/sw_updates/os"
+       # The OS maker's update kit, which an OS update copies to \Windows\: blank placeholders.
+       touch "$root/SDMemory/sysupdsdk.dll" "$root/SDMemory/SysUpdate.Dll"
        exe="$root/SDMemory/updR1234YF.exe" ;;
   *) echo "usage: $0 001|002|003 [unit folder]"; exit 2 ;;
 esac

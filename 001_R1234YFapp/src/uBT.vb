@@ -117,14 +117,15 @@ Module uBT
                 Call io_DebugString("   #app STS: " & intSts.ToString)
             End If
             Select Case intSts
-                ' updVwR stays False, so the call returns with the wait box shown and the state
-                ' still init.
+                ' Shows the wait box, then goes on to the search (LAYOUT1) in this same call.
                 Case STS.init
                     '----------------------------
                     Call app_TogliControlli(fMain)
                     ' The wait box text gives the user about 30 seconds as the search time.
                     Call app_MsgBox(True, MSGBOXTYP.WAIT, lng_Gets(IDS.Searching_BT_devices_ELLIPSIS) & vbLf & lng_Gets(IDS.Attendere_prego) & vbLf & "(" & lng_Gets(IDS.approx) & " 30 " & lng_Gets(IDS.sec) & ")")
                     Call Thread.Sleep(200)
+                    updVwR = True
+                    intSts = STS.LAYOUT1
                 ' Forces one more pass so LAYOUT2 runs in the same call.
                 Case STS.LAYOUT1
                     updVwR = True

@@ -102,7 +102,7 @@ Module uCoWoConfig
         For intCtl = 0 To 7
             ' Label and text box share a row: row = intCtl \ 2 and intDy = (205 - 75) \ 5 = 26, so
             ' TXTUSER (5) lands on row 2 at y = 75 + 52 = 127.
-            y = intYbase + CInt((intCtl \ 2) Mod LAY_NUMxCOL * intDy)
+            y = intYbase + CInt(((intCtl \ 2) Mod LAY_NUMxCOL) * intDy)
             intCol = intCtl Mod 2
             Select Case intCol
                 Case 0

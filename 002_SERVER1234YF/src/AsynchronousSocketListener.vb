@@ -32,7 +32,9 @@ Public Class AsynchronousSocketListener
     Public Shared WithEvents tmrKAInterface As System.Windows.Forms.Timer
 
     Private Shared decoder As Decoder = Encoding.UTF8.GetDecoder()
-    ' Kind of the last job sent to the main application; it picks the result read at PRC_END.
+    ' Kind of the last job sent to the main application, and of the job it started (at PRC_START, so a job
+    ' refused as busy leaves the running one's): the latter picks the result read at PRC_END.
+    Private Shared intSentKind As Integer = 0
     Private Shared intJobKind As Integer = 0
 
     Public Shared Sub LaunchListeningInterface()
@@ -138,7 +140,7 @@ Public Class AsynchronousSocketListener
 
         Try
             app_WriteTaskIXTEVIODetails(arraysplit)
-            intJobKind = intKind
+            intSentKind = intKind
             gstrDebug = "IXTEVIO job " & intKind & ": " & arraysplit(6)
             app_SendEventToApp(intKind)
             Send(s, "SPXACSTATION;JOB;" & intKind & ";OK")
@@ -154,6 +156,7 @@ Public Class AsynchronousSocketListener
     ''' </summary>
     Public Shared Sub SendJobStatusToIXTEVIO(ByVal strTitle As String, ByVal strPhase As String)
         Dim strResult As String = ""
+        If strPhase = "PRC_START" Then intJobKind = intSentKind
         If strPhase = "PRC_END" Then
             Dim strObject As String = ""
             Select Case intJobKind

@@ -63,6 +63,7 @@ static int flush(yf_step *c) {
         }
         if (f < 1) return 0;
         yf_setup_add("fVacuumRunTime", minutes);
+        yf_setup_add("fVacuumOilTime", minutes);
         yf_phase(FSID_VUOTO_LEAK_START);
         yf_timer_start(&tm);
         st = F_LEAK;

@@ -80,6 +80,7 @@ static int vacuum(yf_step *c) {
         if (f < 1) return 0;
         yf_system_pressure(yf_vacuum_bar());
         yf_setup_add("fVacuumRunTime", minutes);
+        yf_setup_add("fVacuumOilTime", minutes);
         if (!leak) {
             yf_step_dat(0, 0);
             yf_complete(PCID_OK);

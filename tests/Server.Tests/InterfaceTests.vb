@@ -56,6 +56,11 @@ Public Class InterfaceTests
             ' What 001's app_SendIXTEVIOMessageToServerApp sends.
             MainAppWindow.SendEventData("TODXP_MESSAGE;VUOTO;PRC_START;")
             Assert.Equal("TODXP_MESSAGE;VUOTO;PRC_START;", Client.ReadLine(cl))
+            ' A job sent meanwhile is refused as busy; the running job's result stays its own.
+            Client.SendLine(cl, "SPXACSTATION;JOB;RECOVERY;Mario Rossi;Fiat;Panda;AB123CD;12000;ZFA31200000123456")
+            Assert.Equal("SPXACSTATION;JOB;96;OK", Client.ReadLine(cl))
+            MainAppWindow.SendEventData("TODXP_MESSAGE;VUOTO;PRC_BUSY;")
+            Assert.Equal("TODXP_MESSAGE;VUOTO;PRC_BUSY;", Client.ReadLine(cl))
             MainAppWindow.SendEventData("TODXP_MESSAGE;VUOTO;PRC_END;")
             Assert.Equal("TODXP_MESSAGE;VUOTO;PRC_END;1", Client.ReadLine(cl))
         End Using

@@ -17,8 +17,8 @@ Public Class InstallTests
     <Fact>
     Public Sub PackageChosenFromTheCardIsInstalledForTheNextStart()
         Using k As New Keypad()
-            k.Package("AC1234-7_2.03", "1234YF", "winceR6_r1234YF 2015/09/29", "AC1234-7 2.02", Files())
-            k.Package("OTHER_HW", "5.0", "winceR6_r1234YF 2015/09/29", "AC1234-7 2.02", Files())
+            k.Package("AC1234-7_2.03", "1234YF", "winceR6_r1234YF 2016/02/01", "AC1234-7 2.02", Files())
+            k.Package("OTHER_HW", "5.0", "winceR6_r1234YF 2016/02/01", "AC1234-7 2.02", Files())
             k.Start()
 
             k.Press(Keys.D1)

@@ -22,7 +22,7 @@ Friend Class Keypad
         For Each d In {"SDMemory/i", "SDMemory/u", "SDMemory/r", "SDMemory/sw_updates/os"}
             Directory.CreateDirectory(U.Host(d))
         Next
-        File.WriteAllText(U.Host("Windows/osversion"), "winceR6_r1234YF" & vbCrLf & "29/09/2015" & vbCrLf)
+        File.WriteAllText(U.Host("Windows/osversion"), "winceR6_r1234YF" & vbCrLf & "01/02/2016" & vbCrLf & "10.30" & vbCrLf)
         File.WriteAllText(U.Host("eeprom.txt"), "serial_number=AB12345678901" & vbLf)
         If installed Then
             File.WriteAllText(U.Host("NANDFlash/ac/R1234YFapp.exe"), "OLD APPLICATION")

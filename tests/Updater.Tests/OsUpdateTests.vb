@@ -10,7 +10,7 @@ Public Class OsUpdateTests
     <Fact>
     Public Sub OperatingSystemIsWrittenThenTheInstallGoesOnAtTheNextStart()
         Using k As New Keypad()
-            k.Package("AC1234-7_2.03", "1234YF", "winceR6_r1234YF 2015/09/29", "AC1234-7 2.02", New Dictionary(Of String, String) From {
+            k.Package("AC1234-7_2.03", "1234YF", "winceR6_r1234YF 2016/02/01", "AC1234-7 2.02", New Dictionary(Of String, String) From {
                 {"nk_20160512.bin", "OPERATING SYSTEM"},
                 {"R1234YFapp.exe", "NEW APPLICATION"},
                 {"R1234YF_values.ini", "[VALUES]" & vbCrLf & "bRefrigerantType = 1.00" & vbCrLf & "fNewKey = 7.00" & vbCrLf}})

@@ -66,7 +66,7 @@ Public Class ServiceKeyTests
     <Fact>
     Public Sub ForcedInstallSkipsTheRefrigerantAndVersionChecks()
         Using k As New Keypad(refrigerant:="0.00")
-            k.Package("AC1234-7_2.03", "1234YF", "winceR6_r1234YF 2015/09/29", "AC1234-7 2.02", New Dictionary(Of String, String) From {
+            k.Package("AC1234-7_2.03", "1234YF", "winceR6_r1234YF 2016/02/01", "AC1234-7 2.02", New Dictionary(Of String, String) From {
                 {"R1234YFapp.exe", "NEW APPLICATION"},
                 {"R1234YF_values.ini", "[VALUES]" & vbCrLf & "bRefrigerantType = 1.00" & vbCrLf}})
             k.Start()
