@@ -98,7 +98,9 @@ Module uBT
         Dim updVwR As Boolean
         Dim intIoMsg As IOMSG = -1
         Dim intIoMsgParam As Integer = -1
-        Dim intNextPAg As PAG = PAG.init
+        ' Static: the board messages that DoEvents takes during the search run this automaton nested, and
+        ' the nested call may be the one that reaches done with the page to go back to.
+        Static intNextPAg As PAG = PAG.init
         Dim intCTLact As Integer = -1
         ' ----------------------------------
         Select Case intMode

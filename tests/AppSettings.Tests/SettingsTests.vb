@@ -398,7 +398,7 @@ Public Class SettingsTests
                     End Sub)
     End Sub
 
-    ' T11: Bluetooth › Enable/Disable keeps the choice in the setup values.
+    ' T11: Bluetooth › Enable/Disable keeps the choice in the setup values; Pair device searches and comes back.
     <Fact>
     Public Sub T11_Bluetooth()
         Station.Run(Sub()
@@ -415,6 +415,14 @@ Public Class SettingsTests
                             Entry(IDS.Disable_BlueTooth)
                             Station.WaitPage(PAG.MENUSETUP)
                             Assert.Equal("0.00", Values("bBTEnable"))
+                            ' Pair device: the search finds no device, says so and goes back to the menu, where Esc works.
+                            Entry(IDS.BlueTooth_Configuration)
+                            Station.WaitPage(PAG.MENUBLUETOOTH)
+                            Entry(IDS.Pair_Device)
+                            Station.WaitPage(PAG.MENUBLUETOOTH, 90)
+                            Assert.Contains(lng_Gets(IDS.Bluetooth_devices_not_found), Msg())
+                            Station.Press(Keys.Escape)
+                            Station.WaitPage(PAG.MENUSETUP)
                         Finally
                             gblnBTmenu = False
                         End Try
