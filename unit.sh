@@ -21,7 +21,7 @@ done
 # The shell's launcher, which the application starts when it ends for an update.
 cp "$(ls -d "$here"/stubs/launch/bin/*/net48 2>/dev/null | head -1)/launch.exe" "$root/Windows/" 2>/dev/null || true
 # The operating system image's version file (its name, date and time), which the programs read.
-[ -f "$root/Windows/osversion" ] || printf 'winceR6_r1234YF\r\n01/02/2016\r\n10.30\r\n' > "$root/Windows/osversion"
+[ -f "$root/Windows/osversion" ] || cp "$here/001_R1234YFapp/unit/Windows/osversion" "$root/Windows/"
 case $prog in
   001) cp -r "$(bin 001_R1234YFapp)"/. "$root/NANDFlash/ac/"
        [ -d "$here/001_R1234YFapp/unit" ] && cp -rn "$here/001_R1234YFapp/unit"/. "$root/"
