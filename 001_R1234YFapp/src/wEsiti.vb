@@ -1075,6 +1075,8 @@ Module wEsiti
                     ' The page can end (the recovery's air purge) before the OK print's timer gives the buttons
                     ' back; its tick would then reach the next page's controls.
                     If tmrEsiti IsNot Nothing Then tmrEsiti.Enabled = False
+                    ' The CoRe report takes this page's measures however it ends (the air purge ends it unasked).
+                    If gblnCoWoProcedurePDF Then GetMeasures()
 
                     ' -1 is not an STS member. Later calls therefore land on Case -1 until an INIT
                     ' or GOTOSTS call sets a real state. ix = -2 forces the next state change to

@@ -643,6 +643,8 @@ Module wMain
                     ' activation.
                     If (gUS >= GUNITSTATUS.EULA) And Not gblnUnitACActivated Then
                         fSplash.Visible = False
+                        ' Calls that DoEvents runs meanwhile (board messages) must not open the page a second time.
+                        intStsMain = -1
                         Application.DoEvents()
                         intStsMain = STSMAIN.done
 

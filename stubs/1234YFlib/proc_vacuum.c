@@ -9,7 +9,7 @@
  * PROCEDURECOMPLETE. The vehicle's pressure is left at the vacuum reached (plus the leak). */
 #include "service.h"
 
-enum { V_CHECK, V_CHECK_WAIT, V_HIGH_WAIT, V_TIME_WAIT, V_LEAKQ_WAIT, V_START, V_RUN, V_LEAK_RUN, V_LEAK_OK_WAIT, V_LEAK_END_WAIT, V_DONE };
+enum { V_CHECK, V_CHECK_WAIT, V_HIGH_WAIT, V_TIME_WAIT, V_LEAKQ_WAIT, V_START, V_RUN, V_LEAK_RUN, V_LEAK_OK_WAIT, V_LEAK_END_WAIT, V_END, V_DONE };
 static int st, leak;
 static float minutes, p0;
 static yf_timer tm;
@@ -82,14 +82,18 @@ static int vacuum(yf_step *c) {
         yf_setup_add("fVacuumRunTime", minutes);
         yf_setup_add("fVacuumOilTime", minutes);
         if (!leak) {
-            yf_step_dat(0, 0);
-            yf_complete(PCID_OK);
-            return 1;
+            st = V_END;
+            return 0;
         }
         yf_phase(FSID_VUOTO_LEAK_START);
         yf_timer_start(&tm);
         st = V_LEAK_RUN;
         return 0;
+    case V_END: /* the end comes a phase after the last reading, which the page has then shown */
+        if (!yf_wait(yf_phase_ms())) return 0;
+        yf_step_dat(0, 0);
+        yf_complete(PCID_OK);
+        return 1;
     case V_LEAK_RUN: {
         float rise = yf_get("leak_mbar", 0) / 1000.0f, lt = yf_setup("fTimeLeakTest", 5);
         if (yf_step_answer() == 2) { yf_complete(PCID_ABORT); return 1; }

@@ -118,6 +118,7 @@ Namespace Microsoft.WindowsCE.Forms
                 Dim hwnd, msg, dwData As Integer
                 Dim wparam, lparam As Long
                 Dim n As Integer = stub_WaitMessage(hwnd, msg, wparam, lparam, dwData, buffer, buffer.Length)
+                If n = -3 Then Continue Do ' none came in time: wait again
                 If n < -1 Then Thread.Sleep(100) : Continue Do
                 Dim data As Byte() = Nothing
                 If n >= 0 Then

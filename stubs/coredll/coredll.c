@@ -82,6 +82,9 @@ static int own_socket(void) {
         int s = socket(AF_UNIX, SOCK_DGRAM | SOCK_CLOEXEC, 0);
         int size = 1 << 20;
         setsockopt(s, SOL_SOCKET, SO_RCVBUF, &size, sizeof size);
+        /* A wait ends now and then, so that the runtime can stop the listening thread when the program ends. */
+        struct timeval wait = { 0, 250000 };
+        setsockopt(s, SOL_SOCKET, SO_RCVTIMEO, &wait, sizeof wait);
         if (s >= 0 && bind(s, (struct sockaddr *)&a, sizeof a) == 0) sock = s;
         else if (s >= 0) close(s);
     }
@@ -141,13 +144,15 @@ void stub_UnregisterWindow(int hwnd) {
     unlink(p);
 }
 
-/* Blocks until a message arrives for this process. Returns the data length (-1 for none), or -2. */
+/* Waits up to 250 ms for a message to this process. Returns the data length (-1 for none), -3 when none
+ * came in that time, or -2. */
 int stub_WaitMessage(int32_t *hwnd, int32_t *msg, int64_t *wparam, int64_t *lparam, int32_t *dwData,
                      unsigned char *data, int size) {
     static unsigned char buf[sizeof(packet_hdr) + MAXDATA];
     int s = own_socket();
     if (s < 0) return -2;
     ssize_t n = recv(s, buf, sizeof buf, 0);
+    if (n < 0 && (errno == EAGAIN || errno == EWOULDBLOCK || errno == EINTR)) return -3;
     if (n < (ssize_t)sizeof(packet_hdr)) return -2;
     packet_hdr h;
     memcpy(&h, buf, sizeof h);

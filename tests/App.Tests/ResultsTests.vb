@@ -27,6 +27,7 @@ Public Class ResultsTests
                         Assert.Equal(printed, Station.Printed())
                         Dim saved = IO.File.ReadAllText(Station.Host("NANDFlash/ac/prnsaved.txt"))
                         Assert.Contains("30:00 min", saved)
+                        Assert.Contains(lng_Gets(IDS.Tempo_di_vuoto), saved) ' the vacuum's last reading left the labels alone
                         Assert.Contains(lng_Gets(IDS.non_eseguito), saved)
                         Assert.EndsWith(";;;;;30;1", Station.LastReportRow())
                     End Sub)

@@ -100,14 +100,14 @@ Public Class CoWoTests
                             Station.Wait(Function() False, 3.5)
                             Station.Press(Keys.Enter)
                             Station.WaitPage(PAG.ESI, 30)
-                            Station.Press(Keys.Enter)
-                            Station.WaitPage(PAG.STBY, 40)
+                            Station.WaitPage(PAG.STBY, 40) ' the results page closes by itself at the air purge's end
 
                             Dim stored As String = Station.Host("cowo/reports/t1/")
                             Dim xml As String = File.ReadAllText(stored & "result.xml")
                             Assert.Contains("<REGISTRATION>AB123CD</REGISTRATION>", xml)
                             Assert.Contains("0.450", xml)
                             Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(File.ReadAllBytes(stored & "result.pdf"), 0, 4))
+                            Assert.Contains(gmeasuresProcedure, Function(m) m.measure = "0.450") ' what the report lists
                             Dim data As String = File.ReadAllText(Station.Host("cowo/workshop.json"))
                             Assert.Contains("""state"": ""FINISHED""", data)
                             Assert.Contains("AWNTXAC030", data)
