@@ -132,6 +132,8 @@ Friend NotInheritable Class Station
             ' counts as shown (Mono's Control.is_visible) without being painted, whose first paint would
             ' start the boot checks.
             GetType(Control).GetField("is_visible", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(fMain, True)
+            ' The background brush, which the form's first paint makes (the wireless bars paint with it).
+            gBruBack = New Drawing.SolidBrush(gColBackground)
             booted = True
         Catch ex As Exception
             bootError = ex

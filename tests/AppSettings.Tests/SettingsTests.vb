@@ -421,7 +421,10 @@ Public Class SettingsTests
                             Entry(IDS.Pair_Device)
                             Station.WaitPage(PAG.MENUBLUETOOTH, 90)
                             Assert.Contains(lng_Gets(IDS.Bluetooth_devices_not_found), Msg())
+                            ' The search's nested calls may still hold the board's messages back (fmsgWindow): a key
+                            ' dropped then is pressed again, as a user would.
                             Station.Press(Keys.Escape)
+                            If Not Station.Wait(Function() gPag = PAG.MENUSETUP, 5) Then Station.Press(Keys.Escape)
                             Station.WaitPage(PAG.MENUSETUP)
                         Finally
                             gblnBTmenu = False
