@@ -119,10 +119,11 @@ Public Class CoWoReport
       If header.logoFilename IsNot Nothing Then
         Dim ext As String = Path.GetExtension(header.logoFilename).ToLower
         Try
-          Dim image As XImage = XImage.FromFile(header.logoFilename)
-          If image IsNot Nothing Then
-            xgraph.DrawImage(image, rectTitle.Left + 90, rectTitle.Top)
-          End If
+          Using image As XImage = XImage.FromFile(header.logoFilename)
+            If image IsNot Nothing Then
+              xgraph.DrawImage(image, rectTitle.Left + 90, rectTitle.Top)
+            End If
+          End Using
         Catch exc As Exception
           xgraph.DrawString(exc.Message, f, XBrushes.Red, 15, 97)
         End Try
