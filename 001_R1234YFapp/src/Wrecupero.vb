@@ -624,10 +624,10 @@ Module wRecupero
                         app_MsgBox(True, MSGBOXTYP.ALARM, str, -1, False, "")
 
                         ' With the PSA configuration, the full-cylinder alarm is appended to
-                        ' gstrMsgAlarm followed by "#", unless IndexOf finds it past the first
-                        ' character.
+                        ' gstrMsgAlarm followed by "#", unless IndexOf finds it anywhere in the
+                        ' list.
                         If (gUnitConfiguration = UNITCONFIGRATION.PSA AndAlso
-                           gstrMsgAlarm.IndexOf(lng_Gets(IDS.Errore_Bombola_Piena)) <= 0) Then
+                           gstrMsgAlarm.IndexOf(lng_Gets(IDS.Errore_Bombola_Piena)) < 0) Then
 
                             gstrMsgAlarm = gstrMsgAlarm & lng_Gets(IDS.Errore_Bombola_Piena) & "#"
                             ' The stamp is year/month/day;hour:minute;. Each field is padded to at
