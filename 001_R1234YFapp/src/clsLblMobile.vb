@@ -103,7 +103,7 @@ Public Class clsLblMobile
     Protected Overrides Sub OnResize(ByVal e As System.EventArgs)
         ' Replace the buffer on every resize, before base handlers run, so any paint they trigger
         ' uses a bitmap of the new size. The setter disposes the old one.
-        Me.DoubleBufferImage = New Bitmap(Me.ClientSize.Width, Me.ClientSize.Height)
+        Me.DoubleBufferImage = New Bitmap(Math.Max(1, Me.ClientSize.Width), Math.Max(1, Me.ClientSize.Height))
         MyBase.OnResize(e)
     End Sub
     Protected Overrides Sub OnGotFocus(ByVal e As System.EventArgs)
@@ -219,7 +219,9 @@ Public Class clsLblMobile
 
         ' Background
         rectDraw = Me.ClientRectangle
-        grImage.FillRectangle(New SolidBrush(Me.BackColor), rectDraw)
+        Using bruBack As New SolidBrush(Me.BackColor)
+            grImage.FillRectangle(bruBack, rectDraw)
+        End Using
 
         If Me.m_blnFrame = True Or Me.m_blnFrame3D = True Then   ' Frame
             ' The 3D edge uses gray top and left with black bottom and right outside, and white
@@ -343,7 +345,9 @@ Public Class clsLblMobile
                 ' Y.
                 rectDraw.Y = -1
             End If
-            grImage.DrawString(Me.Text, Me.Font, New SolidBrush(Me.ForeColor), rectDraw, sftxtForm)
+            Using bruText As New SolidBrush(Me.ForeColor)
+                grImage.DrawString(Me.Text, Me.Font, bruText, rectDraw, sftxtForm)
+            End Using
         End If
 
         gr.DrawImage(Me.DoubleBufferImage, 0, 0)
@@ -351,8 +355,12 @@ Public Class clsLblMobile
         ' Dispose of objects
         penFrame.Dispose()
         grImage.Dispose()
+        sftxtForm.Dispose()
     End Sub
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing Then
+            Me.DoubleBufferImage = Nothing
+        End If
         MyBase.Dispose(disposing)
     End Sub
 
