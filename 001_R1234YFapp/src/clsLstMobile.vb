@@ -26,6 +26,7 @@ Public Class clsLstMobile
 #End Region
 
     Private gOffScreen As Graphics
+    Private colGdi As New System.Collections.Generic.List(Of IDisposable)
 
 
     Public Sub New()
@@ -521,14 +522,14 @@ Public Class clsLstMobile
         End If
 
         If index = SelectedIndex Then
-            gOffScreen.FillRectangle(New SolidBrush(colBackSel), 1, intY + 1, CInt(IIf(vs.Visible = True, intW - 2, intW)), intHalfDepth - 1)
+            gOffScreen.FillRectangle(NewBrush(colBackSel), 1, intY + 1, CInt(IIf(vs.Visible = True, intW - 2, intW)), intHalfDepth - 1)
             colFore = ForeColor
             colFore2 = colMini
         Else
             ' On a full redraw the whole background was already cleared, but on a single-row
             ' redraw the old pixels of this row must be erased here.
             If itemo.iitemModify = True Then
-                gOffScreen.FillRectangle(New SolidBrush(BackColor), 1, intY + 1, CInt(IIf(vs.Visible = True, intW - 2, intW)), intHalfDepth - 1)
+                gOffScreen.FillRectangle(NewBrush(BackColor), 1, intY + 1, CInt(IIf(vs.Visible = True, intW - 2, intW)), intHalfDepth - 1)
             End If
             colFore = ForeColor
             colFore2 = colMini
@@ -551,117 +552,117 @@ Public Class clsLstMobile
                 ' 35.
                 intExtent1 = CInt(intHalfDepth / 5 + 1)
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strC, fntMini, New SolidBrush(colFore2), 2, intY + 1 * intHalfDepth / 5 - intExtent1, stringformat)
+                gOffScreen.DrawString(strC, fntMini, NewBrush(colFore2), 2, intY + 1 * intHalfDepth / 5 - intExtent1, stringformat)
                 If strCA <> "" Then
                     stringformat.Alignment = StringAlignment.Near
-                    gOffScreen.DrawString(strCA, fntMini, New SolidBrush(colFore2), 2, intY + 2 * intHalfDepth / 5 - intExtent1, stringformat)
+                    gOffScreen.DrawString(strCA, fntMini, NewBrush(colFore2), 2, intY + 2 * intHalfDepth / 5 - intExtent1, stringformat)
                     If strCA1 <> "" Then
                         stringformat.Alignment = StringAlignment.Near
-                        gOffScreen.DrawString(strCA1, fntMini, New SolidBrush(colFore2), 2, intY + 3 * intHalfDepth / 5 - intExtent1, stringformat)
+                        gOffScreen.DrawString(strCA1, fntMini, NewBrush(colFore2), 2, intY + 3 * intHalfDepth / 5 - intExtent1, stringformat)
                         If strCB1 <> "" Then
                             stringformat.Alignment = StringAlignment.Near
-                            gOffScreen.DrawString(strCB1, fntMini, New SolidBrush(colFore2), 2, intY + 4 * intHalfDepth / 5 - intExtent1, stringformat)
+                            gOffScreen.DrawString(strCB1, fntMini, NewBrush(colFore2), 2, intY + 4 * intHalfDepth / 5 - intExtent1, stringformat)
                         End If
                     End If
                 End If
             Case IDMODOTEXT.RV11
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strs, Font, New SolidBrush(colFore), 2, intY + intHalfDepth / 2 - Dim1.Height / 2, stringformat)
+                gOffScreen.DrawString(strs, Font, NewBrush(colFore), 2, intY + intHalfDepth / 2 - Dim1.Height / 2, stringformat)
                 stringformat.Alignment = StringAlignment.Far
-                gOffScreen.DrawString(strB, Font, New SolidBrush(colFore2), intW - 2, intY + intHalfDepth / 2 - Dim1.Height / 2, stringformat)
+                gOffScreen.DrawString(strB, Font, NewBrush(colFore2), intW - 2, intY + intHalfDepth / 2 - Dim1.Height / 2, stringformat)
             Case IDMODOTEXT.R11_V11
                 'riga superiore
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strs, Font, New SolidBrush(colFore), 2, intY + intHalfDepth / 3 - Dim1.Height / 2, stringformat)
+                gOffScreen.DrawString(strs, Font, NewBrush(colFore), 2, intY + intHalfDepth / 3 - Dim1.Height / 2, stringformat)
                 'riga inferiore
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strB, Font, New SolidBrush(colFore2), 2, intY + 2 * intHalfDepth / 3 - Dim2.Height / 2, stringformat)
+                gOffScreen.DrawString(strB, Font, NewBrush(colFore2), 2, intY + 2 * intHalfDepth / 3 - Dim2.Height / 2, stringformat)
             Case IDMODOTEXT.R11_V12
                 'riga superiore
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strs, Font, New SolidBrush(colFore), 2, intY + intHalfDepth / 3 - Dim1.Height / 2, stringformat)
+                gOffScreen.DrawString(strs, Font, NewBrush(colFore), 2, intY + intHalfDepth / 3 - Dim1.Height / 2, stringformat)
                 'riga inferiore
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strB, fntMini, New SolidBrush(colFore2), 2, intY + 2 * intHalfDepth / 3 - Dim2.Height / 2, stringformat)
+                gOffScreen.DrawString(strB, fntMini, NewBrush(colFore2), 2, intY + 2 * intHalfDepth / 3 - Dim2.Height / 2, stringformat)
             Case IDMODOTEXT.R11_V22
                 'riga unica
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strs, Font, New SolidBrush(colFore), 2, intY + intHalfDepth / 4 - Dim1.Height / 2, stringformat)
+                gOffScreen.DrawString(strs, Font, NewBrush(colFore), 2, intY + intHalfDepth / 4 - Dim1.Height / 2, stringformat)
                 ' For example, with ItemHeight 80 and Dim3.Height 14, intExtent1 = 10 - 7 + 8 =
                 ' 11, so the two value lines start at intY + 29 and intY + 49.
                 intExtent1 = CInt(intHalfDepth / 8 - Dim3.Height / 2 + intHalfDepth / 10)
                 'riga 1 della descrizione su 2 righe
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strCA1, fntMini, New SolidBrush(colFore2), 2, intY + 2 * intHalfDepth / 4 - intExtent1, stringformat)
+                gOffScreen.DrawString(strCA1, fntMini, NewBrush(colFore2), 2, intY + 2 * intHalfDepth / 4 - intExtent1, stringformat)
                 'riga 2 della descrizione su 2 righe
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strCB1, fntMini, New SolidBrush(colFore2), 2, intY + 3 * intHalfDepth / 4 - intExtent1, stringformat)
+                gOffScreen.DrawString(strCB1, fntMini, NewBrush(colFore2), 2, intY + 3 * intHalfDepth / 4 - intExtent1, stringformat)
             Case IDMODOTEXT.R12_V11
                 'riga superiore
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strs, fntMini, New SolidBrush(colFore), 2, intY + intHalfDepth / 3 - Dim1.Height / 2, stringformat)
+                gOffScreen.DrawString(strs, fntMini, NewBrush(colFore), 2, intY + intHalfDepth / 3 - Dim1.Height / 2, stringformat)
                 'riga inferiore
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strB, fntMini, New SolidBrush(colFore2), 2, intY + 2 * intHalfDepth / 3 - Dim2.Height / 2, stringformat)
+                gOffScreen.DrawString(strB, fntMini, NewBrush(colFore2), 2, intY + 2 * intHalfDepth / 3 - Dim2.Height / 2, stringformat)
             Case IDMODOTEXT.R12_V12
                 'riga superiore
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strs, fntMini, New SolidBrush(colFore), 2, intY + intHalfDepth / 3 - Dim1.Height / 2, stringformat)
+                gOffScreen.DrawString(strs, fntMini, NewBrush(colFore), 2, intY + intHalfDepth / 3 - Dim1.Height / 2, stringformat)
                 'riga inferiore
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strB, fntMini, New SolidBrush(colFore2), 2, intY + 2 * intHalfDepth / 3 - Dim2.Height / 2, stringformat)
+                gOffScreen.DrawString(strB, fntMini, NewBrush(colFore2), 2, intY + 2 * intHalfDepth / 3 - Dim2.Height / 2, stringformat)
             Case IDMODOTEXT.R12_V22
                 'riga unica
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strs, fntMini, New SolidBrush(colFore), 2, intY + intHalfDepth / 4 - Dim1.Height / 2, stringformat)
+                gOffScreen.DrawString(strs, fntMini, NewBrush(colFore), 2, intY + intHalfDepth / 4 - Dim1.Height / 2, stringformat)
                 intExtent1 = CInt(intHalfDepth / 8 - Dim3.Height / 2 + intHalfDepth / 10)
                 'riga 1 della descrizione su 2 righe
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strCA1, fntMini, New SolidBrush(colFore2), 2, intY + 2 * intHalfDepth / 4 - intExtent1, stringformat)
+                gOffScreen.DrawString(strCA1, fntMini, NewBrush(colFore2), 2, intY + 2 * intHalfDepth / 4 - intExtent1, stringformat)
                 'riga 2 della descrizione su 2 righe
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strCB1, fntMini, New SolidBrush(colFore2), 2, intY + 3 * intHalfDepth / 4 - intExtent1, stringformat)
+                gOffScreen.DrawString(strCB1, fntMini, NewBrush(colFore2), 2, intY + 3 * intHalfDepth / 4 - intExtent1, stringformat)
             Case IDMODOTEXT.R22_V11
                 'riga 1 della descrizione su 2 righe
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strC, fntMini, New SolidBrush(colFore), 2, intY + 1 * intHalfDepth / 4 - Dim1.Height / 2, stringformat)
+                gOffScreen.DrawString(strC, fntMini, NewBrush(colFore), 2, intY + 1 * intHalfDepth / 4 - Dim1.Height / 2, stringformat)
                 'riga 2 della descrizione su 2 righe
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strCA, fntMini, New SolidBrush(colFore), 2, intY + 2 * intHalfDepth / 4 - Dim1.Height / 2, stringformat)
+                gOffScreen.DrawString(strCA, fntMini, NewBrush(colFore), 2, intY + 2 * intHalfDepth / 4 - Dim1.Height / 2, stringformat)
                 'riga unica
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strB, fntMini, New SolidBrush(colFore2), 2, intY + 3 * intHalfDepth / 4 - Dim2.Height / 2, stringformat)
+                gOffScreen.DrawString(strB, fntMini, NewBrush(colFore2), 2, intY + 3 * intHalfDepth / 4 - Dim2.Height / 2, stringformat)
             Case IDMODOTEXT.R22_V12
                 'riga 1 della descrizione su 2 righe
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strC, fntMini, New SolidBrush(colFore), 2, intY + 1 * intHalfDepth / 4 - Dim1.Height / 2, stringformat)
+                gOffScreen.DrawString(strC, fntMini, NewBrush(colFore), 2, intY + 1 * intHalfDepth / 4 - Dim1.Height / 2, stringformat)
                 'riga 2 della descrizione su 2 righe
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strCA, fntMini, New SolidBrush(colFore), 2, intY + 2 * intHalfDepth / 4 - Dim1.Height / 2, stringformat)
+                gOffScreen.DrawString(strCA, fntMini, NewBrush(colFore), 2, intY + 2 * intHalfDepth / 4 - Dim1.Height / 2, stringformat)
                 'riga unica
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strB, fntMini, New SolidBrush(colFore2), 2, intY + 3 * intHalfDepth / 4 - Dim2.Height / 2, stringformat)
+                gOffScreen.DrawString(strB, fntMini, NewBrush(colFore2), 2, intY + 3 * intHalfDepth / 4 - Dim2.Height / 2, stringformat)
             Case IDMODOTEXT.R22_V22
                 'riga 1 della descrizione su 2 righe
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strC, fntMini, New SolidBrush(colFore), 2, intY + intHalfDepth / 5 - Dim1.Height / 2, stringformat)
+                gOffScreen.DrawString(strC, fntMini, NewBrush(colFore), 2, intY + intHalfDepth / 5 - Dim1.Height / 2, stringformat)
                 'riga 2 della descrizione su 2 righe
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strCA, fntMini, New SolidBrush(colFore), 2, intY + 2 * intHalfDepth / 5 - Dim1.Height / 2, stringformat)
+                gOffScreen.DrawString(strCA, fntMini, NewBrush(colFore), 2, intY + 2 * intHalfDepth / 5 - Dim1.Height / 2, stringformat)
                 intExtent1 = CInt(intHalfDepth / 10 - Dim3.Height / 2 + intHalfDepth / 10)
                 'riga 1 della descrizione su 2 righe
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strCA1, fntMini, New SolidBrush(colFore2), 2, intY + 3 * intHalfDepth / 5 - intExtent1, stringformat)
+                gOffScreen.DrawString(strCA1, fntMini, NewBrush(colFore2), 2, intY + 3 * intHalfDepth / 5 - intExtent1, stringformat)
                 'riga 2 della descrizione su 2 righe
                 stringformat.Alignment = StringAlignment.Near
-                gOffScreen.DrawString(strCB1, fntMini, New SolidBrush(colFore2), 2, intY + 4 * intHalfDepth / 5 - intExtent1, stringformat)
+                gOffScreen.DrawString(strCB1, fntMini, NewBrush(colFore2), 2, intY + 4 * intHalfDepth / 5 - intExtent1, stringformat)
         End Select
 
 
         If blnGrid = True Then
             ' The first visible row gets no grid line because its top edge is covered by the
             ' border drawn after the rows.
-            If intY > 0 Then gOffScreen.DrawLine(New Pen(Color.Gray), 1, intY, intW, intY)
+            If intY > 0 Then gOffScreen.DrawLine(NewPen(Color.Gray), 1, intY, intW, intY)
         End If
 
         ' Clearing the flags and storing the item back keeps the next single-row pass, which
@@ -689,17 +690,17 @@ Public Class clsLstMobile
         If itemo.magnify = True Then fore = colMagnify : fnt = fntMagnify
 
         rec = New Rectangle(1, intY + 1, CInt(IIf(vs.Visible = True, intW - 2, intW)), intH - 1)
-        gOffScreen.FillRectangle(New SolidBrush(bg), rec)
+        gOffScreen.FillRectangle(NewBrush(bg), rec)
         strFormat.Alignment = m_saTextAlignHor
         c = gOffScreen.MeasureString(itemo.des, fnt)
         ' Vertical alignment is applied only when the text fits the row width. Text that wraps
         ' keeps the default top alignment, so its first line is not pushed above the row.
         If c.Width < rec.Width Then strFormat.LineAlignment = m_saTextAlignVer
         ' Any item type other than STANDARD is drawn grey, even when magnified.
-        gOffScreen.DrawString(itemo.des, fnt, IIf(itemo.itemtype = LSTITEM.STANDARD, New SolidBrush(fore), New SolidBrush(Color.Gray)), rec, strFormat)
+        gOffScreen.DrawString(itemo.des, fnt, IIf(itemo.itemtype = LSTITEM.STANDARD, NewBrush(fore), NewBrush(Color.Gray)), rec, strFormat)
 
         If Me.blnGrid = True Then
-            If intY > 0 Then gOffScreen.DrawLine(New Pen(Color.Gray), 1, intY, intW, intY)
+            If intY > 0 Then gOffScreen.DrawLine(NewPen(Color.Gray), 1, intY, intW, intY)
         End If
 
         If itemo.iitemModify = True Or itemo.itypeModify = True Or itemo.imagnifyModify = True Then
@@ -755,10 +756,10 @@ Public Class clsLstMobile
 
             recsx = New Rectangle(1, intY + 1, w1, intDim1 - 1)
 
-            gOffScreen.FillRectangle(New SolidBrush(BackColor), recsx)
+            gOffScreen.FillRectangle(NewBrush(BackColor), recsx)
             If w3 > 0 Then
                 rec1 = New Rectangle((1) + w1 + 1 + w2 + 1, intY + 1, w3, intDim1 - 1)
-                gOffScreen.FillRectangle(New SolidBrush(Me.colBack3), rec1)
+                gOffScreen.FillRectangle(NewBrush(Me.colBack3), rec1)
             End If
             ' This leaves room on the left for the selection triangle. For example, with
             ' ItemHeight 30, intDim2 = 26, so the text starts 3 + 13 + 3 = 19 px further right.
@@ -766,26 +767,26 @@ Public Class clsLstMobile
             recsx.Width = CInt(recsx.Width - (3 + intDim2 / 2 + 3))
             ' Supplementary rows put des1 top-right in fntMini above des, and draw dat and dat1 as
             ' two top-aligned lines in column 2.
-            If blnSuppl = True Then strFormat.Alignment = StringAlignment.Far : strFormat.LineAlignment = StringAlignment.Near : gOffScreen.DrawString(itemo.des1, fntMini, New SolidBrush(fore), recsx, strFormat)
-            strFormat.Alignment = m_saTextAlignHor : strFormat.LineAlignment = m_saTextAlignVer : gOffScreen.DrawString(itemo.des, fontmain, New SolidBrush(fore), recsx, strFormat)
+            If blnSuppl = True Then strFormat.Alignment = StringAlignment.Far : strFormat.LineAlignment = StringAlignment.Near : gOffScreen.DrawString(itemo.des1, fntMini, NewBrush(fore), recsx, strFormat)
+            strFormat.Alignment = m_saTextAlignHor : strFormat.LineAlignment = m_saTextAlignVer : gOffScreen.DrawString(itemo.des, fontmain, NewBrush(fore), recsx, strFormat)
 
 
-            If w3 > 0 Then strFormat.Alignment = StringAlignment.Center : gOffScreen.DrawString(itemo.app, fnt3, New SolidBrush(ForeColor3), rec1, strFormat)
+            If w3 > 0 Then strFormat.Alignment = StringAlignment.Center : gOffScreen.DrawString(itemo.app, fnt3, NewBrush(ForeColor3), rec1, strFormat)
 
         End If
 
         rdati = New Rectangle((1) + w1 + 1, intY + 1, w2 - 1, intDim1 - 1)
-        gOffScreen.FillRectangle(New SolidBrush(Me.colBack2), rdati)
+        gOffScreen.FillRectangle(NewBrush(Me.colBack2), rdati)
         If blnRadio = False Then
             If blnSuppl = True Then
                 strFormat.LineAlignment = StringAlignment.Near : strFormat.Alignment = StringAlignment.Far
-                gOffScreen.DrawString(itemo.dat & ControlChars.Lf & itemo.dat1, Me.fnt2, New SolidBrush(ForeColor2), rdati, strFormat)
+                gOffScreen.DrawString(itemo.dat & ControlChars.Lf & itemo.dat1, Me.fnt2, NewBrush(ForeColor2), rdati, strFormat)
             Else
                 strFormat.LineAlignment = m_saTextAlignVer : strFormat.Alignment = StringAlignment.Far
-                gOffScreen.DrawString(itemo.dat, Me.fnt2, New SolidBrush(ForeColor2), rdati, strFormat)
+                gOffScreen.DrawString(itemo.dat, Me.fnt2, NewBrush(ForeColor2), rdati, strFormat)
             End If
         Else
-            pn = New Pen(ForeColor2)
+            pn = NewPen(ForeColor2)
             pn.Width = 2
             ' The box side is 7/12 of the row height, centred in column 2. For example, ItemHeight
             ' 36 gives a 21 px box.
@@ -809,12 +810,12 @@ Public Class clsLstMobile
             ReDim p(2) : v = 0 : p(v).X = 3 : p(v).Y = (intY + 2)
             v = v + 1 : p(v).X = CInt(3 + (intDim2 / 2)) : p(v).Y = CInt(intY + 2 + (intDim2 / 2))
             v = v + 1 : p(v).X = 3 : p(v).Y = intY + 2 + intDim2
-            gOffScreen.DrawPolygon(New Pen(ForeColor), p)
-            gOffScreen.FillPolygon(New SolidBrush(ForeColor), p)
+            gOffScreen.DrawPolygon(NewPen(ForeColor), p)
+            gOffScreen.FillPolygon(NewBrush(ForeColor), p)
         End If
 
         If Me.blnGrid = True Then
-            If intY > 0 Then gOffScreen.DrawLine(New Pen(Color.Gray), 1, intY, intX, intY)
+            If intY > 0 Then gOffScreen.DrawLine(NewPen(Color.Gray), 1, intY, intX, intY)
         End If
         ' iitemModify is cleared last, after it has decided which columns to repaint.
         If itemo.iitemModify = True Then itemo.iitemModify = False : Items.Item(index) = itemo
@@ -909,12 +910,12 @@ Public Class clsLstMobile
                 If itemo.iitemModify = True Then PaintSingleItemStandard(intN)
             Next
         Else
-            gOffScreen.FillRectangle(New SolidBrush(BackColor), ClientRectangle)
+            gOffScreen.FillRectangle(NewBrush(BackColor), ClientRectangle)
             For intN = vs.Value To (vs.Value + DrawCount) - 1
                 PaintSingleItemStandard(intN)
             Next
             ' The border is drawn after the rows so that row fills do not cover it.
-            gOffScreen.DrawRectangle(New Pen(colBordo), 0, 0, CInt(ClientSize.Width - IIf(vs.Visible = True, vs.Width + 1, 1)), ClientSize.Height - 1)
+            gOffScreen.DrawRectangle(NewPen(colBordo), 0, 0, CInt(ClientSize.Width - IIf(vs.Visible = True, vs.Width + 1, 1)), ClientSize.Height - 1)
         End If
 
     End Sub
@@ -926,11 +927,11 @@ Public Class clsLstMobile
                 If itemo.iitemModify = True Then PaintSingleItemDoppio(intN)
             Next
         Else
-            gOffScreen.FillRectangle(New SolidBrush(BackColor), ClientRectangle)
+            gOffScreen.FillRectangle(NewBrush(BackColor), ClientRectangle)
             For intN = vs.Value To (vs.Value + DrawCount) - 1
                 PaintSingleItemDoppio(intN)
             Next
-            gOffScreen.DrawRectangle(New Pen(colBordo), 0, 0, CInt(ClientSize.Width - IIf(vs.Visible = True, vs.Width + 1, 1)), ClientSize.Height - 1)
+            gOffScreen.DrawRectangle(NewPen(colBordo), 0, 0, CInt(ClientSize.Width - IIf(vs.Visible = True, vs.Width + 1, 1)), ClientSize.Height - 1)
         End If
 
     End Sub
@@ -942,14 +943,26 @@ Public Class clsLstMobile
                 If itemo.iitemModify = True Then PaintSingleItemTriplo(intN)
             Next
         Else
-            gOffScreen.FillRectangle(New SolidBrush(BackColor), ClientRectangle)
+            gOffScreen.FillRectangle(NewBrush(BackColor), ClientRectangle)
             For intN = vs.Value To (vs.Value + DrawCount) - 1
                 PaintSingleItemTriplo(intN)
             Next
-            gOffScreen.DrawRectangle(New Pen(colBordo), 0, 0, CInt(ClientSize.Width - IIf(vs.Visible = True, vs.Width + 1, 1)), ClientSize.Height - 1)
+            gOffScreen.DrawRectangle(NewPen(colBordo), 0, 0, CInt(ClientSize.Width - IIf(vs.Visible = True, vs.Width + 1, 1)), ClientSize.Height - 1)
         End If
 
     End Sub
+
+    Private Function NewBrush(ByVal c As Color) As SolidBrush
+        Dim b As New SolidBrush(c)
+        colGdi.Add(b)
+        Return b
+    End Function
+
+    Private Function NewPen(ByVal c As Color) As Pen
+        Dim p As New Pen(c)
+        colGdi.Add(p)
+        Return p
+    End Function
 
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
 
@@ -968,6 +981,10 @@ Public Class clsLstMobile
 
         e.Graphics.DrawImage(OffScreen, 0, 0)
         gOffScreen.Dispose()
+        For Each d As IDisposable In colGdi
+            d.Dispose()
+        Next
+        colGdi.Clear()
     End Sub
     ''' <summary>
     ''' Left empty so the control is not erased before the off-screen image is copied. Row
