@@ -146,7 +146,9 @@ Partial Public Class frmMain
             gGra.FillRectangle(gBruBack, rcClear)
 
             sfnc.Alignment = StringAlignment.Center
-            gGra.DrawString("Ship mode", New Font(gstrFontUsed, 30.0, FontStyle.Bold), gBruWhite, 160, 157, sfnc)
+            Using fntShip As New Font(gstrFontUsed, 30.0, FontStyle.Bold)
+                gGra.DrawString("Ship mode", fntShip, gBruWhite, 160, 157, sfnc)
+            End Using
         End If
 
         ' A negative gintProductionTest means no production test. "+" binds tighter than "&", so
@@ -165,7 +167,9 @@ Partial Public Class frmMain
             gGra.FillRectangle(gBruBack, rcClear)
             sfnc.Alignment = StringAlignment.Center
 
-            gGra.DrawString("Production Test #" & gintProductionTest + 1 & "/" & aEmeaProductionTestsSequence.Length, New Font("Courier New", 20.0, FontStyle.Bold), gBruWhite, rcClear, sfnc)
+            Using fntTest As New Font("Courier New", 20.0, FontStyle.Bold)
+                gGra.DrawString("Production Test #" & gintProductionTest + 1 & "/" & aEmeaProductionTestsSequence.Length, fntTest, gBruWhite, rcClear, sfnc)
+            End Using
         Else
             Dim rcClear As System.Drawing.Rectangle
             rcClear = New System.Drawing.Rectangle(1, 167, 316, 50)
