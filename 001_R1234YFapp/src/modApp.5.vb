@@ -448,6 +448,7 @@ Partial Module modApp
                 Exit Function
             End Try
 
+            If str Is Nothing Then str = ""
             strRows = str.Split(";")
             If app_IsNumericString(strRows(0)) Then
                 ' The next index is one more than the header's: header "4;SN" gives the new record
@@ -832,7 +833,7 @@ Partial Module modApp
             strrows = str.Split(vbCrLf)
 
             i = strrows.Length
-            If i >= 0 Then
+            If i >= 2 Then
                 ' Needs at least two rows, with the second holding three "/"-separated parts. The
                 ' parts are joined in order 2,1,0, so "dd/mm/yyyy" becomes the number yyyymmdd.
                 datrow = Mid(strrows(1), 2).Split("/")
