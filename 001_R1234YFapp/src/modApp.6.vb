@@ -416,7 +416,7 @@ Partial Module modApp
         Dim arl() As Byte = Nothing
         Dim lngDriver As IntPtr = CreateFile("NDS0:", GENERIC_READ Or GENERIC_WRITE, 0, 0, OPEN_EXISTING, &H0, 0)
         Try
-            Call DeviceIoControl(lngDriver, &H17002E, strCfgDev, Marshal.SizeOf(strCfgDev), arl, 0, intV, IntPtr.Zero)
+            Call DeviceIoControl(lngDriver, &H17002E, strCfgDev, (strCfgDev.Length + 1) * 2, arl, 0, intV, IntPtr.Zero)
         Catch ex As Exception
 
         End Try
@@ -441,7 +441,7 @@ Partial Module modApp
         hProc = OpenProcess(SYNCHRONIZE, 0, ProcID)
 
         Dim lng As IntPtr = PostMessage(hWnd, WM_CLOSE, 0, 0)
-        Dim ret2 As IntPtr = WaitForSingleObject(hProc, INFINITE)
+        Dim ret2 As IntPtr = WaitForSingleObject(hProc, 5000)
 
         System.Windows.Forms.Application.DoEvents()
 
@@ -450,6 +450,8 @@ Partial Module modApp
         If IsWindow(hWnd) = 1 Then
             Call TerminateProcess(hProc, 0)
         End If
+
+        Call CloseHandle(hProc)
 
     End Sub
 
