@@ -168,12 +168,12 @@ Module modDb
     Public Function db_ReadHeader(ByVal strF As String, ByVal idLngg As LNGG) As Integer
         Dim byteBuf() As Byte
         Dim rc As Integer = 0
+        Dim fp As FileStream = Nothing
         Try
             Dim n As UInteger
             Dim c As Integer
             Dim indice As Integer
             Dim temp As UInteger
-            Dim fp As FileStream
             fp = File.OpenRead(strF)
             If fp.Length < 44 Then rc = -1 : Exit Try
 
@@ -303,6 +303,8 @@ Module modDb
             ReDim uList(0)
         Catch ex As Exception
             rc = Err.Number
+        Finally
+            If fp IsNot Nothing Then fp.Close()
         End Try
         Return rc
     End Function
@@ -313,10 +315,10 @@ Module modDb
     ''' </summary>
     Public Function db_DbScroll(ByVal come As DBAUTO_NEXTLVL, ByVal id As Integer, ByVal lvl As Integer, ByRef astr0() As String, ByRef astr1() As String) As Integer
         Dim cnt As Integer = -1
+        Dim fp As FileStream = Nothing
         Try
             Dim rc As Integer
             Dim ptrLevel As UInteger
-            Dim fp As FileStream
             Dim i As Integer
             fp = File.OpenRead(gstrNfDb)
             Select Case come
@@ -343,7 +345,7 @@ Module modDb
                         If rc > 0 Then Exit Try
                     End If
 
-                    ptrLevel = IIf(lvl = 0, 0, uList(id).ptr)
+                    ptrLevel = If(lvl = 0, 0UI, uList(id).ptr)
                     ' read area selezione automatica
                     rc = app_ReadLevel(fp, ptrLevel, lvl)
                     If rc > 0 Then Exit Try
@@ -367,6 +369,8 @@ Module modDb
             End Select
             fp.Close()
         Catch ex As Exception
+        Finally
+            If fp IsNot Nothing Then fp.Close()
         End Try
         Return cnt
     End Function
