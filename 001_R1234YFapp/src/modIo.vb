@@ -1988,8 +1988,11 @@ Module modIo
                 ' The file is opened, appended and closed for every line, so it is not held open
                 ' between messages.
                 sw = System.IO.File.AppendText(strPath & "logApp.txt")
-                sw.WriteLine(strS)
-                sw.Close()
+                Try
+                    sw.WriteLine(strS)
+                Finally
+                    sw.Close()
+                End Try
                 intRet = 0
             End If
         Catch ex As Exception
