@@ -1437,13 +1437,14 @@ Module modLingue
         Dim Temp As Integer
         ' hLng is set to 1 before loading. An empty name or an exception then leaves this failure
         ' marker instead of the previous handle. Callers compare the returned value with 1 to
-        ' report -2. When LoadLibrary returns normally, its result replaces the marker as it
-        ' stands.
+        ' report -2. When LoadLibrary returns a handle, it replaces the marker; a 0 result from
+        ' LoadLibrary keeps the marker 1.
         hLng = 1
         ' An empty name returns the marker 1 without calling LoadLibrary.
         If Name.Length > 0 Then
             Try
                 hLng = LoadLibrary(Name)
+                If hLng = IntPtr.Zero Then hLng = New IntPtr(1)
             Catch ex As Exception
                 Temp = Err.Number
                 gstrDbgLog = "EX! LoadLibrary() Error " & CStr(Err.Number) & vbCrLf & Err.Description
