@@ -789,7 +789,7 @@ Module modMain
         End If
 
         ' ***** full screen *****
-        ce_FullScreenInit(App.intResX, App.intResX)
+        ce_FullScreenInit(App.intResX, App.intResY)
         Application.DoEvents()
         ce_FullScreen(True)   ' attivo il full screen
         '***** Version IXTEVIO *** InsertCreateFileInfoUnit *****
@@ -1060,12 +1060,13 @@ Module modMain
             If File.Exists("\NANDFlash\R1234YF_prod.ini") Then
                 File.Copy("\NANDFlash\R1234YF_prod.ini", App.strPath & "R1234YF_prod.ini", True)
             End If
-            ' Every file of this pass's pattern is deleted, matched or not, so an .ini or .iniupd
-            ' that had no counterpart in the application folder is lost, not kept for a later
-            ' boot.
+            ' Only files of this pass's pattern that have a counterpart in the application folder
+            ' are deleted here. The others are left for the restore loop below.
             If vstrUpdateFNF.Length > 0 Then
                 For ii = 0 To vstrUpdateFNF.Length - 1
-                    File.Delete(vstrUpdateFNF(ii))
+                    If File.Exists(App.strPath & Path.GetFileNameWithoutExtension(vstrUpdateFNF(ii)) & ".ini") Then
+                        File.Delete(vstrUpdateFNF(ii))
+                    End If
                 Next
             End If
             ' Steps from RECOVERY to UPDATE, and the loop stops after the UPDATE pass.
