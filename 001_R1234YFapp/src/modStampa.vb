@@ -408,6 +408,7 @@ Module modStampa
             Catch ex As Exception
 
                 iErr = Err.Number
+                printBusy = False
 
                 gstrDbgLog = "EX! prn_Print() Error " & Err.Number & ControlChars.CrLf & Err.Description
                 io_DebugString(gstrDbgLog, False)
