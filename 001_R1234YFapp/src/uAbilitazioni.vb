@@ -625,6 +625,10 @@ Module uAbilitazioni
                                             io_IniWriteValueString("R1234YF_values.ini", Nothing, e.ToString, strvalue)
 
                                             If (DataStoreAccess.WarrantyCodeEnabled) Then
+                                                DataStoreAccess.DataStoreEnabled = True
+                                                e = IOSETUPVAL.bStoreDataEnable
+                                                io_SetData(TYPEDATA.VALUE, e, 1)
+                                                io_IniWriteValueString("R1234YF_values.ini", Nothing, e.ToString, "1.00")
                                                 aulstMdata(IDFLAG.STORE_DATA_ENABLE).dat = "1"
                                                 lstM.ItemTriploModify(IDFLAG.STORE_DATA_ENABLE, aulstMdata(IDFLAG.STORE_DATA_ENABLE).dat, aulstMdata(IDFLAG.STORE_DATA_ENABLE).itemtype, "", "")
                                             End If
@@ -647,6 +651,10 @@ Module uAbilitazioni
                                             io_IniWriteValueString("R1234YF_values.ini", Nothing, e.ToString, strvalue)
 
                                             If (DataStoreAccess.DataStoreEnabled = False) Then
+                                                DataStoreAccess.WarrantyCodeEnabled = False
+                                                e = IOSETUPVAL.bWarrantyCodeEnable
+                                                io_SetData(TYPEDATA.VALUE, e, 0)
+                                                io_IniWriteValueString("R1234YF_values.ini", Nothing, e.ToString, "0.00")
                                                 aulstMdata(IDFLAG.WARRANTY_CODE_ENABLE).dat = "0"
                                                 lstM.ItemTriploModify(IDFLAG.WARRANTY_CODE_ENABLE, aulstMdata(IDFLAG.WARRANTY_CODE_ENABLE).dat, aulstMdata(IDFLAG.WARRANTY_CODE_ENABLE).itemtype, "", "")
                                             End If
