@@ -376,14 +376,18 @@ Module uAnagrafica
                                 ' flagged SIP and handed to app_SipMobile.
                                 If Not blnSIP Then
                                     blnSIP = True
-                                    For idSIP = 0 To CTL.last Step 1
+                                    For idSIP = 0 To CTL.last - 1 Step 1
                                         If gCtl.Ctl(idSIP).ctl.Focused AndAlso TypeOf gCtl.Ctl(idSIP).ctl Is clsEditMobile Then
                                             CType(gCtl.Ctl(idSIP).ctl, clsEditMobile).SIP = True
                                             Exit For
                                         End If
                                     Next
 
-                                    app_SipMobile(True, gCtl.Ctl(idSIP).ctl)
+                                    If idSIP < CTL.last Then
+                                        app_SipMobile(True, gCtl.Ctl(idSIP).ctl)
+                                    Else
+                                        blnSIP = False
+                                    End If
                                 Else
                                     blnSIP = False
                                     app_SipMobile(False)
