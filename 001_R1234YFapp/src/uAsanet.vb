@@ -282,7 +282,7 @@ sprientry:
                                     AsanetRunningService.marca = aulstMdata(lstM.SelectedIndex).des1.ToString
                                     AsanetRunningService.km = aulstMdata(lstM.SelectedIndex).dat2.ToString
                                     AsanetRunningService.other_data = aulstMdata(lstM.SelectedIndex).des2.ToString()
-                                    AsanetRunningService.ora_inizio_test = Format(Now, "dd.MM.yyyy hh:mm")
+                                    AsanetRunningService.ora_inizio_test = Format(Now, "dd.MM.yyyy HH:mm")
                                     gblnAsanetProcedure = True
                                     ' START is sent before the operator confirms; leaving USERWAIT
                                     ' by ESC or on error sends STOP for the same order.
@@ -500,6 +500,7 @@ sprientry:
             End If
         Next
 
+        If j = 0 Then Setup_Asanet_ListBox = False : Exit Function
         'primo elemento selezionato
         idselect = 0
         'riempio i dati della listbox
