@@ -53,6 +53,7 @@ Module uBT
         Call app_LayoutAndSetCtl(k, CTLLAYOUTTYPE.BTNH, , , , , BTNHORMAP.H1, CODCOLOR.BLACK, , "", ContentAlignment.TopRight)
         gCtl.Ctl(CTL.BTNUPDATE).ctl.Width = 130
         'lstCommand
+        If lstM IsNot Nothing Then fMain.Controls.Remove(lstM)
         lstM = New clsLstMobile
         '
         lstM.Standard = True
@@ -155,7 +156,9 @@ Module uBT
                     ' The counter is checked after it has grown once per pass, so the page gives
                     ' up on the eleventh search in a row. By then it has waited ten times for 1 s
                     ' + 2.5 s, about 35 s plus search time.
-                    If intRetrySearch >= 10 Then
+                    If intSts = STS.USERINPUT Then
+                        ' devices found: wait for the user
+                    ElseIf intRetrySearch >= 10 Then
                         intRetrySearch = 0
                         Call app_MsgBox(False, MSGBOXTYP.INFO)
                         Call app_MsgBox(True, MSGBOXTYP.ALARM, lng_Gets(IDS.Bluetooth_devices_not_found) & vbLf & lng_Gets(IDS.Retry), 3500)
