@@ -11,6 +11,7 @@ Module uBackLight
     ''' 0..100.
     ''' </summary>
     Private intValBacklight As Integer = -1
+    Private intValBacklightOrig As Integer = -1
     Private Enum STS
         init
         LAYOUT
@@ -119,6 +120,8 @@ BOF:
                     gauIni(GINIKEY.Backlight).Val = gauIni(GINIKEY.Backlight).ValDef
                 End If
 
+                intValBacklightOrig = intValBacklight
+
                 ' visualizzo la barra sopra il bar inferiore in quando qui non ho
                 ' bisogno di usare la progressbar per il bar inferiore
                 fMain.pgb.Top = fMain.pgb.Top - 30
@@ -144,6 +147,7 @@ BOF:
 
                         Case BTNHCODMAP.ESC
                             ' esce senza accettare eventuali modif
+                            intValBacklight = intValBacklightOrig
                             blnRefresh = True
                             intSts = STS.done : Rpag = app_GotoPag(gPagp)
 

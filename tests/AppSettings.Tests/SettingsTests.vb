@@ -184,8 +184,8 @@ Public Class SettingsTests
                     End Sub)
     End Sub
 
-    ' T04: Backlight steps by 10 (saved, and sent to the board); Set beeper asks, then turns the key beeper
-    ' and the keyboard's repeat in the registry off or on.
+    ' T04: Backlight steps by 10 (saved, and sent to the board; Esc leaves it as it was); Set beeper asks,
+    ' then turns the key beeper and the keyboard's repeat in the registry off or on.
     <Fact>
     Public Sub T04_BacklightAndBeeper()
         Station.Run(Sub()
@@ -203,6 +203,13 @@ Public Class SettingsTests
                         Station.Press(Keys.Enter)
                         Station.WaitPage(PAG.MENUSETUP)
                         Assert.Equal(CStr(before), AppIni("APPLICATION", "Backlight"))
+                        Entry(IDS.Retroilluminazione)
+                        Station.WaitPage(PAG.BACKLIGHT)
+                        Station.Press(Keys.Left)
+                        Station.Press(Keys.Escape)
+                        Station.WaitPage(PAG.MENUSETUP)
+                        Assert.Equal(CStr(before), AppIni("APPLICATION", "Backlight"))
+                        Assert.Contains("backlight=" & before, IO.File.ReadAllText(Station.Host("board.txt")))
 
                         Dim beep As String = AppIni("SERVICE", "Buzzer")
                         For Each turn In {If(beep = "0", "1", "0"), beep}
