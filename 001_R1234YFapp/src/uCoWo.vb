@@ -880,7 +880,9 @@ Module uCoWo
                                         ' CoWo_StartSelectACTask returns 1, equal to
                                         ' ERR_ADD_NEW_ACTASK, when TaskStart gives Nothing.
                                         Case STARTACTASK_RETURNS.ERR_START_TASK
+                                            app_MsgBox(True, MSGBOXTYP.ALARM, lng_Gets(IDS.Errore), 3500, True, msgError)
                                         Case STARTACTASK_RETURNS.ERR_ADD_NEW_ACTASK
+                                            app_MsgBox(True, MSGBOXTYP.ALARM, lng_Gets(IDS.Errore), 3500, True, msgError)
                                     End Select
                                 End If
 
@@ -949,6 +951,7 @@ Module uCoWo
                                     gvehicleData.plate = audtCoWoJobCard(lstM.SelectedIndex).strTarga
                                     gvehicleData.km = CInt(audtCoWoJobCard(lstM.SelectedIndex).strMileage)
                                     gvehicleData.vin = audtCoWoJobCard(lstM.SelectedIndex).strVin
+                                    gvehicleData.id = audtCoWoJobCard(lstM.SelectedIndex).strVehicleId
 
                                     intResult = CoWo_StartNewACTask()
                                     Select Case intResult
@@ -1309,7 +1312,13 @@ Module uCoWo
             End If
             Return 1
         End If
-        selectTasks = CType(tasks, List(Of CoWoTask))
+        ' FINISHED tasks are left out here, so list rows and task indices stay aligned.
+        selectTasks = New List(Of CoWoTask)
+        For Each t As CoWoTask In CType(tasks, List(Of CoWoTask))
+            If t Is Nothing OrElse t.jobcard Is Nothing OrElse t.jobcard.state.CompareTo("FINISHED") <> 0 Then
+                selectTasks.Add(t)
+            End If
+        Next
 
         Dim index As Integer
         tecDocTypes = New List(Of String())
@@ -1401,7 +1410,7 @@ Module uCoWo
                 If selectTasks(i).vehicle IsNot Nothing Then
                     ' Each tecDocTypes row holds all keys of the vehicle. Without keys it holds
                     ' one empty string, so index 0 exists for CheckTecDocType.
-                    If selectTasks(i).vehicle.tecdocKeys Is Nothing = False Then
+                    If selectTasks(i).vehicle.tecdocKeys Is Nothing = False AndAlso selectTasks(i).vehicle.tecdocKeys.Length > 0 Then
                         ia = selectTasks(i).vehicle.tecdocKeys.Length()
                         ReDim arrStr(ia - 1)
                         For Each v In selectTasks(i).vehicle.tecdocKeys
@@ -1645,7 +1654,7 @@ Module uCoWo
                 kList = 0
                 If listJobCards.Item(i) IsNot Nothing Then
                     If listJobCards.Item(i).vehicle IsNot Nothing Then
-                        If listJobCards.Item(i).vehicle.tecdocKeys Is Nothing = False Then
+                        If listJobCards.Item(i).vehicle.tecdocKeys Is Nothing = False AndAlso listJobCards.Item(i).vehicle.tecdocKeys.Length > 0 Then
                             ia = listJobCards.Item(i).vehicle.tecdocKeys.Length()
                             ReDim arrStr(ia - 1)
                             For Each v In listJobCards.Item(i).vehicle.tecdocKeys
