@@ -272,10 +272,9 @@ Module uConfigurationsUserLevel
 
                                             res = Check_RI_setting()
                                             ' With the internal analyser on and the external one
-                                            ' off, the check gives ALL_OFF, so this flip changes
-                                            ' only the list row and neither flag nor file is
-                                            ' written.
-                                            If res <> BITMASK.ALL_OFF Then
+                                            ' off, the check gives ALL_OFF; turning the row on
+                                            ' still writes both flags and the file.
+                                            If res <> BITMASK.ALL_OFF OrElse aulstMdata(i).dat = "1" Then
                                                 If aulstMdata(i).dat = "1" Then
                                                     Ref_Id_Ext(True)
                                                 Else
@@ -331,8 +330,7 @@ Module uConfigurationsUserLevel
                                             io_SetData(modIo.TYPEDATA.VALUE, idsval, txtdata, -1)
                                             io_IniWriteValueString("R1234YF_values.ini", Nothing, idsval.ToString, valstr)
                                     End Select
-                                    ' Runs after every saved toggle, including a refrigerant
-                                    ' toggle that wrote nothing.
+                                    ' Runs after every saved toggle.
                                     gblnDbOnLine = db_GetDBList()
                                 End If
                         End Select
