@@ -73,8 +73,8 @@ Module uDataOra
 #Region "Variabili comuni"
     Private dtRtc As DateTime
     ''' <summary>
-    ''' dtApp is the clock read when the screen opened, plus every arrow-key shift; a failed
-    ''' production entry also sets the clock back to this value.
+    ''' dtApp is the clock read when the screen opened, plus every arrow-key shift; a production
+    ''' entry that fails after the clock was changed also sets the clock back to this value.
     ''' </summary>
     Private dtApp As DateTime
 
@@ -354,10 +354,12 @@ Module uDataOra
                                 ' Only the DateTime constructor and what follows are inside the
                                 ' Try; an out-of-range value such as month 13 or 30 February lands
                                 ' in the Catch.
+                                Dim blnClockSet As Boolean = False
                                 Try
                                     Dim newDate As DateTime = New DateTime(anno, mese, giorno, ore, minuti, 0)
 
                                     Today = newDate.Date
+                                    blnClockSet = True
                                     TimeOfDay = newDate
 
                                     ' A typed time is absolute, so the stored offset is reset to
@@ -380,8 +382,10 @@ Module uDataOra
                                 Catch ex As Exception
                                     ' The field is refilled from dtApp and the state stays
                                     ' USERINPUT_PROD, so the operator can type again.
-                                    Today = dtApp.Date
-                                    TimeOfDay = dtApp
+                                    If blnClockSet Then
+                                        Today = dtApp.Date
+                                        TimeOfDay = dtApp
+                                    End If
                                     If gidLngg = LNGG.US Then
                                         strData = String.Format("{0:00}/{1:00}/{2:00}", dtApp.Month, dtApp.Day, dtApp.Year)
                                     Else
