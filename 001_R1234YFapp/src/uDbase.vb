@@ -147,9 +147,9 @@ End Function
 
         FindLstIndexFromKey = -1
         ' Multi-tap input. A key pressed within DELTA_MAX (850 ms) of the previous key advances to
-        ' the next letter on that key; a slower press starts again at the first letter. The timing
-        ' does not check whether the same key was pressed.
-        If (Environment.TickCount - ticksByLastKey) <= DELTA_MAX Then
+        ' the next letter on that key; a slower press starts again at the first letter. A
+        ' different key also starts again at the first letter.
+        If (Environment.TickCount - ticksByLastKey) <= DELTA_MAX And key = lastKeyPressed Then
             intIdxLetter = intIdxLetter + 1
         Else
             intIdxLetter = 1
@@ -935,7 +935,7 @@ End Function
                                     lstM.SelectedIndex = intListSelect
                                 End If
                             End If
-                            If listStella Then Exit While
+                            If listStella Or intdbNextLvl = DBAUTO_NEXTLVL.DATA Then Exit While
                         End While
                     End If
 
@@ -1158,7 +1158,7 @@ End Function
                             If gQuantiTecDoc = 0 And blnIndexing Then
                                 blnIndexing = False
                                 io_DebugString("Dbase: num TecDoc: " & gQuantiTecDoc.ToString)
-                                lstM.SelectedIndex = CInt(listOfTecDocIndex(gQuantiTecDoc))
+                                If listOfTecDocIndex.Count > gQuantiTecDoc Then lstM.SelectedIndex = CInt(listOfTecDocIndex(gQuantiTecDoc))
                             End If
                             picLogoCopyright.Visible = False
                             intModo = MODOUTENTE.AVANTI
@@ -1217,6 +1217,12 @@ End Function
                                 gQuantiTecDoc = 0
                                 wFlag = True
                                 intSts = STS.READ_TECDOC
+                            Case BTN.Esc
+                                If gCtl.Ctl(BTN.Esc).ctl.Enabled Then
+                                    intSts = STS.done
+                                    intPaginaRichiestaNext = app_GotoPag(gPagp)
+                                    wFlag = True
+                                End If
                         End Select
                     End If
                 Case STS.LAYOUTPAGE
