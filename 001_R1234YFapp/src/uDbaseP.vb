@@ -444,15 +444,15 @@ Module uDbaseP
                                             intPagreturn = app_GotoPag(gPagp)
 
                                             '--costruisce stringa da salvare su db
-                                            astrRecord(FIELDDBP.MARCA) = gCtl.Ctl(CTL.TXTMARCA).ctl.Text.TrimEnd(" "c)
-                                            astrRecord(FIELDDBP.MODELLO) = gCtl.Ctl(CTL.TXTMODELLO).ctl.Text.TrimEnd(" "c)
+                                            astrRecord(FIELDDBP.MARCA) = gCtl.Ctl(CTL.TXTMARCA).ctl.Text.TrimEnd(" "c).Replace(";"c, ","c)
+                                            astrRecord(FIELDDBP.MODELLO) = gCtl.Ctl(CTL.TXTMODELLO).ctl.Text.TrimEnd(" "c).Replace(";"c, ","c)
                                             astrRecord(FIELDDBP.CARICA) = gCtl.Ctl(CTL.TXTCARICA).ctl.Text.TrimEnd(" "c)
                                             astrRecord(FIELDDBP.OLIO) = gCtl.Ctl(CTL.TXTOLIO).ctl.Text.TrimEnd(" "c)
-                                            astrRecord(FIELDDBP.NOTE) = gCtl.Ctl(CTL.TXTNOTE).ctl.Text.TrimEnd(" "c)
+                                            astrRecord(FIELDDBP.NOTE) = gCtl.Ctl(CTL.TXTNOTE).ctl.Text.TrimEnd(" "c).Replace(";"c, ","c)
                                             ' Fields are joined with ';' in FIELDDBP order, for
                                             ' example "Make;Model;650;120;note". A ';' typed in
-                                            ' any field becomes an extra separator when the record
-                                            ' is split.
+                                            ' a text field is stored as ',', as it would become an
+                                            ' extra separator when the record is split.
                                             str = astrRecord(FIELDDBP.MARCA) & ";" & _
                                                   astrRecord(FIELDDBP.MODELLO) & ";" & _
                                                   astrRecord(FIELDDBP.CARICA) & ";" & _
@@ -481,6 +481,9 @@ Module uDbaseP
                     ' before handing over to the next page.
                     blnRun = False
                     fMain.Controls.Remove(lstLoghi)
+                    Dim fntLst As Font = lstLoghi.Font
+                    lstLoghi.Dispose()
+                    fntLst.Dispose()
                     If gblnMsgBoxView Then app_MsgBox(False, MSGBOXTYP.INFO)
                     If gblnPrgBarView Then app_ProgressBar(False, PROGRESSTYP.SETUP, 0, 100)
                     ' -1 matches no state, so later calls do nothing until intMode 1 or 2 sets a
