@@ -227,6 +227,11 @@ Module uDisplayStoredData
 
                     ' The list was added outside gCtl, so it is removed here on its own.
                     fMain.Controls.Remove(vinEntryList)
+                    If vinEntryList IsNot Nothing Then
+                        Dim listFont As Font = vinEntryList.Font
+                        vinEntryList.Dispose()
+                        listFont.Dispose()
+                    End If
                     blnExit = False
 
                     If gblnMsgBoxView Then
@@ -362,6 +367,11 @@ Module uDisplayStoredData
                 Case STS.done
 
                     fMain.Controls.Remove(vinEntryList)
+                    If vinEntryList IsNot Nothing Then
+                        Dim listFont As Font = vinEntryList.Font
+                        vinEntryList.Dispose()
+                        listFont.Dispose()
+                    End If
 
                     blnExit = False
 
