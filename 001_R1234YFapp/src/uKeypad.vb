@@ -318,6 +318,12 @@ Module uKeypad
                     fMain.Controls.Remove(picKeypad)
                     tmrKeypad.Enabled = False
                     tmrKeypad.Dispose()
+                    lblKey.Dispose()
+                    picKeypad.Dispose()
+                    If Not IsNothing(bmpKeypad) Then
+                        bmpKeypad.Dispose()
+                        bmpKeypad = Nothing
+                    End If
 
                     ' The abort flags survive only when gblnExitProductionTest is set, as the Menu
                     ' branch does. Any other exit clears them.
@@ -427,10 +433,10 @@ Module uKeypad
                 Evidenzia(uKey(c).status, c)
                 picKeypad.Image = bmpKeypad
                 picKeypad.Refresh()
-                tmrKeypad.Enabled = False
-                lblKey.Visible = False
             End If
         Next
+        tmrKeypad.Enabled = False
+        lblKey.Visible = False
     End Sub
     ''' <summary>
     ''' Digits use character codes (Asc("1") is 49) and the other keys use Keys values. These must
@@ -827,6 +833,7 @@ Module uKeypad
     End Sub
     Private Sub picKeypad_MouseDown(sender As Object, e As MouseEventArgs) Handles picKeypad.MouseDown
         'ricerca previsuale
+        If IsNothing(bmpKeypad) Then Exit Sub
         Dim colPicturebox As Drawing.Color = bmpKeypad.GetPixel(e.X, e.Y)
     End Sub
 
