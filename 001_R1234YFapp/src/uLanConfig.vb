@@ -226,15 +226,15 @@ AUTOMA:
                                 Call app_IniWriteGeneral2("\NANDFlash\ac\FEC1.cfg", "TYPE", "AddressType", "Static")
                                 ' Only fields that differ from the loaded values are rewritten.
                                 If astrLanConfig(1) <> gstrLanConfig(1) Then
-                                    Call app_IniWriteGeneral2("\NANDFlash\ac\FEC1.cfg", "IPInformation", "Ip", gCtl.Ctl(CTL.TXTIPADDRESS).ctl.Text.ToString)
+                                    Call app_IniWriteGeneral2("\NANDFlash\ac\FEC1.cfg", "IPInformation", "Ip", astrLanConfig(1))
                                 End If
                                 If astrLanConfig(2) <> gstrLanConfig(2) Then
-                                    Call app_IniWriteGeneral2("\NANDFlash\ac\FEC1.cfg", "IPInformation", "Subnet", gCtl.Ctl(CTL.TXTSUBNET).ctl.Text.ToString)
+                                    Call app_IniWriteGeneral2("\NANDFlash\ac\FEC1.cfg", "IPInformation", "Subnet", astrLanConfig(2))
 
                                 End If
 
                                 If astrLanConfig(3) <> gstrLanConfig(3) Then
-                                    Call app_IniWriteGeneral2("\NANDFlash\ac\FEC1.cfg", "IPInformation", "Gateway", gCtl.Ctl(CTL.TXTGATEWAY).ctl.Text.ToString)
+                                    Call app_IniWriteGeneral2("\NANDFlash\ac\FEC1.cfg", "IPInformation", "Gateway", astrLanConfig(3))
                                 End If
 
                                 ' Called only after all keys have been written to FEC1.cfg.
