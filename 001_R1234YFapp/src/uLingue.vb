@@ -275,6 +275,8 @@ Module uLingue
                                             If (app_VerifyAndProgramPrinter() <> ER_NONE) Then
                                                 'ERRORE
                                                 gidLngg = idold
+                                                gauIni(C_SECTION_KEY_LNGG).Val = idold.ToString
+                                                app_IniWriteVal(C_SECTION_KEY_LNGG)
                                                 intIndexExit = lng_ChangeLanguage()
 
                                                 blnExit = True
@@ -357,7 +359,7 @@ Module uLingue
 
         idselect = LNGG.IT
 
-        idselect = gidLngg
+        idselect = 0
 
         intLNGidx = FORCE_NONEL
         For idLngg = 0 To 27 Step 1
