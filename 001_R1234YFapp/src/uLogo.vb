@@ -140,6 +140,7 @@ Module uLogo
                                     '###   b2: OK
                                     '######
                                     intIndexExit = lstLoghi.SelectedIndex
+                                    If (intIndexExit < 0) Then Exit Select
                                     ' des holds the bare file name, which is stored relative to
                                     ' App.strPath.
                                     Dim strFrame As String = CType(lstLoghi.Items(intIndexExit), UDT_LST).des
@@ -176,6 +177,11 @@ Module uLogo
                 Case STS.done
                     ' CtlSetup creates a new list on the next visit.
                     fMain.Controls.Remove(lstLoghi)
+                    If (Not IsNothing(lstLoghi)) Then
+                        Dim fntLoghi As System.Drawing.Font = lstLoghi.Font
+                        lstLoghi.Dispose()
+                        fntLoghi.Dispose()
+                    End If
 
                     blnExit = FORCE_OFF
 
