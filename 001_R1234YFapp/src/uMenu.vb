@@ -2014,17 +2014,23 @@ Module uMenu
                                         Dim pth As String
                                         '
                                         pth = app_FindSDMemoryPath() & "multimedia\"
+                                        Dim strExe As String
+                                        If IO.File.Exists("\Windows\player.exe") Then
+                                            strExe = "\Windows\player.exe"
+                                        Else
+                                            strExe = App.strPath & "player.exe"
+                                        End If
                                         Try
                                             If pg Is Nothing Then
-                                                pg = Process.Start("\Windows\player.exe", "" & aulstVdata(lstV.SelectedIndex).des1 & " " & pth)
+                                                pg = Process.Start(strExe, "" & aulstVdata(lstV.SelectedIndex).des1 & " " & pth)
                                             Else
                                                 If pg.HasExited = True Then
-                                                    pg = Process.Start("\Windows\player.exe", "" & aulstVdata(lstV.SelectedIndex).des1 & " " & pth)
+                                                    pg = Process.Start(strExe, "" & aulstVdata(lstV.SelectedIndex).des1 & " " & pth)
                                                 End If
                                             End If
 
                                         Catch ex As Exception
-
+                                            app_MsgBox(True, MSGBOXTYP.ALARM, "player.exe" & vbLf & lng_Gets(modLingue.IDS.non_disponibile), 2000)
                                         End Try
 
                                 End Select
@@ -2308,11 +2314,11 @@ Module uMenu
                                                 strD1 = d1.ToShortTimeString
                                                 strLine = astrV(1) & " " & strD1
                                             End If
-                                            If astrV(7) <> "" Then
+                                            If astrV(7) <> "" AndAlso app_IsNumericString(astrV(7)) Then
                                                 s1 = lng_Gets(IDS.Recuperati).PadRight(15, ".")
                                                 s1 &= app_ValVideo(DIMENSION.PESOK, CType(astrV(7), Single)) & " " & app_GetsUdm(DIMENSION.PESOK)
                                             End If
-                                            If astrV(8) <> "" Then
+                                            If astrV(8) <> "" AndAlso app_IsNumericString(astrV(8)) Then
                                                 dat = lng_Gets(IDS.Caricati).PadRight(15, ".")
                                                 dat &= app_ValVideo(DIMENSION.PESOK, CType(astrV(8), Single)) & " " & app_GetsUdm(DIMENSION.PESOK)
                                             End If
