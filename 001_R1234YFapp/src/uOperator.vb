@@ -224,6 +224,12 @@ Module uOperator
 						Select Case m_param
 
 							Case CTL.BTNESC
+								' Close manual sip popup if it is open
+								If blnSIP Then
+									blnSIP = False
+									app_SipMobile(False)
+								End If
+
 								' Update status
 								blnStatusChanged = True
 								intSts = STS.done
@@ -311,10 +317,14 @@ Module uOperator
 											Exit Do
 										End If
 										idSIP += 1
-									Loop While idSIP <= CTL.last
+									Loop While idSIP < CTL.last
 
 									' Show manual sip in popup form
-									app_SipMobile(True, gCtl.Ctl(idSIP).ctl)
+									If idSIP < CTL.last Then
+										app_SipMobile(True, gCtl.Ctl(idSIP).ctl)
+									Else
+										blnSIP = False
+									End If
 
 								Else
 
