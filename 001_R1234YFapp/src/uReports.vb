@@ -155,8 +155,9 @@ NextStep:
                 '**** DONE
                 '
             Case STS.done '12
-                ' lstReports is not part of gCtl, so it is removed here on its own.
+                ' lstReports is not part of gCtl, so it is removed and disposed here on its own.
                 fMain.Controls.Remove(lstReports)
+                lstReports.Dispose()
                 bRefresh = False
                 If gblnMsgBoxView Then app_MsgBox(False, MSGBOXTYP.INFO, "", -1)        'pulisco eventuali msgbox che non sono stati visibili
                 If gblnPrgBarView Then app_ProgressBar(False, PROGRESSTYP.SETUP, 0, 100) 'pulisco eventuali progress bar che non sono stati visibili
