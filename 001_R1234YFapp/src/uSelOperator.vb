@@ -236,16 +236,19 @@ NextStep:
                                     app_ReadTextFileInLines(App.strPath & "Operator.csv", aulstRaw)
                                     If IO.File.Exists(App.strPath & "Operator.csv") Then IO.File.Delete(App.strPath & "Operator.csv") : Application.DoEvents()
                                     Dim sw As StreamWriter = IO.File.CreateText(App.strPath & "Operator.csv")
-                                    Dim indexT As Integer = lstM.SelectedIndex
-                                    Dim stritemT As String = aulstMdata(indexT).des & ";" & aulstMdata(indexT).app
-                                    For i = 0 To aulstRaw.Length - 1
-                                        Dim itemss() As String = aulstRaw(i).Split(";")
-                                        If itemss.Length >= 2 Then
-                                            Dim stritem As String = itemss(0) & " " & itemss(1) & ";" & itemss(2)
-                                            If stritem.StartsWith(stritemT) = False Then sw.WriteLine(aulstRaw(i))       ' non inserisco nella lista quello che elimino
-                                        End If
-                                    Next
-                                    sw.Close()
+                                    Try
+                                        Dim indexT As Integer = lstM.SelectedIndex
+                                        Dim stritemT As String = aulstMdata(indexT).des & ";" & aulstMdata(indexT).app
+                                        For i = 0 To aulstRaw.Length - 1
+                                            Dim itemss() As String = aulstRaw(i).Split(";")
+                                            If itemss.Length >= 2 Then
+                                                Dim stritem As String = itemss(0) & " " & itemss(1) & ";" & If(itemss.Length > 2, itemss(2), "")
+                                                If stritem <> stritemT Then sw.WriteLine(aulstRaw(i))       ' non inserisco nella lista quello che elimino
+                                            End If
+                                        Next
+                                    Finally
+                                        sw.Close()
+                                    End Try
                                 End If
 
                                 bRefresh = True
@@ -322,7 +325,7 @@ NextStep:
                 If itemss.Length >= 2 Then
                     aulstMdata(i).itemtype = LSTITEM.STANDARD_SUPPLEMENTARE
                     aulstMdata(i).des = itemss(0) & " " & itemss(1)
-                    aulstMdata(i).app = itemss(2)
+                    aulstMdata(i).app = If(itemss.Length > 2, itemss(2), "")
                     aulstMdata(i).intdat = j
                 End If
             Next

@@ -32,6 +32,23 @@ Public Class OperatorTests
                     End Sub)
     End Sub
 
+    ' F7 then OK deletes the chosen operator only, not one whose id starts the same.
+    <Fact>
+    Public Sub D03_Deleting_an_operator_keeps_the_others()
+        Station.Run(Sub()
+                        Dim csv As String = Station.Host("NANDFlash/ac/Operator.csv")
+                        IO.File.WriteAllLines(csv, {"Mario;Rossi;M7;", "Mario;Rossi;M77;"})
+                        Pages.Open(modApp.PAG.IUP, modApp.PAG.SELOPERATOR)
+                        Pages.Tap("uSelOperator", "lstM", 2) ' M7, listed after the newer M77
+                        Station.Press(Keys.F7)
+                        Station.Press(Keys.Enter)
+                        Station.Wait(Function() False, 0.5)
+                        Assert.Equal({"Mario;Rossi;M77;"}, IO.File.ReadAllLines(csv))
+                        Station.Press(Keys.Escape)
+                        Station.WaitPage(modApp.PAG.STBY)
+                    End Sub)
+    End Sub
+
     Private Shared Sub Add(ByVal name As String, ByVal surname As String, ByVal id As String)
         modAppLayout.gCtl.Ctl(1).ctl.Text = name
         modAppLayout.gCtl.Ctl(3).ctl.Text = surname
