@@ -176,9 +176,9 @@ Module uSubBrand
                             gauIni(INI.subbrand).Val = selectindex.ToString
 
                             app_IniWriteVal(INI.subbrand)
-                            ' gidMarket is set before ChangeSplashScreenAndAppLogo, so any use of
+                            ' gidSubBrand is set before ChangeSplashScreenAndAppLogo, so any use of
                             ' it there sees the new choice.
-                            gidMarket = selectindex
+                            gidSubBrand = selectindex
                             ChangeSplashScreenAndAppLogo()
 
                             loopastatus = True
