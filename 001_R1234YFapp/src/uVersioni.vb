@@ -128,7 +128,7 @@ Module uVersioni
         'LIBGPIO
         mdl = MODULI.GPIO
         auVersioni(mdl).des = lng_Gets(IDS.Libreria) & " GPIO"
-        auVersioni(mdl).nf = App.strPath & "\Windows\1234YF_io.dll"
+        auVersioni(mdl).nf = "\Windows\1234YF_io.dll"
         auVersioni(mdl).val = ""
         'POWER BOARD
         mdl = MODULI.POWER_BOARD
@@ -138,7 +138,7 @@ Module uVersioni
         'LIBGPIO - PRINTER
         mdl = MODULI.PRNIO
         auVersioni(mdl).des = lng_Gets(IDS.Libreria) & " PRN"
-        auVersioni(mdl).nf = App.strPath & "\Windows\1234YF_MiniPlus.dll"
+        auVersioni(mdl).nf = "\Windows\1234YF_MiniPlus.dll"
         auVersioni(mdl).val = ""
         'PLAYER
         mdl = MODULI.PLAYER
@@ -436,14 +436,14 @@ Module uVersioni
                                 ' Mid(...,2) drops the first character, which is the LF left
                                 ' behind when CR LF text is split on CR.
                                 auVersioni(mdl).val = Mid(aristr(1), 2).TrimEnd(" "c)
-                                str = Mid(aristr(2), 2)
+                                If i > MINCR Then str = Mid(aristr(2), 2) Else str = ""
                                 aristr = str.Split(".")
                                 ' The time part may be separated by "." or ":". Splitting on ":"
                                 ' is tried only when "." gives fewer than two parts.
                                 If aristr.Length < MINCR Then
                                     aristr = str.Split(":")
                                 End If
-                                If app_IsNumericString(aristr(0)) And app_IsNumericString(aristr(1)) Then
+                                If aristr.Length >= MINCR AndAlso app_IsNumericString(aristr(0)) AndAlso app_IsNumericString(aristr(1)) Then
                                     auVersioni(mdl).val &= " " & aristr(0) & ":" & aristr(1).TrimEnd(" "c)
                                 End If
                             Else
