@@ -310,6 +310,7 @@ Module uWiFiTest
                             'automatic doing nothing
                             intSts = STS.done
                             blnNext = True
+                            intPagNext = app_GotoPag(gPagp)
                         End If
                     End If
 
@@ -400,6 +401,11 @@ Module uWiFiTest
                     app_MsgBox(True, MSGBOXTYP.INFO, strMsg, 2000)
                 Case STS.done
                     fMain.Controls.Remove(lstM)
+                    lstM.Font.Dispose()
+                    lstM.FontMini.Dispose()
+                    lstM.TriploFont2.Dispose()
+                    lstM.TriploFont3.Dispose()
+                    lstM.Dispose()
 
                     gCtl.Ctl(CTL.btnOk).ctl.Enabled = True
                     gCtl.Ctl(CTL.btnEsc).ctl.Enabled = True
