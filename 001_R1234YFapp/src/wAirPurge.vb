@@ -245,7 +245,7 @@ Module wAirPurge
                         'Timeout
                         textOnScreen = lng_Gets(IDS.Sorgente_serbatoio_vuoto) & vbLf & lng_Gets(IDS.Premere_OK_per_continuare)
                         app_MsgBox(True, MSGBOXTYP.INFO, textOnScreen)
-                        intSts = STS.WAITPHASE
+                        intSts = STS.EWID_WAITUSER
                 End Select
             Case Else
         End Select
