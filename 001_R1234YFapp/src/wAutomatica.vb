@@ -1269,7 +1269,7 @@ Module wAutomatica
                                             ' already holds the rejected number at this point, so
                                             ' the field has to be corrected and confirmed again.
                                             If sng > 0 Then
-                                                If sng > sogliapeso Then
+                                                If uCarica(uCol).v > sogliapeso Then
                                                     '- se cosi è, apre il "comando" (finestra modale dove appare messaggio di peso minimo) e ritorna subito:
 
 
@@ -1280,7 +1280,7 @@ Module wAutomatica
                                                     ' gstrDateAlarm is stamped as
                                                     ' year/month/day;hour:minute;.
                                                     If gUnitConfiguration = UNITCONFIGRATION.PSA And intEditOn = CTL.TXTREF Then
-                                                        If gstrMsgAlarm.IndexOf(lng_Gets(IDS.Not_enough_refrigerant)) <= 0 Then
+                                                        If gstrMsgAlarm.IndexOf(lng_Gets(IDS.Not_enough_refrigerant)) < 0 Then
                                                             gstrMsgAlarm = gstrMsgAlarm & lng_Gets(IDS.Not_enough_refrigerant) & "#"
                                                             gstrDateAlarm = String.Format("{0:00}/{1:00}/{2:00}", Now.Year, Now.Month, Now.Day) & ";" & String.Format("{0:00}:{1:00}", Now.Hour, Now.Minute) & ";"
 
@@ -1349,7 +1349,7 @@ Module wAutomatica
                                             app_MsgBox(True, , b, 2500)
 
                                             If gUnitConfiguration = UNITCONFIGRATION.PSA Then
-                                                If gstrMsgAlarm.IndexOf(lng_Gets(IDS.Not_enough_refrigerant)) <= 0 Then
+                                                If gstrMsgAlarm.IndexOf(lng_Gets(IDS.Not_enough_refrigerant)) < 0 Then
 
                                                     gstrMsgAlarm = gstrMsgAlarm & lng_Gets(IDS.Not_enough_refrigerant) & "#"
                                                     gstrDateAlarm = String.Format("{0:00}/{1:00}/{2:00}", Now.Year, Now.Month, Now.Day) & ";" & String.Format("{0:00}:{1:00}", Now.Hour, Now.Minute) & ";"
