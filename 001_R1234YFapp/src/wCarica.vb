@@ -1474,7 +1474,7 @@ Module wCarica
                         ' separator. gstrDateAlarm is overwritten with the time of the latest
                         ' alarm as year/month/day;hour:minute; with two-digit padding.
                         If gUnitConfiguration = UNITCONFIGRATION.PSA Then
-                            If gstrMsgAlarm.IndexOf(lng_Gets(IDS.Errore_pulizia_aria)) <= 0 Then
+                            If gstrMsgAlarm.IndexOf(lng_Gets(IDS.Errore_pulizia_aria)) < 0 Then
                                 gstrMsgAlarm += lng_Gets(IDS.Errore_pulizia_aria) & "#"
                                 gstrDateAlarm = String.Format("{0:00}/{1:00}/{2:00}", Now.Year, Now.Month, Now.Day) & ";" & String.Format("{0:00}:{1:00}", Now.Hour, Now.Minute) & ";"
                             End If
@@ -1552,7 +1552,7 @@ Module wCarica
                         str = lng_Gets(IDS.Errore_Bombola_Piena)
                         app_MsgBox(True, MSGBOXTYP.ALARM, str, -1, False, "")
                         If gUnitConfiguration = UNITCONFIGRATION.PSA Then
-                            If gstrMsgAlarm.IndexOf(lng_Gets(IDS.Errore_Bombola_Piena)) <= 0 Then
+                            If gstrMsgAlarm.IndexOf(lng_Gets(IDS.Errore_Bombola_Piena)) < 0 Then
                                 gstrMsgAlarm += lng_Gets(IDS.Errore_Bombola_Piena) & "#"
                                 gstrDateAlarm = String.Format("{0:00}/{1:00}/{2:00}", Now.Year, Now.Month, Now.Day) & ";" & String.Format("{0:00}:{1:00}", Now.Hour, Now.Minute) & ";"
                             End If
@@ -2015,7 +2015,7 @@ Module wCarica
                                             ElseIf LP = CTL.BTN_DYE And Not gblnDyeEnabled Then
                                                 gCtl.Ctl(CTL.TXTDYE).ctl.Visible = False
                                                 gCtl.Ctl(CTL.TXTDYE + 1).ctl.Visible = False
-                                            ElseIf (LP = CTL.BTN_OIL Or LP = CTL.BTN_OLIPOE Or LP = CTL.BTN_DYE) AndAlso gblnOilInEnable And gblnOilIn2Enable And Not gblnManualOilDye Then
+                                            ElseIf (LP = CTL.BTN_OIL Or LP = CTL.BTN_OLIPOE Or LP = CTL.BTN_DYE) AndAlso Not gblnManualOilDye Then
                                                 If Not uCarica(j).sel Then
                                                     blnOkInput = True
 
@@ -2195,11 +2195,11 @@ Module wCarica
                                         ' A value over the limit shows a message for 2500 ms and
                                         ' keeps the edit open. uCarica(k).v already holds the
                                         ' entered value, but sel stays unset until an accepted OK.
-                                        If sng > 0 AndAlso sng > sngMax Then
+                                        If uCarica(k).v > 0 AndAlso uCarica(k).v > sngMax Then
                                             app_MsgBox(True, MSGBOXTYP.INFO, msgErr, 2500, False, "")
 
                                             If gUnitConfiguration = UNITCONFIGRATION.PSA And intEditOn = CTL.TXTREF Then
-                                                If gstrMsgAlarm.IndexOf(lng_Gets(IDS.Not_enough_refrigerant)) <= 0 Then
+                                                If gstrMsgAlarm.IndexOf(lng_Gets(IDS.Not_enough_refrigerant)) < 0 Then
                                                     gstrMsgAlarm += lng_Gets(IDS.Not_enough_refrigerant) & "#"
                                                     gstrDateAlarm = String.Format("{0:00}/{1:00}/{2:00}", Now.Year, Now.Month, Now.Day) & ";" & String.Format("{0:00}:{1:00}", Now.Hour, Now.Minute) & ";"
                                                 End If
