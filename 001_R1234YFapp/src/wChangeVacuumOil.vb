@@ -121,7 +121,7 @@ Module wChangeVacuumOil
         If msg > -1 And msg <> IOMSG.ORARIO1SEC Then
         End If
 
-        If msg = IOMSG._ERROR Or msg = IOMSG._WARNING Or msg = IOMSG.FASE_START Then 'controllo se devo attivare o meno il pulsante ESC e/o il pulsante OK
+        If msg = IOMSG.FASE_START Then 'controllo se devo attivare o meno il pulsante ESC e/o il pulsante OK
             ' The high 16 bits of the address carry button flags: &H20000 shows ESC and &H10000
             ' shows OK. The low 16 bits keep the phase or error code.
             intMsgMask = sngAddr And &HFFFF0000
