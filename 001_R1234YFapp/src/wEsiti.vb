@@ -291,8 +291,6 @@ Module wEsiti
                     j = CTL.LBL1DES
                     gCtl.Ctl(j).Text = lng_Gets(modLingue.IDS.Olio_caricato) & "(2)"
                 End If
-                j = CTL.LBL1DES
-                gCtl.Ctl(j).Text = lng_Gets(modLingue.IDS.Olio_caricato)
                 j = CTL.LBL1UDM
                 gCtl.Ctl(j).Text = app_GetsUdm(DIMENSION.CAPACITA)
                 j = CTL.LBL2
@@ -853,7 +851,7 @@ Module wEsiti
                         ' alarm list, terminated by "#", and the current date and time are
                         ' recorded with it.
                         If gUnitConfiguration = UNITCONFIGRATION.PSA Then
-                            If gstrMsgAlarm.IndexOf(lng_Gets(modLingue.IDS.Errore_pulizia_aria)) <= 0 Then
+                            If gstrMsgAlarm.IndexOf(lng_Gets(modLingue.IDS.Errore_pulizia_aria)) < 0 Then
                                 gstrMsgAlarm &= lng_Gets(modLingue.IDS.Errore_pulizia_aria) & "#"
                                 gstrDateAlarm = String.Format("{0:00}/{1:00}/{2:00}", Now.Year, Now.Month, Now.Day) & ";" & String.Format("{0:00}:{1:00}", Now.Hour, Now.Minute) & ";"
                             End If
@@ -909,7 +907,7 @@ Module wEsiti
                     gblnOnChangePag = False
 
                     If gblnAsanetProcedure Then
-                        uAsanet.AsanetRunningService.ora_fine_test = Format(Now, "dd.MM.yyyy hh:mm")
+                        uAsanet.AsanetRunningService.ora_fine_test = Format(Now, "dd.MM.yyyy HH:mm")
                         app_ASANETObject_WriteResultDataFile(idEsito)
 
                         ' *** SEND CONTROL MESSAGE TO REMOTE CLIENT ***
@@ -1582,6 +1580,22 @@ Module wEsiti
                 Misura.unit = y
 
                 gmeasuresProcedure.Add(Misura)
+
+                If Not gblnSAE Then
+                    Misura = New Measure
+
+                    CTLx = CTL.LBL6DES
+                    ctlZ = CTL.LBL6
+                    CTLy = CTL.LBL6UDM
+                    dir = gCtl.Ctl(CTLx).ctl.Text
+                    Misura.description = dir
+                    x = gCtl.Ctl(ctlZ).ctl.Text
+                    y = gCtl.Ctl(CTLy).ctl.Text
+                    Misura.measure = x
+                    Misura.unit = y
+
+                    gmeasuresProcedure.Add(Misura)
+                End If
 
             Case modApp.PAG.CARICA
 
