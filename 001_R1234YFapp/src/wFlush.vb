@@ -1064,11 +1064,13 @@ Module wFlush
 
                     Else
                         gCtl.Ctl(CTL.LBLMSGVAL).ctl.Text = lng_Gets(IDS.Pulizia) & " " & lng_Gets(IDS.Filtro)
-                        ' The clear-filter recovery takes one back from the count. The
-                        ' pressure-check phase advances the count for its clear-filter variant too
-                        ' when not in pre-charge, so a filter-cleaning pass is not counted as a
-                        ' charge cycle.
-                        intIdCaricato -= 1
+                        ' Outside pre-charge, the clear-filter recovery takes one back from the
+                        ' count. The pressure-check phase advances the count for its clear-filter
+                        ' variant too when not in pre-charge, so a filter-cleaning pass is not
+                        ' counted as a charge cycle.
+                        If blnFlushPreCharge = False Then
+                            intIdCaricato -= 1
+                        End If
                     End If
 
                     gCtl.Ctl(CTL.LBLMSGVAL).ctl.Visible = True
@@ -2035,6 +2037,7 @@ Module wFlush
                                         ' The time is sent first and the OK code after it, so the
                                         ' controller has the value when it receives the answer.
                                         Call io_SetValue(IOTODLL.AD_USER, 1)
+                                        intSts = STS.WAITPHASE
                                     End If
                                 End If
                         End Select
@@ -2122,6 +2125,12 @@ Module wFlush
 
 
                     If gblnPrgBarView Then Call app_ProgressBar(False, PROGRESSTYP.SETUP, 0, 100)
+
+                    If Not IsNothing(fontLabel2) Then
+                        gCtl.Ctl(CTL.LBLMSGVAL).ctl.Font = fontLabel
+                        fontLabel2.Dispose()
+                        fontLabel2 = Nothing
+                    End If
 
                     Call io_GoProcedure(IOPROC.IDLE)
                     ' -1 matches no state, so later events do nothing until the automaton is
