@@ -196,7 +196,7 @@ Module wHoseFlush
         Dim param2 As Integer = C_NOPARAM
 		Dim blnExit As Boolean, blnEventExit As Boolean
         Dim s As String
-        Dim fsidPhase As FSID
+        Static fsidPhase As FSID
         Static strPag As String = ""
 
 		'---- chiamata pagina da menu (entry point)
@@ -512,7 +512,7 @@ Module wHoseFlush
                     i = Math.Floor(sng / 60)
                     s = CStr(i) & ":" & String.Format("{0,0:d2}", CInt(sng Mod 60))
                     Try
-                        gCtl.Ctl(CTL.LBLTIME).ctl.Text = s
+                        gCtl.Ctl(CTL.LBLVAL).ctl.Text = s
                     Catch ex As Exception
                         io_DebugString("------- IOMSG.DATVALUECHANGED [wFlush_Automa()](b)")
                     End Try
