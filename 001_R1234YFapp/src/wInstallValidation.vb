@@ -156,7 +156,7 @@ Module wInstallValidation
             sng = sng 'TIME ADJUSTEMENT.
             Dim intMin As Integer = Math.Floor(sng / 60)
             ' Shows the time as minutes and two-digit seconds. For example, 150 s gives "2:30".
-            strVal = CStr(intMin) & ":" & String.Format("{0,0:d2}", CInt(sng Mod 60))
+            strVal = CStr(intMin) & ":" & String.Format("{0,0:d2}", CInt(Math.Floor(sng Mod 60)))
             Try
                 Select Case intOption
                     Case READINGDAT.TIME
