@@ -661,9 +661,11 @@ Module wIntroproc
                                                     gvehicleData.vin = strInput
                                                 End If
 
-                                                ' TXTKM must hold text that CInt converts. The field
-                                                ' is set Numeric only in the standard layout.
-                                                i = CInt(gCtl.Ctl(CTL.TXTKM).ctl.Text.TrimEnd(" "c))
+                                                ' TXTKM must be empty, taken as 0, or hold text that
+                                                ' CInt converts. The field is set Numeric only in the
+                                                ' standard layout.
+                                                strInput = gCtl.Ctl(CTL.TXTKM).ctl.Text.TrimEnd(" "c)
+                                                i = If(strInput = "", 0, CInt(strInput))
                                                 gCowo.FlagSendPatchMileage = IIf(i <> gvehicleData.km, True, False)
                                                 gvehicleData.km = i
                                             End If
@@ -742,7 +744,7 @@ Module wIntroproc
                                 If Not blnSIP Then
                                     blnSIP = True
                                     idSIP = 0
-                                    While idSIP <= CTL.last
+                                    While idSIP < CTL.last
                                         If gCtl.Ctl(idSIP).ctl.Focused Then
                                             If TypeOf gCtl.Ctl(idSIP).ctl Is clsEditMobile Then
                                                 CType(gCtl.Ctl(idSIP).ctl, clsEditMobile).SIP = True
@@ -752,7 +754,11 @@ Module wIntroproc
                                         End If
                                         idSIP += 1
                                     End While
-                                    app_SipMobile(True, gCtl.Ctl(idSIP).ctl)
+                                    If idSIP < CTL.last Then
+                                        app_SipMobile(True, gCtl.Ctl(idSIP).ctl)
+                                    Else
+                                        blnSIP = False
+                                    End If
                                 Else
                                     blnSIP = False
                                     app_SipMobile(False)
@@ -813,6 +819,8 @@ Module wIntroproc
                     ' This is the only state that ends the loop on purpose after handing over to
                     ' the next page.
                     blnExit = False
+
+                    If tmrInitProc IsNot Nothing Then tmrInitProc.Enabled = False
 
                     If gblnMsgBoxView Then app_MsgBox(False)
                     If gblnPrgBarView Then app_ProgressBar(False, PROGRESSTYP.SETUP)
