@@ -427,6 +427,11 @@ Module wMain
         CType(gCtl.Ctl(CTL.LBLPBDES).ctl, Label).TextAlign = ContentAlignment.TopCenter
 
         If gblnBTFunctionEnable Then
+            If picLogoBT IsNot Nothing Then
+                fMain.Controls.Remove(picLogoBT)
+                If picLogoBT.Image IsNot Nothing Then picLogoBT.Image.Dispose()
+                picLogoBT.Dispose()
+            End If
             picLogoBT = New PictureBox
             picLogoBT.Width = 16
             picLogoBT.Height = 20
