@@ -236,7 +236,7 @@ Module wPreChargeVacuum
             ' "2:05".
             n = CInt(Math.Floor(sng / 60.0F))
 
-            strVal = CStr(n) & ":" & String.Format("{0,0:d2}", CInt(sng Mod 60))
+            strVal = CStr(n) & ":" & String.Format("{0,0:d2}", CInt(Math.Floor(sng)) Mod 60)
             Try
                 ' Only option 0 updates the countdown text.
                 Select Case intOption
