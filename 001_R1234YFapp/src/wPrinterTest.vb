@@ -326,6 +326,7 @@ Start_Automa:
                                 gidLngg = idLnggOld
                                 'reset for koi
                                 If app_VerifyAndProgramPrinter_mPLUS2() <> 0 Then 'reset for koi
+                                    app_MsgBox(True, MSGBOXTYP.ALARM, lng_Gets(IDS.Errore) & vbLf & lng_Gets(IDS.Lingua_non_disponibile), 2000, False, "")
                                 End If
                                 fMain.lblMsgBottom.Visible = True
                             Else
@@ -425,7 +426,7 @@ Start_Automa:
 
         lstM.ItemsClear()
         idselect = LNGG.IT
-        idselect = gidLngg
+        idselect = 0
         'load list
         ies = -1
         idL = LNGG.IT
