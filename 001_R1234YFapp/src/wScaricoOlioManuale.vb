@@ -92,6 +92,7 @@ Module wScaricoOlioManuale
 
     Public Sub wScaricoOlioManuale_Automa(Optional ByVal intMode As Integer = Automa.NOP, Optional ByVal intParam As Integer = -1, Optional ByVal intOption As Integer = -1)
         Static stsOld As Integer = -2
+        Static tgOK As Boolean = False
         Dim fOk As Boolean, intBtnPress As Integer
         Dim pagRet As PAG
         Dim msg As IOMSG, fsidCur As FSID, idAnn As Integer
@@ -125,7 +126,7 @@ Module wScaricoOlioManuale
 
         End If
 
-        If msg = IOMSG._ERROR Or msg = IOMSG._WARNING Or msg = IOMSG.FASE_START Then
+        If msg = IOMSG.FASE_START Then
             ' The upper 16 bits of option0 carry the button flags and the lower 16 bits the value.
             ' For example, &H00020005 gives idAnn = &H00020000 and option0 = 5.
             idAnn = option0 And &HFFFF0000
@@ -207,6 +208,7 @@ Module wScaricoOlioManuale
             Select Case intSts
                 Case STS.init  'Intialize----------------------------------------------
                     app_TogliControlli(fMain)
+                    tgOK = False
                     fOk = True
                     intSts = STS.LAYOUT
                     '--------------------------------------------------------------------
@@ -255,7 +257,6 @@ Module wScaricoOlioManuale
                     ' Static, so it keeps its value between calls. Each OK press alternates the
                     ' valve command: the first press opens the drain valve, the second closes it,
                     ' and so on.
-                    Static tgOK As Boolean = False
                     If intBtnPress > -1 And intBtnPress < CTL.last Then
                         If gCtl.Ctl(intBtnPress).ctl.Visible = True Then
                             Select Case intBtnPress
