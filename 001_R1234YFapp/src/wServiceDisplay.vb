@@ -247,6 +247,7 @@ Module wServiceDisplay
                         End If
 
                     Case IOMSG.PROCEDURECOMPLETE 'ProcedimentoCompletato
+                        blnIOMsgUse = False
                         ' Options of 2 or higher mark the procedure as aborted, unless the user
                         ' already aborted it.
                         If ioMsgOption >= 2 AndAlso Not gblnAbortUser Then
