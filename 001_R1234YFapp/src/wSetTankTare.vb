@@ -276,6 +276,9 @@ Module wSetTankTare
                                     io_SetValue(IOTODLL.AD_USER, 1)
                                 Else
                                     app_MsgBox(True, MSGBOXTYP.ALARM, lng_Gets(IDS.Dati_errati), 1000)
+                                    gCtl.Ctl(CTL.BTNOK).ctl.Visible = True
+                                    gCtl.Ctl(CTL.BTNESC).ctl.Visible = True
+                                    intSts = STS.INPUT_USER
                                     gCtl.Ctl(CTL.TXTTARE).ctl.Focus()
                                 End If
                             Case CTL.BTNESC
