@@ -178,7 +178,7 @@ Module wTUVFilterLeakCheck
                                          Optional ByVal intParam As Integer = -1, _
                                          Optional ByVal intOption As Integer = -1)
 
-        Dim fsid As FSID
+        Static fsid As FSID
         Dim intGotoPag As PAG = PAG.init
         Dim intBtnHit As Integer = -1
         Dim IOMSG As IOMSG = -1
@@ -522,6 +522,7 @@ nextState:
                                 '[LOGR26] USERSTOP
                                 io_SetValue(IOTODLL.AD_USER, LOGIC.TWO)
                                 gCtl.Ctl(CTL.BTNOK).ctl.Visible = False
+                                gCtl.Ctl(CTL.BTNESC).ctl.Visible = False
 
                             Case Else
                         End Select
