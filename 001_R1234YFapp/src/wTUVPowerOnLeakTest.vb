@@ -149,7 +149,7 @@ Module wTUVPowerOnLeakTest
         ' This keeps its value across calls, so state changes are detected between messages.
         Static intStsOld As Integer = -2
         Dim intPagNext As PAG = PAG.init 'init automa
-        Dim phaseId As FSID
+        Static phaseId As FSID
         Dim blnReEntrant As Boolean
         Dim lMsg As IOMSG = -1
         Dim lParam As Integer = NULLFSID
