@@ -157,7 +157,7 @@ Module wTUVPressureDeacyLeakCheck
 
     Sub wTUVPressureDeacyLeakCheck_Automa(Optional ByVal intMode As Integer = 0, Optional ByVal intParam As Integer = -1, Optional ByVal intOption As Integer = -1)
         Dim pag As PAG
-        Dim idf As FSID
+        Static idf As FSID
         Dim strVal As String
         Dim bln As Boolean
 
@@ -577,6 +577,7 @@ Module wTUVPressureDeacyLeakCheck
                     ' the state again.
                     intSts = -1
                     intStsPrec = -2
+                    idf = Nothing
                     intStsMain = STSMAIN.done
                     gPag = PAG.STBY
 
