@@ -739,7 +739,9 @@ Module wTankRefill
                                     End If
                                 Else
                                     'error break procedure
-                                    modIo.io_SetValue(modIo.IOTODLL.AD_USER, 1)
+                                    'rimuovo InputBox
+                                    app_InputBox(False, INPUTBOXTYP.ALFANUMERIC, "", -1, False, "")
+                                    modIo.io_SetValue(modIo.IOTODLL.AD_USER, 2)
                                     intSts = STS.WAITPHASE
                                 End If
                             Case CInt(CTL.BTNESC)
