@@ -320,8 +320,8 @@ Module wTestIn
 
                 Case STS.LAYOUTFINALE
 
-                    ' With no abort flag set, this state does nothing and stays here on every
-                    ' call.
+                    ' With no abort flag set, no error is shown and the state moves on to wait for
+                    ' a control press.
                     If gblnAbortUser Or gblnAbortProc Then
 
                         intSts = STS.WAITFINALE
@@ -332,6 +332,8 @@ Module wTestIn
                         ' 20131108
                         ShowMessageError(gblnAbortProcId, gblnAbortUser, IDS.Vuoto_annullato)
 
+                    Else
+                        intSts = STS.WAITFINALE
                     End If
 
                 Case STS.WAITFINALE
