@@ -224,6 +224,8 @@ Module wTestOut
                                     io_IoUtility(IOUTILITY.APRI_TERMINALI) ' open terminal
                                     io_IoUtility(IOUTILITY.RESETTERMINALI) ' open terminal
                                 Else
+                                    aulstMdata(idIodig).intdat = 1 - aulstMdata(idIodig).intdat
+                                    lstM.ItemTriploModify(idIodig, aulstMdata(idIodig).intdat, aulstMdata(idIodig).itemtype)
 
                                     str = lng_Gets(IDS.Errore_settaggio_rele)   '; stringa "errore settaggio relè!"
                                     app_MsgBox(True, MSGBOXTYP.ALARM, str)  '; st
