@@ -780,7 +780,7 @@ Module wVacuum
             strTmp = app_ValVideo(DIMENSION.PRESSIONE, gauAdc(ADCVAL.UDM_ref).s)
             app_PaintPressureSeparator(107, 199, GMODEDRAW.FONDOTESTO, strTmp)
         End If
-        ' Only a parameter of 2 or more sets the abort flags. gblnAbortProc is set only when the
+        ' A parameter of 2 or more, or -1, sets the abort flags. gblnAbortProc is set only when the
         ' user has not already aborted, so the final page can say who cancelled: user or program.
         If iomsg = IOMSG.PROCEDURECOMPLETE Then
             ' Fine procedura.
@@ -789,7 +789,7 @@ Module wVacuum
             '   1 = macchina si è completata
             '   2 = macchina si è completata per aver premuto il tasto di ESC.
             '   -1 = macchina si è completata per un errore.
-            If par >= 2 Then
+            If par >= 2 OrElse par = -1 Then
                 gblnAbortProcId = par
                 If gblnAbortUser = False Then
                     gblnAbortProc = True
@@ -1276,6 +1276,7 @@ Module wVacuum
 
                                     io_SetValue(IOTODLL.AD_USER, 2)
                                     intSts = STS.WAITPHASE
+                                    intOldSts = STS.init
 
                                 Case CTL.BTNOK
                                     io_SetValue(IOTODLL.AD_USER, 1)
