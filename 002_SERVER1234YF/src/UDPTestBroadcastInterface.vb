@@ -28,9 +28,9 @@ Module UDPTestBroadcastInterface
         thServer.Start()
     End Sub
     ''' <summary>
-    ''' Runs on the background thread. Only a handled discovery request reaches Continue Do. An
-    ''' empty or unrecognised datagram, or any exception, falls through to Exit Do and the thread
-    ''' ends.
+    ''' Runs on the background thread. A handled discovery request, or an empty or unrecognised
+    ''' datagram, reaches Continue Do. Any exception is reported in gstrDebug and falls through
+    ''' to Exit Do and the thread ends.
     ''' </summary>
     Public Sub Test_BroadCast_Interface()
         Do
@@ -86,7 +86,9 @@ Module UDPTestBroadcastInterface
                 End If
 
 skipincomming:
+                Continue Do
             Catch ex As Exception
+                gstrDebug = "UDP error: " & ex.Message
                 ' Closes the listener before the loop exits.
                 If srvListenBroadCast IsNot Nothing Then
                     srvListenBroadCast.Close()
