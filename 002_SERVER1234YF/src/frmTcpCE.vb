@@ -69,7 +69,8 @@ Public Class frmTcpCE
 
             sdata = gstrAPP
             ' The application name is taken from gstrAPP, then from the acname key of the unit's
-            ' ini file; if both are empty or "-", the result is "AC1234".
+            ' ini file, then from the first line of FullPackageVers.txt; if all are empty or "-",
+            ' the result is "AC1234".
             If sdata = "" Or sdata = "-" Then
 
                 'SERVER
@@ -81,7 +82,7 @@ Public Class frmTcpCE
                     intind = app_ReadTextFileInLines("NANDFlash\ac\FullPackageVers.txt", x)
                     If intind > 0 Then
 
-                        If sdata = "" Or sdata = "-" Then
+                        If x(0) = "" Or x(0) = "-" Then
 
                             sdata = "AC1234"
                         Else
