@@ -113,14 +113,14 @@ Friend Class UDPTestBroadcastACSPC
 
                 End If
             Catch ex As Exception
-                If srvListenBroadCast IsNot Nothing Then
-                    srvListenBroadCast.Close()
-                End If
+                System.Diagnostics.Debug.WriteLine("Test_BroadCast_Interface: " & ex.Message)
+                ' A listener closed at shutdown ends the loop.
+                If srvListenBroadCast.Client Is Nothing Then Exit Do
             End Try
 
-            ' Only a datagram that starts with the discovery prefix reaches Continue Do. Any other
-            ' datagram, or an exception, ends the loop and the thread stops listening.
-            Exit Do
+            ' A datagram that starts with the discovery prefix reaches Continue Do above. Any other
+            ' datagram, or an exception, also goes back to Receive and the thread keeps listening.
+            Continue Do
         Loop
     End Sub
 

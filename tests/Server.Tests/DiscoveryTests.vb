@@ -18,6 +18,22 @@ Public Class DiscoveryTests
         Assert.Equal(REPLY, Client.Discover(3014, 3015))
     End Sub
 
+    ' A datagram without the discovery prefix is skipped; each one used to end a listening thread.
+    <Fact>
+    Public Sub OtherDatagramsLeaveInterfaceAndACSPCChannelsListening()
+        UDPTestBroadcastInterface.LaunchInterfaceUdpThread()
+        UDPTestBroadcastACSPC.LaunchInterfaceUdpThread()
+        Using c As New UdpClient()
+            Dim other As Byte() = Encoding.ASCII.GetBytes("HELLO")
+            For i As Integer = 1 To 10
+                c.Send(other, other.Length, New IPEndPoint(IPAddress.Loopback, 3004))
+                c.Send(other, other.Length, New IPEndPoint(IPAddress.Loopback, 3014))
+            Next
+        End Using
+        Assert.Equal(REPLY, Client.Discover(3004, 3005))
+        Assert.Equal(REPLY, Client.Discover(3014, 3015))
+    End Sub
+
     <Fact>
     Public Sub AsanetChannelAnswersOnItsSendPort()
         UDPTestBroadcastAsanet.LaunchAsanetUdpThread()
