@@ -318,6 +318,11 @@ Public Class clsEditMobile
             If ctlReady Then
                 Me.paintMode = MODEPAINT.LAYOUT : idxPM += 1 : ReDim Preserve Me.aPaintMode(idxPM) : Me.aPaintMode(idxPM) = paintMode
                 grControl = CreateGraphics()
+                For n As Integer = 0 To uText.Length - 2
+                    If uText(n).type = eCHARTYPE.EDITABLE Or uText(n).type = eCHARTYPE.CRIPTED Then
+                        SetChar(grControl, n, uText(n).ch, IIf(m_CharMask <> "" AndAlso IsCharMask(uText(n).ch), eCHARTYPE.LOCKED, eCHARTYPE.EDITABLE))
+                    End If
+                Next
                 DrawControl(grControl, paintMode, "Crypted")
                 grControl.Dispose()
             End If
@@ -480,7 +485,7 @@ Public Class clsEditMobile
             ' with "12" it gives "12/__".
             If m_CharMask <> "" Then
                 For n As Integer = 0 To m_CharMask.Length - 1
-                    If n <= Me.sText.Length - 1 Then
+                    If n <= Len(Me.sText) - 1 Then
                         If IsCharMask(m_CharMask.Substring(n, 1)) Then
                             If Me.sText(n) <> m_CharMask.Substring(n, 1) Then
                                 Me.sText = Me.sText.Remove(n, 1)
@@ -524,6 +529,7 @@ Public Class clsEditMobile
     Protected Overrides Sub OnResize(ByVal e As EventArgs)
         DebugString(eMODEDBG.EVENTIPROPRIETA, 0, "OnResize")
         ' bmpControl matches the client size and must exist before DrawControl draws.
+        If Not bmpControl Is Nothing Then bmpControl.Dispose()
         bmpControl = New Bitmap(ClientSize.Width, ClientSize.Height)
         Me.paintMode = MODEPAINT.RESIZE : idxPM += 1 : ReDim Preserve Me.aPaintMode(idxPM) : Me.aPaintMode(idxPM) = paintMode
         MyBase.OnResize(e)
@@ -1063,6 +1069,8 @@ Public Class clsEditMobile
         Me.m_CaretWidth = 3
         Me.m_CaretTop = Me.yEdit : Me.m_CaretHeight = Me.hEdit
         If Not blnSoloCaret Then
+            If Not Me.bmpM Is Nothing Then Me.bmpM.Dispose()
+            If Not Me.bmpC Is Nothing Then Me.bmpC.Dispose()
             Me.bmpM = New Bitmap(m_CaretWidth, m_CaretHeight, Imaging.PixelFormat.Format24bppRgb)
             Me.bmpC = New Bitmap(m_CaretWidth, Me.m_CaretHeight, Imaging.PixelFormat.Format24bppRgb)
         End If
@@ -1562,7 +1570,9 @@ Public Class clsEditMobile
                 rcc = Me.ClientRectangle
 
                 ' An unfocused control is drawn on a light grey background.
-                grBmpControl.FillRectangle(IIf(Me.Focused, New SolidBrush(Me.BackColor), Me.brColorLightGray), rcc)
+                Using brBack As New SolidBrush(Me.BackColor)
+                    grBmpControl.FillRectangle(IIf(Me.Focused, brBack, Me.brColorLightGray), rcc)
+                End Using
 
                 If Me.m_blnFrame Then
                     ' DrawFrame and DrawFrame3D take rcc ByRef and shrink it. DrawStatus receives
@@ -1690,6 +1700,7 @@ Public Class clsEditMobile
                 End If
 
                 If Me.uText.Length > 0 And Me.nText > 0 Then
+                    Dim brFore As New SolidBrush(Me.ForeColor)
                     For n = Me.bText To Me.bText + Me.nText - 1
 
                         rcChar = New Rectangle(m_TextLeft + uText(n).x, uText(n).y, uText(n).w, uText(n).h)
@@ -1699,12 +1710,12 @@ Public Class clsEditMobile
                         Select Case Me.uText(n).type
 
                             Case eCHARTYPE.EDITABLE
-                                br = New SolidBrush(Me.ForeColor)
+                                br = brFore
                             Case eCHARTYPE.LOCKED
                                 br = Me.brColorDimGray
                             Case eCHARTYPE.CRIPTED
                                 ch = CHARCRYPTED
-                                br = New SolidBrush(Me.ForeColor)
+                                br = brFore
                             Case eCHARTYPE.SELECTED
                                 br = Me.brColorWhite
                                 rcChar.Width = rcChar.Width
@@ -1726,6 +1737,7 @@ Public Class clsEditMobile
                             grBmpControl.FillEllipse(br, rcw)
                         End If
                     Next
+                    brFore.Dispose()
                 End If
 
                 DrawStatus(rcc)
