@@ -122,15 +122,16 @@ Public Class frmMsgBox
     End Sub
 
     Private Sub pnlMsgBox_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles pnlMsgBox.Paint
-        Dim rc As Rectangle = e.ClipRectangle
+        Dim rc As Rectangle = pnlMsgBox.ClientRectangle
         Dim p As New Pen(Color.Black)
-        ' Shrinking by one keeps the right and bottom edges inside the clip area. The two lines
+        ' Shrinking by one keeps the right and bottom edges inside the panel. The two lines
         ' below thicken those edges.
         rc.Width -= 1 : rc.Height -= 1
         e.Graphics.DrawRectangle(p, rc)
         p.Color = Color.Black
         e.Graphics.DrawLine(p, rc.X + 2, rc.Y + rc.Height - 1, rc.Width - 1, rc.Y + rc.Height - 1)
         e.Graphics.DrawLine(p, rc.X + rc.Width - 1, rc.Y + 2, rc.X + rc.Width - 1, rc.Y + rc.Height - 1)
+        p.Dispose()
         If uMsgBox.quale = MSGBOXTYP.ALARM Or uMsgBox.quale = MSGBOXTYP.INFO Then
             Dim g As Graphics = e.Graphics
             Dim attr As ImageAttributes = New ImageAttributes
@@ -139,6 +140,7 @@ Public Class frmMsgBox
             ' Pixels of exactly this colour are drawn transparent.
             attr.SetColorKey(Color.FromArgb(252, 254, 252), Color.FromArgb(252, 254, 252))
             g.DrawImage(uMsgBox.bmp, r, 0, 0, uMsgBox.bmp.Width, uMsgBox.bmp.Height, GraphicsUnit.Pixel, attr)
+            attr.Dispose()
         End If
     End Sub
 End Class
