@@ -51,12 +51,13 @@ Public Class frmPsw
 
 
     ''' <summary>
-    ''' Shrinking by one keeps the frame inside the clipped area.
+    ''' Shrinking by one keeps the frame inside the client area.
     ''' </summary>
     Private Sub frmPsw_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
-        Dim rc As Rectangle = e.ClipRectangle
+        Dim rc As Rectangle = Me.ClientRectangle
         Dim p As New Pen(Color.Black)
         rc.Width -= 1 : rc.Height -= 1
         e.Graphics.DrawRectangle(p, rc)
+        p.Dispose()
     End Sub
 End Class
