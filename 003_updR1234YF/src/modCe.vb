@@ -30,7 +30,7 @@ Module modCe
         ' configuration. No state should be affected during resume.
         POWER_STATE_SUSPEND = &H200000
         ' Notifies device drivers to reset the device to on state.
-        POWER_STATE_RESET = &H400000
+        POWER_STATE_RESET = &H800000
     End Enum
 
     ''' <summary>
@@ -202,8 +202,9 @@ Module modCe
         key = CurrentUser.OpenSubKey("ControlPanel\Keybd", True)
         If (IsNothing(key)) Then
             key = CurrentUser.OpenSubKey("ControlPanel", True)
-            key.CreateSubKey("Keybd")
+            key.CreateSubKey("Keybd").Close()
             key.Flush()
+            key.Close()
             key = CurrentUser.OpenSubKey("ControlPanel\Keybd", True)
         End If
         'if RepeatRate = "0x00000000" the keys don't repeat
@@ -237,6 +238,8 @@ Module modCe
         Catch ex As Exception
             ' Failures are only recorded in gstrDbgLog and are not rethrown to the caller.
             gstrDbgLog = "EX! ce_Registry() Error " & Err.Number & vbCrLf & Err.Description
+        Finally
+            key.Close()
         End Try
     End Sub
     Public Function ce_GetOSVersion() As Version
@@ -248,6 +251,7 @@ Module modCe
 
         Dim mVersion As Version = Nothing
         Dim mOSVI As OSVERSIONINFO = New OSVERSIONINFO
+        mOSVI.dwOSVersionInfoSize = Marshal.SizeOf(mOSVI)
 
         ' Returns Nothing when GetVersionEx fails.
         mBoolRet = GetVersionEx(mOSVI)
@@ -692,14 +696,15 @@ Module modCe
         io_IoUtility(7, 1, ho, mi, se)
 
         gstrDbgLog = "RTC: " & CStr(yy).PadLeft(4, "0") & "/" & CStr(mo).PadLeft(2, "0") & "/" & CStr(dd).PadLeft(2, "0") & " " & CStr(ho).PadLeft(2, "0") & "." & CStr(mi).PadLeft(2, "0") & "." & CStr(se).PadLeft(2, "0")
-        ' The system clock is set to the value read. If that value is not a valid date, the catch
-        ' rebuilds the clock from Now. The function always returns 1.
+        ' The system clock is set to the value read plus the hour and minute spans. If that value
+        ' is not a valid date, the catch rebuilds the clock from Now. The function always returns 1.
         Try
             myDateTimeOld = Now
             myDateTimeNew = New Date(yy, mo, dd, ho, mi, se)
             If (myDateTimeOld.IsDaylightSavingTime) = False And (myDateTimeNew.IsDaylightSavingTime = True) Then
                 hhspan = hhspan - 1
             End If
+            myDateTimeNew = myDateTimeNew.AddHours(hhspan).AddMinutes(mmspan)
             myDateTimeOld = myDateTimeNew
             gstrDbgLog = gstrDbgLog & vbCrLf & "TRY?: " & CStr(myDateTimeOld.Year).PadLeft(4, "0") & "/" & CStr(myDateTimeOld.Month).PadLeft(2, "0") & "/" & CStr(myDateTimeOld.Day).PadLeft(2, "0") & " " & CStr(myDateTimeOld.Hour).PadLeft(2, "0") & "." & CStr(myDateTimeOld.Minute).PadLeft(2, "0") & "." & CStr(myDateTimeOld.Second).PadLeft(2, "0")
             Today = myDateTimeOld.Date
