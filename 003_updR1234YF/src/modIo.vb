@@ -1255,7 +1255,7 @@ Module modIo
                 ' rounds to the nearest whole number, so 0.5126 gives 513.
                 lngVal = CType(sngVal * 1000, Long)
                 iDec = lngVal Mod 10
-                strConv = String.Format("{0:F2}", sngVal) & IIf(iDec < 5, "0", "5")
+                strConv = String.Format("{0:F2}", (lngVal \ 10) / 100.0) & IIf(iDec < 5, "0", "5")
 
             Case ADCVAL.B2_OLIOIN
                 If blnUsaTara Then
