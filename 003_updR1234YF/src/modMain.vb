@@ -66,7 +66,7 @@ Module modMain
 
     'avvio schermo full screen
 #If (Not wm6) Then '(da 6.3)
-      ce_FullScreenInit(App.intResX, App.intResX)
+      ce_FullScreenInit(App.intResX, App.intResY)
 #End If
     System.Windows.Forms.Application.DoEvents()
     ce_FullScreen(True) 'passaggio in full screen
