@@ -365,7 +365,7 @@ Module wChangeVacuumOil
                                 ' Example: 125 gives "2:05", with the remainder padded to two
                                 ' digits.
                                 i = CInt(Math.Floor(sng / 60))
-                                strTime = CStr(i) & ":" & String.Format("{0,0:d2}", CInt(sng Mod 60))
+                                strTime = CStr(i) & ":" & String.Format("{0,0:d2}", CInt(Math.Floor(sng Mod 60)))
 
                                 Try
                                     ' intOption carries the display mode here, and only mode 0

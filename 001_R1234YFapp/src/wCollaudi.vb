@@ -540,7 +540,7 @@ Module wCollaudi
                     sng = sng
                     ' Seconds are shown as m:ss; for example 125 s gives 2 and 5, shown as "2:05".
                     i = Math.Floor(sng / 60)
-                    strT = CStr(i) & ":" & String.Format("{0,0:d2}", CInt(sng Mod 60))
+                    strT = CStr(i) & ":" & String.Format("{0,0:d2}", CInt(Math.Floor(sng Mod 60)))
                 Case STSVALUE.DATA_CHANGE_GAS
                     gsngRefrigeranteCaricato = gauDat(0).s
                     strT = app_ValVideo(DIMENSION.PESOK05, gsngRefrigeranteCaricato, False, -1, 0, -1)

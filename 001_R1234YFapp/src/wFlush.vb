@@ -1292,7 +1292,7 @@ Module wFlush
                     ' of 5, padded to two digits as 2:05. Minutes are not folded into hours, so
                     ' 3725 shows as 62:05.
                     i = Math.Floor(sng / 60)
-                    strVal = CType(i, String) & ":" & String.Format("{0,0:d2}", CType(sng Mod 60, Int32))
+                    strVal = CType(i, String) & ":" & String.Format("{0,0:d2}", CType(Math.Floor(sng Mod 60), Int32))
                     Try
                         gCtl.Ctl(CTL.LBLTIME).ctl.Text = strVal
                     Catch ex As Exception
@@ -1303,7 +1303,7 @@ Module wFlush
                     sng = gauDat(1).s
                     sng = sng
                     i = Math.Floor(sng / 60)
-                    strVal = CType(i, String) & ":" & String.Format("{0,0:d2}", CType(sng Mod 60, Int32))
+                    strVal = CType(i, String) & ":" & String.Format("{0,0:d2}", CType(Math.Floor(sng Mod 60), Int32))
                     sng = gauDat(2).s
                     gCtl.Ctl(CTL.LBLVALLP).ctl.Text = app_ValVideo(DIMENSION.PRESSIONE, sng)
                     If gidMetrica = GMETRICA.EN Then
@@ -1327,7 +1327,7 @@ Module wFlush
                     sng = gauDat(0).s
                     sng = sng
                     i = Math.Floor(sng / 60)
-                    strVal = CType(i, String) & ":" & String.Format("{0,0:d2}", CType(sng Mod 60, Int32))
+                    strVal = CType(i, String) & ":" & String.Format("{0,0:d2}", CType(Math.Floor(sng Mod 60), Int32))
                     Try
                         ' The time label is updated only when the message option is 0.
                         Select Case intOption
@@ -1344,7 +1344,7 @@ Module wFlush
                     sng = gauDat(0).s
                     sng = sng
                     i = Math.Floor(sng / 60)
-                    strVal = CType(i, String) & ":" & String.Format("{0,0:d2}", CType(sng Mod 60, Int32))
+                    strVal = CType(i, String) & ":" & String.Format("{0,0:d2}", CType(Math.Floor(sng Mod 60), Int32))
                     If gblnSAE = False Then
                         ' Without SAE units the LP value is taken as gauge pressure in bar, and
                         ' adding 1.01325 (one standard atmosphere in bar) makes it absolute. For

@@ -510,7 +510,7 @@ Module wHoseFlush
                     sng = sng
                     ' Converts seconds to minutes and seconds. For example, 125 gives "2:05".
                     i = Math.Floor(sng / 60)
-                    s = CStr(i) & ":" & String.Format("{0,0:d2}", CInt(sng Mod 60))
+                    s = CStr(i) & ":" & String.Format("{0,0:d2}", CInt(Math.Floor(sng Mod 60)))
                     Try
                         gCtl.Ctl(CTL.LBLVAL).ctl.Text = s
                     Catch ex As Exception
@@ -522,7 +522,7 @@ Module wHoseFlush
                     sng = sng
                     ' trasformo sng in minuti
                     i = Math.Floor(sng / 60)
-                    s = CStr(i) & ":" & String.Format("{0,0:d2}", CInt(sng Mod 60))
+                    s = CStr(i) & ":" & String.Format("{0,0:d2}", CInt(Math.Floor(sng Mod 60)))
                     sng = gauDat(DATGBL.PRESSIONE).s
                     gCtl.Ctl(CTL.LBLVALLP).ctl.Text = app_ValVideo(DIMENSION.PRESSIONE, sng)
                     If gidMetrica = GMETRICA.EN Then
@@ -545,7 +545,7 @@ Module wHoseFlush
                     sng = gauDat(DATVAL.PESORICARICA).s
                     sng = sng
                     i = Math.Floor(sng / 60)
-                    s = CStr(i) & ":" & String.Format("{0,0:d2}", CInt(sng Mod 60))
+                    s = CStr(i) & ":" & String.Format("{0,0:d2}", CInt(Math.Floor(sng Mod 60)))
                     Try
                         ' intOption here is the raw device value, so the time label is updated
                         ' only when it is 0.

@@ -357,9 +357,9 @@ Module wTUVFilterLeakCheck
                     sng = gauDat(DAT.TUV_TEMPO_FILTERLEAK).s
 
                     ' Seconds are shown as m:ss. For example, sng = 125 gives iMin = 2 and the
-                    ' text "2:05". CInt rounds the remainder, so 125.6 shows "2:06".
+                    ' text "2:05". The remainder is floored, so 125.6 also shows "2:05".
                     iMin = Math.Floor(sng / 60)
-                    Dim strTime As String = iMin & ":" & String.Format("{0,0:d2}", CInt(sng Mod 60))
+                    Dim strTime As String = iMin & ":" & String.Format("{0,0:d2}", CInt(Math.Floor(sng Mod 60)))
 
                     Try
                         ' Only intOption 0 updates the time label. Other values leave it

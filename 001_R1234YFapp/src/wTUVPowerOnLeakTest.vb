@@ -269,7 +269,7 @@ Module wTUVPowerOnLeakTest
                 Case STSVALUE.DATA_TIME : sng = gauDat(DTIN.TEMPO).s : sng = sng
                     i = Floor(sng / 60)
                     ' ------ aggiorna Time Remaining
-                    strLine = i & ":" & String.Format("{0,0:d2}", CInt(sng Mod 60))
+                    strLine = i & ":" & String.Format("{0,0:d2}", CInt(Math.Floor(sng Mod 60)))
                     Try
                         Select Case intOption
                             Case 0 ' aggiorna solo tempo, senza label

@@ -329,7 +329,7 @@ Module wTUVPressureDeacyLeakCheck
                     sng = gauDat(DATO.DTMINUTI).s
                     ' Whole minutes and zero-padded seconds. For example 125 gives "2:05".
                     i = Math.Floor(sng / 60)    'minuti
-                    strVal = CStr(i) & ":" & String.Format("{0,0:d2}", CInt(sng Mod 60))
+                    strVal = CStr(i) & ":" & String.Format("{0,0:d2}", CInt(Math.Floor(sng Mod 60)))
                     ' A failure to set the label is only logged, so the state machine keeps
                     ' running.
                     Try

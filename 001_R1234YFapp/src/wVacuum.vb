@@ -908,7 +908,7 @@ Module wVacuum
                             ' Time arrives in seconds and is shown as minutes:seconds with
                             ' two-digit seconds. For example, 125 gives 2 and 5, shown as "2:05".
                             intVal = Math.Floor(sng / 60)
-                            strTmp = CStr(intVal) & ":" & CStr(String.Format("{0,0:d2}", CInt(sng Mod 60)))
+                            strTmp = CStr(intVal) & ":" & CStr(String.Format("{0,0:d2}", CInt(Math.Floor(sng Mod 60))))
 
                             ' Unless gblnSAE is set, the reading gets 1.01325 (one standard
                             ' atmosphere in bar) added, making it absolute. For example, -1.0
@@ -954,7 +954,7 @@ Module wVacuum
                             sng = gauDat(0).s
                             sng = sng
                             intVal = Math.Floor(sng / 60)
-                            strTmp = CStr(intVal) & ":" & CStr(String.Format("{0,0:d2}", CInt(sng Mod 60)))
+                            strTmp = CStr(intVal) & ":" & CStr(String.Format("{0,0:d2}", CInt(Math.Floor(sng Mod 60))))
 
                     End Select
                     Try
