@@ -1604,7 +1604,7 @@ Module wCarica
                         End If
 
                         If gUnitConfiguration = UNITCONFIGRATION.PSA Then
-                            If gstrMsgAlarm.IndexOf(lng_Gets(IDS.Refrigerante_insuff)) <= 0 Then
+                            If gstrMsgAlarm.IndexOf(lng_Gets(IDS.Refrigerante_insuff)) < 0 Then
                                 gstrMsgAlarm += lng_Gets(IDS.Refrigerante_insuff) & "#"
                                 gstrDateAlarm = String.Format("{0:00}/{1:00}/{2:00}", Now.Year, Now.Month, Now.Day) & ";" & String.Format("{0:00}:{1:00}", Now.Hour, Now.Minute) & ";"
                             End If
@@ -2231,7 +2231,7 @@ Module wCarica
                                             app_MsgBox(True, MSGBOXTYP.INFO, msgErr, 2500, False, "")
 
                                             If gUnitConfiguration = UNITCONFIGRATION.PSA Then
-                                                If gstrMsgAlarm.IndexOf(lng_Gets(IDS.Not_enough_refrigerant)) <= 0 Then
+                                                If gstrMsgAlarm.IndexOf(lng_Gets(IDS.Not_enough_refrigerant)) < 0 Then
                                                     gstrMsgAlarm += lng_Gets(IDS.Not_enough_refrigerant) & "#"
                                                     gstrDateAlarm = String.Format("{0:00}/{1:00}/{2:00}", Now.Year, Now.Month, Now.Day) & ";" & String.Format("{0:00}:{1:00}", Now.Hour, Now.Minute) & ";"
                                                 End If
