@@ -1011,10 +1011,9 @@ Module wAutomatica
                                             gCtl.Ctl(CTL.TXTDYE + 1).ctl.Visible = False
 
                                         ElseIf (intKeyPad = CTL.BTN_DYE Or intKeyPad = CTL.BTN_OIL Or intKeyPad = CTL.BTN_OILPOE) _
-                                        AndAlso gblnOilInEnable And gblnOilIn2Enable And Not gblnManualOilDye Then
-                                            ' With both oil inputs enabled and automatic dosing,
-                                            ' the first press opens the field for an amount and
-                                            ' the second press deselects it and hides it.
+                                        AndAlso Not gblnManualOilDye Then
+                                            ' With automatic dosing, the first press opens the field for an amount
+                                            ' and the second press deselects it and hides it.
                                             If Not uCarica(uCol).sel Then
                                                 blnShow = True
                                                 intEditOn = uCtl
