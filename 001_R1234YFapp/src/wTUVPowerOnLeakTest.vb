@@ -377,9 +377,8 @@ Module wTUVPowerOnLeakTest
                                     gCtl.Ctl(CTL.BTNOK).ctl.Visible = False : gCtl.Ctl(CTL.BTNESC).ctl.Visible = False
                                 Case CTL.BTNESC
                                     io_SetValue(IOTODLL.AD_USER, 2)
-                                    ' After Esc in a pause, only OK is hidden here. Esc stays as
-                                    ' it was.
                                     gCtl.Ctl(CTL.BTNOK).ctl.Visible = False
+                                    gCtl.Ctl(CTL.BTNESC).ctl.Visible = False
                             End Select
                             intSts = STS.WAITPHASE
                         End If

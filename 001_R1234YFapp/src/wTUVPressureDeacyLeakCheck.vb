@@ -459,6 +459,7 @@ Module wTUVPressureDeacyLeakCheck
                                 Case CTL.BTNESC
                                     io_SetValue(IOTODLL.AD_USER, 2) 'ESC lo mando al KeyTimer :)
                                     gCtl.Ctl(CTL.BTNOK).ctl.Visible = False
+                                    gCtl.Ctl(CTL.BTNESC).ctl.Visible = False
                             End Select
                             intSts = STS.WAITPHASE
                         End If
