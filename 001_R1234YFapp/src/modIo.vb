@@ -1418,14 +1418,14 @@ Module modIo
                         f = 0
                     End If
                 End If
-                ' The refrigerant weight is shown with two rounded decimals plus a third digit
+                ' The refrigerant weight is shown with its first two decimals plus a third digit
                 ' that is only ever 0 or 5, taken from the thousandths of f. For f = 1.2347,
                 ' lngVal is 1235 and the digit is 5, giving "1.23" & "5" = "1.235". For f =
                 ' 1.2342, lngVal is 1234, giving "1.230". A negative f keeps its sign through Mod,
                 ' so it always gets "0".
                 lngVal = CLng(f * 1000)
                 intDigit = CInt(lngVal Mod 10)
-                strRet = String.Format("{0:F2}", f) & IIf(intDigit < 5, "0", "5")
+                strRet = String.Format("{0:F2}", (lngVal \ 10) / 100.0) & IIf(intDigit < 5, "0", "5")
             Case ADCVAL.B2_OLIOIN
                 If blnUsaTara Then
                     f -= gauTare(id).sngTara
