@@ -340,12 +340,12 @@ Partial Module modApp
         ' and time in the row.
         If (gUnitConfiguration = UNITCONFIGRATION.WELRATIX) And gstrMsgAlarm <> "" Then
             RowFixedPrec = gstrSerialNumber & ";" & gstrDateAlarm _
-               & gastrCliente(1) & ";" & gastrCliente(2) & ";" & gastrCliente(3) & ";" & gastrCliente(4)
+               & Replace(gastrCliente(1), ";", ",") & ";" & Replace(gastrCliente(2), ";", ",") & ";" & Replace(gastrCliente(3), ";", ",") & ";" & Replace(gastrCliente(4), ";", ",")
         Else
             ' "{0:00}" pads month, day, hour and minute to two digits, for example 3 becomes "03".
             ' The year keeps all its digits.
             RowFixedPrec = gstrSerialNumber & ";" & String.Format("{0:00}/{1:00}/{2:00}", Now.Year, Now.Month, Now.Day) & ";" & String.Format("{0:00}:{1:00}", Now.Hour, Now.Minute) & ";" _
-               & gastrCliente(1) & ";" & gastrCliente(2) & ";" & gastrCliente(3) & ";" & gastrCliente(4)
+               & Replace(gastrCliente(1), ";", ",") & ";" & Replace(gastrCliente(2), ";", ",") & ";" & Replace(gastrCliente(3), ";", ",") & ";" & Replace(gastrCliente(4), ";", ",")
         End If
 
         ' cautelativo

@@ -285,7 +285,7 @@ Module uOperator
 
 									' Fields are joined by ";" without quoting, in the order name,
 									' surname, ID, note.
-									objWriterOperator.WriteLine(strNome & ";" & strCognome & ";" & strID & ";" & strNote)
+									objWriterOperator.WriteLine(strNome.Replace(";", ",") & ";" & strCognome.Replace(";", ",") & ";" & strID.Replace(";", ",") & ";" & strNote.Replace(";", ","))
 
 									' Close file for writing operator
 									objWriterOperator.Close()
