@@ -2398,7 +2398,7 @@ Module uMenu
                                     Case CTL.BTNOK
                                         Dim strD As String = ""
                                         Dim fnm As String
-                                        Dim pgRRR As String = app_FindSDMemoryPath() & "u\"
+                                        Dim strPathSDUser As String = app_FindSDMemoryPath() & "u\"
                                         '
                                         app_MsgBox(True, MSGBOXTYP.INFO, lng_Gets(modLingue.IDS.Attendere) & vbLf & lng_Gets(IDS.punct_ELLIPSIS))
                                         Application.DoEvents()
@@ -2406,7 +2406,7 @@ Module uMenu
                                         gCtl.Ctl(CTL.BTNOK).ctl.Visible = False
                                         gCtl.Ctl(CTL.BTNESC).ctl.Visible = False
                                         Try
-                                            Dim di As IO.DirectoryInfo = New IO.DirectoryInfo(pgRRR)
+                                            Dim di As IO.DirectoryInfo = New IO.DirectoryInfo(strPathSDUser)
                                             Dim aryFi As IO.FileInfo() = di.GetFiles("*.db")
                                             Dim fi As IO.FileInfo
                                             '
@@ -2419,16 +2419,16 @@ Module uMenu
                                                 i += 1
                                                 fnm = fi.Name
                                                 If IO.File.Exists(App.strPath & fnm) = True Then
-                                                    If IO.Directory.Exists(pgRRR & "tmp0\") = False Then
-                                                        IO.Directory.CreateDirectory(pgRRR & "tmp0\")
+                                                    If IO.Directory.Exists(strPathSDUser & "tmp0\") = False Then
+                                                        IO.Directory.CreateDirectory(strPathSDUser & "tmp0\")
                                                     End If
-                                                    IO.File.Copy(App.strPath & fnm, pgRRR & "tmp0\" & fnm, True)
+                                                    IO.File.Copy(App.strPath & fnm, strPathSDUser & "tmp0\" & fnm, True)
                                                     strD = fnm
                                                     IO.File.Delete(App.strPath & fnm)
                                                 End If
                                                 IO.File.Copy(fi.FullName, App.strPath & fnm, True)
-                                                If IO.File.Exists(pgRRR & "tmp0\" & fnm) = True Then
-                                                    IO.File.Delete(pgRRR & "tmp0\" & fnm)
+                                                If IO.File.Exists(strPathSDUser & "tmp0\" & fnm) = True Then
+                                                    IO.File.Delete(strPathSDUser & "tmp0\" & fnm)
                                                 End If
                                                 app_ProgressBar(True, PROGRESSTYP.VALUE, i, 100)
                                                 fMain.lblMsgBox0.Text = fnm
@@ -2440,10 +2440,10 @@ Module uMenu
                                             Application.DoEvents()
                                         Catch ex As Exception
                                             '
-                                            If IO.File.Exists(pgRRR & "tmp0\" & strD) = True Then
-                                                IO.File.Copy(pgRRR & "tmp0\" & strD, App.strPath & strD, True)
-                                                IO.File.Delete(pgRRR & "tmp0\" & strD)
-                                                IO.Directory.Delete(pgRRR & "tmp0\")
+                                            If IO.File.Exists(strPathSDUser & "tmp0\" & strD) = True Then
+                                                IO.File.Copy(strPathSDUser & "tmp0\" & strD, App.strPath & strD, True)
+                                                IO.File.Delete(strPathSDUser & "tmp0\" & strD)
+                                                IO.Directory.Delete(strPathSDUser & "tmp0\")
                                             End If
                                             If gblnMsgBoxView Then
                                                 app_MsgBox(False, MSGBOXTYP.INFO)
@@ -2452,8 +2452,8 @@ Module uMenu
                                             app_MsgBox(True, MSGBOXTYP.INFO, lng_Gets(modLingue.IDS.Operazione_fallita) & vbLf & Err.Description, 2000)
                                             Application.DoEvents()
                                         End Try
-                                        If IO.Directory.Exists(pgRRR & "tmp0\") = True Then
-                                            IO.Directory.Delete(pgRRR & "tmp0\")
+                                        If IO.Directory.Exists(strPathSDUser & "tmp0\") = True Then
+                                            IO.Directory.Delete(strPathSDUser & "tmp0\")
                                         End If
                                         gblnDbOnLine = db_GetDBList()
                                         If gblnPrgBarView Then
