@@ -235,7 +235,7 @@ Partial Public Class frmMain
                 ' While a clsSipMobile has focus, every key except F7 is left to that control.
                 If TypeOf ctrl Is clsSipMobile Then
 
-                    If Not e.KeyValue = 118 Then ' gestisce solo F7 (aggiorna)
+                    If Not e.KeyValue = Keys.F7 Then ' gestisce solo F7 (aggiorna)
                         e.Handled = False
                         Exit Sub
                     End If

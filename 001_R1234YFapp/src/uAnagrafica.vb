@@ -370,7 +370,7 @@ Module uAnagrafica
                                     tmrAnag.Enabled = True
                                 End If
 
-                            Case 118
+                            Case Keys.F7
 
                                 ' Toggles the soft input panel. The focused clsEditMobile is
                                 ' flagged SIP and handed to app_SipMobile.

@@ -184,9 +184,9 @@ Module uBT
                                 updVwR = True
                                 intSts = STS.done
                                 intNextPAg = CType(app_GotoPag(gPagp), PAG) ' back page
-                            ' 118 and BTNUPDATE both search again. The list is removed first
+                            ' F7 and BTNUPDATE both search again. The list is removed first
                             ' because CtlSetup builds and adds a new one.
-                            Case 118, 3
+                            Case Keys.F7, 3
                                 Call fMain.Controls.Remove(lstM)
                                 If gblnMsgBoxView Then Call app_MsgBox(False, MSGBOXTYP.INFO)
                                 updVwR = True

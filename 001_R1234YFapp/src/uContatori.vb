@@ -205,7 +205,7 @@ Module uContatori
                                 intSts = STS.done
                                 eventogen = app_GotoPag(gPagp) 'Ritorno alla pagina chiamante
 
-                            Case 118
+                            Case Keys.F7
                                 If gPagp = PAG.MENUSERVICE Then Return
                                 ilstmodx = lstM.SelectedIndex
                                 ' Keeps the counter id in the module-level il, because the value

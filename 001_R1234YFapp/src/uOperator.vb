@@ -301,7 +301,7 @@ Module uOperator
 
 							' Toggles the manual SIP popup. The first press opens it for the
 							' focused edit control, and the next press hides it.
-							Case 118
+							Case Keys.F7
 								If Not blnSIP Then
 
 									' Set internal state for manual sip

@@ -185,7 +185,7 @@ NextStep:
                             '
                             '***** KEYPRESS
                             '
-                        Case 118 ' KEY_PRESSED '14
+                        Case Keys.F7 '14
                             'leggo state selezionato
                             i = lstM.SelectedIndex
                             ' Row 0 is the new-operator entry and cannot be deleted. The deletion

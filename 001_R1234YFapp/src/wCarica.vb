@@ -1822,8 +1822,8 @@ Module wCarica
                 Case STS.WAITPHASE
 
                 Case STS.WAITUSER_MANUAL
-                    ' Key code 118 is handled like the MENU button.
-                    If LP = 118 Then LP = CTL.BTMENU
+                    ' The F7 key is handled like the MENU button.
+                    If LP = Keys.F7 Then LP = CTL.BTMENU
                     ' Only control indexes reach the Select; other key codes are ignored.
                     If LP > -1 AndAlso LP < CTL.last Then
                         Select Case LP
