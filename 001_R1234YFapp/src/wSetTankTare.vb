@@ -239,10 +239,9 @@ Module wSetTankTare
                                 Case 57
                                     '
                                     Call app_MsgBox(False, MSGBOXTYP.INFO, "")
-                                    ' Indexes 5 and 4 are BTNOK and BTNESC, so only OK is offered
-                                    ' here.
-                                    gCtl.Ctl(5).ctl.Visible = True
-                                    gCtl.Ctl(4).ctl.Visible = False
+                                    ' Only OK is offered here.
+                                    gCtl.Ctl(CTL.BTNOK).ctl.Visible = True
+                                    gCtl.Ctl(CTL.BTNESC).ctl.Visible = False
                                     intSts = STS.WAITPHASE
                             End Select
                     End Select
@@ -252,7 +251,7 @@ Module wSetTankTare
                         gCtl.Ctl(CTL.BTNESC).ctl.Visible = False
                         Select Case intBtn
                             Case CTL.BTNOK
-                                gCtl.Ctl(5).ctl.Focus()
+                                gCtl.Ctl(CTL.BTNOK).ctl.Focus()
                                 '
                                 intSts = STS.WAITPHASE
                                 ' -1 marks the input as invalid. Non-numeric text, or any value
@@ -294,8 +293,8 @@ Module wSetTankTare
                             If gblnMsgBoxView Then Call app_MsgBox(False)
                             gCtl.Ctl(CTL.BTNOK).ctl.Visible = False
                             gCtl.Ctl(CTL.BTNESC).ctl.Visible = False
-                            ' Index 5 is BTNOK. Any other visible button counts as cancel.
-                            If intBtn = 5 Then
+                            ' Any visible button other than OK counts as cancel.
+                            If intBtn = CTL.BTNOK Then
                                 io_SetValue(IOTODLL.AD_USER, 1)
                             Else
                                 io_SetValue(IOTODLL.AD_USER, 2)
@@ -305,7 +304,7 @@ Module wSetTankTare
                     End If
                 Case STS.LAYOUTFINALE
                     intSts = STS.WAITFINALE
-                    gCtl.Ctl(5).ctl.Visible = True
+                    gCtl.Ctl(CTL.BTNOK).ctl.Visible = True
                     If gblnAbortUser Or gblnAbortProc Then
                         ' A user abort counts as SKIPPED, and a procedure abort counts as FAILED.
                         If gblnAbortUser Then

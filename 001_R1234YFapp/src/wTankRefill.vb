@@ -320,7 +320,7 @@ Module wTankRefill
                         app_MsgBox(True, MSGBOXTYP.INFO, str, -1, False, "")
                         intSts = STS.EWID_WAITUSER
                     Case 114
-                        modIo.io_GetData(0, 47, temperature, intPosMax)   ''2010_03_09
+                        modIo.io_GetData(modIo.TYPEDATA.VALUE, modIo.IOSETUPVAL.fTankFillAmount, temperature, intPosMax)   ''2010_03_09
                         ' A negative reading would prefill a negative amount, so it is shown as 0.
                         If temperature < 0 Then temperature = 0
                         If gblnRefrigerantType = True Then
@@ -720,7 +720,7 @@ Module wTankRefill
                                     If tempValue > sngValueVDA Then
                                         'reinput
                                         'devo reinserire i dati: aggiorno i dati da visualizzare
-                                        modIo.io_GetData(0, 47, sngValueVDA05, intPosVDA)
+                                        modIo.io_GetData(modIo.TYPEDATA.VALUE, modIo.IOSETUPVAL.fTankFillAmount, sngValueVDA05, intPosVDA)
                                         tempValue = sngValueVDA05
                                         txtMobInput.Text = Format(CSng(app_ValVideo(DIMENSION.PESOK, tempValue, False, -1, 0, -1)), "00.000")
                                         intSts = STS.EWID_WAITUSER_INPUT
@@ -729,7 +729,7 @@ Module wTankRefill
                                         'rimuovo InputBox
                                         app_InputBox(False, INPUTBOXTYP.ALFANUMERIC, "", -1, False, "")
                                         'elaborazione
-                                        modIo.io_SetData(modIo.TYPEDATA.VALUE, 47, tempValue, gas)
+                                        modIo.io_SetData(modIo.TYPEDATA.VALUE, modIo.IOSETUPVAL.fTankFillAmount, tempValue, gas)
                                         ' Two decimals in the current culture format. Example: 7.5
                                         ' is written as "7.50".
                                         s = String.Format("{0:F2}", tempValue)
