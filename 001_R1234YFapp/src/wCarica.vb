@@ -1360,19 +1360,16 @@ Module wCarica
                     strVal = app_ValVideo(DIMENSION.PESOK05, gsngRefrigeranteCaricato, False, -1, 0, -1)
                 Case STSVALUE.DATA_CHANGE_TIME
                     sng = gauDat(0).s
-                    sng = sng
                     ' Converts seconds to m:ss. For 125 seconds i is 2 and the remainder 5, shown
                     ' as "2:05"; the d2 format pads the seconds to two digits.
                     i = Math.Floor(sng / 60)
                     strVal = i & ":" & String.Format("{0,0:d2}", CInt(Math.Floor(sng Mod 60)))
                 Case STSVALUE.DATA_CHANGE_RECOVER_GAS_TIME
                     sng = gauDat(1).s
-                    sng = sng
                     i = Math.Floor(sng / 60)
                     strVal = i & ":" & String.Format("{0,0:d2}", CInt(Math.Floor(sng Mod 60)))
                 Case STSVALUE.DATA_CHANGE_RECOVER_GAS_TIME_LP
                     sng = gauDat(1).s
-                    sng = sng
                     i = Math.Floor(sng / 60)
                     strVal = i & ":" & String.Format("{0,0:d2}", CInt(Math.Floor(sng Mod 60)))
                     sng = gauDat(2).s

@@ -537,7 +537,6 @@ Module wCollaudi
             Select Case intStsValue
                 Case STSVALUE.DATA_CHANGE_TIME
                     sng = gauDat(0).s
-                    sng = sng
                     ' Seconds are shown as m:ss; for example 125 s gives 2 and 5, shown as "2:05".
                     i = Math.Floor(sng / 60)
                     strT = CStr(i) & ":" & String.Format("{0,0:d2}", CInt(Math.Floor(sng Mod 60)))

@@ -1287,7 +1287,6 @@ Module wFlush
 
                 Case STSVALUE.DATA_CHANGE_RECOVER_GAS_TIME
                     sng = gauDat(1).s
-                    sng = sng
                     ' Seconds are shown as m:ss. For example, 125 gives 2 minutes and a remainder
                     ' of 5, padded to two digits as 2:05. Minutes are not folded into hours, so
                     ' 3725 shows as 62:05.
@@ -1301,7 +1300,6 @@ Module wFlush
 
                 Case STSVALUE.DATA_CHANGE_RECOVER_GAS_TIME_LP
                     sng = gauDat(1).s
-                    sng = sng
                     i = Math.Floor(sng / 60)
                     strVal = CType(i, String) & ":" & String.Format("{0,0:d2}", CType(Math.Floor(sng Mod 60), Int32))
                     sng = gauDat(2).s
@@ -1325,7 +1323,6 @@ Module wFlush
 
                 Case STSVALUE.DATA_TIME
                     sng = gauDat(0).s
-                    sng = sng
                     i = Math.Floor(sng / 60)
                     strVal = CType(i, String) & ":" & String.Format("{0,0:d2}", CType(Math.Floor(sng Mod 60), Int32))
                     Try
@@ -1342,7 +1339,6 @@ Module wFlush
                 Case STSVALUE.DATA_TIME_LP, STSVALUE.DATA_TIME_LP_VACUUM
                     Dim sngLp, sngLp1 As Single
                     sng = gauDat(0).s
-                    sng = sng
                     i = Math.Floor(sng / 60)
                     strVal = CType(i, String) & ":" & String.Format("{0,0:d2}", CType(Math.Floor(sng Mod 60), Int32))
                     If gblnSAE = False Then

@@ -507,7 +507,6 @@ Module wHoseFlush
 
                 Case STSVALUE.DATA_CHANGE_RECOVER_GAS_TIME
                     sng = gauDat(DATVAL.PSA_JOULE).s
-                    sng = sng
                     ' Converts seconds to minutes and seconds. For example, 125 gives "2:05".
                     i = Math.Floor(sng / 60)
                     s = CStr(i) & ":" & String.Format("{0,0:d2}", CInt(Math.Floor(sng Mod 60)))
@@ -519,7 +518,6 @@ Module wHoseFlush
 
                 Case STSVALUE.DATA_CHANGE_RECOVER_GAS_TIME_LP
                     sng = gauDat(DATVAL.PSA_JOULE).s
-                    sng = sng
                     ' trasformo sng in minuti
                     i = Math.Floor(sng / 60)
                     s = CStr(i) & ":" & String.Format("{0,0:d2}", CInt(Math.Floor(sng Mod 60)))
@@ -543,7 +541,6 @@ Module wHoseFlush
 
                 Case STSVALUE.DATA_TIME
                     sng = gauDat(DATVAL.PESORICARICA).s
-                    sng = sng
                     i = Math.Floor(sng / 60)
                     s = CStr(i) & ":" & String.Format("{0,0:d2}", CInt(Math.Floor(sng Mod 60)))
                     Try

@@ -231,7 +231,6 @@ Module wPreChargeVacuum
         If msg = IOMSG.DATVALUECHANGED Then
 
             sng = gauDat(0).s
-            sng = sng
             ' Seconds become m:ss. For example, 125 s gives 2 minutes and 5 seconds, shown as
             ' "2:05".
             n = CInt(Math.Floor(sng / 60.0F))

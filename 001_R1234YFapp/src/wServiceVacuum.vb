@@ -270,7 +270,6 @@ L1:
                         Case IOMSG.DATVALUECHANGED
                             Dim s As Single = gauDat(0).s
 
-                            s = s
                             ' The value is taken as seconds. For example, 125 gives i = 2 and 125
                             ' Mod 60 = 5, shown as "2:05".
                             i = Math.Floor(s / 60)

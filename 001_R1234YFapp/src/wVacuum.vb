@@ -903,7 +903,6 @@ Module wVacuum
                         Case STSVALUE.DATA_CHANGE_TIME_LP, STSVALUE.DATA_CHANGE_TIME_LP_VACUUM
 
                             sng = gauDat(0).s
-                            sng = sng
 
                             ' Time arrives in seconds and is shown as minutes:seconds with
                             ' two-digit seconds. For example, 125 gives 2 and 5, shown as "2:05".
@@ -952,7 +951,6 @@ Module wVacuum
 
                         Case STSVALUE.DATA_CHANGE_TIME
                             sng = gauDat(0).s
-                            sng = sng
                             intVal = Math.Floor(sng / 60)
                             strTmp = CStr(intVal) & ":" & CStr(String.Format("{0,0:d2}", CInt(Math.Floor(sng Mod 60))))
 

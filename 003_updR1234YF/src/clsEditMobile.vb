@@ -1718,7 +1718,6 @@ Public Class clsEditMobile
                                 br = brFore
                             Case eCHARTYPE.SELECTED
                                 br = Me.brColorWhite
-                                rcChar.Width = rcChar.Width
                                 x += 1
                                 ' A pending multi-tap candidate is drawn white on a black box.
                                 grBmpControl.FillRectangle(brColorBlack, rcChar)
