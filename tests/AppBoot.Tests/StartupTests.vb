@@ -4,7 +4,7 @@ Imports System.Windows.Forms
 Imports R1234YFapp
 
 ''' <summary>
-''' The start-up jobs S01-S08 (JOBS.md section 1): the program's own boot on the unit 001 ships, keys as the
+''' The start-up jobs S01-S08: the program's own boot on the unit 001 ships, keys as the
 ''' keypad sends them.
 ''' </summary>
 Public Class StartupTests
