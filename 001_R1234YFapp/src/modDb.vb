@@ -298,8 +298,6 @@ Module modDb
             uHead.ptrLingua = temp
             indice += 4
 
-            fp.Close()
-
             ReDim uList(0)
         Catch ex As Exception
             rc = Err.Number
@@ -367,7 +365,6 @@ Module modDb
                     astr1 = uDati.astrDat
                     cnt = uDati.astrDat.Length
             End Select
-            fp.Close()
         Catch ex As Exception
         Finally
             If fp IsNot Nothing Then fp.Close()
