@@ -226,12 +226,7 @@ Module uDisplayStoredData
                 Case STS.done
 
                     ' The list was added outside gCtl, so it is removed here on its own.
-                    fMain.Controls.Remove(vinEntryList)
-                    If vinEntryList IsNot Nothing Then
-                        Dim listFont As Font = vinEntryList.Font
-                        vinEntryList.Dispose()
-                        listFont.Dispose()
-                    End If
+                    RemoveVinEntryList()
                     blnExit = False
 
                     If gblnMsgBoxView Then
@@ -366,12 +361,7 @@ Module uDisplayStoredData
 
                 Case STS.done
 
-                    fMain.Controls.Remove(vinEntryList)
-                    If vinEntryList IsNot Nothing Then
-                        Dim listFont As Font = vinEntryList.Font
-                        vinEntryList.Dispose()
-                        listFont.Dispose()
-                    End If
+                    RemoveVinEntryList()
 
                     blnExit = False
 
@@ -399,6 +389,19 @@ Module uDisplayStoredData
     ''' The warranty code is generated from the loaded report and stored on it before printing, so
     ''' the printout includes it.
     ''' </summary>
+    ''' <summary>
+    ''' Removes the list, which is added outside gCtl, and releases it with its font; each layout
+    ''' makes a new one.
+    ''' </summary>
+    Private Sub RemoveVinEntryList()
+        fMain.Controls.Remove(vinEntryList)
+        If vinEntryList IsNot Nothing Then
+            Dim listFont As Font = vinEntryList.Font
+            vinEntryList.Dispose()
+            listFont.Dispose()
+        End If
+    End Sub
+
     Private Sub PrintStoredReport(ByVal report As ReportData)
 
         Dim wc As New WarrantyCode
