@@ -212,7 +212,7 @@ Public Class clsSipMobile
                 i += 1
                 m_astrLines(i) = Chr(2) & "zxcvbnm,.-_" & vbCr
                 i += 1
-                m_astrLines(i) = ""
+                m_astrLines(i) = Chr(6) & " " & Chr(7)
                 i += 1
             Case eSETKEY.RUSSIAN, eSETKEY.RUSSIAN_LAT
                 ReDim m_astrLines(4)
@@ -225,7 +225,7 @@ Public Class clsSipMobile
                 i += 1
                 m_astrLines(i) = Chr(2) & "ЯЧСМИТЬБЮ,-" & vbCr
                 i += 1
-                m_astrLines(i) = ""
+                m_astrLines(i) = Chr(6) & " " & Chr(7)
                 i += 1
             Case eSETKEY.ITALIANO
                 ReDim m_astrLines(4)
@@ -238,7 +238,7 @@ Public Class clsSipMobile
                 i += 1
                 m_astrLines(i) = Chr(2) & "zxcvbnm,.-_ğ" & vbCr
                 i += 1
-                m_astrLines(i) = ""
+                m_astrLines(i) = Chr(6) & " " & Chr(7)
                 i += 1
             Case eSETKEY.ESPANA, eSETKEY.INGLESE_LAT
                 ReDim m_astrLines(4)
@@ -251,7 +251,7 @@ Public Class clsSipMobile
                 i += 1
                 m_astrLines(i) = Chr(2) & "zxcvbnm,.-_" & vbCr
                 i += 1
-                m_astrLines(i) = ""
+                m_astrLines(i) = Chr(6) & " " & Chr(7)
                 i += 1
             Case eSETKEY.PORTOGHESE
                 ReDim m_astrLines(4)
@@ -264,7 +264,7 @@ Public Class clsSipMobile
                 i += 1
                 m_astrLines(i) = Chr(2) & "zxcvbnm,.-_àáâã" & vbCr
                 i += 1
-                m_astrLines(i) = ""
+                m_astrLines(i) = Chr(6) & " " & Chr(7)
                 i += 1
             Case eSETKEY.GRECO
                 ReDim m_astrLines(4)
@@ -277,7 +277,7 @@ Public Class clsSipMobile
                 i += 1
                 m_astrLines(i) = Chr(2) & "ΖΧΨΩΒΝΜ,.-_" & vbCr
                 i += 1
-                m_astrLines(i) = ""
+                m_astrLines(i) = Chr(6) & " " & Chr(7)
                 i += 1
             Case eSETKEY.SLOVAKIA, eSETKEY.SLOVAKIA_LAT
                 ReDim m_astrLines(4)
@@ -290,7 +290,7 @@ Public Class clsSipMobile
                 i += 1
                 m_astrLines(i) = Chr(2) & "YXCVBNM,.-_@" & vbCr
                 i += 1
-                m_astrLines(i) = ""
+                m_astrLines(i) = Chr(6) & " " & Chr(7)
                 i += 1
             Case eSETKEY.REPCECA
                 ReDim m_astrLines(4)
@@ -303,7 +303,7 @@ Public Class clsSipMobile
                 i += 1
                 m_astrLines(i) = Chr(2) & "YXCVBNM,.-_@" & vbCr
                 i += 1
-                m_astrLines(i) = ""
+                m_astrLines(i) = Chr(6) & " " & Chr(7)
                 i += 1
             Case eSETKEY.UNGHERIA
                 ReDim m_astrLines(4)
@@ -316,7 +316,7 @@ Public Class clsSipMobile
                 i += 1
                 m_astrLines(i) = Chr(2) & "ÍYXCVBNM÷x,.-_" & vbCr
                 i += 1
-                m_astrLines(i) = ""
+                m_astrLines(i) = Chr(6) & " " & Chr(7)
                 i += 1
             Case eSETKEY.POLONIA
                 ReDim m_astrLines(4)
@@ -329,7 +329,7 @@ Public Class clsSipMobile
                 i += 1
                 m_astrLines(i) = Chr(2) & "YXCVBNM÷.,-_" & vbCr
                 i += 1
-                m_astrLines(i) = ""
+                m_astrLines(i) = Chr(6) & " " & Chr(7)
                 i += 1
             Case eSETKEY.DANIMARCA
                 ReDim m_astrLines(4)
@@ -342,7 +342,7 @@ Public Class clsSipMobile
                 i += 1
                 m_astrLines(i) = Chr(2) & "ZXCVBNM.,-_" & vbCr
                 i += 1
-                m_astrLines(i) = ""
+                m_astrLines(i) = Chr(6) & " " & Chr(7)
                 i += 1
             Case eSETKEY.SVEZIA
                 ReDim m_astrLines(4)
@@ -355,7 +355,7 @@ Public Class clsSipMobile
                 i += 1
                 m_astrLines(i) = Chr(2) & "ZXCVBNM.,-_" & vbCr
                 i += 1
-                m_astrLines(i) = ""
+                m_astrLines(i) = Chr(6) & " " & Chr(7)
                 i += 1
             Case eSETKEY.NORVEGIA
                 ReDim m_astrLines(4)
@@ -368,7 +368,7 @@ Public Class clsSipMobile
                 i += 1
                 m_astrLines(i) = Chr(2) & "ZXCVBNM.,-_" & vbCr
                 i += 1
-                m_astrLines(i) = ""
+                m_astrLines(i) = Chr(6) & " " & Chr(7)
                 i += 1
             Case eSETKEY.FINLANDIA
                 ReDim m_astrLines(4)
@@ -381,7 +381,7 @@ Public Class clsSipMobile
                 i += 1
                 m_astrLines(i) = Chr(2) & "ZXCVBNM.,-_" & vbCr
                 i += 1
-                m_astrLines(i) = ""
+                m_astrLines(i) = Chr(6) & " " & Chr(7)
                 i += 1
             Case eSETKEY.BELGIO, eSETKEY.FRANCESE_LAT
                 ReDim m_astrLines(4)
@@ -394,7 +394,7 @@ Public Class clsSipMobile
                 i += 1
                 m_astrLines(i) = Chr(2) & "WZXCVBN?.,-_" & vbCr
                 i += 1
-                m_astrLines(i) = ""
+                m_astrLines(i) = Chr(6) & " " & Chr(7)
                 i += 1
             Case eSETKEY.KOREANO
                 ReDim m_astrLines(4)
@@ -407,7 +407,7 @@ Public Class clsSipMobile
                 i += 1
                 m_astrLines(i) = Chr(2) & "\ㅋㅌㅊㅍㅠㅜㅡ,<.>/?" & vbCr
                 i += 1
-                m_astrLines(i) = ""
+                m_astrLines(i) = Chr(6) & " " & Chr(7)
                 i += 1
             Case Else
                 ReDim m_astrLines(4)
@@ -420,7 +420,7 @@ Public Class clsSipMobile
                 i += 1
                 m_astrLines(i) = Chr(2) & "zxcvbnm,.-_" & vbCr
                 i += 1
-                m_astrLines(i) = ""
+                m_astrLines(i) = Chr(6) & " " & Chr(7)
                 i += 1
         End Select
         ReDim uMap(0)

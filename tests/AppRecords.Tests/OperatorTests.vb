@@ -49,6 +49,27 @@ Public Class OperatorTests
                     End Sub)
     End Sub
 
+    ' F7 on a field of the new operator page brings up the on-screen keyboard, which draws all its rows.
+    <Fact>
+    Public Sub D03_The_keyboard_comes_up_on_the_new_operator_page()
+        Station.Run(Sub()
+                        modApp.gPagReturn = modApp.PAG.MENUMAIN
+                        Pages.Open(modApp.PAG.IUP, modApp.PAG.SELOPERATOR)
+                        Station.Press(Keys.Enter) ' "+ new operator"
+                        Station.WaitPage(modApp.PAG.NEWOPERATOR)
+                        Station.Press(Keys.F7)
+                        Assert.True(modAppLayout.sipMobile IsNot Nothing AndAlso modAppLayout.sipMobile.Visible)
+                        Using bmp As New Drawing.Bitmap(240, 80)
+                            modAppLayout.sipMobile.DrawToBitmap(bmp, New Drawing.Rectangle(0, 0, 240, 80))
+                        End Using
+                        Assert.Empty(Station.Thrown)
+                        Station.Press(Keys.F7)
+                        Station.Press(Keys.Escape)
+                        Station.WaitPage(modApp.PAG.SELOPERATOR)
+                        Station.Press(Keys.Escape)
+                    End Sub)
+    End Sub
+
     Private Shared Sub Add(ByVal name As String, ByVal surname As String, ByVal id As String)
         modAppLayout.gCtl.Ctl(1).ctl.Text = name
         modAppLayout.gCtl.Ctl(3).ctl.Text = surname
