@@ -35,7 +35,7 @@ Module uGestioneRefrigerante
         Dim i As Integer
 
         i = 0
-        For ios = modIo.IOSETUPVAL.fRefrigerant_Recovered To modIo.IOSETUPVAL.fRefrigerant_Filtered
+        For ios = modIo.IOSETUPVAL.fRefrigerant_Recovered To modIo.IOSETUPVAL.fRefrigerant_Replenished
             auCountersRefrigerant(i).des = ios.ToString
             scal = 0
             ' scal is reset to 0 before every call because it is passed to io_GetData for each
@@ -307,7 +307,7 @@ Module uGestioneRefrigerante
         lstM.ItemsClear()
 
         i = -1
-        For ios = IOSETUPVAL.fRefrigerant_Recovered To IOSETUPVAL.fRefrigerant_Filtered
+        For ios = IOSETUPVAL.fRefrigerant_Recovered To IOSETUPVAL.fRefrigerant_Replenished
             i += 1
             ' The array grows by one per counter, so after the loop it holds exactly the listed
             ' items.

@@ -243,7 +243,7 @@ Public Class SettingsTests
                     End Sub)
     End Sub
 
-    ' T06 (gate 2): the refrigerant counters are reset only with the 4-digit password.
+    ' T06 (gate 2): the refrigerant counters are reset only with the 4-digit password, the one chosen only.
     <Fact>
     Public Sub T06_CountersPassword()
         Station.Run(Sub()
@@ -260,6 +260,15 @@ Public Class SettingsTests
                         Pause(3)
                         Assert.Equal(0.0F, Setup(IOSETUPVAL.fRefrigerant_Recovered))
                         Assert.Equal("0.00", Values("fRefrigerant_Recovered"))
+                        ' The list holds the four counters; the third row is the charged one.
+                        io_SetData(TYPEDATA.VALUE, IOSETUPVAL.fRefrigerant_Charged, 3.5F, -1)
+                        io_SetData(TYPEDATA.VALUE, IOSETUPVAL.fRefrigerant_Filtered, 2.5F, -1)
+                        Tap(2)
+                        Station.Press(Keys.Enter)
+                        Typed("8635")
+                        Pause(3)
+                        Assert.Equal(0.0F, Setup(IOSETUPVAL.fRefrigerant_Charged))
+                        Assert.Equal(2.5F, Setup(IOSETUPVAL.fRefrigerant_Filtered))
                         Leave(PAG.GESTIONEREFRIGERANTE, PAG.MENUSETUP)
                     End Sub)
     End Sub
