@@ -1033,6 +1033,7 @@ Module wEsiti
                                 intSts = STS.done
                                 intNewSts = CType(modApp.app_GotoPag(gPagp), PAG)
                                 gblnDbAutoSelected = False
+                                gblnDbPersonalSelected = False
                         End Select
                     End If
 

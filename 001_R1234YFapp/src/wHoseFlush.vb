@@ -833,7 +833,8 @@ Module wHoseFlush
 				#End Region
 
 				#Region "STS.WAITFINALE"
-				' Any visible button ends the page; OK and ESC both return to gPagp.
+				' Any visible button ends the page; OK and ESC both return to gPagp. OK also clears
+				' the vehicle selection, the yes to deleting the vehicle data.
 				Case STS.WAITFINALE
 
 					If (intCtlIndex > -1) And (intCtlIndex < CTL.last) Then
@@ -848,6 +849,9 @@ Module wHoseFlush
 
 							gCtl.Ctl(CTL.BTNOK).ctl.Visible = False
 							gCtl.Ctl(CTL.BTNESC).ctl.Visible = False
+							If intCtlIndex = CTL.BTNOK Then
+								gblnDbAutoSelected = False : gblnDbPersonalSelected = False
+							End If
 
 							blnExit = True
 							intSts = STS.done

@@ -190,15 +190,19 @@ Public Class ProcedureMaintenanceTests
                         Station.Sensor("hoseflush_seconds", "1")
                         Station.Sensor("tank_pressure", "6")
                         Station.Sensor("tank_weight", "25")  ' above the tank's capacity (fTankCapacity, 20 kg)
+                        modDb.gblnDbAutoSelected = True        ' a vehicle chosen from the database
                         Settings(2, Keys.D3)
                         Station.WaitPage(PAG.HOSEFLUSH)
                         WaitMsg(lng_Gets(IDS.Connect_both_service_hoses_to_storage_ports_and_open_both_coupler_valves))
                         Station.Press(Keys.Enter)
                         WaitMsg(lng_Gets(IDS.Errore_Bombola_Piena))
                         Station.Press(Keys.Enter)
-                        WaitMsg(lng_Gets(IDS.Procedura_annullata))
-                        Station.Press(Keys.Enter)
+                        WaitMsg(lng_Gets(IDS.Cancellare_dati_veicolo))
+                        Station.Press(Keys.Enter)                ' OK: yes, delete the vehicle data
                         Station.WaitPage(PAG.MENUSETUP)
+                        Dim kept As Boolean = modDb.gblnDbAutoSelected
+                        modDb.gblnDbAutoSelected = False
+                        Assert.False(kept)
 
                         Station.Sensor("tank_weight", "10")
                         Station.Press(Keys.D3)
