@@ -363,7 +363,7 @@ Module wCollaudi
         '-----------------------------------------------------------
 
         'GESTIONE ERRORI E WARNING
-        If (io_msg = IOMSG._ERROR Or io_msg = IOMSG._WARNING Or io_msg = IOMSG.FASE_START) Then
+        If (io_msg = IOMSG.FASE_START) Then
             ' The message packs button options into the high 16 bits of fase and the phase or
             ' error code into the low 16 bits. &H20000 shows ESC and &H10000 shows OK. For example
             ' &H30005 leaves fase = 5 with both buttons shown.
@@ -567,9 +567,8 @@ Module wCollaudi
 
         'GESTIONE ERRORI E WARNING
         If (io_msg = IOMSG._ERROR Or io_msg = IOMSG._WARNING) Then
-            ' For errors and warnings this runs after the masking above, so fase already holds
-            ' only its low 16 bits. That makes intOptions 0, which hides both buttons; the cases
-            ' below show again the ones they need.
+            ' Errors and warnings are split here as FASE_START is above; the warning cases below
+            ' show again the buttons they need.
             intOptions = fase And &HFFFF0000
             fase = fase And &HFFFF
             gCtl.Ctl(CTL.BTNESC).ctl.Visible = (intOptions And &H20000)
@@ -913,11 +912,13 @@ Module wCollaudi
                                 ' conversion.
                                 str = gCtl.Ctl(CTL.TXTINPUT).ctl.Text.TrimEnd(" ")
                                 str = str.Replace(",", ".")
-                                ' This is an implicit String to Single conversion, so an empty or
-                                ' non-numeric entry throws here.
-                                sng = str
-                                io_SetValue(IOTODLL.AD_FLOATVALUE1, sng)
-                                io_SetValue(IOTODLL.AD_USER, 1)
+                                ' An empty or non-numeric entry is not sent, and the box waits
+                                ' for a new one.
+                                If IsNumeric(str) Then
+                                    sng = str
+                                    io_SetValue(IOTODLL.AD_FLOATVALUE1, sng)
+                                    io_SetValue(IOTODLL.AD_USER, 1)
+                                End If
                             Case CTL.BTNESC
                                 io_SetValue(IOTODLL.AD_USER, 2)
                         End Select
