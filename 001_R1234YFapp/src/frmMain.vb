@@ -162,7 +162,7 @@ Partial Public Class frmMain
             gGra.FillRectangle(gBruBack, rcClear)
 
             sfnc = New System.Drawing.StringFormat
-            ' The bottom band (1,167,316,50) is cleared on every paint, whichever branch runs.
+            ' The bottom band (1,167,316,50) is cleared on every paint, except under the ship-mode banner.
             rcClear = New System.Drawing.Rectangle(1, 167, 316, 50)
             gGra.FillRectangle(gBruBack, rcClear)
             sfnc.Alignment = StringAlignment.Center
@@ -170,7 +170,7 @@ Partial Public Class frmMain
             Using fntTest As New Font("Courier New", 20.0, FontStyle.Bold)
                 gGra.DrawString("Production Test #" & gintProductionTest + 1 & "/" & aEmeaProductionTestsSequence.Length, fntTest, gBruWhite, rcClear, sfnc)
             End Using
-        Else
+        ElseIf Not gblnShipMode Then
             Dim rcClear As System.Drawing.Rectangle
             rcClear = New System.Drawing.Rectangle(1, 167, 316, 50)
             gGra.FillRectangle(gBruBack, rcClear)
