@@ -70,6 +70,8 @@ Public Class CoWoServer
         m_strUser = strUserName
         m_strPassword = strPassword
         m_timeout = nTimeOut
+        If m_servername = "" Or m_port = 0 Then m_baseUrl = "" Else m_baseUrl = "https://" + m_servername + ":" + m_port.ToString() + "/rest/"
+        m_authInfo = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(m_strUser + ":" + m_strPassword))
     End Sub
 
     ''' <summary>
@@ -85,6 +87,7 @@ Public Class CoWoServer
         Dim res As Object = SendGetRequest(query)
         If (res = False) Then
             m_errMsg = "Errore ritorno SendRequest"
+            Return Nothing
         End If
 
         Dim jsont As CodeBetter.Json.JsonTaskJobcard
@@ -433,6 +436,11 @@ Public Class CoWoServer
             Dim responseFromServer As String = reader.ReadToEnd()
             If responseFromServer = "0" Then
                 MsgBox("Login Failed")
+                m_errMsg = "Login failed [" + req.RequestUri.AbsoluteUri + "]"
+                reader.Close()
+                dataStream.Close()
+                resp.Close()            '--- Close the response.
+                Return False
             Else
                 m_json = responseFromServer
             End If
