@@ -219,7 +219,8 @@ Public Class clsLblMobile
 
         ' Background
         rectDraw = Me.ClientRectangle
-        Using bruBack As New SolidBrush(Me.BackColor)
+        ' Pressed, the colours are swapped: back in the fore colour, text in the back colour.
+        Using bruBack As New SolidBrush(If(pressed, Me.ForeColor, Me.BackColor))
             grImage.FillRectangle(bruBack, rectDraw)
         End Using
 
@@ -345,7 +346,7 @@ Public Class clsLblMobile
                 ' Y.
                 rectDraw.Y = -1
             End If
-            Using bruText As New SolidBrush(Me.ForeColor)
+            Using bruText As New SolidBrush(If(pressed, Me.BackColor, Me.ForeColor))
                 grImage.DrawString(Me.Text, Me.Font, bruText, rectDraw, sftxtForm)
             End Using
         End If
