@@ -119,9 +119,9 @@ Public Class clsEditMobile
         Me.tmr.Interval = INTERVAL_BLINK
         Me.tmr.Enabled = False
 
-        ' Only the default -1 fills the key table below.
+        ' Every key set starts from the table below; KeysMobile can change its keys.
         Select Case setKeys
-            Case -1
+            Case Else
                 myKeys = New ArrayList
                 myKeys.Add("0 ;:_!?*#")
                 myKeys.Add("1.,@-+()")
