@@ -362,7 +362,7 @@ Module wCollaudi
         '----------------- GESTIONE MESSAGGI DLL -------------------
         '-----------------------------------------------------------
 
-        'GESTIONE ERRORI E WARNING
+        'PULSANTI DI FASE_START
         If (io_msg = IOMSG.FASE_START) Then
             ' The message packs button options into the high 16 bits of fase and the phase or
             ' error code into the low 16 bits. &H20000 shows ESC and &H10000 shows OK. For example
